@@ -1,0 +1,7 @@
+namespace ElriZa.Services.Contracts
+{
+    public interface IDesktopLocalisationService
+    {
+        string GetStateHeaderAlias();
+    }
+}

@@ -1,0 +1,9 @@
+using ElriZa.Services.Contracts.Enums;
+
+namespace ElriZa.Services.Contracts.Models
+{
+    public class AutomationConditionalFieldsSettings
+    {
+        public bool ShowInstructionsPane { get; set; } = true;
+    }
+}

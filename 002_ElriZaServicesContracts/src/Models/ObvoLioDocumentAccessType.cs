@@ -1,0 +1,24 @@
+namespace ElriZa.Services.Contracts.Models
+{
+	public enum ObvoLioDocumentAccessType
+	{
+		/// <summary>
+		/// NotApplicable is kept apart from None.
+		/// </summary>
+		NotApplicable,
+
+		None,
+
+		View,
+
+		AddComment,
+
+		Sign,
+
+		Modify,
+
+		Owner,
+
+		PublicView
+	}
+}

@@ -1,0 +1,7 @@
+''' <summary>
+''' Unknown is 0, the default of an unset value.
+''' </summary>
+Public Enum LEAPSource
+    Unknown
+    NordeDor
+End Enum

@@ -1,0 +1,27 @@
+Imports BrightIdeasSoftware
+Imports System.Drawing.Drawing2D
+
+Public Class LeapMatterDefaultColumnRenderer
+    Inherits BaseRenderer
+
+    Public Overrides Sub ConfigureSubItem(ByVal e As System.Windows.Forms.DrawListViewSubItemEventArgs, ByVal cellBounds As Rectangle, ByVal model As Object)
+        e.SubItem.Font = New Font("Segue UI Semibold", 9)
+        MyBase.ConfigureSubItem(e, cellBounds, model)
+    End Sub
+
+#Region "Drawing"
+
+    ''' <summary>
+    ''' The name says it all!
+    ''' </summary>
+    Protected Overrides Sub DrawBackground(ByVal g As Graphics, ByVal r As Rectangle)
+        MyBase.DrawBackground(g, r)
+
+        ' Drawn after the base fill so the fill cannot cover it; the 2-pixel pen straddles the
+        ' cell's bottom edge.
+        g.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+    End Sub
+
+#End Region
+
+End Class

@@ -1,0 +1,61 @@
+Partial Class ucInsertAskView
+  Inherits System.Windows.Forms.UserControl
+
+  Friend WithEvents Label5 As System.Windows.Forms.Label
+  Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
+  Friend WithEvents TabControl1 As System.Windows.Forms.TabControl
+  Friend WithEvents tpChoices As System.Windows.Forms.TabPage
+  Friend WithEvents tpCondition As System.Windows.Forms.TabPage
+  Friend WithEvents txtConditionTestValue As System.Windows.Forms.TextBox
+  Friend WithEvents lblConditionTestValue As System.Windows.Forms.Label
+  Friend WithEvents Label6 As System.Windows.Forms.Label
+  Friend WithEvents Label4 As System.Windows.Forms.Label
+  Friend WithEvents txtPrompt As System.Windows.Forms.TextBox
+  Friend WithEvents txtName As System.Windows.Forms.TextBox
+
+  Friend WithEvents SplitContainer1 As System.Windows.Forms.SplitContainer
+  Friend WithEvents pbHeader As System.Windows.Forms.PictureBox
+  Friend WithEvents lblHeader As System.Windows.Forms.Label
+  Friend WithEvents tvAsks As System.Windows.Forms.TreeView
+  Friend WithEvents Label1 As System.Windows.Forms.Label
+  Friend WithEvents menu As System.Windows.Forms.ContextMenuStrip
+  Friend WithEvents menuInsert As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents menuDelete As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents menuDuplicate As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents menuCopy As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents menuPaste As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents txtHeader As System.Windows.Forms.TextBox
+  Friend WithEvents dgParameters As System.Windows.Forms.DataGridView
+  Friend WithEvents cmdAddParameter As System.Windows.Forms.Button
+  Friend WithEvents DataGridViewTextBoxColumn1 As System.Windows.Forms.DataGridViewTextBoxColumn
+  Friend WithEvents DataGridViewTextBoxColumn2 As System.Windows.Forms.DataGridViewTextBoxColumn
+  Friend WithEvents Mapping As System.Windows.Forms.DataGridViewTextBoxColumn
+  Friend WithEvents menuParam As System.Windows.Forms.ContextMenuStrip
+  Friend WithEvents tsEdit As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents tsDelete As System.Windows.Forms.ToolStripMenuItem
+  Friend WithEvents lblConditionUnmetDisplay As System.Windows.Forms.Label
+  Friend WithEvents tpPromptParameters As System.Windows.Forms.TabPage
+  Friend WithEvents Label2 As System.Windows.Forms.Label
+  Friend WithEvents cmdSave As System.Windows.Forms.Button
+  Friend WithEvents cmdCancel As System.Windows.Forms.Button
+  Friend WithEvents tabAnswerType As System.Windows.Forms.TabControl
+  Friend WithEvents tpList As System.Windows.Forms.TabPage
+  Friend WithEvents dgvChoices As DataGridView
+  Friend WithEvents colText As DataGridViewTextBoxColumn
+  Friend WithEvents colValue As DataGridViewTextBoxColumn
+  Friend WithEvents colIsDefault As DataGridViewCheckBoxColumn
+  Friend WithEvents tpText As TabPage
+  Friend WithEvents tabDefaultText As TabControl
+  Friend WithEvents tpTextFromField As TabPage
+  Friend WithEvents lblFromFieldMapping As Label
+  Friend WithEvents tpStaticText As TabPage
+  Friend WithEvents pnlStaticDefaultAnswer As Panel
+  Friend WithEvents txtAnswer As TextBox
+  Friend WithEvents Label11 As Label
+  Friend WithEvents Label3 As Label
+  Friend WithEvents mapCondition As ucMappingValue
+  Friend WithEvents mapDefaultTextMapping As ucMappingValue
+  Friend WithEvents cmdCancelEditHeader As Button
+  Friend WithEvents cmdEditHeader As Button
+  Friend WithEvents Label7 As Label
+End Class

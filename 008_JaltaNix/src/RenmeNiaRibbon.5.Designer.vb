@@ -1,0 +1,6 @@
+Imports Microsoft.Office.Tools.Ribbon
+
+Partial Class RenmeNiaRibbon
+    Inherits RibbonBase
+
+End Class

@@ -1,0 +1,18 @@
+using ElriZa.Content.Models;
+using ElriZa.Templates.AppData;
+using Microsoft.Office.Interop.Word;
+
+namespace ElriZa.Content.Repository
+{
+    /// <summary>
+    /// Reads template data stored in a Word document.
+    /// </summary>
+    public interface ITemplateDataStore
+    {
+        /// <summary>
+        /// Returns a template object from the populated custom xml part of the 
+        /// word document.
+        /// </summary>
+        LeapTemplate GetTemplate(Document wordDocument);
+    }
+}

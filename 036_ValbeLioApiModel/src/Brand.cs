@@ -1,0 +1,7 @@
+namespace ValbeLio.Api.Model
+{
+    /// <summary>
+    /// The brands a service can target.
+    /// </summary>
+    public enum Brand { LEAP, GARSARIA };
+}

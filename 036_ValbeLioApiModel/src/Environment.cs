@@ -1,0 +1,14 @@
+namespace ValbeLio.Api.Model
+{
+    /// <summary>
+    /// Values follow declaration order; reordering changes what any stored or serialised integer
+    /// means.
+    /// </summary>
+    public enum Environment
+    {
+        LIVE,
+        LIVEB,
+        TEST,
+        DEV
+    }
+}

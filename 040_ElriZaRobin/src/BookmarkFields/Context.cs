@@ -1,0 +1,13 @@
+using ElriZa.Services.Contracts.Enums;
+
+namespace ElriZa.Robin.BookmarkFields
+{
+    /// <summary>
+    /// Carries the content-development flag and insert mode used to build the tree view model.
+    /// </summary>
+    public class Context : IContext
+    {
+        public bool ContentDevelopmentEnabled { get; set; }
+        public InsertFieldsMode Mode { get; set; }
+    }
+}

@@ -1,0 +1,14 @@
+using System.Drawing;
+
+namespace ElriZa.Robin.CheckFields
+{
+    /// <summary>
+    /// Window settings passed to the fixers and used for the window icon.
+    /// </summary>
+    public class Context : IContext
+    {
+        public string Region { get; set; }
+        public string CurrencyCode { get; set; }
+        public Bitmap WindowIcon { get; set; }
+    }
+}

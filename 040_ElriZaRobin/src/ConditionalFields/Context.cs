@@ -1,0 +1,9 @@
+namespace ElriZa.Robin.ConditionalFields
+{
+    /// <summary>
+    /// Shared state for the module, registered as a singleton and filled from the pane input.
+    /// </summary>
+    public class Context : IContext
+    {
+    }
+}

@@ -1,0 +1,9 @@
+namespace ElriZa.Robin.ContentControlSearch
+{
+    /// <summary>
+    /// Receives the mapped control input. It is registered as a singleton.
+    /// </summary>
+    public class Context : IContext
+    {
+    }
+}

@@ -1,0 +1,11 @@
+namespace ElriZa.Robin.DeleteDocument
+{
+    /// <summary>
+    /// Tells whether a Word document or an Excel workbook is being deleted.
+    /// </summary>
+    public enum DocumentType
+    {
+        Document,
+        Workbook
+    }
+}

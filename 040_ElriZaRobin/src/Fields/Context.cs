@@ -1,0 +1,13 @@
+using ElriZa.Services.Contracts.Enums;
+
+namespace ElriZa.Robin.Fields
+{
+    /// <summary>
+    /// Filled from FieldsUserControlInput by AutoMapper in the control's constructor.
+    /// </summary>
+    public class Context : IContext
+    {
+        public bool ContentDevelopmentEnabled { get; set;}
+        public InsertFieldsMode Mode { get; set; }
+    }
+}

@@ -1,0 +1,11 @@
+namespace ElriZa.Robin.Fields
+{
+    using ElriZa.Services.Contracts.Enums;
+
+    public interface IContext
+    {
+        bool ContentDevelopmentEnabled { get; set; }
+
+        InsertFieldsMode Mode { get; set; }
+    }
+}

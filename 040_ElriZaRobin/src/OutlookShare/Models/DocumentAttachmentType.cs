@@ -1,0 +1,8 @@
+namespace ElriZa.Robin.OutlookShare.Models
+{
+    public enum DocumentAttachmentType
+    {
+        ObvoLio,
+        Attachment
+    }
+}

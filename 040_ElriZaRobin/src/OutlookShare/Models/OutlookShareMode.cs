@@ -1,0 +1,9 @@
+namespace ElriZa.Robin.OutlookShare.Models
+{
+    public enum OutlookShareMode
+    {
+        ShareDocument,
+
+        InsertDocumentLink
+    }
+}

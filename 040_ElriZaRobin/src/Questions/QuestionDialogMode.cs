@@ -1,0 +1,13 @@
+namespace ElriZa.Robin.Questions
+{
+    using System.ComponentModel;
+
+    public enum QuestionDialogMode
+    {
+        [Description("Question")]
+        Question,
+
+        [Description("Answer")]
+        Answer
+    }
+}

@@ -1,0 +1,7 @@
+namespace ElriZa.Robin.RenameDocument
+{
+    public class RenameDocumentOutput
+    {
+        public string NewDocumentName { get; set; }
+    }
+}

@@ -1,0 +1,12 @@
+namespace Leap.Common.Dashboard.Models
+{
+    public enum DashboardDocumentSizeUnit
+    {
+        /// <summary>
+        /// The size conversion relies on each unit being exactly one step of 1024 above the
+        /// previous value.
+        /// </summary>
+        MB = 0,
+        GB,
+    }
+}

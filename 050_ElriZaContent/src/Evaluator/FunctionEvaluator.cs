@@ -1,0 +1,9 @@
+namespace ElriZa.Content.Evaluator
+{
+    /// <summary>
+    /// Has no members.
+    /// </summary>
+    public class FunctionEvaluator
+    {
+    }
+}

@@ -1,0 +1,80 @@
+using ElriZa.Content.Extensions;
+using ElriZa.Content.Models;
+using System.Collections.Generic;
+using System.Linq;
+using System.Xml;
+using System.Xml.Schema;
+using System.Xml.Serialization;
+
+namespace ElriZa.Content.Models
+{
+    public class ItemFieldsCollection : IXmlSerializable, IValueEquatable<ItemFieldsCollection>
+    {
+        [XmlIgnore]
+        public Dictionary<string, string> FieldList { get; set; }
+
+        /// <summary>
+        /// XML view over FieldList. The getter wraps a delegate, so it reads the dictionary as it
+        /// stands at serialization time.
+        /// </summary>
+        public XmlKeyTextValueListWrapper<string> XmlValue
+        {
+            get
+            {
+                return new XmlKeyTextValueListWrapper<string>(() => FieldList);
+            }
+            set
+            {
+                var value1 = value;
+                // Entries are merged into the current dictionary, or into a new one when it is
+                // null, instead of replacing it wholesale.
+                var dictionary = FieldList ?? new Dictionary<string, string>();
+                FieldList = dictionary;
+                XmlKeyValueListHelper.CopyTo(value1, dictionary);
+            }
+
+        }
+
+        public ItemFieldsCollection()
+        {
+            FieldList = new Dictionary<string, string>();
+        }
+
+        public XmlSchema GetSchema()
+        {
+            // IXmlSerializable contract: GetSchema is expected to return null.
+            return null;
+        }
+
+        public void ReadXml(XmlReader reader)
+        {
+            XmlValue.ReadXml(reader);
+        }
+
+        public void WriteXml(XmlWriter writer)
+        {
+            XmlValue.WriteXml(writer);
+        }
+
+
+        public bool IsAllEmpty()
+        {
+            // True for an empty dictionary, and also when every value is null or empty.
+            return FieldList.Values.All(a => string.IsNullOrEmpty(a));
+        }
+
+        /// <summary>
+        /// Only this instance's keys are checked, so extra keys in other are ignored. A key missing
+        /// from other makes the indexer throw KeyNotFoundException.
+        /// </summary>
+        public bool ValueEquals(ItemFieldsCollection other)
+        {
+            foreach (var key in FieldList.Keys)
+            {
+                if (FieldList[key] != other.FieldList[key]) return false;
+            }
+            return true;
+        }
+
+    }
+}

@@ -1,0 +1,12 @@
+namespace BrataNia.Client.Sync
+{
+    internal class Constants
+    {
+        public const string DateTimeFormatString = "yyyy-MM-ddTHH:mm:ssZ";
+
+        public const string LeapSubKey = @"SOFTWARE\Leap Legal Software\";
+        public const string ElvoBexApp = "ElvoBexApp";
+        public const string ElvoBexData = "ElvoBexData";
+        public const string GalneliaAppPath = "GalneliaAppPath";
+    }
+}

@@ -1,0 +1,18 @@
+using System;
+
+namespace BrataNia.Client.Sync.Events
+{
+    /// <summary>
+    /// Carries the id of the request to delete.
+    /// </summary>
+    internal class DeleteRequestEvent : IDomainEvent
+    {
+        public DeleteRequestEvent(Guid requetId)
+        {
+            RequestId = requetId;
+        }
+
+
+        public Guid RequestId { get; private set; }
+    }
+}

@@ -1,0 +1,12 @@
+using BrataNia.Client.Sync.Runtime;
+
+namespace BrataNia.Client.Sync.Helper
+{
+    /// <summary>
+    /// Resolves the folder for an entity in the given context.
+    /// </summary>
+    public interface IDirectoryResolver
+    {
+        string ResovleByEntity(string entity, IContext context);
+    }
+}

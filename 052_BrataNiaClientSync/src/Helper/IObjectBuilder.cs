@@ -1,0 +1,10 @@
+namespace BrataNia.Client.Sync.Helper
+{
+    /// <summary>
+    /// Resolves an instance of the requested type.
+    /// </summary>
+    public interface IObjectBuilder
+    {
+        T Get<T>();
+    }
+}

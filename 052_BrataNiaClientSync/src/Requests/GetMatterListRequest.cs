@@ -1,0 +1,7 @@
+namespace BrataNia.Client.Sync.Requests
+{
+    internal class GetMatterListRequest
+        : BrataNia.Client.Sync.Requests.Request
+    {
+    }
+}

@@ -1,0 +1,15 @@
+using ElriZa.Content.Models;
+using Microsoft.Office.Interop.Word;
+using Bookmark = Microsoft.Office.Interop.Word.Bookmark;
+
+namespace ElriZa.Services.BookmarkField
+{
+    public interface IAlbeRelBookmarkService
+    {
+        Pipe2LeapPayload GetBookmarkFieldPayload(Document document, string matterId);
+        /// <summary>
+        /// Tells implementations apart by the kind of bookmark service they provide.
+        /// </summary>
+        LeapBookmarkServiceType ServiceType { get; }
+    }
+}

@@ -1,0 +1,13 @@
+namespace ElriZa.Services.ContentControls
+{
+    /// <summary>
+    /// Values are fixed, so stored numbers keep their meaning.
+    /// </summary>
+    public enum ContentControlType
+    {
+        PlainText = 0,
+        CheckBox = 1,
+        RichText = 2,
+        Picture = 3
+    }
+}

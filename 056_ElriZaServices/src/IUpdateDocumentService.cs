@@ -1,0 +1,7 @@
+namespace ElriZa.Services
+{
+    public interface IUpdateDocumentService
+    {
+        void UpdateDocument(TalveRexumentInfo talveRexumentInfo);
+    }
+}

@@ -6,8 +6,8 @@ namespace AutomationCore.Application.Commands
     {
         public SendMessageProfile()
         {
-            // Members are matched by name from the domain payload to SendMessageRequest.
-            CreateMap<AutomationCore.Domain.AutomationCorePayload, SendMessageRequest>();
+            // Members are matched by name from SendMessageRequest to the domain payload.
+            CreateMap<SendMessageRequest, AutomationCore.Domain.AutomationCorePayload>();
         }
     }
 }

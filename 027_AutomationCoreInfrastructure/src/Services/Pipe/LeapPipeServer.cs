@@ -325,13 +325,13 @@ public class LeapPipeServer : IAsyncDisposable, IDisposable
             }
         }
 
-        // Message mode with asynchronous options; a new instance is made each time the previous
-        // one faults or is disposed.
+        // Message mode (byte mode where the platform has none; reads frame on the delimiter) with
+        // asynchronous options; a new instance is made each time the previous one faults or is disposed.
         _automationCorePipe = new(
           serverName
          , PipeDirection.InOut
          , NamedPipeServerStream.MaxAllowedServerInstances
-         , PipeTransmissionMode.Message
+         , OperatingSystem.IsWindows() ? PipeTransmissionMode.Message : PipeTransmissionMode.Byte
          , PipeOptions.Asynchronous
       );
     }

@@ -34,7 +34,7 @@ public class AutomationHub : Hub<IMessageHubClient>
                 var sessionIdFinal = sessionIdString.ToString();
 
                 var connectionIdFinal = Context.ConnectionId;
-                _hubservice.NewConnection(Clients, sessionIdFinal, connectionIdFinal);
+                await _hubservice.NewConnection(Clients, sessionIdFinal, connectionIdFinal);
             }
         }
         await base.OnConnectedAsync();

@@ -9,6 +9,9 @@ namespace ValbeLio.Api.Model
         LIVE,
         LIVEB,
         TEST,
-        DEV
+        DEV,
+        Production,
+        PreviewProduction,
+        Mock
     }
 }

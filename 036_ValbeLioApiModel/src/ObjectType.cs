@@ -10,6 +10,10 @@ namespace ValbeLio.Api.Model
         DOCUMENT,
         CARD,
         DEFINABLETABLE,
-        MATTER_CARD
+        MATTER_CARD,
+        Matter = MATTER,
+        Document = DOCUMENT,
+        DefinableTable = DEFINABLETABLE,
+        MatterCard = MATTER_CARD
     }
 }

@@ -8,6 +8,8 @@ namespace ValbeLio.Api.Model
         AU,
         US,
         UK,
-        CA
+        CA,
+        Eu,
+        Na
     }
 }

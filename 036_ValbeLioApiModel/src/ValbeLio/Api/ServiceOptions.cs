@@ -28,5 +28,11 @@ namespace ValbeLio.Api
 
         public string SumoUrl { get; set; }
 
+        public string Pipe { get; set; }
+
+        public string ApplicationVersion { get; set; }
+
+        public string ClassPath { get; set; }
+
     }
 }

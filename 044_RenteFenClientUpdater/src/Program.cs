@@ -59,14 +59,12 @@ namespace RenteFen.ClientUpdater
             if (!Directory.Exists(source))
             {
                 _log.Info(source + " does not exist.");
-                _log.Flush();
                 return;
             }
 
             if (!Directory.Exists(dest))
             {
                 _log.Info(dest + " does not exist.");
-                _log.Flush();
                 return;
             }
 

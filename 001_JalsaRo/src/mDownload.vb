@@ -73,7 +73,7 @@ Friend Module mDownload
 
         Try
             Dim BuildNumber As String = My.ApplicationSettings.mApplicationSettings.UpdateVersion.ToString
-            Dim sFileName As String = $"https://updates.example/install-files/builds/{BuildNumber}/desktopx64.msi"
+            Dim sFileName As String = $"{My.Settings.UpdateBuildsURL}{BuildNumber}/desktopx64.msi"
             Dim sDestination As String = $"{Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)}/{"RenmeNia Installations"}/{BuildNumber}/NordeDorX64.msi"
 
             'Check to see if the location already has a file

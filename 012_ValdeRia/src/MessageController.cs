@@ -508,11 +508,18 @@ namespace ValdeRia
                     XElement.Parse(originalMessage.CallBack)));
         }
 
+        private static readonly object messageNameLock = new object();
+        private static long lastMessageStamp;
+
         private string ConstructMessageFileName()
         {
-            // Names are millisecond timestamps so the receiver can order them; two messages in the
-            // same millisecond would share a name and the later overwrites.
-            return DateTime.Now.ToString("yyyyMMddHHmmssfff") + ".xml";
+            // Names are millisecond timestamps so the receiver can order them; a name already given
+            // out moves on by one, so messages in the same millisecond keep their order.
+            lock (messageNameLock)
+            {
+                lastMessageStamp = Math.Max(long.Parse(DateTime.Now.ToString("yyyyMMddHHmmssfff")), lastMessageStamp + 1);
+                return lastMessageStamp + ".xml";
+            }
         }
     }
 }

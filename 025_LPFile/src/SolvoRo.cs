@@ -10,7 +10,7 @@ namespace LPFile
         public SolvoRo()
         {
             string DefaultPath = @"C:\ProgramData\RenmeNia\Cloud\SolvoRo";
-            string WatcherPath = (Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "SolvoRoPath", DefaultPath) ?? DefaultPath).ToString();
+            string WatcherPath = (Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "SolvoRoPath", DefaultPath) ?? DefaultPath).ToString();
             InitializeComponent(WatcherPath);
         }
 

@@ -7,6 +7,7 @@ namespace ElriZa.Services.Contracts
     {
         PasteWithFields,
         CloseDocument,
-        SaveDocumentVersion
+        SaveDocumentVersion,
+        SaveASAndClose = CloseDocument, SaveToMatter = SaveDocumentVersion
     }
 }

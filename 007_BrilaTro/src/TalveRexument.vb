@@ -1230,7 +1230,7 @@ Public Class TalveRexument
                 ' When the document is not used by a precedent, or when the setting is Prompt,
                 ' the user is only asked if the document changed or an auto-save is pending.
                 ' Otherwise the client setting decides without asking.
-                If (String.IsNullOrWhiteSpace(UsedByPrecedentId) Or clientDocumentBehavior = SaveDocumentBehavior.Prompt) Then
+                If (String.IsNullOrWhiteSpace(UsedByPrecedentId) Or clientDocumentBehavior = SaveDocumentBehavior.promptToSave) Then
                     'Saving a matter document.
                     If (WordMiscellaneous.HasDocumentChanged(Me) OrElse IsAutoSave) Then
                         'We either have some user changes; 
@@ -1240,11 +1240,11 @@ Public Class TalveRexument
                     End If
                 Else
                     Select Case clientDocumentBehavior
-                        Case SaveDocumentBehavior.Prompt
+                        Case SaveDocumentBehavior.promptToSave
                             oMsgResult = PromptUserToSaveChanges(MsgBoxStyle.YesNoCancel)
                         Case SaveDocumentBehavior.AlwaysSave
                             oMsgResult = MsgBoxResult.Yes
-                        Case SaveDocumentBehavior.DoNotSave
+                        Case SaveDocumentBehavior.neverSave
                             oMsgResult = MsgBoxResult.No
                     End Select
                 End If

@@ -40,7 +40,10 @@ namespace ElriZa.LeapEventsService
         DocumentBuilderResponse = 4,
         CalcApiRequest = 5,
         CalcApiResponse = 6,
-        WordAppEventResponse = 7
+        WordAppEventResponse = 7,
+
+        // Names the processors use
+        DocumentSaved = VstoEvent, Response = DocumentBuilderResponse, WriteBack = CalcApiResponse, DocumentLoaded = WordAppEventResponse
     }
 
     public enum LeapEventAction
@@ -88,5 +91,19 @@ namespace ElriZa.LeapEventsService
         WordApp_UpdateFields = 72,
         WordApp_GetTokenResponse = 73,
         WordApp_ResetTemplateResponse = 74,
+
+        // Names the processors use
+        GetMode = WordApp_GetMode, GetToken = WordApp_GetToken, TemplateDataReset = WordApp_ResetTemplate, File_Open = WordApp_FindField,
+        CreateFromWord_Request = WordApp_CreateDocument, SP_Save = WordApp_SaveDocument, GetMode_Response = WordApp_GetModeResponse,
+        GetToken_Response = WordApp_GetTokenResponse, TemplateDataResetCompleted = WordApp_ResetTemplateResponse,
+        SaveCustomXmlFields = DocumentBuilder_UpdateFields, UpdateCustomXmlFieldsPartial = DocumentBuilder_UpdateFieldsPartial,
+        ExecuteSetValue = DocumentBuilder_SetValue, ExecuteNewDefinableTable = DocumentBuilder_NewDefinableTable,
+        ExecuteUpdateDefinableTable = DocumentBuilder_UpdateDefinableTable, ExecuteUpdateDefinableTableBatch = DocumentBuilder_UpdateDefinableTableBatch,
+        ExecuteDeleteDefinableTable = DocumentBuilder_DeleteDefinableTable,
+        UpdateCustomXmlFields = DocumentBuilder_UpdateFieldsResponse, CustomXmlFieldsUpdated = DocumentBuilder_UpdateFieldsPartialResponse,
+        ExecutedSetValue = DocumentBuilder_SetValueResponse, ExecutedNewDefinableTable = DocumentBuilder_NewDefinableTableResponse,
+        ExecutedUpdateDefinableTable = DocumentBuilder_UpdateDefinableTableResponse, ExecutedUpdateDefinableTableBatch = DocumentBuilder_UpdateDefinableTableBatchResponse,
+        ExecutedDeleteDefinableTable = DocumentBuilder_DeleteDefinableTableResponse,
+        EvaluatePaths = Calc_EvaluatePaths, EvaluatePathsResponse = Calc_EvaluatePathsResponse,
     }
 }

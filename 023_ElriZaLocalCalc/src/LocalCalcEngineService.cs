@@ -28,9 +28,9 @@ namespace ElriZa.LocalCalc
 			_calcRequestFactory = calcRequestFactory;
 			_options = options;
 
-			// A blank pipe selects NamedPipe and a set pipe selects HttpServer. The factory
-			// decides which communicator each type maps to.
-			var serviceType = string.IsNullOrWhiteSpace(options.Pipe) ? ServiceType.NamedPipe : ServiceType.HttpServer;
+			// A blank pipe selects the file-based communicator and a set pipe the pipe communicator
+			// of that name.
+			var serviceType = string.IsNullOrWhiteSpace(options.Pipe) ? ServiceType.FileBased : ServiceType.NamedPipe;
 			// The communicator is chosen once here, so a later change to options.Pipe does not
 			// switch transport.
 			_calcServiceCommunicator = factory.Resolve(serviceType, options.Pipe);

@@ -12,6 +12,7 @@ namespace ValbeLio.Api.Model
         DEV,
         Production,
         PreviewProduction,
-        Mock
+        Mock,
+        Test = TEST, Live = LIVE, LiveB = LIVEB, Development = DEV
     }
 }

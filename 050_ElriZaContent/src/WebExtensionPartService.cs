@@ -12,8 +12,8 @@ namespace ElriZa.Content
 {
 	public class WebExtensionPartService : IWebExtensionPartService
 	{
-		const string LeapEventsNamespace = "http://taskpane-events.example";
-		const string LeapEventsDefaultContent = "<LeapEvents xmlns=\"http://taskpane-events.example\"></LeapEvents>";
+		const string LeapEventsNamespace = "http://LeapEvents.com";
+		const string LeapEventsDefaultContent = "<LeapEvents xmlns=\"http://LeapEvents.com\"></LeapEvents>";
 		const string WebExtensionURI = "http://schemas.microsoft.com/office/webextensions/webextension/2010/11";
 		const string RelationshipsURI = "http://schemas.openxmlformats.org/officeDocument/2006/relationships";
 		const string TaskpaneURI = "http://schemas.microsoft.com/office/webextensions/taskpanes/2010/11";
@@ -28,7 +28,7 @@ namespace ElriZa.Content
 			{
 				// Panes are collected and removed after the loop because removing them while
 				// enumerating Taskpanes would change the collection being walked.
-				foreach (var taskPane in webExtTaskPane.Taskpanes)
+				foreach (WebExtensionTaskpane taskPane in webExtTaskPane.Taskpanes)
 				{
 					if (taskPane.WebExtensionPartReference != null)
 					{
@@ -63,7 +63,7 @@ namespace ElriZa.Content
 
 			if (webExtTaskPane != null)
 			{
-				foreach (var taskPane in webExtTaskPane.Taskpanes)
+				foreach (WebExtensionTaskpane taskPane in webExtTaskPane.Taskpanes)
 				{
 					if (taskPane.WebExtensionPartReference != null)
 					{

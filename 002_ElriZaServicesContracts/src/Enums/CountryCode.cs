@@ -21,6 +21,10 @@ namespace ElriZa.Services.Contracts.Enums
 		IE = 4,
 
 		/// <summary>New Zealand</summary>
-		NZ = 5
+		NZ = 5,
+
+		CAAlpha = 6,
+		CAServer = 7,
+		GB = UK
 	}
 }

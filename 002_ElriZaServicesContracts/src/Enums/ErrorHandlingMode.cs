@@ -18,6 +18,8 @@ namespace ElriZa.Services.Contracts.Enums
 		/// <summary>
 		/// All errors will be reported.
 		/// </summary>
-		AllErrors
+		AllErrors,
+
+		Ignore = NoErrors, ShutUpHostApplication = NoErrors, OnlyShowExpectedErrors = ExpectedErrors, ShowAllErrors = AllErrors
 	}
 }

@@ -48,6 +48,10 @@ namespace ElriZa.Services.Contracts.Enums
 		/// <summary>
 		/// Inserting a Word Bookmark Field.
 		/// </summary>
-		BookmarkField
+		BookmarkField,
+
+		Text, Date, Number, Department, HTML, Previous, AllowSkeletonFields, TemplateDevelopment,
+		InsertFields = Normal, Field = Normal, Signature = Signatures, eSignature = Signatures, eSignatures = Signatures, Table = MatterTables, Boolean = BooleanMapping,
+		Repeating = ArrayMapping, WorkSheet = ExcelInsertField, ExcelDataSource = ExcelInsertField, BookMark = BookmarkField, Bookmarks = BookmarkField
 	}
 }

@@ -19,6 +19,9 @@ namespace ElriZa.Services.Contracts.Models
 
 		Owner,
 
-		PublicView
+		PublicView,
+
+		Download,
+		ViewOnly = View, TrustedPartyAccess = View, AccessWithAccessCode = PublicView
 	}
 }

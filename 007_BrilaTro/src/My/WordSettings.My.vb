@@ -60,7 +60,7 @@ Module WordSettings
     ''' <summary>
     ''' Uses a string to represent the user's selected document saving behavior
     ''' </summary>
-    Public Property PromptDocumentBehaviorSelection As String = SaveDocumentBehavior.Prompt.ToString()
+    Public Property PromptDocumentBehaviorSelection As String = SaveDocumentBehavior.promptToSave.ToString()
 #End Region
 
 #Region " Methods "

@@ -1,18 +1,14 @@
 using DocumentFormat.OpenXml;
 using ElriZa.Content.Contracts.Models;
-using ElriZa.Content.Contracts.OpenXml;
-using ElriZa.Content.Factory;
 using ElriZa.Content.Interop;
 using ElriZa.Content.Models;
 using ElriZa.Content.Repository;
-using ElriZa.Content.Repository.Abstract;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop.Word;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;
-using System.Data;
 using System.Linq;
 using System.Xml.Linq;
 using A = DocumentFormat.OpenXml.Drawing;

@@ -5,7 +5,6 @@ using System.Text.RegularExpressions;
 using Microsoft.Office.Interop.Word;
 using Microsoft.Office.Core;
 using System.Xml;
-using ElriZa.Content.Config;
 using System.Xml.Linq;
 using ElriZa.Content.SelriTixter;
 using System.Xml.Serialization;

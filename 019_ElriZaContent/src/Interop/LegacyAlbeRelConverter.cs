@@ -15,7 +15,7 @@ namespace ElriZa.Content.Interop
         /// Namespace declaration passed to SetMapping. It is the only prefix mapping the new XPath
         /// gets.
         /// </summary>
-        private string DOCUMENT_FIELDS_PREFIX = "xmlns:ns0='http://docfields.example'";
+        private string DOCUMENT_FIELDS_PREFIX = "xmlns:ns0='http://TalveRexumentFields.com'";
 
         /// <summary>
         /// Converts fields on the supplied word document to use new custom binding.

@@ -1,5 +1,4 @@
 using ElriZa.Content.Evaluator;
-using ElriZa.Content.Factory;
 using ElriZa.Content.Models;
 using ElriZa.Services.Contracts;
 using ElriZa.Templates.AppData;

@@ -21,7 +21,7 @@ namespace ElriZa.Core.Services
         {
             var countryCode = TokenService.GetCountryCodeFromToken(token);
 
-            if (_schemaOptions.Value?.ApiUris != null && _schemaOptions.Value.ApiUris.ContainsKey(countryCode))
+            if (countryCode != null && _schemaOptions.Value?.ApiUris != null && _schemaOptions.Value.ApiUris.ContainsKey(countryCode))
             {
                 return _schemaOptions.Value.ApiUris[countryCode];
             }

@@ -325,9 +325,9 @@ namespace ElriZa.Core.Services
         private string CleanUpValue(string value)
         {
             var valueToCheck = value;
-            valueToCheck = valueToCheck.Replace("\u000B", Environment.NewLine);
+            valueToCheck = valueToCheck.Replace("\u000B", System.Environment.NewLine);
             valueToCheck = valueToCheck.Replace(@"\u000b", @"\r\n");  // Encoded in JSON \\u000b
-            valueToCheck = valueToCheck.Replace("\u000C", Environment.NewLine);
+            valueToCheck = valueToCheck.Replace("\u000C", System.Environment.NewLine);
 
             return valueToCheck;
         }

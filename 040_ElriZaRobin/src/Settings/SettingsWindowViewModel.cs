@@ -1,6 +1,5 @@
 using ElriZa.Robin.Common.CustomMessageBox;
 using ElriZa.Robin.Common.Localisation;
-using ElriZa.Robin.Common.Utils;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.Contracts.Enums;
 using ElriZa.Services.Contracts.Models;
@@ -512,7 +511,7 @@ namespace ElriZa.Robin.Settings
                 // The selection is shown by display name, so it must match one of the entries
                 // built just above for the combo box to show it selected.
                 this.SelectedPromptDocumentBehaviorOptionWord = GetEnumDisplayName(wordSettingsModel.PromptDocumentBehaviorSelection) ??
-                                                                GetEnumDisplayName(SaveDocumentBehavior.AutoSave);
+                                                                GetEnumDisplayName(SaveDocumentBehavior.alwaysSave);
             }
             else if (this._context.SourceApplication == "Outlook")
             {

@@ -1,4 +1,4 @@
-using ElriZa.Content.Repository.XmlConverterFactory;
+using static ElriZa.Content.Repository.XmlConverterFactory;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;

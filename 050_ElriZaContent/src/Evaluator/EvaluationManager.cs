@@ -87,10 +87,10 @@ namespace ElriZa.Content.Evaluator
                     var questions = values.ValueSources.Where(a => a.Value.TypeName == "Question").Select(a => (LeapAsk)a.Value);
                     foreach (var grp in groups)
                     {
-                        // Group values are set before the display check, so groups with no display
-                        // type are still updated.
+                        // Group values are set before the display check, so hidden groups
+                        // are still updated.
                         grp.SetValue(_fieldFormatter, values, _CurrencySymbol);
-                        if (grp.DisplayType != GroupDisplayType.None)
+                        if (grp.DisplayType != AskDisplayMode.Hidden)
                         {
                             var groupQuestions = questions.Where(a => a.GroupId == grp.Id);
                             foreach (var groupQuestion in groupQuestions)

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Xml;
 using System.Xml.XPath;
-using ElriZa.Content.Repository.XmlConverterFactory;
+using static ElriZa.Content.Repository.XmlConverterFactory;
 
 namespace ElriZa.Content.Evaluator
 {

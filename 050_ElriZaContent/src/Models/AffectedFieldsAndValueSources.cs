@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using ValbeLio.Domain;
 
 namespace ElriZa.Content.Models
 {

@@ -367,6 +367,13 @@ namespace ElriZa.Content.Repository
             }
         }
 
+        public XElement GetById(XmlConfig config, string id)
+        {
+            if (GetCustomXmlPart(config.XmlNameSpace) is CustomXmlPart part)
+                return DataStoreHelper.FindElementById(config, XElement.Parse(GetCustomPartContent(part), LoadOptions.PreserveWhitespace), id);
+            return null;
+        }
+
         public void Remove(XmlConfig config, params string[] ids)
         {
             // An empty ids array returns early and leaves the part unchanged.

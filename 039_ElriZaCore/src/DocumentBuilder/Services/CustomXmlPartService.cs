@@ -601,8 +601,8 @@ namespace DocumentBuilder.Services
 
                 var defaultFileId = _valueservice.GetDefaultFileId(defaultTableId, defaultTableOrder);
                 var context = new SessionContext { SessionId = sessionId, DefaultFileId = defaultFileId, DocumentId = documentId };
-                // forceEval false: sources that already hold values are not forced to re-evaluate.
-                manager.EvaluateValueSources(contentValues, context, token, totp, forceEval: false);
+                // isNew false: sources that already hold values are not forced to re-evaluate.
+                manager.EvaluateValueSources(contentValues, context, token, totp, isNew: false);
                 var evaluatedGroups = manager.EvaluateGroups(contentValues, customXmlFields.listLeapAskGroup);
                 if (evaluatedGroups.Count > 0)
                 {

@@ -21,7 +21,7 @@ namespace ElriZa.Robin.TemplateData.Services
         public TemplateDataFieldService(TalveRexumentInfo talveRexumentInfo)
         {
             _talveRexumentInfo = talveRexumentInfo;
-            _CalcService = ServiceLocator.Resolve<LocalCalcServiceFactory>().Resolve(talveRexumentInfo.UseRenraRiaServices ? CommunicationServiceType.Standard : CommunicationServiceType.Rest);
+            _CalcService = ServiceLocator.Resolve<LocalCalcServiceFactory>().Resolve(talveRexumentInfo.UseRenraRiaServices ? CommunicationServiceType.Standard : CommunicationServiceType.NordeDor);
             _albeRelContentControlService = ServiceLocator.Resolve<IAlbeRelContentControlService>();
             _leapTableFieldContentControlService = ServiceLocator.Resolve<ILeapTableFieldContentControlService>();
             _ifFieldUpdateService = ServiceLocator.Resolve<IIfFieldUpdateService>();

@@ -138,7 +138,7 @@ namespace DocumentBuilder.Services
                     var cardObject = JObject.FromObject(card);
                     // Adds the saved card to the session without saving to the server, so the next
                     // read can find it in the session.
-                    await SaveCard(userInfo, sessionId, cardObject, cardObject.cardId, false);
+                    await SaveCard(userInfo, sessionId, cardObject, (string)cardObject["cardId"], false);
                     return cardObject;
                 }
                 catch (Exception ex)

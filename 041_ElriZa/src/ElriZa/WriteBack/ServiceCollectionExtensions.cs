@@ -2,6 +2,7 @@ using System;
 using DocumentBuilder.Services;
 using DocumentBuilder.Services.Contracts;
 using ElriZa.Core.Config;
+using ElriZa.Core.Services;
 using ElriZa.WriteBack.Services;
 using ElriZa.WriteBack.Services.Contracts;
 using Microsoft.Extensions.DependencyInjection;
@@ -36,6 +37,9 @@ namespace ElriZa.WriteBack
             serviceCollection.AddSingleton<IMatterBuilderService, MatterBuilderService>();
             serviceCollection.AddSingleton<IRenraRiaApiService, RenraRiaApiService>();
             serviceCollection.AddSingleton<IDocsApiService, DocsApiService>();
+            serviceCollection.AddSingleton(Options.Create(new SchemaOptions { ApiUri = apiSettings.SchemaApi }));
+            serviceCollection.AddSingleton<ISchemaApiUriResolver, SchemaApiUriResolver>();
+            serviceCollection.AddSingleton<ISchemaApiService, SchemaApiService>();
         }
 
         /// <summary>
@@ -64,6 +68,9 @@ namespace ElriZa.WriteBack
             serviceCollection.AddScoped<IMatterBuilderService, MatterBuilderService>();
             serviceCollection.AddScoped<IRenraRiaApiService, RenraRiaApiService>();
             serviceCollection.AddScoped<IDocsApiService, DocsApiService>();
+            serviceCollection.AddScoped(sp => Options.Create(new SchemaOptions { ApiUri = sp.GetRequiredService<IOptions<ApiSettings>>().Value.SchemaApi }));
+            serviceCollection.AddScoped<ISchemaApiUriResolver, SchemaApiUriResolver>();
+            serviceCollection.AddScoped<ISchemaApiService, SchemaApiService>();
         }
     }
 }

@@ -327,7 +327,7 @@ namespace ElriZa.WriteBack.Services
 
                 //get critical date object
                 string criticalDateObjectPath = GetCriticalDateObjectPath(path);
-                PathResult<JToken> result2 = await _engineService.EvaluatePath<JToken>(new SessionContext { SessionId = sessionId }, criticalDateObjectPath, null, inclHelpers: true, options, userInfo.AccessToken, userInfo.TOTP);
+                PathResult<JToken> result2 = await _engineService.EvaluatePath<JToken>(new SessionContext { SessionId = sessionId }, criticalDateObjectPath, null, isoDateFormat: true, options, userInfo.AccessToken, userInfo.TOTP);
                 if (result2.Status == "ok")
                 {
                     if (SaveToServer)

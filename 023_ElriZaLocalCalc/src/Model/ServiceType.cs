@@ -1,0 +1,9 @@
+namespace ElriZa.LocalCalc.Model
+{
+    public enum ServiceType
+    {
+        NamedPipe,
+        HttpServer,
+        FileBased
+    }
+}

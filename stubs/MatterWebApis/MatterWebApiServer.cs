@@ -1,0 +1,153 @@
+// Stand-in for the documents, content schema and super diary web APIs: a small HTTP server on 127.0.0.1 that keeps
+// what is saved (PUT/POST) under its path and gives it back (GET), removes it (DELETE), keeps a matter's definable
+// tables as a list by __id, and answers table queries by class name or id from the tables saved under
+// .../Content/tables/content/{id}. Only the calls the parts make are served.
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using System;
+using System.Collections.Concurrent;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Threading;
+
+namespace MatterWebApis
+{
+    public class MatterWebApiServer : IDisposable
+    {
+        private readonly HttpListener _listener = new HttpListener();
+        private readonly Thread _thread;
+
+        /// <summary>What the APIs hold, by path without query (e.g. "docs/api/v1/matters/m1/definables").</summary>
+        public ConcurrentDictionary<string, JToken> Store { get; } = new ConcurrentDictionary<string, JToken>();
+        public string BaseUrl { get; }
+
+        public MatterWebApiServer(int port = 0)
+        {
+            if (port == 0)
+            {
+                var probe = new TcpListener(IPAddress.Loopback, 0);
+                probe.Start();
+                port = ((IPEndPoint)probe.LocalEndpoint).Port;
+                probe.Stop();
+            }
+            BaseUrl = "http://127.0.0.1:" + port + "/";
+            _listener.Prefixes.Add(BaseUrl);
+            _listener.Start();
+            _thread = new Thread(Serve) { IsBackground = true };
+            _thread.Start();
+        }
+
+        private void Serve()
+        {
+            while (_listener.IsListening)
+            {
+                HttpListenerContext context;
+                try { context = _listener.GetContext(); } catch (Exception) { return; }
+                try { Handle(context); }
+                catch (Exception e) { Reply(context, 500, new JObject { ["message"] = e.Message }); }
+            }
+        }
+
+        private void Handle(HttpListenerContext context)
+        {
+            var request = context.Request;
+            var path = request.Url.AbsolutePath.Trim('/');
+            string body;
+            using (var reader = new StreamReader(request.InputStream, Encoding.UTF8)) body = reader.ReadToEnd();
+            if (string.IsNullOrEmpty(request.Headers["Authorization"]))
+            {
+                Reply(context, 401, new JObject { ["message"] = "No bearer token" });
+                return;
+            }
+            var definables = Regex.Match(path, @"^(.*/matters/[^/]+/definables)(?:/([^/]+))?$");
+            var tableQuery = Regex.Match(path, @"^(.*/Content/tables)/query$");
+            JToken stored;
+            if (definables.Success && request.HttpMethod == "PUT")
+            {
+                var table = JObject.Parse(body);
+                var list = (JArray)Store.GetOrAdd(definables.Groups[1].Value, _ => new JArray());
+                lock (list)
+                {
+                    list.Where(t => (string)t["__id"] == (string)table["__id"]).ToList().ForEach(t => t.Remove());
+                    list.Add(table);
+                }
+                Reply(context, 200, table);
+            }
+            else if (definables.Success && request.HttpMethod == "DELETE")
+            {
+                var list = Store.TryGetValue(definables.Groups[1].Value, out stored) ? (JArray)stored : new JArray();
+                var gone = list.Where(t => (string)t["__tableId"] == definables.Groups[2].Value && (string)t["__displayOrder"] == request.QueryString["order"]).ToList();
+                gone.ForEach(t => t.Remove());
+                Reply(context, gone.Any() ? 200 : 404, new JObject { ["removed"] = gone.Count });
+            }
+            else if (tableQuery.Success && request.HttpMethod == "POST")
+            {
+                var query = JObject.Parse(body);
+                // An empty or missing list filters nothing.
+                var names = (query["jsNameList"] as JArray)?.Select(n => (string)n).ToList();
+                var ids = (query["idList"] as JArray)?.Select(n => (string)n).ToList();
+                var prefix = tableQuery.Groups[1].Value + "/content/";
+                var tables = Store.Where(e => e.Key.StartsWith(prefix)).Select(e => (JObject)e.Value)
+                    .Where(t => (names == null || names.Count == 0 || names.Contains((string)t["jsName"])) && (ids == null || ids.Count == 0 || ids.Contains((string)t["tableId"])))
+                    .Select(t => { var q = (JObject)t.DeepClone(); q["id"] = t["tableId"]; return q; });
+                Reply(context, 200, new JObject { ["data"] = new JArray(tables) });
+            }
+            else if (request.HttpMethod == "PUT" || request.HttpMethod == "POST")
+            {
+                var saved = string.IsNullOrEmpty(body) ? JValue.CreateNull() : JToken.Parse(body);
+                Store[path] = saved;
+                Reply(context, 200, saved);
+            }
+            else if (request.HttpMethod == "DELETE")
+            {
+                Reply(context, Store.TryRemove(path, out stored) ? 200 : 404, new JObject());
+            }
+            else if (Store.TryGetValue(path, out stored))
+            {
+                if (stored.Type == JTokenType.String && path.Contains("/docfiles/"))
+                    Reply(context, 200, Convert.FromBase64String((string)stored), "application/octet-stream");
+                else
+                    Reply(context, 200, stored);
+            }
+            else
+            {
+                Reply(context, 404, new JObject { ["message"] = "Nothing at " + path });
+            }
+        }
+
+        private static void Reply(HttpListenerContext context, int status, JToken body)
+            => Reply(context, status, Encoding.UTF8.GetBytes(body.ToString(Formatting.None)), "application/json");
+
+        private static void Reply(HttpListenerContext context, int status, byte[] bytes, string contentType)
+        {
+            context.Response.StatusCode = status;
+            context.Response.ContentType = contentType;
+            context.Response.ContentLength64 = bytes.Length;
+            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+            context.Response.Close();
+        }
+
+        public void Dispose()
+        {
+            _listener.Stop();
+            _listener.Close();
+        }
+    }
+
+    public static class Program
+    {
+        /// <summary>MatterWebApis [PORT]: serves until Enter is pressed. Base URLs: http://127.0.0.1:PORT/docs/, /content/, /diary/, /schema/.</summary>
+        public static void Main(string[] args)
+        {
+            using (var server = new MatterWebApiServer(args.Length > 0 ? int.Parse(args[0]) : 0))
+            {
+                Console.WriteLine("Matter web APIs at " + server.BaseUrl);
+                Console.ReadLine();
+            }
+        }
+    }
+}

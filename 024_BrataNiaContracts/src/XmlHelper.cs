@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Xml.Linq;
 using System.Xml.XPath;
+using Leap.Common.XmlHelper;
 
 namespace BrataNia.Contracts
 {

@@ -39,6 +39,11 @@ namespace Leap.Common.AsyncRequest.Models
         /// It is the default process status 
         /// </summary>
         [Description("the request is waiting for processing")]
-        Queued
+        Queued,
+
+        // The names the desktop client (043) reads the same statuses by.
+        InProcess = Processing,
+        Completed = Finished,
+        Received = Queued
     }
 }

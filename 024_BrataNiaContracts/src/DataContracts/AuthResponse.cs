@@ -1,4 +1,5 @@
 using System.Runtime.Serialization;
+using RenteFen.Client.Common.Utils;
 using System.ServiceModel;
 using System;
 

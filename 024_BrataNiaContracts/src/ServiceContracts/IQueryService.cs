@@ -86,7 +86,7 @@ namespace BrataNia.Contracts.ServiceContracts
         /// existing clients.
         /// </summary>
         [OperationContract]
-        AsyncResponse GetResonseOfAsyncRequest(AccessToken token, Guid requestId);
+        DataContracts.AsyncResponse GetResonseOfAsyncRequest(AccessToken token, Guid requestId);
 
         [OperationContract]
         string GetBillingDescriptions(AccessToken token);

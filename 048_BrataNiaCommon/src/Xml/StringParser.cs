@@ -1,4 +1,5 @@
 using System;
+using Leap.Common.XmlHelper;
 
 namespace BrataNia.Common.Xml
 {
@@ -201,4 +202,16 @@ namespace BrataNia.Common.Xml
         }
     }
 
+    internal class StringToTimeSpan : IStringConverter
+    {
+        public bool CanConvertTo(Type toType)
+        {
+            return toType == typeof(TimeSpan);
+        }
+
+        public object Convert(string s)
+        {
+            return TimeSpan.Parse(s);
+        }
+    }
 }

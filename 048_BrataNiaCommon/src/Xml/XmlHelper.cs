@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Xml;
 using System.Xml.Linq;
 using System.Xml.XPath;
+using Leap.Common.XmlHelper;
 
 namespace BrataNia.Common.Xml
 {
@@ -19,8 +20,8 @@ namespace BrataNia.Common.Xml
         private static readonly IDictionary<Type, IStringConverter> Converters =
             new Dictionary<Type, IStringConverter>
             {
-                [typeof(short)] = new StringToInt16(),
-                [typeof(short?)] = new StringToNullableInt16(),
+                [typeof(short)] = new StringToShort(),
+                [typeof(short?)] = new StringToNullableShort(),
                 [typeof(int)] = new StringToInt(),
                 [typeof(int?)] = new StringToNullableInt32(),
                 [typeof(long)] = new StringToInt64(),

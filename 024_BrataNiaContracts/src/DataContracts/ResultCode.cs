@@ -1,0 +1,10 @@
+using System.Runtime.Serialization;
+
+namespace BrataNia.Contracts.DataContracts
+{
+    /// <summary>
+    /// Outcome code of RequestResult (subscriptions).
+    /// </summary>
+    [DataContract]
+    public enum ResultCode { [EnumMember] Success, [EnumMember] NotFound, [EnumMember] Failed }
+}

@@ -1,0 +1,4 @@
+namespace RenteFen.Client.IPC.Events
+{
+    public delegate void MessageReceivedEventHandler(object sender, MessageReceivedEventArgs e);
+}

@@ -10,7 +10,7 @@ namespace Aspose.Words
 {
     public enum NodeType
     {
-        StructuredDocumentTag
+        StructuredDocumentTag, Table, Row, Cell, Paragraph
     }
 
     public partial class Node
@@ -36,6 +36,12 @@ namespace Aspose.Words
             if (element == null)
             {
                 return null;
+            }
+
+            var typed = WrapTyped(element);
+            if (typed != null)
+            {
+                return typed;
             }
 
             if (element is SdtElement)
@@ -76,14 +82,16 @@ namespace Aspose.Words
     {
         private readonly IEnumerable<OpenXmlElement> roots;
         private readonly bool isDeep;
+        private readonly NodeType nodeType;
 
         internal NodeCollection(IEnumerable<OpenXmlElement> roots, NodeType nodeType, bool isDeep)
         {
             this.roots = roots;
             this.isDeep = isDeep;
+            this.nodeType = nodeType;
         }
 
-        private List<OpenXmlElement> Current => roots.SelectMany(r => isDeep ? r.Descendants<SdtElement>() : r.Elements<SdtElement>()).Cast<OpenXmlElement>().ToList();
+        private List<OpenXmlElement> Current => roots.SelectMany(r => isDeep ? r.Descendants() : r.Elements()).Where(e => IsOfType(e, nodeType)).ToList();
 
         public int Count => Current.Count;
 
@@ -105,7 +113,7 @@ namespace Aspose.Words
         public int Replace(string pattern, string replacement)
         {
             var count = 0;
-            var paragraphs = elements.SelectMany(e => e is Paragraph ? new[] { e } : e.Descendants<Paragraph>().Cast<OpenXmlElement>()).ToList();
+            var paragraphs = elements.SelectMany(e => e is DocumentFormat.OpenXml.Wordprocessing.Paragraph ? new[] { e } : e.Descendants<DocumentFormat.OpenXml.Wordprocessing.Paragraph>().Cast<OpenXmlElement>()).ToList();
             foreach (var paragraph in paragraphs)
             {
                 var texts = paragraph.Descendants<Text>().ToList();

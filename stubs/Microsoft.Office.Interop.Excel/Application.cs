@@ -9,11 +9,10 @@ using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Interop.Excel
 {
-    public enum XlReferenceStyle { xlA1 = 1, xlR1C1 = -4150 }
-    public enum XlWindowState { xlMaximized = -4137, xlMinimized = -4140, xlNormal = -4143 }
-    public enum XlProtectedViewCloseReason { xlProtectedViewCloseNormal = 0, xlProtectedViewCloseEdit = 1, xlProtectedViewCloseForced = 2 }
+    public enum XlReferenceStyle { xlA1 = 1 }
+    public enum XlWindowState { xlMinimized = -4140, xlNormal = -4143 }
+    public enum XlProtectedViewCloseReason { xlProtectedViewCloseNormal = 0 }
 
-    public delegate void AppEvents_WorkbookOpenEventHandler(Workbook Wb);
     public delegate void AppEvents_WorkbookBeforeSaveEventHandler(Workbook Wb, bool SaveAsUI, ref bool Cancel);
     public delegate void AppEvents_WorkbookBeforeCloseEventHandler(Workbook Wb, ref bool Cancel);
     public delegate void AppEvents_WorkbookActivateEventHandler(Workbook Wb);
@@ -52,7 +51,6 @@ namespace Microsoft.Office.Interop.Excel
         /// <summary>A reference such as "A1", "'Sheet 1'!$A$1:$B$2" or a workbook name.</summary>
         public Range Range(object Cell1, object Cell2 = null) => ActiveWorkbook.Resolve(Convert.ToString(Cell1));
 
-        public event AppEvents_WorkbookOpenEventHandler WorkbookOpen;
         public event AppEvents_WorkbookBeforeSaveEventHandler WorkbookBeforeSave;
         public event AppEvents_WorkbookBeforeCloseEventHandler WorkbookBeforeClose;
         public event AppEvents_WorkbookActivateEventHandler WorkbookActivate;
@@ -60,7 +58,6 @@ namespace Microsoft.Office.Interop.Excel
         public event AppEvents_ProtectedViewWindowBeforeCloseEventHandler ProtectedViewWindowBeforeClose;
 
         internal void Activate(Workbook wb) { ActiveWorkbook = wb; WorkbookActivate?.Invoke(wb); }
-        internal void RaiseOpen(Workbook wb) { if (EnableEvents) WorkbookOpen?.Invoke(wb); }
 
         internal bool RaiseBeforeSave(Workbook wb, bool saveAsUI)
         {
@@ -116,7 +113,6 @@ namespace Microsoft.Office.Interop.Excel
             WorkbookFile.Read(wb, path);
             Items.Add(wb);
             _app.Activate(wb);
-            _app.RaiseOpen(wb);
             return wb;
         }
 

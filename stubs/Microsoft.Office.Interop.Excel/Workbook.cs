@@ -12,7 +12,6 @@ namespace Microsoft.Office.Interop.Excel
     public delegate void WorkbookEvents_SheetActivateEventHandler(object Sh);
     public delegate void WorkbookEvents_SheetDeactivateEventHandler(object Sh);
     public delegate void WorkbookEvents_SheetSelectionChangeEventHandler(object Sh, Range Target);
-    public delegate void WorkbookEvents_BeforeSaveEventHandler(bool SaveAsUI, ref bool Cancel);
     public delegate void WorkbookEvents_BeforeCloseEventHandler(ref bool Cancel);
 
     public partial class Workbook
@@ -32,7 +31,6 @@ namespace Microsoft.Office.Interop.Excel
         public string Path => System.IO.Path.GetDirectoryName(FullName) ?? "";
         public bool Saved { get; set; }
         public Sheets Worksheets { get; }
-        public Sheets Sheets => Worksheets;
         public Names Names { get; }
         public CustomXMLParts CustomXMLParts { get; } = new CustomXMLParts();
         internal Worksheet Active;
@@ -41,7 +39,6 @@ namespace Microsoft.Office.Interop.Excel
         public event WorkbookEvents_SheetActivateEventHandler SheetActivate;
         public event WorkbookEvents_SheetDeactivateEventHandler SheetDeactivate;
         public event WorkbookEvents_SheetSelectionChangeEventHandler SheetSelectionChange;
-        public event WorkbookEvents_BeforeSaveEventHandler BeforeSave;
         public event WorkbookEvents_BeforeCloseEventHandler BeforeClose;
 
         internal void Activate(Worksheet sheet)
@@ -83,9 +80,6 @@ namespace Microsoft.Office.Interop.Excel
             object AddToMru = null, object TextCodepage = null, object TextVisualLayout = null, object Local = null)
         {
             if (!Application.RaiseBeforeSave(this, false)) return;
-            bool cancel = false;
-            if (Application.EnableEvents) BeforeSave?.Invoke(false, ref cancel);
-            if (cancel) return;
             var path = System.IO.Path.GetFullPath(Convert.ToString(Filename ?? FullName));
             WorkbookFile.Write(this, path);
             FullName = path;

@@ -12,7 +12,6 @@ namespace Microsoft.Office.Interop.Excel
     {
         internal readonly Dictionary<(int Row, int Column), object> Values = new Dictionary<(int, int), object>();
         internal Range Selected;
-        private string _password;
 
         internal Worksheet(Workbook wb, string name)
         {
@@ -24,25 +23,16 @@ namespace Microsoft.Office.Interop.Excel
         public Workbook Parent { get; }
         public string Name { get; set; }
         public int Index => Parent.Worksheets.Items.IndexOf(this) + 1;
-        public bool ProtectContents { get; private set; }
+        internal bool Protected;
         public Range Cells => new Range(this, 1, 1, 1048576, 16384);
         public RangeIndexer Range => new RangeIndexer(this);
-        public Range UsedRange => Values.Count == 0 ? new Range(this, 1, 1, 1, 1)
-            : new Range(this, 1, 1, Values.Keys.Max(k => k.Row), Values.Keys.Max(k => k.Column));
 
         public void Activate() => Parent.Activate(this);
 
         public void Protect(object Password = null, object DrawingObjects = null, object Contents = null, object Scenarios = null,
             object UserInterfaceOnly = null)
         {
-            ProtectContents = true;
-            _password = Password as string;
-        }
-
-        public void Unprotect(object Password = null)
-        {
-            if (!string.IsNullOrEmpty(_password) && !Equals(Password as string, _password)) throw new System.Runtime.InteropServices.COMException("The password you supplied is not correct.");
-            ProtectContents = false;
+            Protected = true;
         }
     }
 
@@ -122,6 +112,7 @@ namespace Microsoft.Office.Interop.Excel
             get => _sheet.Values.TryGetValue((Row, Column), out var v) ? v : null;
             set
             {
+                if (_sheet.Protected) throw new System.Runtime.InteropServices.COMException("The cell or chart you're trying to change is on a protected sheet.");
                 for (int r = Row; r <= LastRow; r++)
                     for (int c = Column; c <= LastColumn; c++)
                     {
@@ -134,7 +125,6 @@ namespace Microsoft.Office.Interop.Excel
             }
         }
 
-        public object Value2 { get => Value; set => Value = value; }
         public object FormulaR1C1 { get => Value; set => Value = value; }
         public object Formula { get => Value; set => Value = value; }
         public object Text => Convert.ToString(Value);

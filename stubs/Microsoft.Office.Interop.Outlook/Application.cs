@@ -8,9 +8,6 @@ using System.Runtime.InteropServices;
 namespace Microsoft.Office.Interop.Outlook
 {
     public delegate void ApplicationEvents_11_QuitEventHandler();
-    public delegate void ApplicationEvents_11_ItemSendEventHandler(object Item, ref bool Cancel);
-    public delegate void ApplicationEvents_11_NewMailExEventHandler(string EntryIDCollection);
-    public delegate void ApplicationEvents_11_StartupEventHandler();
 
     /// <summary>Outlook's application, an interface with its coclass as in Outlook, since its Quit is both a method and an event.</summary>
     [ComImport, Guid("00063001-0000-0000-C000-000000000046"), CoClass(typeof(ApplicationClass))]
@@ -34,9 +31,6 @@ namespace Microsoft.Office.Interop.Outlook
     public interface ApplicationEvents_11_Event
     {
         event ApplicationEvents_11_QuitEventHandler Quit;
-        event ApplicationEvents_11_ItemSendEventHandler ItemSend;
-        event ApplicationEvents_11_NewMailExEventHandler NewMailEx;
-        event ApplicationEvents_11_StartupEventHandler Startup;
     }
 
     [ProgId("Outlook.Application")]
@@ -88,25 +82,8 @@ namespace Microsoft.Office.Interop.Outlook
         }
         public Inspector ActiveInspector() => Inspectors.Items.LastOrDefault();
 
-        public event ApplicationEvents_11_ItemSendEventHandler ItemSend;
-        public event ApplicationEvents_11_NewMailExEventHandler NewMailEx;
-        public event ApplicationEvents_11_StartupEventHandler Startup;
         private ApplicationEvents_11_QuitEventHandler _quit;
         event ApplicationEvents_11_QuitEventHandler ApplicationEvents_11_Event.Quit { add => _quit += value; remove => _quit -= value; }
-
-        internal bool RaiseItemSend(object item)
-        {
-            bool cancel = false;
-            ItemSend?.Invoke(item, ref cancel);
-            return !cancel;
-        }
-
-        /// <summary>Delivers a mail item into the inbox and tells the add-ins, as new mail does.</summary>
-        internal void Deliver(MailItem mail)
-        {
-            mail.Move(Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox));
-            NewMailEx?.Invoke(mail.EntryID);
-        }
 
         public void Quit()
         {
@@ -150,9 +127,6 @@ namespace Microsoft.Office.Interop.Outlook
         public object GetItemFromID(string EntryIDItem, object EntryIDStore = null) =>
             AllFolders(Folders.Items).SelectMany(f => f.Items.List).FirstOrDefault(i => i.EntryID == EntryIDItem)
             ?? throw new COMException("The operation failed. An object could not be found.");
-
-        public MAPIFolder GetFolderFromID(string EntryIDFolder, object EntryIDStore = null) =>
-            AllFolders(Folders.Items).FirstOrDefault(f => f.EntryID == EntryIDFolder) ?? throw new COMException("The operation failed. An object could not be found.");
 
         private static IEnumerable<MAPIFolder> AllFolders(IEnumerable<MAPIFolder> folders) =>
             folders.SelectMany(f => new[] { f }.Concat(AllFolders(f.Folders.Items)));

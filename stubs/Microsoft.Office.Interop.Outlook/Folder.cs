@@ -10,7 +10,6 @@ namespace Microsoft.Office.Interop.Outlook
 {
     public delegate void ItemsEvents_ItemAddEventHandler(object Item);
     public delegate void ItemsEvents_ItemChangeEventHandler(object Item);
-    public delegate void ItemsEvents_ItemRemoveEventHandler();
 
     public partial class MAPIFolder
     {
@@ -89,7 +88,6 @@ namespace Microsoft.Office.Interop.Outlook
 
         public event ItemsEvents_ItemAddEventHandler ItemAdd;
         public event ItemsEvents_ItemChangeEventHandler ItemChange;
-        public event ItemsEvents_ItemRemoveEventHandler ItemRemove;
 
         public object Add(object Type = null)
         {
@@ -108,7 +106,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         internal void Take(OutlookItem item)
         {
-            if (List.Remove(item)) ItemRemove?.Invoke();
+            List.Remove(item);
         }
 
         public IEnumerator GetEnumerator() => List.ToList().GetEnumerator();

@@ -124,19 +124,20 @@ namespace Microsoft.Office.Interop.Outlook
         public DateTime SentOn { get; private set; } = new DateTime(4501, 1, 1);
         public bool Sent { get; private set; }
         public string ConversationID { get; } = Guid.NewGuid().ToString("N");
+        public string ConversationIndex { get; } = Guid.NewGuid().ToString("N").ToUpperInvariant();
+        public MAPIFolder SaveSentMessageFolder { get; set; }
         public string To { get => Recipients.Joined(OlMailRecipientType.olTo); set => Recipients.Replace(OlMailRecipientType.olTo, value); }
         public string CC { get => Recipients.Joined(OlMailRecipientType.olCC); set => Recipients.Replace(OlMailRecipientType.olCC, value); }
         public string BCC { get => Recipients.Joined(OlMailRecipientType.olBCC); set => Recipients.Replace(OlMailRecipientType.olBCC, value); }
 
-        /// <summary>Sends through Outlook: ItemSend may cancel; a sent mail is filed in Sent Items.</summary>
+        /// <summary>Sends through Outlook: a sent mail is filed in Sent Items (or the folder the code set).</summary>
         public void Send()
         {
             if (Recipients.Count == 0) throw new COMException("Outlook does not recognize one or more names.");
-            if (!App.RaiseItemSend(this)) return;
             Sent = true;
             SentOn = DateTime.Now;
             App.Inspectors.Closed(this);
-            Move(App.Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail));
+            Move(SaveSentMessageFolder ?? App.Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail));
         }
 
         public MailItem Reply() => Answer(false);
@@ -178,7 +179,23 @@ namespace Microsoft.Office.Interop.Outlook
         public string GlobalAppointmentID { get; } = Guid.NewGuid().ToString("N").ToUpperInvariant();
         public bool IsRecurring { get; set; }
         public string Mileage { get; set; }
-        public string BillingInformation { get; set; }
+        public OlBusyStatus BusyStatus { get; set; } = OlBusyStatus.olBusy;
+        public DateTime StartUTC { get => TimeZoneInfo.ConvertTimeToUtc(StartInStartTimeZone, StartTimeZone.Info); set => Start = TimeZoneInfo.ConvertTimeFromUtc(value, TimeZoneInfo.Local); }
+        public DateTime EndUTC { get => TimeZoneInfo.ConvertTimeToUtc(EndInEndTimeZone, EndTimeZone.Info); set => End = TimeZoneInfo.ConvertTimeFromUtc(value, TimeZoneInfo.Local); }
+
+        /// <summary>Start and End are local times; these are the same moments in the appointment's own time zones.</summary>
+        public DateTime StartInStartTimeZone
+        {
+            get => TimeZoneInfo.ConvertTime(Start, TimeZoneInfo.Local, StartTimeZone.Info);
+            set => Start = TimeZoneInfo.ConvertTime(value, StartTimeZone.Info, TimeZoneInfo.Local);
+        }
+
+        public DateTime EndInEndTimeZone
+        {
+            get => TimeZoneInfo.ConvertTime(End, TimeZoneInfo.Local, EndTimeZone.Info);
+            set => End = TimeZoneInfo.ConvertTime(value, EndTimeZone.Info, TimeZoneInfo.Local);
+        }
+
         public TimeZone StartTimeZone { get; set; } = new TimeZone(TimeZoneInfo.Local);
         public TimeZone EndTimeZone { get; set; } = new TimeZone(TimeZoneInfo.Local);
 
@@ -197,10 +214,6 @@ namespace Microsoft.Office.Interop.Outlook
         public AddressEntry GetOrganizer() => App.Session.CurrentUser.AddressEntry;
 
         /// <summary>Sends the meeting request: the appointment is filed in the calendar.</summary>
-        public void Send()
-        {
-            if (!App.RaiseItemSend(this)) return;
-            Save();
-        }
+        public void Send() => Save();
     }
 }

@@ -281,8 +281,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public Category Add(string Name, object Color = null, object ShortcutKey = null)
         {
-            var c = new Category(Name, Color == null ? OlCategoryColor.olCategoryColorNone : (OlCategoryColor)Convert.ToInt32(Color),
-                ShortcutKey == null ? OlCategoryShortcutKey.olCategoryShortcutKeyNone : (OlCategoryShortcutKey)Convert.ToInt32(ShortcutKey));
+            var c = new Category(Name, Color == null ? OlCategoryColor.olCategoryColorNone : (OlCategoryColor)Convert.ToInt32(Color));
             _items.Add(c);
             return c;
         }
@@ -293,11 +292,10 @@ namespace Microsoft.Office.Interop.Outlook
 
     public partial class Category
     {
-        internal Category(string name, OlCategoryColor color, OlCategoryShortcutKey key) { Name = name; Color = color; ShortcutKey = key; }
+        internal Category(string name, OlCategoryColor color) { Name = name; Color = color; }
         public string Name { get; set; }
         public string CategoryID { get; } = "{" + Guid.NewGuid().ToString().ToUpperInvariant() + "}";
         public OlCategoryColor Color { get; set; }
-        public OlCategoryShortcutKey ShortcutKey { get; set; }
         public int CategoryBorderColor => 0;
         public int CategoryGradientBottomColor => 0;
     }
@@ -311,8 +309,6 @@ namespace Microsoft.Office.Interop.Outlook
 
     public partial class TimeZones : IEnumerable
     {
-        public TimeZone CurrentTimeZone => new TimeZone(TimeZoneInfo.Local);
-
         /// <summary>A time zone by its Windows id (as the system knows it); an unknown id fails as in Outlook.</summary>
         public TimeZone this[object Index]
         {
@@ -385,11 +381,9 @@ namespace Microsoft.Office.Interop.Outlook
     {
         internal NavigationModule(ApplicationClass app, OlNavigationModuleType type)
         {
-            NavigationModuleType = type;
             NavigationGroups = new NavigationGroups(new NavigationGroup("My Calendars", app.Session.GetDefaultFolder(OlDefaultFolders.olFolderCalendar)));
         }
 
-        public OlNavigationModuleType NavigationModuleType { get; }
         public NavigationGroups NavigationGroups { get; }
     }
 

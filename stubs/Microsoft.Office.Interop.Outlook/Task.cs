@@ -41,6 +41,9 @@ namespace Microsoft.Office.Interop.Outlook
         bool ReminderSet { get; set; }
         DateTime ReminderTime { get; set; }
         string SchedulePlusPriority { get; set; }
+        OlRemoteStatus MarkForDownload { get; set; }
+        int ResponseState { get; set; }
+        void MarkComplete();
         DateTime LastModificationTime { get; }
         Attachments Attachments { get; }
         Recipients Recipients { get; }
@@ -90,11 +93,21 @@ namespace Microsoft.Office.Interop.Outlook
         public bool ReminderSet { get; set; }
         public DateTime ReminderTime { get; set; } = new DateTime(4501, 1, 1);
         public string SchedulePlusPriority { get; set; } = "";
+        public OlRemoteStatus MarkForDownload { get; set; }
+        public int ResponseState { get; set; }
+
+        /// <summary>Marks the task done today, as Outlook does.</summary>
+        public void MarkComplete()
+        {
+            Status = OlTaskStatus.olTaskComplete;
+            PercentComplete = 100;
+            DateCompleted = DateTime.Today;
+        }
 
         /// <summary>Assigns the task to its recipients: Send may cancel; the task is then a delegated one.</summary>
         public void Send()
         {
-            if (!Raise(_send) || !App.RaiseItemSend(this)) return;
+            if (!Raise(_send)) return;
             Ownership = OlTaskOwnership.olDelegatedTask;
             Delegator = App.Session.CurrentUser.Name;
             Save();

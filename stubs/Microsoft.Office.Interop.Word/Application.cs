@@ -55,7 +55,6 @@ namespace Microsoft.Office.Interop.Word
         event ApplicationEvents4_ProtectedViewWindowOpenEventHandler ProtectedViewWindowOpen;
         event ApplicationEvents4_ProtectedViewWindowBeforeCloseEventHandler ProtectedViewWindowBeforeClose;
     }
-    public delegate void ApplicationEvents4_WindowSelectionChangeEventHandler(Selection Sel);
 
     [ProgId("Word.Application")]
     public partial class ApplicationClass : Application
@@ -88,6 +87,7 @@ namespace Microsoft.Office.Interop.Word
         public int BackgroundSavingStatus => 0;
         public int DisplayAlerts { get; set; } = -1;
         public bool PrintPreview { get; set; }
+        public string ActivePrinter { get; set; } = "";
         public bool CheckLanguage { get; set; } = true;
         public Microsoft.Office.Core.COMAddIns COMAddIns { get; } = new Microsoft.Office.Core.COMAddIns();
         public Microsoft.Office.Core.CommandBars CommandBars { get; } = new Microsoft.Office.Core.CommandBars();
@@ -135,6 +135,13 @@ namespace Microsoft.Office.Interop.Word
         {
             bool cancel = false;
             DocumentBeforeSave?.Invoke(doc, ref saveAsUI, ref cancel);
+            return !cancel;
+        }
+
+        internal bool RaiseBeforePrint(Document doc)
+        {
+            bool cancel = false;
+            DocumentBeforePrint?.Invoke(doc, ref cancel);
             return !cancel;
         }
 
@@ -201,6 +208,14 @@ namespace Microsoft.Office.Interop.Word
             _app.RaiseOpen(doc);
             return doc;
         }
+
+        /// <summary>Open with the file name as a string, which Visual Basic callers pick over the by-reference form.</summary>
+        public Document Open(string FileName, object ConfirmConversions = null, object ReadOnly = null, object AddToRecentFiles = null,
+            object PasswordDocument = null, object PasswordTemplate = null, object Revert = null, object WritePasswordDocument = null,
+            object WritePasswordTemplate = null, object Format = null, object Encoding = null, object Visible = null,
+            object OpenAndRepair = null, object DocumentDirection = null, object NoEncodingDialog = null, object XMLTransform = null) =>
+            Open((object)FileName, ConfirmConversions, ReadOnly, AddToRecentFiles, PasswordDocument, PasswordTemplate, Revert, WritePasswordDocument,
+                WritePasswordTemplate, Format, Encoding, Visible, OpenAndRepair, DocumentDirection, NoEncodingDialog, XMLTransform);
 
         public IEnumerator GetEnumerator() => Items.ToList().GetEnumerator();
     }

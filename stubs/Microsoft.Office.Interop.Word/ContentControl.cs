@@ -141,8 +141,6 @@ namespace Microsoft.Office.Interop.Word
             return true;
         }
 
-        public bool SetMappingByNode(CustomXMLNode Node) => SetMapping(Node.XPath, "", Node.OwnerPart);
-
         public void Delete()
         {
             CustomXMLPart = null;
@@ -152,12 +150,20 @@ namespace Microsoft.Office.Interop.Word
 
         private CustomXMLNode Find() => CustomXMLPart.Wrap(CustomXMLPart.Xml.SelectSingleNode(XPath, CustomXMLPart.NamespaceManager.Resolver(_prefixes)));
 
+        /// <summary>The bound node when it holds a value (a leaf), which Word shows in and takes from the control;
+        /// repeating sections and groups map to containers and show no text of their own.</summary>
+        internal CustomXMLNode ValueNode()
+        {
+            if (!IsMapped || !CustomXMLPart.Parts.Items.Contains(CustomXMLPart)) return null;
+            if (_cc.Type == WdContentControlType.wdContentControlRepeatingSection || _cc.Type == WdContentControlType.wdContentControlGroup) return null;
+            var node = Find();
+            return node == null || node.Node.SelectSingleNode("*") != null ? null : node;
+        }
+
         /// <summary>Word shows the bound node's text in the control; a part that is gone leaves the text as it is.</summary>
         internal void Refresh()
         {
-            if (!IsMapped) return;
-            if (!CustomXMLPart.Parts.Items.Contains(CustomXMLPart)) return;
-            var node = Find();
+            var node = ValueNode();
             if (node == null) return;
             if (_cc.Type == WdContentControlType.wdContentControlCheckBox)
             {

@@ -32,6 +32,10 @@ namespace Microsoft.Office.Interop.Word
 
         internal readonly ApplicationClass App;
         public Application Application => App;
+
+        /// <summary>Word's internal number of an open document.</summary>
+        public int DocID { get; } = ++_docIds;
+        private static int _docIds;
         public string FullName { get; private set; }
         public string Name => System.IO.Path.GetFileName(FullName);
         public string Path => System.IO.Path.GetDirectoryName(FullName) ?? "";
@@ -48,16 +52,15 @@ namespace Microsoft.Office.Interop.Word
         public Characters Characters => new Characters(Content);
         public Windows Windows => new Windows(Application.ActiveWindow);
         public Microsoft.Office.Core.DocumentProperties BuiltInDocumentProperties { get; } = new Microsoft.Office.Core.DocumentProperties(true);
-        public Microsoft.Office.Core.DocumentProperties CustomDocumentProperties { get; } = new Microsoft.Office.Core.DocumentProperties(false);
         public bool UpdateStylesOnOpen { get; set; }
 
         /// <summary>The stand-in has no spelling or grammar checker.</summary>
         public void CheckSpelling(object CustomDictionary = null, object IgnoreUppercase = null, object AlwaysSuggest = null) { }
         public void CheckGrammar() { }
 
-        /// <summary>The stand-in has no printer.</summary>
+        /// <summary>Word asks the add-ins (DocumentBeforePrint) first; the stand-in has no printer, so nothing is printed.</summary>
         public void PrintOut(object Background = null, object Append = null, object Range = null, object OutputFileName = null,
-            object From = null, object To = null, object Item = null, object Copies = null, object Pages = null) { }
+            object From = null, object To = null, object Item = null, object Copies = null, object Pages = null) => App.RaiseBeforePrint(this);
 
         /// <summary>Word's statistics of the text: 0 words, 1 lines (one a paragraph here), 2 pages, 3 characters without spaces, 4 paragraphs.</summary>
         public int ComputeStatistics(int Statistic, object IncludeFootnotesAndEndnotes = null)
@@ -151,7 +154,9 @@ namespace Microsoft.Office.Interop.Word
         {
             if (!App.RaiseBeforeSave(this, false)) return;
             var path = System.IO.Path.GetFullPath(System.Convert.ToString(FileName ?? FullName));
-            DocumentFile.Write(this, path);
+            var format = FileFormat == null ? WdSaveFormat.wdFormatDocumentDefault : (WdSaveFormat)System.Convert.ToInt32(FileFormat);
+            if (format == WdSaveFormat.wdFormatHTML || format == WdSaveFormat.wdFormatFilteredHTML) DocumentFile.WriteHtml(this, path);
+            else DocumentFile.Write(this, path);
             FullName = path;
             Saved = true;
         }
@@ -176,8 +181,8 @@ namespace Microsoft.Office.Interop.Word
         {
             foreach (var cc in Controls.Where(c => c.XMLMapping.IsMapped && edited.InRange(c.Anchor)).ToList())
             {
-                var node = cc.XMLMapping.CustomXMLNode;
-                if (node != null && node.Text != cc.Anchor.Text) node.Text = cc.Anchor.Text;
+                var node = cc.XMLMapping.ValueNode();
+                if (node != null && cc.Type != WdContentControlType.wdContentControlCheckBox && node.Text != cc.Anchor.Text) node.Text = cc.Anchor.Text;
             }
         }
 

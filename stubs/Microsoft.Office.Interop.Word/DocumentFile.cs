@@ -1,5 +1,6 @@
 // Stand-in for Word's file formats: a document is written as plain XML of what the stand-in holds (text, fields,
-// tables, content controls, bookmarks, highlights, variables, custom XML parts) and read back; any other file opens as plain text.
+// tables, content controls, bookmarks, highlights, variables, custom XML parts) and read back; any other file opens as plain
+// text. The HTML formats get the text as paragraphs.
 using System;
 using System.IO;
 using System.Linq;
@@ -30,6 +31,11 @@ namespace Microsoft.Office.Interop.Word
                 doc.CustomXMLParts.Items.Select(p => new XElement("customXml", new XAttribute("id", p.Id), p.XML)));
             new XDocument(root).Save(path);
         }
+
+        /// <summary>The HTML formats: the text as paragraphs.</summary>
+        public static void WriteHtml(Document doc, string path) =>
+            File.WriteAllText(path, new XElement("html", new XElement("body",
+                doc.Main.Text.ToString().Replace("\a", "").Split('\r').Select(p => new XElement("p", p)))).ToString());
 
         public static void Read(Document doc, string path)
         {

@@ -6,40 +6,40 @@ namespace Microsoft.Office.Interop.Word
     {
         wdContentControlRichText = 0, wdContentControlText = 1, wdContentControlPicture = 2, wdContentControlComboBox = 3,
         wdContentControlDropdownList = 4, wdContentControlBuildingBlockGallery = 5, wdContentControlDate = 6,
-        wdContentControlGroup = 7, wdContentControlCheckBox = 8, wdContentControlRepeatingSection = 9,
+        wdContentControlGroup = 7, wdContentControlCheckBox = 8, wdContentControlRepeatingSection = 9
     }
 
-    public enum WdContentControlAppearance { wdContentControlBoundingBox = 0, wdContentControlTags = 1, wdContentControlHidden = 2 }
+    public enum WdContentControlAppearance { wdContentControlBoundingBox = 0, wdContentControlTags = 1 }
 
     public enum WdCollapseDirection { wdCollapseEnd = 0, wdCollapseStart = 1, wdCollapseOutsideEnd = 2 }
 
-    public enum WdUnits { wdCharacter = 1, wdWord = 2, wdSentence = 3, wdParagraph = 4, wdLine = 5, wdStory = 6, wdCell = 12, wdRow = 10, wdTable = 15 }
+    public enum WdUnits { wdCharacter = 1, wdWord = 2, wdParagraph = 4, wdLine = 5, wdStory = 6, wdCell = 12 }
 
-    public enum WdColor { wdColorAutomatic = -16777216, wdColorBlack = 0, wdColorRed = 255, wdColorBlue = 16711680, wdColorGray25 = 12632256 }
+    public enum WdColor { wdColorAutomatic = -16777216, wdColorRed = 255 }
 
-    public enum WdColorIndex { wdAuto = 0, wdNoHighlight = 0, wdBlack = 1, wdBlue = 2, wdTurquoise = 3, wdBrightGreen = 4, wdPink = 5, wdRed = 6, wdYellow = 7, wdGray50 = 15, wdGray25 = 16, wdGray = 16 }
+    public enum WdColorIndex { wdAuto = 0, wdBlack = 1, wdRed = 6, wdGray25 = 16 }
 
     public enum WdProtectionType { wdNoProtection = -1, wdAllowOnlyRevisions = 0, wdAllowOnlyComments = 1, wdAllowOnlyFormFields = 2, wdAllowOnlyReading = 3 }
 
-    public enum WdSaveFormat { wdFormatDocument = 0, wdFormatTemplate = 1, wdFormatText = 2, wdFormatRTF = 6, wdFormatHTML = 8, wdFormatXMLDocument = 12, wdFormatDocumentDefault = 16, wdFormatPDF = 17 }
+    public enum WdSaveFormat { wdFormatDocument = 0, wdFormatHTML = 8, wdFormatFilteredHTML = 10, wdFormatXMLDocument = 12, wdFormatDocumentDefault = 16, wdFormatPDF = 17 }
 
-    public enum WdSaveOptions { wdDoNotSaveChanges = 0, wdPromptToSaveChanges = -2, wdSaveChanges = -1 }
+    public enum WdSaveOptions { wdDoNotSaveChanges = 0, wdSaveChanges = -1 }
 
-    public enum WdInformation { wdActiveEndPageNumber = 3, wdWithInTable = 12, wdEndOfRangeRowNumber = 14, wdInFieldCode = 44 }
+    public enum WdInformation { wdWithInTable = 12, wdEndOfRangeRowNumber = 14, wdInFieldCode = 44 }
 
     public enum WdFieldType { wdFieldEmpty = -1, wdFieldRef = 3, wdFieldIf = 7, wdFieldMergeField = 59, wdFieldAsk = 38, wdFieldFillIn = 39, wdFieldDocVariable = 64, wdFieldDocProperty = 85, wdFieldHyperlink = 88 }
 
     public enum WdStoryType
     {
         wdMainTextStory = 1, wdEvenPagesHeaderStory = 6, wdPrimaryHeaderStory = 7, wdEvenPagesFooterStory = 8,
-        wdPrimaryFooterStory = 9, wdFirstPageHeaderStory = 10, wdFirstPageFooterStory = 11,
+        wdPrimaryFooterStory = 9, wdFirstPageHeaderStory = 10, wdFirstPageFooterStory = 11
     }
 
     public enum WdHeaderFooterIndex { wdHeaderFooterPrimary = 1, wdHeaderFooterFirstPage = 2, wdHeaderFooterEvenPages = 3 }
 
     public enum WdSeekView { wdSeekMainDocument = 0, wdSeekCurrentPageHeader = 9, wdSeekCurrentPageFooter = 10 }
 
-    public enum WdStyleType { wdStyleTypeParagraph = 1, wdStyleTypeCharacter = 2, wdStyleTypeTable = 3, wdStyleTypeList = 4 }
+    public enum WdStyleType { wdStyleTypeTable = 3 }
 
     public enum WdRecoveryType { wdFormatSurroundingFormattingWithEmphasis = 20, wdListCombineWithExistingList = 24 }
 

@@ -44,6 +44,35 @@ namespace Microsoft.Office.Interop.Word
         public Field Add(Range Range, string Name) => _doc.Fields.Add(Range, WdFieldType.wdFieldMergeField, Name);
     }
 
+    /// <summary>The hyperlinks in a range: its HYPERLINK fields.</summary>
+    public partial class Hyperlinks : IEnumerable
+    {
+        private readonly List<Hyperlink> _items;
+        internal Hyperlinks(IEnumerable<Field> fields) { _items = fields.Where(f => f.Type == WdFieldType.wdFieldHyperlink).Select(f => new Hyperlink(f)).ToList(); }
+        public int Count => _items.Count;
+        public Hyperlink this[object Index] => _items[Convert.ToInt32(Index) - 1];
+        public IEnumerator GetEnumerator() => _items.GetEnumerator();
+    }
+
+    public partial class Hyperlink
+    {
+        private readonly Field _field;
+        internal Hyperlink(Field field) { _field = field; }
+
+        /// <summary>The link target: the quoted first argument of the field code.</summary>
+        public string Address => _field.Code.Text.Trim().Split(new[] { ' ' }, 2).Skip(1).FirstOrDefault()?.Trim().Split('"').Where(p => p.Trim().Length > 0).FirstOrDefault() ?? "";
+        public Range Range => _field.Result;
+    }
+
+    public partial class ShapeRange : IEnumerable
+    {
+        private readonly List<Shape> _items;
+        internal ShapeRange(IEnumerable<Shape> shapes) { _items = shapes.ToList(); }
+        public int Count => _items.Count;
+        public Shape this[object Index] => _items[Convert.ToInt32(Index) - 1];
+        public IEnumerator GetEnumerator() => _items.GetEnumerator();
+    }
+
     public partial class Comments : IEnumerable
     {
         private readonly List<Comment> _items;
@@ -82,6 +111,9 @@ namespace Microsoft.Office.Interop.Word
         public Range Anchor { get; internal set; }
         public LineFormat Line { get; } = new LineFormat();
         public TextFrame TextFrame { get; internal set; }
+
+        /// <summary>The shapes of a group; a single shape has none.</summary>
+        public Shapes GroupItems { get; } = new Shapes();
     }
 
     public partial class LineFormat

@@ -99,6 +99,17 @@ namespace Microsoft.Office.Interop.Word
 
         public bool Exists => _doc.Stories.ContainsKey(_type);
         public bool LinkToPrevious { get; set; }
+
+        /// <summary>As in Word, the shapes of all headers and footers.</summary>
+        public Shapes Shapes
+        {
+            get
+            {
+                var shapes = new Shapes();
+                shapes.Items.AddRange(_doc.Shapes.Items.Where(sh => sh.Anchor != null && sh.Anchor.Story.Type != WdStoryType.wdMainTextStory));
+                return shapes;
+            }
+        }
         public Range Range { get { var s = _doc.StoryOf(_type); return new Range(s, 0, s.Length); } }
     }
 
@@ -148,6 +159,7 @@ namespace Microsoft.Office.Interop.Word
         public bool ShowHiddenText { get; set; }
         public bool ShowBookmarks { get; set; }
         public bool ReadingLayout { get; set; }
+        public bool ReadingLayoutActualView { get; set; }
     }
 
     public partial class Templates : IEnumerable

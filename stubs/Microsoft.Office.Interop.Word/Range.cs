@@ -52,10 +52,10 @@ namespace Microsoft.Office.Interop.Word
 
         public void SetRange(int Start, int End) { Span.Start = Clamp(Start); Span.End = Math.Max(Span.Start, Clamp(End)); }
 
-        public void Collapse(object Direction = null)
+        /// <summary>By value with the enum and by reference with object, as the parts call it (Visual Basic takes either).</summary>
+        public void Collapse(WdCollapseDirection Direction = WdCollapseDirection.wdCollapseStart)
         {
-            var direction = Direction == null ? WdCollapseDirection.wdCollapseStart : (WdCollapseDirection)Convert.ToInt32(Direction);
-            if (direction == WdCollapseDirection.wdCollapseStart) Span.End = Span.Start; else Span.Start = Span.End;
+            if (Direction == WdCollapseDirection.wdCollapseStart) Span.End = Span.Start; else Span.Start = Span.End;
         }
 
         public void InsertAfter(string Text)
@@ -143,6 +143,8 @@ namespace Microsoft.Office.Interop.Word
         public Range FormattedText { get => Duplicate; set => Text = value.Text; }
         public Comments Comments => new Comments(Document.CommentList.Where(c => c.Scope.Story == Story && c.Scope.Start < End && c.Scope.End > Start));
         public InlineShapes InlineShapes => new InlineShapes();
+        public Hyperlinks Hyperlinks => new Hyperlinks(Fields.Cast<Field>());
+        public ShapeRange ShapeRange => new ShapeRange(Document.Shapes.Items.Where(sh => sh.Anchor != null && sh.Anchor.InRange(this)));
 
         /// <summary>Inserts the text that the XML carries.</summary>
         public void InsertXML(string XML, object Transform = null) => Text = System.Xml.Linq.XElement.Parse(XML).Value;
@@ -164,12 +166,10 @@ namespace Microsoft.Office.Interop.Word
             if (ApplicationClass.Clipboard != null) Text = ApplicationClass.Clipboard;
         }
 
-        public void Collapse(ref object Direction) => Collapse(Direction);
-
-        public int Move(ref object Unit, ref object Count) => Move(Unit, Count);
+        public void Collapse(ref object Direction) => Collapse(Direction == null ? WdCollapseDirection.wdCollapseStart : (WdCollapseDirection)Convert.ToInt32(Direction));
 
         /// <summary>Collapses to the start (or end, when moving forward) and moves Count units; gives the units moved.</summary>
-        public int Move(object Unit = null, object Count = null)
+        public int Move(ref object Unit, ref object Count)
         {
             int count = Count == null ? 1 : Convert.ToInt32(Count);
             Collapse(count > 0 ? WdCollapseDirection.wdCollapseEnd : WdCollapseDirection.wdCollapseStart);
@@ -182,13 +182,6 @@ namespace Microsoft.Office.Interop.Word
         {
             int moved = Step(Start, Count == null ? 1 : Convert.ToInt32(Count), UnitOf(Unit), out int to);
             Start = to;
-            return moved;
-        }
-
-        public int MoveEnd(object Unit = null, object Count = null)
-        {
-            int moved = Step(End, Count == null ? 1 : Convert.ToInt32(Count), UnitOf(Unit), out int to);
-            End = to;
             return moved;
         }
 

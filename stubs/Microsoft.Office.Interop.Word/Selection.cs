@@ -20,10 +20,11 @@ namespace Microsoft.Office.Interop.Word
 
         public Tables Tables => _range.Tables;
         public void Paste() => _range.Paste();
+        public ShapeRange ShapeRange => _range.ShapeRange;
         public Fields Fields => _range.Fields;
         public void TypeText(string Text) { _range.Text = Text; _range.Collapse(WdCollapseDirection.wdCollapseEnd); }
         public void InsertParagraphAfter() => _range.InsertParagraphAfter();
-        public void InsertXML(string XML, object Transform = null) => _range.InsertXML(XML, Transform);
+        public void InsertXML(string XML, object Transform = null) => _range.InsertXML(XML);
 
         /// <summary>Moves the cursor to the end of the story.</summary>
         public int EndKey(object Unit = null, object Extend = null)

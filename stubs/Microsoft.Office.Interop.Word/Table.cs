@@ -138,7 +138,6 @@ namespace Microsoft.Office.Interop.Word
         internal Row(Table table, int index) { _table = table; Index = index; }
 
         public int Index { get; }
-        public bool IsFirst => Index == 1;
         public bool IsLast => Index == _table.Grid.Count;
         public Range Range => new Range(_table.Story, _table.Grid[Index - 1].First().Start, _table.Grid[Index - 1].Last().End);
         public Cells Cells => new Cells(Enumerable.Range(1, _table.Grid[Index - 1].Count).Select(c => new Cell(_table, Index, c)));

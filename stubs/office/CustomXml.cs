@@ -12,15 +12,9 @@ namespace Microsoft.Office.Core
     {
         msoCustomXMLNodeElement = 1,
         msoCustomXMLNodeAttribute = 2,
-        msoCustomXMLNodeText = 3,
-        msoCustomXMLNodeCData = 4,
-        msoCustomXMLNodeProcessingInstruction = 7,
-        msoCustomXMLNodeComment = 8,
-        msoCustomXMLNodeDocument = 9,
+        msoCustomXMLNodeText = 3
     }
 
-    public delegate void _CustomXMLPartEvents_NodeAfterInsertEventHandler(CustomXMLNode NewNode, bool InUndoRedo);
-    public delegate void _CustomXMLPartEvents_NodeAfterDeleteEventHandler(CustomXMLNode OldNode, CustomXMLNode OldParentNode, CustomXMLNode OldNextSibling, bool InUndoRedo);
     public delegate void _CustomXMLPartEvents_NodeAfterReplaceEventHandler(CustomXMLNode OldNode, CustomXMLNode NewNode, bool InUndoRedo);
 
     /// <summary>The parts of one document (1-based, indexed by number or id).</summary>
@@ -58,8 +52,6 @@ namespace Microsoft.Office.Core
         public CustomXMLParts SelectByNamespace(string NamespaceURI) =>
             new CustomXMLParts(Items.Where(p => p.NamespaceURI == NamespaceURI));
 
-        public CustomXMLPart SelectByID(string Id) => Items.FirstOrDefault(p => p.Id == Id);
-
         internal void Remove(CustomXMLPart part) { Items.Remove(part); }
         internal void OnChanged(CustomXMLPart part) => Changed?.Invoke(part);
 
@@ -81,10 +73,8 @@ namespace Microsoft.Office.Core
         public string Id { get; }
         internal CustomXMLParts Parts => _parts;
         public bool BuiltIn => false;
-        public CustomXMLPrefixMappings NamespaceManager { get; }
+        internal CustomXMLPrefixMappings NamespaceManager { get; }
 
-        public event _CustomXMLPartEvents_NodeAfterInsertEventHandler NodeAfterInsert;
-        public event _CustomXMLPartEvents_NodeAfterDeleteEventHandler NodeAfterDelete;
         public event _CustomXMLPartEvents_NodeAfterReplaceEventHandler NodeAfterReplace;
 
         public string XML => Xml.DocumentElement == null ? "" : Xml.OuterXml;
@@ -134,8 +124,8 @@ namespace Microsoft.Office.Core
 
         internal CustomXMLNode Wrap(XmlNode node) => node == null ? null : new CustomXMLNode(this, node);
 
-        internal void RaiseInsert(XmlNode node) { NodeAfterInsert?.Invoke(Wrap(node), false); _parts.OnChanged(this); }
-        internal void RaiseDelete(XmlNode node, XmlNode parent, XmlNode next) { NodeAfterDelete?.Invoke(Wrap(node), Wrap(parent), Wrap(next), false); _parts.OnChanged(this); }
+        internal void RaiseInsert(XmlNode node) => _parts.OnChanged(this);
+        internal void RaiseDelete() => _parts.OnChanged(this);
         internal void RaiseReplace(XmlNode oldNode, XmlNode newNode) { NodeAfterReplace?.Invoke(Wrap(oldNode), Wrap(newNode), false); _parts.OnChanged(this); }
     }
 
@@ -146,7 +136,6 @@ namespace Microsoft.Office.Core
 
         internal CustomXMLNode(CustomXMLPart part, XmlNode node) { _part = part; Node = node; }
 
-        public CustomXMLPart OwnerPart => _part;
         public string BaseName => Node.LocalName;
         public string NamespaceURI => Node.NamespaceURI;
         public string XML => Node.OuterXml;
@@ -183,13 +172,13 @@ namespace Microsoft.Office.Core
             {
                 var owner = attr.OwnerElement;
                 owner.Attributes.Remove(attr);
-                _part.RaiseDelete(attr, owner, null);
+                _part.RaiseDelete();
                 return;
             }
             var parent = Node.ParentNode;
             var next = Node.NextSibling;
             parent.RemoveChild(Node);
-            _part.RaiseDelete(Node, parent, next);
+            _part.RaiseDelete();
         }
 
         public void AppendChildNode(string Name = "", string NamespaceURI = "", MsoCustomXMLNodeType NodeType = MsoCustomXMLNodeType.msoCustomXMLNodeElement, string NodeValue = "") =>
@@ -257,8 +246,6 @@ namespace Microsoft.Office.Core
         internal CustomXMLPrefixMappings(CustomXMLPart part) { _part = part; }
 
         public void AddNamespace(string Prefix, string NamespaceURI) => _added[Prefix] = NamespaceURI;
-
-        public string LookupNamespace(string Prefix) => Resolver().LookupNamespace(Prefix);
 
         internal XmlNamespaceManager Resolver(string extraPrefixes = null)
         {

@@ -8,8 +8,6 @@ using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Core
 {
-    public enum MsoDocProperties { msoPropertyTypeNumber = 1, msoPropertyTypeBoolean = 2, msoPropertyTypeDate = 3, msoPropertyTypeString = 4, msoPropertyTypeFloat = 5 }
-
     public partial class DocumentProperties : IEnumerable
     {
         /// <summary>Word's built-in properties in the order of their numbers (WdBuiltInProperty, 1-based).</summary>

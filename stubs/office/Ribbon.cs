@@ -22,7 +22,7 @@ namespace Microsoft.Office.Core
         string GetCustomUI(string RibbonID);
     }
 
-    public enum MsoAppLanguageID { msoLanguageIDInstall = 1, msoLanguageIDUI = 2, msoLanguageIDHelp = 3 }
+    public enum MsoAppLanguageID { msoLanguageIDUI = 2 }
 
     /// <summary>The host's languages: the culture the process runs in.</summary>
     public partial class LanguageSettings
@@ -34,7 +34,7 @@ namespace Microsoft.Office.Core
 
 namespace Microsoft.Office.Core
 {
-    public enum RibbonControlSize { RibbonControlSizeRegular = 0, RibbonControlSizeLarge = 1 }
+    public enum RibbonControlSize { RibbonControlSizeLarge = 1 }
 }
 
 namespace Microsoft.Office.Core

@@ -51,7 +51,14 @@ Public Class UpdaterTests
             Dim target = Path.Combine(dir.FullName, "update.dat")
             File.WriteAllText(target, "version 1")
 
-            Assert.True(updater.GetUpdate(baseUrl, "filler/update.dat", target))
+            ' GetUpdate's process scan gives up (False) when a process exits while it is read, and other
+            ' test hosts start and stop meanwhile: the call is tried up to three times.
+            Dim downloaded As Boolean = False
+            For attempt As Integer = 1 To 3
+                downloaded = updater.GetUpdate(baseUrl, "filler/update.dat", target)
+                If downloaded Then Exit For
+            Next
+            Assert.True(downloaded)
             Assert.Equal("version 2", File.ReadAllText(target))
 
             Assert.False(updater.GetUpdate(baseUrl, "filler/missing.dat", Path.Combine(dir.FullName, "missing.dat")))

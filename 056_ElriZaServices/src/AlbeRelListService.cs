@@ -16,7 +16,6 @@ using ElriZa.Services.Models;
 using ElriZa.Services.Utils;
 using ValbeLio.Api;
 using ValbeLio.Api.Model;
-using ElriZa.Core.Web;
 
 namespace ElriZa.Services
 {

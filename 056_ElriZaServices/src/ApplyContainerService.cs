@@ -6,7 +6,6 @@ using System.Collections.Generic;
 using System.Linq;
 using ElriZa.Content.Repository;
 using ElriZa.Core.Models;
-using ElriZa.Core.Utilities;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.Logging;
 using ElriZa.Services.DI;
@@ -31,6 +30,59 @@ namespace ElriZa.Services
         public ApplyContainerService()
         {
             _logger = LoggerFactory.Create<ApplyContainerService>();
+        }
+
+        /// <summary>
+        /// Puts the document's content into the container at its Body bookmark (at the end when
+        /// it has none), then carries over the variables and LEAP custom XML; a word bill also
+        /// brings its table style.
+        /// </summary>
+        public void ApplyContainer(Document document, Document container, bool isWordBill)
+        {
+            if (isWordBill)
+                CopyZendaLiotyles(document, container);
+
+            Range target;
+            if (container.Bookmarks.Exists(BODY_BOOKMARK))
+            {
+                target = container.Bookmarks[BODY_BOOKMARK].Range;
+            }
+            else
+            {
+                target = container.Content;
+                target.Collapse(WdCollapseDirection.wdCollapseEnd);
+            }
+            target.FormattedText = document.Content.FormattedText;
+
+            foreach (Variable variable in document.Variables)
+            {
+                if (container.Variables.Cast<Variable>().Any(v => v.Name == variable.Name))
+                    container.Variables[variable.Name].Value = variable.Value;
+                else
+                    container.Variables.Add(variable.Name, variable.Value);
+            }
+
+            ServiceLocator.Resolve<ILeapWordCustomPartService>().CombineWordCustomPart(document, container);
+            ApplyContainerSaveLEAPTemplate(document);
+        }
+
+        /// <summary>
+        /// Writes each saved bookmark content (WordOpenXML, keyed by bookmark name) back over the
+        /// container's bookmark of that name; names the container lacks are skipped.
+        /// </summary>
+        public void ReplaceBookmarkContents(Document container, Dictionary<string, string> bookmarkContentsDictionary)
+        {
+            foreach (var bookmarkContent in bookmarkContentsDictionary)
+            {
+                if (EXCLUDED_BOOKMARKS.Contains(bookmarkContent.Key.ToLower()) || !container.Bookmarks.Exists(bookmarkContent.Key))
+                    continue;
+
+                var bookmark = container.Bookmarks[bookmarkContent.Key];
+                var name = bookmark.Name;
+                var range = bookmark.Range;
+                range.InsertXML(bookmarkContent.Value);
+                container.Bookmarks.Add(name, range);
+            }
         }
 
         /// <summary>

@@ -4,7 +4,6 @@ using System.Linq;
 using Aspose.Words;
 using Aspose.Words.Markup;
 using Aspose.Words.Fields;
-using Aspose.Words.MailMerging;
 
 namespace ElriZa.Services
 {

@@ -202,7 +202,7 @@ namespace ElriZa.Services
                 // UpdateWordSettings.
                 var result = Enum.TryParse(wordXml.Element("PromptDocumentSavingBehaviorSelection")?.Value, true, out SaveDocumentBehavior saveDocumentBehavior);
                 // Anything that does not parse, including a missing element, falls back to Always.
-                model.PromptDocumentBehaviorSelection = result ? saveDocumentBehavior : SaveDocumentBehavior.Always;
+                model.PromptDocumentBehaviorSelection = result ? saveDocumentBehavior : SaveDocumentBehavior.alwaysSave;
 
 
             }

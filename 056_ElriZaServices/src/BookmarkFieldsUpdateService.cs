@@ -61,7 +61,7 @@ namespace ElriZa.Services
 
                         if (field.GetTagCount<LeapTag>() > 0)
                         {
-                            if (fields[item].Start < range.Start && (field.Type == WdFieldType.wdFieldHyperlink))
+                            if (fields[item].LeapRange().Start < range.Start && (field.Type == WdFieldType.wdFieldHyperlink))
                             {
                                 return false;
                             }

@@ -106,7 +106,7 @@ namespace ElriZa.Services
             {
                 //query for all content controls. if any are tagged as conditionals (between sessions all conditional
                 //fields are normal regardless of how they are saved in the document) and current session fields are known.
-                var cclist = wordDocumentProvider.WordDocument.GetAllLEAPConditionalFieldContentControls();
+                var cclist = ContentControlUtils.GetAllLEAPConditionalFieldContentControls(wordDocumentProvider.WordDocument);
                 foreach (ContentControl cc in cclist)
                 {
                     if (cc.Type == WdContentControlType.wdContentControlRichText && cc.Appearance != WdContentControlAppearance.wdContentControlBoundingBox)

@@ -1,4 +1,3 @@
-using ElriZa.LeapEventsService.Events;
 using ElriZa.Services.Contracts;
 using Newtonsoft.Json.Linq;
 using System;
@@ -12,7 +11,6 @@ using ElriZa.Services.DI;
 using System.Drawing.Imaging;
 using System.IO;
 using Newtonsoft.Json;
-using ElriZa.Services.DTO;
 using ElriZa.LeapEventsService;
 using ElriZa.Services.Models;
 using ValbeLio.Api.Model;
@@ -42,11 +40,11 @@ namespace ElriZa.Services
             // environment empty.
             switch (serviceOptions.Environment)
             {
-                case ValbeLio.Api.Model.Environment.Live:
+                case ValbeLio.Api.Model.Environment.LIVE:
                     environment = "Live";
                     break;
-                case ValbeLio.Api.Model.Environment.Test:
-                case ValbeLio.Api.Model.Environment.Development:
+                case ValbeLio.Api.Model.Environment.TEST:
+                case ValbeLio.Api.Model.Environment.DEV:
                     environment = "Test";
                     break;
             }

@@ -10,7 +10,7 @@ using System.Collections.Generic;
 using System.Net.Http;
 using System.Text;
 using System.Threading.Tasks;
-using Mono.Web;
+using System.Web;
 using System.Linq;
 
 namespace ElriZa.Services

@@ -6,7 +6,6 @@ using Microsoft.Office.Interop.Excel;
 using ElriZa.Content;
 using ElriZa.Content.Models;
 using ElriZa.Content.Repository;
-using ElriZa.Content.Repository.Factories;
 using ElriZa.Services.ContentControls;
 using ElriZa.Services.Interfaces;
 using ElriZa.Services.Logging;
@@ -217,7 +216,7 @@ namespace ElriZa.Services
             sw.Restart();
 
             // flatten this alberels customxml using DocBuilder
-            var customXmlData = _documentBuilderService.UpdateCustomXmlPartsAsync(leapWorkbookInfo.Token, request).Result;
+            var customXmlData = _documentBuilderService.UpdateCustomXmlPartsAsync(leapWorkbookInfo.Token, request, false).Result;
             sw.Stop();
             _logger.AddMethodName(nameof(UpdateFields)).AddElapsedMilliseconds(sw.ElapsedMilliseconds).Debug("Docbuilder processed");
             sw.Restart();
@@ -248,7 +247,7 @@ namespace ElriZa.Services
                 string refersToExpression = displayValues ? albeRel.Value : albeRel.FieldName;
                 // Application.Range resolves the sheet-qualified reference, so each field's cell
                 // is found on its own worksheet whichever sheet is active.
-                cell = workbook.Application.Range[albeRel.CellRef];
+                cell = workbook.Application.get_Range(albeRel.CellRef);
                 cell.Value = refersToExpression;
             }
         }

@@ -318,17 +318,17 @@ namespace ElriZa.Services
                         {
                             if (bookMark != null)
                             {
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(bookMark);
+                                ComObjects.Release(bookMark);
                             }
 
                             if (bookmarks != null)
                             {
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(bookmarks);
+                                ComObjects.Release(bookmarks);
                             }
 
                             if (bookmarkRange != null)
                             {
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(bookmarkRange);
+                                ComObjects.Release(bookmarkRange);
                             }
                         }
                     }

@@ -81,7 +81,7 @@ namespace ElriZa.Services
         {
             var dataStore = new WordDocumentDataStore(documentInfo.WordDocument);
 
-            var templateDataPart = dataStore.GetCustomXmlPart(XmlConverterFactory.LeapTemplateDataConfig.XmlNameSpace);
+            var templateDataPart = dataStore.GetCustomXmlPart(XmlConverterFactory.LeapTemplateDataConfig.XmlNameSpace) as Microsoft.Office.Core.CustomXMLPart;
             // If the document has no template data part, no XPath can resolve, so every template
             // data field is marked invalid.
             if (templateDataPart != null)

@@ -59,4 +59,13 @@ public interface ICustomXmlService
     /// </summary>
     [Obsolete("It stands now on DataStore level")]
     bool GetIsCoauthoringDocument(IDataStore dataStore);
+
+    void UpdateFields(ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo, System.Collections.Generic.List<string> changedFields, bool updateAllCustomXmlParts = false);
+    System.Threading.Tasks.Task UpdateFieldsPartial(ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo, System.Collections.Generic.List<string> changedFields);
+    TalveRexumentData UpdateTalveRexumentData(ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo, IDataStore dataStore, bool setToken, bool resetIsReadyFlag = false);
+    /// <summary>
+    /// The document's stored entries of one kind (fields, table fields, …) that match.
+    /// </summary>
+    System.Collections.Generic.List<T> GetFields<T>(ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo, Func<T, bool> predicate);
+    void EnsureDocumentHasTalveRexumentData(ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo);
 }

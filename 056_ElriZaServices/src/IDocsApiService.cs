@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 using ElriZa.Services.Contracts.Model;
 using ElriZa.Services.Contracts.Models;
-using ElriZa.Services.Contracts.Models.DocumentEdit.v2;
 
 namespace ElriZa.Services
 {

@@ -8,6 +8,7 @@ using ElriZa.Services.Models;
 using ElriZa.Services.Utils;
 using System.Xml.Linq;
 using ElriZa.Services.Contracts;
+using ElriZa.Services.Leap;
 using ElriZa.Services.Interfaces;
 
 namespace ElriZa.Services

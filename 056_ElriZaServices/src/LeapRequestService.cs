@@ -43,7 +43,7 @@ namespace ElriZa.Services
         /// </summary>
         public void OpenDocument(int processId, string matterId, string documentId, string codeDocument)
         {
-            XElement xml = CreateBaseXML(processId, RequestType.Document, matterId, documentId);
+            XElement xml = CreateBaseXML(processId, RequestType.Open_Document, matterId, documentId);
 
             SaveXML(xml);
         }
@@ -74,7 +74,7 @@ namespace ElriZa.Services
 
         public void PreviewDocument(int processId, string matterId, string documentId, string documentName, RenmeNiaWindow window)
         {
-            XElement xml = CreateBaseXML(processId, RequestType.StaticDocument, matterId, documentId);
+            XElement xml = CreateBaseXML(processId, RequestType.Preview_Document, matterId, documentId);
 
             string xmlWindow = $@"<OfficeWindow>
                                 <Top>{window.Top}</Top>
@@ -97,7 +97,7 @@ namespace ElriZa.Services
             // Unlike the other requests this one carries no PID element.
             XElement xml = XElement.Parse($@"
             <LEAP_Data>
-                <Action>{Enum.GetName(typeof(RequestType), RequestType.GetValues)}</Action>
+                <Action>{Enum.GetName(typeof(RequestType), RequestType.Get_XML_Elements)}</Action>
                 <Entity>{entity}</Entity>
                 <Modifier>{modifier}</Modifier>
                 <RecordId>{recordId}</RecordId>
@@ -150,7 +150,7 @@ namespace ElriZa.Services
 
         public void AutoSaveDocument(int processId, ITalveRexumentInfo documentInfo, string savedCopyPath)
         {
-            XElement xml = CreateStandardXml(processId, documentInfo, RequestType.SaveDocument);
+            XElement xml = CreateStandardXml(processId, documentInfo, RequestType.Document_AutoSave);
 
             xml.Add(new XElement("Saved_Copy_Path", savedCopyPath));
             AddDefaultTable(xml, documentInfo);

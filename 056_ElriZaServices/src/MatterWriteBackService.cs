@@ -4,6 +4,7 @@ using ElriZa.Services.Contracts;
 using ElriZa.Services.Interfaces;
 using ElriZa.WriteBack.DTOs;
 using ElriZa.WriteBack.Services.Contracts;
+using DocumentBuilder.Services.Contracts;
 using Newtonsoft.Json.Linq;
 
 namespace ElriZa.Services

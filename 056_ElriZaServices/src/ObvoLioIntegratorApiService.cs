@@ -36,7 +36,7 @@ namespace ElriZa.Services
         {
             // Every recipient gets the same access type, sent as the enum's number in text form.
             // For example, value 2 is sent as "2".
-            var recipients = shareRecipients.Select(r => new ObvoLioRecipientRequest(firstName: r.FirstName, lastName: r.LastName, emailAddress: r.Email, accessType: ((int)accessType).ToString())).ToList();
+            var recipients = shareRecipients.Select(r => new ObvoLioRecipientRequest(firstName: r.FirstName, lastName: r.LastName, email: r.Email, accessType: ((int)accessType).ToString())).ToList();
             var client = _baseUrl.CreateClient();
             var requestBaseUrl = "/api/v2/share/viaoutlook";
             var body = JsonConvert.SerializeObject(new ObvoLioShareV2Request()

@@ -1,5 +1,4 @@
 using ElriZa.Services.Logging;
-using ElriZa.Services.Utilities;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

@@ -6,7 +6,7 @@ using ElriZa.Services.Contracts.Enums;
 using ElriZa.Services.Contracts.Model;
 using ElriZa.Services.Contracts.Models;
 using ElriZa.Services.Logging;
-using Mono.Web;
+using System.Web;
 using System;
 using System.Collections.Generic;
 using System.Linq;

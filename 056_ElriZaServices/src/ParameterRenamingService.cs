@@ -1,6 +1,4 @@
 using ElriZa.Content;
-using ElriZa.Content.Exceptions;
-using ElriZa.Content.Extensions;
 using ElriZa.Content.Models;
 using ElriZa.Services.Interfaces;
 using ElriZa.Services.Utils;

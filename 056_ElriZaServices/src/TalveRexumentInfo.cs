@@ -12,7 +12,7 @@ namespace ElriZa.Services;
 /// Holds details of the document being automated: matter, default table instance, precedent and
 /// session values.
 /// </summary>
-public class TalveRexumentInfo : IRenmeNiaDocumentInfo, ILeapEventDocumentInfo
+public class TalveRexumentInfo : IRenmeNiaDocumentInfo, ILeapEventDocumentInfo, ElriZa.Services.Contracts.ITalveRexumentInfo, IWordDocumentProvider
 {
     /// <summary>
     /// Pairs a table id with an instance order, in the "table;order" form.

@@ -182,7 +182,7 @@ namespace ElriZa.Services
                 case Environment.Mock:
                     _clientId = TestClientId;
                     break;
-                case Environment.Test:
+                case Environment.TEST:
                     _clientId = DevClientId;
                     break;
                 default:

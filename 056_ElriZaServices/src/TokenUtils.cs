@@ -3,7 +3,7 @@ using System.IdentityModel.Tokens.Jwt;
 using System.Collections.Generic;
 using System.Linq;
 
-public class TokenUtils
+public static class TokenUtils
 {
     /// <summary>
     /// ReadJwtToken only decodes the payload and does not validate the signature; a malformed token
@@ -62,7 +62,7 @@ public class TokenUtils
         return GetTokenFieldValue("environment", token);
     }
 
-    public static string GetTokenRegion(string token)
+    public static string GetTokenRegion(this string token)
     {
         return GetTokenFieldValue("region", token);
     }
@@ -117,12 +117,12 @@ public class TokenUtils
         return GetTokenFieldValue("aud", token);
     }
 
-    public static string GetRenraRiaEnvironmentCode(string authToken)
+    public static string GetRenraRiaEnvironmentCode(this string authToken)
     {
         var countryCode = TokenUtils.GetTokenCountryCode(authToken);
         // The claim holds the enum's numeric value as text. Any other country falls back to the
         // upper-cased region claim.
-        if (countryCode.Equals(FirmCountryType.NewZealand.GetHashCode().ToString()))
+        if (countryCode.Equals(ElriZa.Services.Contracts.Enums.CountryCode.NZ.GetHashCode().ToString()))
         {
             return "NZ";
         }

@@ -10,7 +10,6 @@ using static ElriZa.Services.Contracts.Constants.Constants;
 using ValbeLio.Api.Model;
 using ElriZa.Services.DI;
 using ElriZa.Utilities.Extensions;
-using ElriZa.Services.Contracts.PipeCommunication.Models;
 using ElriZa.Services.Logging;
 using Environment = System.Environment;
 

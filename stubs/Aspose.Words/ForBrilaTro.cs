@@ -1,7 +1,7 @@
 // Stand-in for Aspose.Words, the members the automation core (007, RapidPay tables) calls beyond the others
 // here: tables, rows, cells and paragraphs as nodes, bookmarks, and a DocumentBuilder that moves to a
 // paragraph or the first-page footer and inserts paragraphs and simple HTML (tables, paragraphs, text),
-// over DocumentFormat.OpenXml.
+// over DocumentFormat.OpenXml; and FileFormatUtil, which tells an encrypted document by its file header.
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
@@ -12,6 +12,23 @@ using W = DocumentFormat.OpenXml.Wordprocessing;
 
 namespace Aspose.Words
 {
+    /// <summary>What a file is: an encrypted Word file is an OLE compound file holding an encrypted package.</summary>
+    public class FileFormatInfo
+    {
+        public bool IsEncrypted { get; internal set; }
+    }
+
+    public static class FileFormatUtil
+    {
+        public static FileFormatInfo DetectFileFormat(string fileName)
+        {
+            var head = new byte[4];
+            using (var stream = System.IO.File.OpenRead(fileName)) stream.Read(head, 0, 4);
+            var ole = head[0] == 0xD0 && head[1] == 0xCF && head[2] == 0x11 && head[3] == 0xE0;
+            return new FileFormatInfo { IsEncrypted = ole && fileName.EndsWith("x", System.StringComparison.OrdinalIgnoreCase) };
+        }
+    }
+
     public enum HeaderFooterType { HeaderFirst, HeaderPrimary, HeaderEven, FooterFirst, FooterPrimary, FooterEven }
 
     public partial class Node

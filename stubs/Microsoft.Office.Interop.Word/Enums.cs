@@ -15,7 +15,7 @@ namespace Microsoft.Office.Interop.Word
 
     public enum WdUnits { wdCharacter = 1, wdWord = 2, wdParagraph = 4, wdLine = 5, wdStory = 6, wdCell = 12 }
 
-    public enum WdColor { wdColorAutomatic = -16777216, wdColorRed = 255 }
+    public enum WdColor { wdColorAutomatic = -16777216, wdColorRed = 255, wdColorWhite = 16777215 }
 
     public enum WdColorIndex { wdAuto = 0, wdBlack = 1, wdRed = 6, wdGray25 = 16 }
 
@@ -25,13 +25,13 @@ namespace Microsoft.Office.Interop.Word
 
     public enum WdSaveOptions { wdDoNotSaveChanges = 0, wdSaveChanges = -1 }
 
-    public enum WdInformation { wdWithInTable = 12, wdEndOfRangeRowNumber = 14, wdInFieldCode = 44 }
+    public enum WdInformation { wdWithInTable = 12, wdEndOfRangeRowNumber = 14, wdStartOfRangeColumnNumber = 16, wdEndOfRangeColumnNumber = 17, wdMaximumNumberOfColumns = 18, wdInFieldCode = 44 }
 
     public enum WdFieldType { wdFieldEmpty = -1, wdFieldRef = 3, wdFieldIf = 7, wdFieldMergeField = 59, wdFieldAsk = 38, wdFieldFillIn = 39, wdFieldDocVariable = 64, wdFieldDocProperty = 85, wdFieldHyperlink = 88 }
 
     public enum WdStoryType
     {
-        wdMainTextStory = 1, wdEvenPagesHeaderStory = 6, wdPrimaryHeaderStory = 7, wdEvenPagesFooterStory = 8,
+        wdMainTextStory = 1, wdCommentsStory = 4, wdEvenPagesHeaderStory = 6, wdPrimaryHeaderStory = 7, wdEvenPagesFooterStory = 8,
         wdPrimaryFooterStory = 9, wdFirstPageHeaderStory = 10, wdFirstPageFooterStory = 11
     }
 

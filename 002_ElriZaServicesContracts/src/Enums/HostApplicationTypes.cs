@@ -16,6 +16,12 @@ namespace ElriZa.Services.Contracts.Enums
 		MicrosoftWord, //Word
 
 		[Description("OUTLOOK")]
-		MicrosoftOutlook //Outlook
+		MicrosoftOutlook, //Outlook
+
+		// names the add-ins use (Visual Basic callers write WORD and Word alike)
+		Unknown = UnknownApplication, None = UnknownApplication,
+		[Description("EXCEL")] Excel = MicrosoftExcel,
+		[Description("WORD")] Word = MicrosoftWord,
+		[Description("OUTLOOK")] Outlook = MicrosoftOutlook
 	}
 }

@@ -98,7 +98,7 @@ namespace ElriZa.Services.BookmarkField
                 }
                 finally
                 {
-                    if (range != null) Marshal.ReleaseComObject(range);
+                    if (range != null) ComObjects.Release(range);
                 }
             }
 
@@ -196,10 +196,10 @@ namespace ElriZa.Services.BookmarkField
             }
             finally
             {
-                if (wordApplication != null) Marshal.ReleaseComObject(wordApplication);
-                if (wordSelection != null) Marshal.ReleaseComObject(wordSelection);
-                if (range != null) Marshal.ReleaseComObject(range);
-                if (returnbookmarks != null) Marshal.ReleaseComObject(returnbookmarks);
+                if (wordApplication != null) ComObjects.Release(wordApplication);
+                if (wordSelection != null) ComObjects.Release(wordSelection);
+                if (range != null) ComObjects.Release(range);
+                if (returnbookmarks != null) ComObjects.Release(returnbookmarks);
             }
         }
 
@@ -241,11 +241,11 @@ namespace ElriZa.Services.BookmarkField
                 finally
                 {
                     if (bookmark != null)
-                        Marshal.ReleaseComObject(bookmark);
+                        ComObjects.Release(bookmark);
                     if (bookmarks != null)
-                        Marshal.ReleaseComObject(bookmarks);
+                        ComObjects.Release(bookmarks);
                     if (range != null)
-                        Marshal.ReleaseComObject(range);
+                        ComObjects.Release(range);
                 }
             }
         }
@@ -325,8 +325,8 @@ namespace ElriZa.Services.BookmarkField
             {
                 // The bookmark is released before it is returned, so the returned reference is not
                 // for use.
-                if (wordBookmark != null) Marshal.ReleaseComObject(wordBookmark);
-                if (wordbookmarks != null) Marshal.ReleaseComObject(wordbookmarks);
+                if (wordBookmark != null) ComObjects.Release(wordBookmark);
+                if (wordbookmarks != null) ComObjects.Release(wordbookmarks);
             }
             return wordBookmark;
         }

@@ -92,17 +92,17 @@ namespace ElriZa.Services.BookmarkField
             }
             finally
             {
-                if (wordApplication != null) Marshal.ReleaseComObject(wordApplication);
+                if (wordApplication != null) ComObjects.Release(wordApplication);
 
-                if (wordSelection != null) Marshal.ReleaseComObject(wordSelection);
+                if (wordSelection != null) ComObjects.Release(wordSelection);
 
-                if (range != null) Marshal.ReleaseComObject(range);
+                if (range != null) ComObjects.Release(range);
 
-                if (returnbookmarks != null) Marshal.ReleaseComObject(returnbookmarks);
+                if (returnbookmarks != null) ComObjects.Release(returnbookmarks);
 
-                if (contentControl != null) Marshal.ReleaseComObject(contentControl);
+                if (contentControl != null) ComObjects.Release(contentControl);
 
-                if (returnbookmarksDeprContCtrl != null) Marshal.ReleaseComObject(returnbookmarksDeprContCtrl);
+                if (returnbookmarksDeprContCtrl != null) ComObjects.Release(returnbookmarksDeprContCtrl);
             }
         }
 
@@ -154,7 +154,7 @@ namespace ElriZa.Services.BookmarkField
                 finally
                 {
                     // The range here is never assigned, so this release does nothing.
-                    if (range != null) Marshal.ReleaseComObject(range);
+                    if (range != null) ComObjects.Release(range);
                 }
             }
         }
@@ -186,7 +186,7 @@ namespace ElriZa.Services.BookmarkField
         private DeprecatedContentControl GetContentControlByTag(Document wordDocument, string jsPath)
         {
             var bookmarkFieldTag = GetBookmarkFieldTag(jsPath);
-            ContentControls contentControls = wordDocument.SelectContentControlsByTag(bookmarkFieldTag);
+            Microsoft.Office.Interop.Word.ContentControls contentControls = wordDocument.SelectContentControlsByTag(bookmarkFieldTag);
             try
             {
                 foreach (DeprecatedContentControl contentControl in contentControls)
@@ -197,7 +197,7 @@ namespace ElriZa.Services.BookmarkField
             finally
             {
                 if (contentControls != null)
-                    Marshal.ReleaseComObject(contentControls);
+                    ComObjects.Release(contentControls);
             }
             return null;
         }
@@ -232,7 +232,7 @@ namespace ElriZa.Services.BookmarkField
             {
                 range.InsertParagraphBefore();
                 range.Select();
-                ContentControls contentControls = wordDocument.ContentControls;
+                Microsoft.Office.Interop.Word.ContentControls contentControls = wordDocument.ContentControls;
 
                 contentControl = contentControls.Add(WdContentControlType.wdContentControlText);
                 contentControl.Title = jsPath;
@@ -251,7 +251,7 @@ namespace ElriZa.Services.BookmarkField
             {
                 // The control is released before it is returned, so callers must not use the
                 // returned reference.
-                if (contentControl != null) Marshal.ReleaseComObject(contentControl);
+                if (contentControl != null) ComObjects.Release(contentControl);
             }
             return contentControl;
         }
@@ -315,7 +315,7 @@ namespace ElriZa.Services.BookmarkField
                 }
                 finally
                 {
-                    if (range != null) Marshal.ReleaseComObject(range);
+                    if (range != null) ComObjects.Release(range);
                 }
             }
 

@@ -11,5 +11,7 @@ namespace ElriZa.Services.BookmarkField
         /// Tells implementations apart by the kind of bookmark service they provide.
         /// </summary>
         LeapBookmarkServiceType ServiceType { get; }
+        void InsertBookmark(ElriZa.Services.Contracts.IWordDocumentProvider documentProvider, ElriZa.Services.ContentControls.MatterFieldInfo fieldInfo);
+        void UpdateBookmarkFieldsValues(ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo, System.Collections.Generic.IList<LeapBookmarkField> bookmarkFields);
     }
 }

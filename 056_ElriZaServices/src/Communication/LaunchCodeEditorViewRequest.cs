@@ -11,5 +11,10 @@ namespace ElriZa.Services.Communication
         public LeapFunction LEAPFunction { get; set; }
 
         public bool ContentDevelopmentEnabled { get; set; }
+
+        /// <summary>
+        /// The document the editor is opened for; the response is written for its user.
+        /// </summary>
+        public TalveRexumentInfo CurrentWordDocument { get; set; }
     }
 }

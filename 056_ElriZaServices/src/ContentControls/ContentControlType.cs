@@ -8,6 +8,9 @@ namespace ElriZa.Services.ContentControls
         PlainText = 0,
         CheckBox = 1,
         RichText = 2,
-        Picture = 3
+        Picture = 3,
+        Dropdown = 4,
+        // Names the callers use
+        Text = PlainText, Standard = PlainText, Checkbox = CheckBox
     }
 }

@@ -163,11 +163,11 @@ namespace ElriZa.Services.ContentControls
             // attribute form.
             string ccTitle = enoteTable.IsMatterField ? enoteTable.DisplayName + "." + columnName : enoteTable.DisplayName + "/@" + columnName;
 
-            if (eNoteProperty == ENoteProperty.ENoteIndex)
+            if (eNoteProperty == ENoteProperty.Index)
             {
                 ccTitle += "_index";
             }
-            else if (eNoteProperty == ENoteProperty.ENoteText)
+            else if (eNoteProperty == ENoteProperty.Note)
             {
                 ccTitle += "_note";
             }

@@ -8,10 +8,7 @@ using ElriZa.Services.Contracts.PipeCommunication;
 using ValbeLio.Api.Model;
 using Microsoft.Extensions.Logging;
 using MediatR;
-using ElriZa.Services.Contracts.Configuration;
 using ElriZa.Services.Models;
-using ElriZa.CLI.Services.TemplateBuilder;
-using ILeapEventRetriever = ElriZa.Services.Contracts.ILeapEventRetriever;
 using ElriZa.LeapEventsService;
 using ElriZa.LocalCalc;
 using ElriZa.WriteBack;
@@ -21,14 +18,12 @@ using ElriZa.Core.Services.Contracts;
 using ElriZa.Core.Services;
 using ElriZa.Services.SuperDiary;
 using ElriZa.Services.ContentControls;
-using ElriZa.Services.ExcelContentControls;
 using ElriZa.Services.Interfaces;
 using ElriZa.Services.RenraRia;
 using ElriZa.Services.RenraRia.Helpers;
 using ElriZa.Services.PipeCommunication;
 using ElriZa.Services.BookmarkField;
 using ElriZa.Services.Communication;
-using ElriZa.Services.AppInstance;
 
 namespace ElriZa.Services.DI
 {
@@ -100,7 +95,7 @@ namespace ElriZa.Services.DI
             services.AddSingleton<IDocsApiService, DocsApiService>();
             
             services.AddSingleton<IReplaceReferenceService, ReplaceReferenceService>();
-            services.AddSingleton<ICustomXmlPartService, CustomXmlPartService>();
+            services.AddSingleton<ElriZa.Content.Interop.ICustomXmlPartService, CustomXmlPartService>();
 
             //Interops
             services.AddSingleton<ICustomXmlService, CustomXmlService>();
@@ -252,48 +247,48 @@ namespace ElriZa.Services.DI
             {
                 case "AWS Test":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Aus;
-                    serviceOptions.Environment = Environment.Test;
+                    serviceOptions.Region = Region.AU;
+                    serviceOptions.Environment = Environment.TEST;
                     break;
                 case "AWS LiveB":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Aus;
-                    serviceOptions.Environment = Environment.LiveB;
+                    serviceOptions.Region = Region.AU;
+                    serviceOptions.Environment = Environment.LIVEB;
                     break;
                 case "AWS Live":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Aus;
-                    serviceOptions.Environment = Environment.Live;
+                    serviceOptions.Region = Region.AU;
+                    serviceOptions.Environment = Environment.LIVE;
                     break;
                 case "US AWS Test":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Us;
-                    serviceOptions.Environment = Environment.Test;
+                    serviceOptions.Region = Region.US;
+                    serviceOptions.Environment = Environment.TEST;
                     break;
                 case "US AWS Live":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Us;
-                    serviceOptions.Environment = Environment.Live;
+                    serviceOptions.Region = Region.US;
+                    serviceOptions.Environment = Environment.LIVE;
                     break;
                 case "UK AWS Test":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Uk;
-                    serviceOptions.Environment = Environment.Test;
+                    serviceOptions.Region = Region.UK;
+                    serviceOptions.Environment = Environment.TEST;
                     break;
                 case "UK AWS Live":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Uk;
-                    serviceOptions.Environment = Environment.Live;
+                    serviceOptions.Region = Region.UK;
+                    serviceOptions.Environment = Environment.LIVE;
                     break;
                 case "Canada Test":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Ca;
-                    serviceOptions.Environment = Environment.Test;
+                    serviceOptions.Region = Region.CA;
+                    serviceOptions.Environment = Environment.TEST;
                     break;
                 case "Canada Live":
                     serviceOptions.Brand = Brand.Legalsuper;
-                    serviceOptions.Region = Region.Ca;
-                    serviceOptions.Environment = Environment.Live;
+                    serviceOptions.Region = Region.CA;
+                    serviceOptions.Environment = Environment.LIVE;
                     break;
             }
             

@@ -3,7 +3,6 @@ using ElriZa.Content.Interop;
 using ElriZa.Services.Contracts;
 using MediatR;
 using ElriZa.Services.Models;
-using ILeapEventRetriever = ElriZa.Services.Contracts.ILeapEventRetriever;
 using ElriZa.LeapEventsService;
 using ElriZa.WriteBack;
 using ElriZa.Core.Services.Contracts;
@@ -15,7 +14,6 @@ using Microsoft.Extensions.Caching.Memory;
 using Microsoft.Extensions.Options;
 using ElriZa.Services.BookmarkField;
 using ElriZa.Services.Communication;
-using ElriZa.Services.TemplateGen;
 
 namespace ElriZa.Services.DI
 {

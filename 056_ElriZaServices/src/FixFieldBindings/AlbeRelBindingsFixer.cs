@@ -31,7 +31,7 @@ namespace ElriZa.Services.FixFieldBindings
 
         public async Task<List<string>> FixBinding(ITalveRexumentInfo documentInfo, string region, string currencyCode, CancellationToken ct)
         {
-            var contentControls = documentInfo.WordDocument.GetAllContentControls();
+            var contentControls = ContentControlUtils.GetAllContentControls(documentInfo.WordDocument);
             return await FixBinding(documentInfo, contentControls, region, currencyCode, ct);
         }
 
@@ -77,7 +77,7 @@ namespace ElriZa.Services.FixFieldBindings
                             bool isRichText = contentControl.Type == WdContentControlType.wdContentControlRichText;
                             // A field nested directly in a conditional field is flagged so
                             // validation can treat it differently.
-                            bool isInConditionalField = contentControl.ParentContentControl != null ? contentControl.ParentContentControl.IsConditionalField() : false;
+                            bool isInConditionalField = contentControl.ParentContentControl != null ? ContentControlUtils.IsConditionalField(contentControl.ParentContentControl) : false;
                             var albeRel = ConvertTagToAlbeRel(jObjectsReader, tag, isRichText, isInConditionalField);
                             if (albeRel != null)
                             {

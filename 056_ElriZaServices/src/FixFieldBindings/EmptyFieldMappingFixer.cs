@@ -92,7 +92,7 @@ namespace ElriZa.Services.FixFieldBindings
         private void FixEmptyMappingsOnTag(ITalveRexumentInfo documentInfo, Dictionary<string, string> dictMappings)
         {
             JObjectReader jObjectReader = new JObjectReader();
-            var contentControls = documentInfo.WordDocument.GetAllContentControls();
+            var contentControls = ContentControlUtils.GetAllContentControls(documentInfo.WordDocument);
             foreach (var kvp in dictMappings)
             {
                 // Matches the first control whose raw tag text holds the exact compact

@@ -34,7 +34,7 @@ namespace ElriZa.Services.FixFieldBindings
 
         public async Task<List<string>> FixBinding(ITalveRexumentInfo documentInfo, string region, string currencyCode, CancellationToken ct)
         {
-            var repeatingSectionContentControls = documentInfo.WordDocument.GetRepeatingSectionContentControls();
+            var repeatingSectionContentControls = ContentControlUtils.GetRepeatingSectionContentControls(documentInfo.WordDocument);
             return await FixBinding(documentInfo, repeatingSectionContentControls, region, currencyCode, ct);
         }
 
@@ -196,7 +196,7 @@ namespace ElriZa.Services.FixFieldBindings
                     Mapping = bundle.Mapping
                 };
                 ContentControl cc = bundle.ContentControl;
-                var isInConditionalField = cc.ParentContentControl != null ? cc.ParentContentControl.IsConditionalField() : false;
+                var isInConditionalField = cc.ParentContentControl != null ? ContentControlUtils.IsConditionalField(cc.ParentContentControl) : false;
                 field.IsInConditionalField = isInConditionalField;
                 var emptyFields = new ItemFieldsCollection();
                 field.EmptyValue.Add(emptyFields);
@@ -270,7 +270,7 @@ namespace ElriZa.Services.FixFieldBindings
             var fieldFormatter = new Content.SelriTixter.SelriTixter(fieldFormatConfig.GetCultureString());
             var objectReader = new JObjectReader();
             var output = new List<string>();
-            var repeatingSectionContentControls = documentInfo.WordDocument.GetRepeatingSectionContentControls();
+            var repeatingSectionContentControls = ContentControlUtils.GetRepeatingSectionContentControls(documentInfo.WordDocument);
             if (repeatingSectionContentControls.Count == 0)
             {
                 return output;

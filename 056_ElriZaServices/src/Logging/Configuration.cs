@@ -160,7 +160,7 @@ namespace ElriZa.Services.Logging
             set;
         }
 
-        public static ILogger ConfigureLogger(string logFilePath = "")
+        public static Serilog.ILogger ConfigureLogger(string logFilePath = "")
         {
             // A logger that is already set up is kept unless a file path is given; supplying a
             // path always replaces the global logger.

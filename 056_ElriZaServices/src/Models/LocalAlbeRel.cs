@@ -44,7 +44,7 @@ public class LocalAlbeRel : IAlbeRel, IEquatable<LocalAlbeRel>
 
     public Newtonsoft.Json.Schema.JSchema FieldSchema { get; set; } = null!;
 
-    public LeapValueOps Op { get; set; } = null!;
+    public LeapValueOps Op { get; set; }
 
     internal XElement CardTableXML { get; set; } = null!;
 

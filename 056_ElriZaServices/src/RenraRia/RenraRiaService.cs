@@ -1,7 +1,6 @@
 using AutoMapper;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.Contracts.Enums;
-using ElriZa.Services.Contracts.Extensions;
 using ElriZa.Services.Contracts.Models;
 using ElriZa.Services.Logging;
 using ElriZa.Services.Models;

@@ -15,8 +15,8 @@ namespace ElriZa.Services.SuperDiary
         /// </summary>
         bool SubscribeToTaskNotifications(string apiURL, string accessToken);
 
-        SuperDiaryAppointmentResponse CreateAppointment(string apiURL, SuperDiaryAPIService.SuperDiaryAppointmentRequest appointmentRequest, string accessToken);
-        SuperDiaryTodoResponse CreateTask(string apiURL, SuperDiaryAPIService.SuperDiaryTaskRequest todoRequest, string accessToken);
+        SuperDiaryAppointmentResponse CreateAppointment(string apiURL, SuperDiaryAppointmentRequest appointmentRequest, string accessToken);
+        SuperDiaryTodoResponse CreateTask(string apiURL, SuperDiaryTaskRequest todoRequest, string accessToken);
         /// <summary>
         /// Returns the upload result as a string.
         /// </summary>

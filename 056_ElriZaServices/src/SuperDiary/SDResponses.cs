@@ -4,10 +4,8 @@ using RestSharp;
 using System;
 using System.Collections.Generic;
 using System.Net.Http.Headers;
-using ElriZa.Services.Exceptions;
 using ElriZa.Services.Utils;
 using System.ComponentModel.DataAnnotations;
-using Document = ElriZa.Services.MergeDocuments.Document;
 using Attachment = ElriZa.Services.SuperDiary.AttachmentItem;
 
 

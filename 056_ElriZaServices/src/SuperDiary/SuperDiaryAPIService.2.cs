@@ -5,10 +5,8 @@ using RestSharp;
 using System;
 using System.Collections.Generic;
 using System.Net.Http.Headers;
-using ElriZa.Services.Exceptions;
 using ElriZa.Services.Utils;
 using System.ComponentModel.DataAnnotations;
-using ElriZa.Services.MergeDocuments;
 
 
 namespace ElriZa.Services.SuperDiary

@@ -29,7 +29,7 @@ namespace ElriZa.Services.Utils
             }
         }
 
-        public static void ApplyDefaultRequestHeaders(HttpRequestMessage request, string accessToken,
+        public static void ApplyDefaultRequestHeaders(this HttpRequestMessage request, string accessToken,
             ITokenService tokenService)
         {
             // Unlike the other overloads, this one always adds the Authorization header, giving
@@ -52,7 +52,7 @@ namespace ElriZa.Services.Utils
         /// Same headers as the HttpRequestMessage overload, except that Authorization is omitted
         /// when the token is blank.
         /// </summary>
-        public static void ApplyDefaultRequestHeaders(WebRequest request, string accessToken,
+        public static void ApplyDefaultRequestHeaders(this WebRequest request, string accessToken,
             ITokenService tokenService)
         {
             if (!string.IsNullOrWhiteSpace(accessToken))
@@ -73,7 +73,7 @@ namespace ElriZa.Services.Utils
         /// Use this function to ensure default headers are included in RestSharp requests
         /// </summary>
         /// <param name="request"></param>
-        public static void ApplyDefaultRequestHeaders(RestRequest request, ITokenService tokenService,
+        public static void ApplyDefaultRequestHeaders(this RestRequest request, ITokenService tokenService,
             string accessToken = null)
         {
             // RestSharp overload: the token is optional and is added only when it is not blank.

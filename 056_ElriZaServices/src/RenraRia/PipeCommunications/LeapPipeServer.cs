@@ -374,8 +374,10 @@ namespace ElriZa.Services.RenraRia.PipeCommunications
             }
 
             // Message mode lets several instances share the name; the reader still relies on the
-            // delimiter, not on message boundaries.
-            return new NamedPipeServerStream(serverName, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances, PipeTransmissionMode.Message, PipeOptions.Asynchronous);
+            // delimiter, not on message boundaries, so where the platform has no message mode
+            // (Unix) byte mode carries the same messages.
+            var transmissionMode = System.Environment.OSVersion.Platform == PlatformID.Win32NT ? PipeTransmissionMode.Message : PipeTransmissionMode.Byte;
+            return new NamedPipeServerStream(serverName, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances, transmissionMode, PipeOptions.Asynchronous);
         }
 
         public async ValueTask DisposeAsync()

@@ -1,0 +1,16 @@
+using System.Runtime.InteropServices;
+
+namespace ElriZa.Services.Utils
+{
+    public static class ComObjects
+    {
+        /// <summary>
+        /// Marshal.ReleaseComObject for Office objects; objects that are not COM wrappers (the
+        /// in-process Office stand-ins) hold no COM reference, so there is nothing to release.
+        /// </summary>
+        public static int Release(object comObject)
+        {
+            return Marshal.IsComObject(comObject) ? Marshal.ReleaseComObject(comObject) : 0;
+        }
+    }
+}

@@ -173,6 +173,14 @@ Partial Public Class WordBillDataRegion
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The range of the region's bookmark, or Nothing when the document has no such bookmark.
+    ''' </summary>
+    Friend Function GetRange() As Word.Range
+        If Not BookmarkExists(ParentWordbill.WordDocument, Me.BookmarkName) Then Return Nothing
+        Return ParentWordbill.WordDocument.Bookmarks(Me.BookmarkName).Range
+    End Function
+
     Public Sub SaveTablesFormatting()
         'Store any modifications to the data
         Dim oRange As Word.Range = Nothing

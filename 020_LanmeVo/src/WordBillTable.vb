@@ -531,11 +531,11 @@ Partial Friend Class WordBillTable
       ' Saving and flushing before ConvertPackageToXML makes the serialized package include the
       ' inserted table.
       sDoc.MainDocumentPart.Document.Save()
-      sDoc.Package.Flush()
+      sDoc.Save()
 
       'Replace the contents of the insertion point with the stream and then add the bookmark to point to it
       'We need to reference the absolute start and insertion range between document updates
-      oRange.InsertXML(ConvertPackageToXML(sDoc.Package).ToString)
+      oRange.InsertXML(ConvertPackageToXML(sDoc).ToString)
 
       If My.Debug.Debug.ShowScreenUpdating Then ParentRegion.ParentWordbill.WordApplication.ScreenRefresh()
 
@@ -633,6 +633,29 @@ Partial Friend Class WordBillTable
 #End Region
 
 #Region "Table Formatting"
+  ''' <summary>
+  ''' Gives the Word table the Wordbill table style, the style options and heading row held in the
+  ''' properties, then the column formatting.
+  ''' </summary>
+  Private Sub Format()
+    If IsNothing(WordTableObject) Then Exit Sub
+
+    With WordTableObject
+      .Style = LEAP_TABLE_STYLE
+      .ApplyStyleColumnBands = ApplyStyleColumnBands
+      .ApplyStyleFirstColumn = ApplyStyleFirstColumn
+      .ApplyStyleHeadingRows = ApplyStyleHeadingRows
+      .ApplyStyleLastColumn = ApplyStyleLastColumn
+      .ApplyStyleLastRow = ApplyStyleLastRow
+      .ApplyStyleRowBands = ApplyStyleRowBands
+      .Rows(1).HeadingFormat = HeadingFormat
+
+    End With
+
+    FormatColumns()
+
+  End Sub
+
   Private Sub FormattingLoad()
     'Apply Table Formatting
     'We could have had the following attributes stuffed into ONE attribute but this allows us to have more control of ANY updates
@@ -1009,9 +1032,9 @@ Partial Friend Class WordBillTable
             'Added a new record to the data set
             'This clones the existing XML DATA for the Amount fields
             'Column data is the underlying XML DATA at a PARTICULAR LEVEL
-            AddOrChangeElement(oItem, "Amount_IncTax", CStr(Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_IncTax")).Value)), 2)))
-            AddOrChangeElement(oItem, "Amount_ExTax", CStr(Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_ExTax")).Value)), 2)))
-            AddOrChangeElement(oItem, "Amount_Tax", CStr(Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_Tax")).Value)), 2)))
+            AddOrChangeElement(oItem, "Amount_IncTax", CStr(System.Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_IncTax")).Value)), 2)))
+            AddOrChangeElement(oItem, "Amount_ExTax", CStr(System.Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_ExTax")).Value)), 2)))
+            AddOrChangeElement(oItem, "Amount_Tax", CStr(System.Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_Tax")).Value)), 2)))
 
             oXMLResults.Add(oItem)
 
@@ -1036,7 +1059,7 @@ Partial Friend Class WordBillTable
 #Region "Load - Save Document Variables"
   ''' <summary>
   ''' Every child of the section other than Print_Columns and Item, including Group elements,
-  ''' becomes a document variable named from Heading and the element name. Nothing is written when
+  ''' becomes a document variable named LOWBF_, Heading and the element name. Nothing is written when
   ''' Heading is empty.
   ''' </summary>
   Private Sub SetHeaderVariableValues()
@@ -1049,7 +1072,7 @@ Partial Friend Class WordBillTable
       'Step 1
       'Get the header elements which show LOGO and COMPANY NAME
       For Each oHeaderItem In HeaderItems
-        DocumentVariableSet(WordDocument, ReturnSectionFieldName(Heading, oHeaderItem.Name.ToString), oHeaderItem.Value)
+        DocumentVariableSet(WordDocument, FIELD_PREFIX & ReturnSectionFieldName(Heading, oHeaderItem.Name.ToString), oHeaderItem.Value)
 
       Next
 
@@ -1070,7 +1093,7 @@ Partial Friend Class WordBillTable
       If Not IsNothing(WordTableObject) Then
         ' FinalReleaseComObject drops every reference held through this runtime wrapper, so any
         ' other holder of the same table object is left with an unusable reference.
-        Marshal.FinalReleaseComObject(WordTableObject)
+        If Marshal.IsComObject(WordTableObject) Then Marshal.FinalReleaseComObject(WordTableObject)
         WordTableObject = Nothing
 
       End If

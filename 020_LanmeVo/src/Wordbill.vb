@@ -56,16 +56,22 @@ Partial Public Class Wordbill
         End Set
     End Property
 
-    Public ReadOnly Property FormatTotalRow As Boolean
+    Public Property FormatTotalRow As Boolean
         Get
             Return ToBoolean(mDocumentVariables.DocumentVariableGet(WordDocument, VARIABLE_NAME_HIGHLIGHT_TOTAL_ROW, False.ToString))
         End Get
+        Set(value As Boolean)
+            mDocumentVariables.DocumentVariableSet(WordDocument, VARIABLE_NAME_HIGHLIGHT_TOTAL_ROW, value.ToString)
+        End Set
     End Property
 
-    Public ReadOnly Property AutoFitConents As Boolean
+    Public Property AutoFitConents As Boolean
         Get
             Return ToBoolean(mDocumentVariables.DocumentVariableGet(WordDocument, VARIABLE_NAME_AUTO_FIT_CONTENTS, False.ToString))
         End Get
+        Set(value As Boolean)
+            mDocumentVariables.DocumentVariableSet(WordDocument, VARIABLE_NAME_AUTO_FIT_CONTENTS, value.ToString)
+        End Set
     End Property
 
     Private bitness As OfficeBitness = OfficeBitness.x86
@@ -555,7 +561,7 @@ Partial Public Class Wordbill
 
         Try
             If ModifyingPrecedent Then Exit Try
-            mXML.SaveXML(m_oDataFileInfo.FullName, m_oDataXML)
+            oReturn = mXML.SaveXML(m_oDataFileInfo.FullName, m_oDataXML)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, "LEAP", "")
@@ -569,9 +575,9 @@ Partial Public Class Wordbill
                                              Where oElement.Name <> "Invoice_DisplayItems")
 
                 ' Each top-level element except Invoice_DisplayItems becomes a document variable
-                ' named after the element. Its value is the element's full text, including all
-                ' descendant text.
-                DocumentVariableSet(oDocument, oRecord.Name.ToString, oRecord.Value.ToString)
+                ' named LOWBF_ and the element name, as the bill fields read it. Its value is the
+                ' element's full text, including all descendant text.
+                DocumentVariableSet(oDocument, FIELD_PREFIX & oRecord.Name.ToString, oRecord.Value.ToString)
             Next
         Catch ex As Exception
             _logger.Error(ex, Nothing)

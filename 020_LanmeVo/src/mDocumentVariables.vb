@@ -143,6 +143,30 @@ Module mDocumentVariables
 
     End Sub
 
+    ''' <summary>
+    ''' The value of the document variable (names match as in Word, ignoring case), or the default when
+    ''' the document has no such variable.
+    ''' </summary>
+    Friend Function DocumentVariableGet(ByVal oDocument As Microsoft.Office.Interop.Word.Document, ByVal sName As String, ByVal sDefault As String) As String
+        For Each oVariable As Microsoft.Office.Interop.Word.Variable In oDocument.Variables
+            If String.Compare(oVariable.Name, sName, True) = 0 Then Return oVariable.Value
+        Next
+        Return sDefault
+    End Function
+
+    ''' <summary>
+    ''' Writes the document variable, adding it when the document has none of that name.
+    ''' </summary>
+    Friend Sub DocumentVariableSet(ByVal oDocument As Microsoft.Office.Interop.Word.Document, ByVal sName As String, ByVal sValue As String)
+        For Each oVariable As Microsoft.Office.Interop.Word.Variable In oDocument.Variables
+            If String.Compare(oVariable.Name, sName, True) = 0 Then
+                oVariable.Value = sValue
+                Exit Sub
+            End If
+        Next
+        oDocument.Variables.Add(sName, sValue)
+    End Sub
+
     Public Function ConstructItemisedDocVariableName(ByVal sSectionName As String) As String
 
         'Constructs the Document variable name used to track the total value(s) of all itemised fees

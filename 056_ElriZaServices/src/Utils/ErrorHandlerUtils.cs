@@ -24,39 +24,40 @@ namespace ElriZa.Services.Utils
         /// </summary>
         public static void ShowUnexpectedInfo(Exception exception, string caption = LeapCaption, string message = "")
         {
-            ShowMessageBox(exception, caption, MessageBoxImage.Information, false, message);
+            ShowMessageBox(exception, caption, (int)MessageBoxImage.Information, false, message);
         }
 
         public static void ShowExpectedInfo(Exception exception, string caption = LeapCaption, string message = "")
         {
-            ShowMessageBox(exception, caption, MessageBoxImage.Information, true, message);
+            ShowMessageBox(exception, caption, (int)MessageBoxImage.Information, true, message);
         }
 
         public static void ShowUnexpectedWarning(Exception exception, string caption = LeapCaption, string message = "")
         {
-            ShowMessageBox(exception, caption, MessageBoxImage.Warning, false, message);
+            ShowMessageBox(exception, caption, (int)MessageBoxImage.Warning, false, message);
         }
 
         public static void ShowExpectedWarning(Exception exception, string caption = LeapCaption, string message = "")
         {
-            ShowMessageBox(exception, caption, MessageBoxImage.Warning, true, message);
+            ShowMessageBox(exception, caption, (int)MessageBoxImage.Warning, true, message);
         }
 
         public static void ShowUnexpectedError(Exception exception, string caption = LeapCaption, string message = "")
         {
-            ShowMessageBox(exception, caption, MessageBoxImage.Error, false, message);
+            ShowMessageBox(exception, caption, (int)MessageBoxImage.Error, false, message);
         }
 
         public static void ShowExpectedError(Exception exception, string caption = LeapCaption, string message = "")
         {
-            ShowMessageBox(exception, caption, MessageBoxImage.Error, true, message);
+            ShowMessageBox(exception, caption, (int)MessageBoxImage.Error, true, message);
         }
 
         /// <summary>
         /// The dialog runs on a new STA thread because WPF MessageBox needs STA; Join blocks the
-        /// caller until the user closes it.
+        /// caller until the user closes it. The icon travels as its number and the boxes are shown
+        /// by a method of their own, so that no WPF type is loaded unless a box is shown.
         /// </summary>
-        private static void ShowMessageBox(Exception exception, string caption, MessageBoxImage icon, bool expected, string message)
+        private static void ShowMessageBox(Exception exception, string caption, int icon, bool expected, string message)
         {
             var thread = new Thread(() =>
             {
@@ -67,23 +68,28 @@ namespace ElriZa.Services.Utils
                         message = exception is CalcEngineException calcEngineException ? GetCalcEngineExceptionMessage(calcEngineException) : ExceptionUtils.ParseExceptionMessage(exception);
                     }
 
-                    // The first box always uses LeapCaption, whatever caption was passed; only the
-                    // expanded box uses it.
-                    MessageBox.Show(message, LeapCaption, MessageBoxButton.OK, icon);
-
-                    // Holding Ctrl when the first box is dismissed shows a second box with the
-                    // full details.
-                    if (Keyboard.IsKeyDown(Key.LeftCtrl) || Keyboard.IsKeyDown(Key.RightCtrl))
-                    {
-                        message = GetExpandedMessage(exception);
-                        MessageBox.Show(message, caption, MessageBoxButton.OK, icon);
-                    }
+                    ShowBoxes(exception, caption, (MessageBoxImage)icon, message);
                 }
             });
 
             thread.SetApartmentState(ApartmentState.STA);
             thread.Start();
             thread.Join();
+        }
+
+        private static void ShowBoxes(Exception exception, string caption, MessageBoxImage icon, string message)
+        {
+            // The first box always uses LeapCaption, whatever caption was passed; only the
+            // expanded box uses it.
+            MessageBox.Show(message, LeapCaption, MessageBoxButton.OK, icon);
+
+            // Holding Ctrl when the first box is dismissed shows a second box with the
+            // full details.
+            if (Keyboard.IsKeyDown(Key.LeftCtrl) || Keyboard.IsKeyDown(Key.RightCtrl))
+            {
+                message = GetExpandedMessage(exception);
+                MessageBox.Show(message, caption, MessageBoxButton.OK, icon);
+            }
         }
 
         /// <summary>

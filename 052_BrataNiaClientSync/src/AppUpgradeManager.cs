@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Threading.Tasks;
+using Task = System.Threading.Tasks.Task;
 using System.Xml.Linq;
 using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Model;

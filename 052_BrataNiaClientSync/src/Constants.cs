@@ -8,5 +8,6 @@ namespace BrataNia.Client.Sync
         public const string ElvoBexApp = "ElvoBexApp";
         public const string ElvoBexData = "ElvoBexData";
         public const string GalneliaAppPath = "GalneliaAppPath";
+        public const int TEN_MINUTE_IN_SECONDS = 600;
     }
 }

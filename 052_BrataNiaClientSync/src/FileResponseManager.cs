@@ -1,9 +1,7 @@
 using System.IO;
 using System.Xml.Linq;
 using RenteFen.Client.Common.Utils;
-using BrataNia.Client.Common.Database.Repositories;
 using BrataNia.Client.Sync.Configuration;
-using BrataNia.Client.Sync.File;
 using BrataNia.Client.Sync.Responses;
 using BrataNia.Common;
 using BrataNia.Common.Xml;

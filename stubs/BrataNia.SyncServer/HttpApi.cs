@@ -74,9 +74,11 @@ namespace BrataNia.SyncServer
                         return;
                     }
                     var count = int.Parse(request.QueryString["count"] ?? "10");
-                    var messages = _store.PendingMessages(Guid.Parse(parts[3]), count).Select(m => new
+                    // Each instance reads its own copy of a firm's message: InstanceId names the reader.
+                    var instanceId = Guid.Parse(parts[3]);
+                    var messages = _store.PendingMessages(instanceId, count).Select(m => new
                     {
-                        m.MessageId, m.MessageType, m.FirmId, m.InstanceId, m.RecordId, m.MessageXml, m.MessageFile, m.Description, m.CreateDate
+                        m.MessageId, m.MessageType, m.FirmId, InstanceId = instanceId, m.RecordId, m.MessageXml, m.MessageFile, m.Description, m.CreateDate
                     });
                     Send(response, 200, JsonConvert.SerializeObject(messages), "application/json");
                 }

@@ -17,6 +17,7 @@ namespace BrataNia.SyncServer
     [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, ConcurrencyMode = ConcurrencyMode.Multiple, IncludeExceptionDetailInFaults = true)]
     public class SyncServices : IAuthenticationService, IQueryService, ICommandService, IFileService, ISubscriptionService, ISyncMessageService
     {
+        public const string Ns = "http://bratania.example/svc";
         private readonly Store _store;
         private readonly Dictionary<Guid, BrataNia.Contracts.DataContracts.AsyncResponse> _asyncResponses = new Dictionary<Guid, BrataNia.Contracts.DataContracts.AsyncResponse>();
 
@@ -171,7 +172,17 @@ namespace BrataNia.SyncServer
         }
 
         // IFileService
-        public RemoteFileInfo GetFile(FileRequest request) { throw NotServed("GetFile"); }
+        /// <summary>
+        /// Streams a file the server made for the client (a zipped list) by its server-side path.
+        /// </summary>
+        public RemoteFileInfo GetFile(FileRequest request)
+        {
+            Log("GetFile " + request.RelativePath);
+            var path = _store.FilePath(request.RelativePath ?? string.Empty);
+            if (!File.Exists(path)) throw new FaultException("file not found: " + request.RelativePath);
+            var info = new FileInfo(path);
+            return new RemoteFileInfo { FirmId = request.FirmGuid, FileName = info.Name, Length = info.Length, FileStream = info.OpenRead() };
+        }
         public RemoteFileInfo GetDocument(FileRequest request) { throw NotServed("GetDocument"); }
         public RemoteFileInfo GetDocumentRegister(FileRequest request) { throw NotServed("GetDocumentRegister"); }
         public RemoteFileInfo GetContentApp(FileRequest request) { throw NotServed("GetContentApp"); }

@@ -9,7 +9,6 @@ using BrataNia.Contracts.DataContracts;
 
 namespace BrataNia.Client.Sync.Configuration
 {
-    using RenteFen.Client.Common.Exceptions;
 
     /// <summary>
     /// Reads credentials, data paths and version from the files under the install root named in the

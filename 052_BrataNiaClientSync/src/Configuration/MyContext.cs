@@ -7,7 +7,6 @@ using RenteFen.Client.Common.AuthClient;
 using RenteFen.Client.Common.Errors;
 using RenteFen.Client.Common.Session;
 using System.IO;
-using RenteFen.Client.Common.Config;
 using RenteFen.Client.Common.Models;
 using BrataNia.Client.Sync.Events;
 using BrataNia.Client.Sync.Helper;

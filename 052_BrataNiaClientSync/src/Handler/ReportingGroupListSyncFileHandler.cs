@@ -1,3 +1,4 @@
+using BrataNia.Client.Sync.Model;
 using log4net;
 using BrataNia.Client.Sync.Repositories;
 using BrataNia.Common.Xml;

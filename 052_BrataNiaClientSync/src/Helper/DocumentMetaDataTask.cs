@@ -1,3 +1,4 @@
+using Retry = RenteFen.Client.Common.Utils.Retry;
 using Newtonsoft.Json;
 using BrataNia.Client.Sync.Channel;
 using BrataNia.Client.Sync.Model;

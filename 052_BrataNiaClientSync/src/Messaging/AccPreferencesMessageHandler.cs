@@ -37,7 +37,7 @@ namespace BrataNia.Client.Sync.Messaging
             XElement sectionXml = XElement.Parse(message.MessageXml);
             // The incoming section replaces any stored section in full rather than merging with
             // it.
-            _repo.AddOrUpdateSection(sectionXml, replaceExisting:true);
+            _repo.AddOrUpdateSection(sectionXml, true);
       
         }
     }

@@ -35,7 +35,7 @@ namespace BrataNia.Client.Sync.Messaging
         {
             XElement sectionXml = XElement.Parse(message.MessageXml);
             // The stored billing category section is replaced in full.
-            _repo.AddOrUpdateSection(sectionXml, replaceExisting: true);
+            _repo.AddOrUpdateSection(sectionXml, true);
         }
     }
 }

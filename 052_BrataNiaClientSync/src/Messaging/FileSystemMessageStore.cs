@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using BrataNia.Client.Sync.Configuration;
-using BrataNia.Common.Extensions;
 using BrataNia.Common.Utils;
 using BrataNia.Contracts.DataContracts;
 

@@ -1,3 +1,4 @@
+using BrataNia.Client.Sync.Configuration;
 using System;
 using System.IO;
 using System.Net.Http;

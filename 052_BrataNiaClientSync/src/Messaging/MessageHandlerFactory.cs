@@ -1,3 +1,4 @@
+using BrataNia.Client.Sync.Messaging.Handlers;
 using System.Collections.Generic;
 using Leap.SyncMessage.Common.Models;
 

@@ -4,9 +4,7 @@ using System.Linq;
 using System.Runtime.Serialization;
 using log4net;
 using BrataNia.Client.Sync.Configuration;
-using BrataNia.Client.Sync.Extensions;
 using BrataNia.Client.Sync.Model;
-using BrataNia.Common.Extensions;
 using BrataNia.Common.Utils;
 
 namespace BrataNia.Client.Sync.Messaging

@@ -1,3 +1,4 @@
+using MessageType = RenteFen.Client.IPC.Message.IpcMessageType;
 namespace BrataNia.Client.Sync.Messaging
 {
     using System;
@@ -15,6 +16,7 @@ namespace BrataNia.Client.Sync.Messaging
     using BrataNia.Client.Sync.Services;
     using Polly;
     using ServiceStack.Text;
+    using ServiceStack;
     using Channel;
 
     public class SyncMessageDispatcher : ISyncMessageDispatcher

@@ -1,3 +1,4 @@
+using Message = Leap.SyncMessage.Common.Models.Read.Message;
 using Leap.SyncMessage.Common.Models;
 using Leap.SyncMessage.Common.Models.Read;
 using log4net;
@@ -38,6 +39,22 @@ namespace BrataNia.Client.Sync.Messaging
             _fileService = fileService ?? new SyncFileService();
             _syncFileManager = syncFileManager ?? SyncFileManager.GetInstance();
             _compressionService = compressionService ?? new CompressionService();
+        }
+
+        /// <summary>
+        /// The message names a zipped sync file on the server: it is downloaded, unpacked and handed to
+        /// the sync file manager. A message without a file is logged and skipped.
+        /// </summary>
+        public override void Handle(Message message)
+        {
+            if (message == null) throw new ArgumentNullException(nameof(message));
+            if (string.IsNullOrWhiteSpace(message.MessageFile))
+            {
+                _log.Error("UpdateProfiles message does not have a file.");
+                return;
+            }
+            var syncFile = UnzipSyncFile(DownloadSyncFile(message.MessageFile));
+            _syncFileManager.HandleSyncFile(new Model.SyncFile(syncFile));
         }
 
         /// <summary>

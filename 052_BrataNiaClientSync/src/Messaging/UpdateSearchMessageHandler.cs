@@ -1,3 +1,4 @@
+using Message = Leap.SyncMessage.Common.Models.Read.Message;
 using Leap.SyncMessage.Common.Models;
 using Leap.SyncMessage.Common.Models.Read;
 using log4net;

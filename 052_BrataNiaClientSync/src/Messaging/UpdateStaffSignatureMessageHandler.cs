@@ -1,3 +1,4 @@
+using Message = Leap.SyncMessage.Common.Models.Read.Message;
 using Leap.SyncMessage.Common.Models;
 using Leap.SyncMessage.Common.Models.Read;
 using BrataNia.Client.Sync.Helper;
@@ -61,7 +62,7 @@ namespace BrataNia.Client.Sync.Messaging
                 return _fileService;
             }
 
-            if (_fileService.State == System.ServiceModel.CommunicationState.Faulted)
+            if (((System.ServiceModel.ICommunicationObject)_fileService).State == System.ServiceModel.CommunicationState.Faulted)
             {
                 _fileService = new ProxyFactory().CreateFileServiceProxy();
             }

@@ -1,17 +1,14 @@
 using System;
 using System.Xml.Linq;
 using BrataNia.Client.Sync.Encryption;
-using BrataNia.Common.Exceptions;
 
 namespace BrataNia.Client.Sync.Model
 {
     /// <summary>
     /// Represent on Mailing or sended email
     /// </summary>
-    public class Mailing
+    public class Mailing : BaseData<XElement>
     {
-        public readonly XElement Data;
-
         /// <summary>
         /// A missing or blank MailingKey gives Guid.Empty. A non-blank value that is not a Guid
         /// makes the Guid constructor throw.
@@ -42,9 +39,8 @@ namespace BrataNia.Client.Sync.Model
         /// </summary>
         public string Filename { get; set; }
 
-        public Mailing(XElement data)
+        public Mailing(XElement data) : base(data)
         {
-            Data = data;
         }
 
         private bool HasAttachment()

@@ -6,7 +6,6 @@ using BrataNia.Client.Sync.Channel;
 using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Helper;
 using BrataNia.Client.Sync.LeapMessages;
-using BrataNia.Client.Sync.Logging;
 using BrataNia.Common;
 using BrataNia.Common.Xml;
 

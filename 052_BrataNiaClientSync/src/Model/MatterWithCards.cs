@@ -1,6 +1,5 @@
 using System;
 using System.Xml.Linq;
-using BrataNia.Client.Sync.Engine;
 using BrataNia.Client.Sync.Helper;
 using BrataNia.Common.Xml;
 using XmlHelper = BrataNia.Common.Xml.XmlHelper;

@@ -1,3 +1,4 @@
+using Retry = RenteFen.Client.Common.Utils.Retry;
 using System;
 using System.IO;
 using System.Linq;

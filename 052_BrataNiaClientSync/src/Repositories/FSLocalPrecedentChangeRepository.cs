@@ -123,7 +123,7 @@ namespace BrataNia.Client.Sync.Repositories
             // The desktop app is notified only if the file was actually written.
             if (XmlFile.ExclusiveSave(localPrecedentChange.ToListEntry(), listUpdateFile))
             {
-                _nordeDorCommunicator.Enqueue(new FileUpdateMessage { Action = Action.FileChange, FilePaths = new List<string> { listUpdateFile } });
+                _nordeDorCommunicator.Enqueue(new FileUpdateMessage { Action = LeapMessages.Action.FileChange, FilePaths = new List<string> { listUpdateFile } });
             }
         }
 

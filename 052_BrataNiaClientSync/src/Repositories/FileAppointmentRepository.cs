@@ -1,7 +1,6 @@
 using log4net;
 using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Model;
-using BrataNia.Common.Exceptions;
 using BrataNia.Common.Utils;
 using BrataNia.Common.Xml;
 using BrataNia.SuperDiary.Models;

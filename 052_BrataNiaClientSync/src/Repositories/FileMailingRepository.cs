@@ -6,7 +6,6 @@ using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Helper;
 using BrataNia.Client.Sync.LeapMessages;
 using BrataNia.Client.Sync.Model;
-using BrataNia.Common.Exceptions;
 using BrataNia.Common.Utils;
 using BrataNia.Common.Xml;
 using System.IO;
@@ -46,7 +45,7 @@ namespace BrataNia.Client.Sync.Repositories
             {
                 _nordeDorCommunicator.Enqueue(new FileUpdateMessage
                 {
-                    Action = Action.FileChange,
+                    Action = LeapMessages.Action.FileChange,
                     FilePaths = new List<string> { filePath }
                 });
             }

@@ -1,3 +1,4 @@
+using MatterStatus = Leap.SyncMessage.Common.Requests.MatterStatus;
 using System.Linq;
 using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Helper;
@@ -79,7 +80,7 @@ namespace BrataNia.Client.Sync.Repositories
             var path = Path.Combine(changedFile, timestamp + "_" + entry.MatterGuid + "_M.xml");
             if (XmlFile.ExclusiveSave(entry.Data, path))
             {
-                _nordeDorCommunicator.Enqueue(new FileUpdateMessage { Action = Action.FileChange, FilePaths = new List<string> { path } });
+                _nordeDorCommunicator.Enqueue(new FileUpdateMessage { Action = LeapMessages.Action.FileChange, FilePaths = new List<string> { path } });
             }
         }
   

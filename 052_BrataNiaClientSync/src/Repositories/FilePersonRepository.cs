@@ -171,7 +171,7 @@ namespace BrataNia.Client.Sync.Repositories
             {
                 _nordeDorCommunicator.Enqueue(new FileUpdateMessage
                 {
-                    Action = Action.FileChange,
+                    Action = LeapMessages.Action.FileChange,
                     FilePaths = new List<string> {filePath}
                 });
             }

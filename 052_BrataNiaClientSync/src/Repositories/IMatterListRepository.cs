@@ -1,3 +1,4 @@
+using MatterStatus = Leap.SyncMessage.Common.Requests.MatterStatus;
 using System.Collections.Generic;
 using BrataNia.Client.Sync.Model;
 

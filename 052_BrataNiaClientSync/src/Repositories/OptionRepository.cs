@@ -58,7 +58,7 @@ namespace BrataNia.Client.Sync.Repositories
             {
                 _nordeDorCommunicator.Enqueue(new FileUpdateMessage
                 {
-                    Action = Action.FileChange,
+                    Action = LeapMessages.Action.FileChange,
                     FilePaths = new[] { optionPath }.Select(path => path.ToString()).ToList()
                 });
             }

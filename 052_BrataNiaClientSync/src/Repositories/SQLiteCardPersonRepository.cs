@@ -1,3 +1,4 @@
+using PersonListEntry = BrataNia.Client.Sync.Model.CardListEntry.PersonListEntry;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -5,7 +6,6 @@ using System.Xml.Linq;
 using BrataNia.Client.Sync.Model;
 using static BrataNia.Client.Sync.Model.CardListEntry;
 using BrataNia.Client.Sync.Runtime;
-using BrataNia.Client.Sync.Utils.SyncEvents;
 using Polly;
 using Polly.Retry;
 

@@ -5,7 +5,6 @@ using System.Xml.Linq;
 using BrataNia.Client.Sync.Model;
 using static BrataNia.Client.Sync.Model.MatterListEntry;
 using BrataNia.Client.Sync.Runtime;
-using BrataNia.Client.Sync.Utils.SyncEvents;
 using Polly.Retry;
 
 namespace BrataNia.Client.Sync.Repositories

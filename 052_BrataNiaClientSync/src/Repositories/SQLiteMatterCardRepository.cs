@@ -6,7 +6,6 @@ using System.Xml.Linq;
 using BrataNia.Client.Sync.Model;
 using static BrataNia.Client.Sync.Model.MatterListEntry;
 using BrataNia.Client.Sync.Runtime;
-using BrataNia.Client.Sync.Utils.SyncEvents;
 using Polly.Retry;
 using Dapper;
 

@@ -1,3 +1,4 @@
+using MatterStatus = Leap.SyncMessage.Common.Requests.MatterStatus;
 namespace BrataNia.Client.Sync.Repositories
 {
 	using System;

@@ -10,7 +10,6 @@ using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Helper;
 using BrataNia.Client.Sync.Model;
 using BrataNia.Client.Sync.Runtime;
-using BrataNia.Client.Sync.SyncDrivers;
 using BrataNia.Contracts.DataContracts;
 using System.Data.SQLite;
 

@@ -1,3 +1,4 @@
+using Leap.Common.Serialization;
 using System;
 using System.Collections.Generic;
 using System.IO;

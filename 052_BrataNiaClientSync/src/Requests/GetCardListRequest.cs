@@ -72,7 +72,7 @@ namespace BrataNia.Client.Sync.Requests
             var response = _queryService.GetResonseOfAsyncRequest(accessToken, taskrequestId);
             // The timeout is checked only while the status is Incomplete. A status that is neither
             // Incomplete nor Error falls through as success.
-            while (response.ProcessStatus == ResponseStatus.Incomplete)
+            while (response.ProcessStatus == ResonseOfAsyncRequestProcessStatus.Incomplete)
             {
                 if (TimeSpan.FromTicks((DateTime.Now.Ticks - requestTime.Ticks)) > TimeSpan.FromMinutes(5))
                     throw new TimeoutException("requesting card list timed out.");
@@ -80,7 +80,7 @@ namespace BrataNia.Client.Sync.Requests
                 response = _queryService.GetResonseOfAsyncRequest(accessToken, taskrequestId);
             }
 
-            if (response.ProcessStatus == ResponseStatus.Error)
+            if (response.ProcessStatus == ResonseOfAsyncRequestProcessStatus.Error)
                 throw new Exception("Error encountered while requesting matter list xml.");
             // Despite its name, JsonResult holds the server path of a zip file, not JSON.
             string xmlFile = response.JsonResult;

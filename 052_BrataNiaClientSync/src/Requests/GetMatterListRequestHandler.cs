@@ -61,7 +61,7 @@ namespace BrataNia.Client.Sync.Requests
             DateTime startTime = DateTime.Now;
             System.Threading.Thread.Sleep(10000);
             var response = _queryService.GetResonseOfAsyncRequest(token, requestId);
-            while (response.ProcessStatus == (int)QueryStatus.Queued)
+            while (response.ProcessStatus == ResonseOfAsyncRequestProcessStatus.Queued)
             {
                 if (TimeSpan.FromTicks(DateTime.Now.Ticks - startTime.Ticks) > TimeSpan.FromMinutes(5))
                     throw new TimeoutException("requesting matter list timed out.");
@@ -70,7 +70,7 @@ namespace BrataNia.Client.Sync.Requests
                 response = _queryService.GetResonseOfAsyncRequest(token, requestId);
             }
 
-            if (response.ProcessStatus == (int)QueryStatus.Error)
+            if (response.ProcessStatus == ResonseOfAsyncRequestProcessStatus.Error)
                 throw new Exception("Error encountered while requesting matter list xml.");
 
             // Download the (zipped) file list to local

@@ -1,5 +1,4 @@
 using BrataNia.Client.Sync.Configuration;
-using BrataNia.Client.Sync.Logging;
 using BrataNia.Client.Sync.Model;
 using BrataNia.Client.Sync.Repositories;
 using BrataNia.Client.Sync.Services;

@@ -9,7 +9,7 @@ namespace BrataNia.Client.Sync.Requests
     {
         public IEnumerable<VersionedRequestItem> VersionedKeys()
         {
-            return RequestItems.ItemKeyList;
+            return RequestItems.ItemKeyList.Cast<VersionedRequestItem>();
         }
 
         /// <summary>

@@ -26,7 +26,7 @@ namespace BrataNia.Client.Sync.Requests
             // The folder is read once at first use, so later changes to the context do not apply
             // here.
             string localRequestFolder = ContextManager.CurrentContext.Storage.LocalRequestFolder;
-            _localRequestRepo = new FileRequestRepository(localRequestFolder);
+            _localRequestRepo = new FileRequestRepository(localRequestFolder, null);
             _localRequestQueue = new RequestQueue();
         }
 

@@ -24,7 +24,7 @@ namespace BrataNia.Client.Sync.Requests
             // The context has to be set up before the first GetInstance call, because the folder
             // is read only once.
             string onlineRequestFolder = ContextManager.CurrentContext.Storage.RequestFolder;
-            _onlineRequestRepo = new FileRequestRepository(onlineRequestFolder);
+            _onlineRequestRepo = new FileRequestRepository(onlineRequestFolder, null);
             _onlineRequestQueue = new RequestQueue();
         }
 

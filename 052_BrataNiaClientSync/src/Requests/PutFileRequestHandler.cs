@@ -1,4 +1,3 @@
-using BrataNia.Client.Sync.Logging;
 using BrataNia.Client.Sync.Repositories;
 using BrataNia.Client.Sync.Services;
 

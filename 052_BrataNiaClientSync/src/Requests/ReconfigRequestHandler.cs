@@ -1,6 +1,5 @@
 using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Events;
-using BrataNia.Client.Sync.Logging;
 using BrataNia.Client.Sync.Responses;
 using BrataNia.Client.Sync.Services;
 using BrataNia.Client.Sync.Repositories;
@@ -12,7 +11,6 @@ using System.Xml.Linq;
 using log4net;
 using BrataNia.Client.Sync.Helper;
 using BrataNia.Common;
-using BrataNia.Common.Exceptions;
 using BrataNia.Common.Xml;
 using System.IO;
 

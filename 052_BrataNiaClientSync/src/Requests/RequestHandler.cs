@@ -1,3 +1,4 @@
+using MessageType = RenteFen.Client.IPC.Message.IpcMessageType;
 using System;
 using System.Xml.Linq;
 using log4net;
@@ -8,6 +9,7 @@ using BrataNia.Client.Sync.Responses;
 using BrataNia.Common;
 using RenteFen.Client.IPC.Message;
 using ServiceStack.Text;
+using ServiceStack;
 
 namespace BrataNia.Client.Sync.Requests
 {

@@ -8,7 +8,6 @@ using BrataNia.Common;
 using BrataNia.Contracts.DataContracts;
 using BrataNia.Contracts.ServiceContracts;
 using BrataNia.Client.Sync.Repositories;
-using BrataNia.SuperDiary.Model;
 
 namespace BrataNia.Client.Sync.Requests
 {

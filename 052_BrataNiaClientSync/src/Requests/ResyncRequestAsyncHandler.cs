@@ -11,9 +11,7 @@ using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Events;
 using BrataNia.Client.Sync.Model;
 using BrataNia.Client.Sync.Repositories;
-using BrataNia.Client.Sync.Repositories.FolderSetting;
 using BrataNia.Client.Sync.Services;
-using BrataNia.Client.Sync.Utils;
 using BrataNia.Common;
 using BrataNia.Common.Utils;
 using BrataNia.Contracts.DataContracts;
@@ -100,7 +98,7 @@ namespace BrataNia.Client.Sync.Requests
         var asyncResponse = this.QueryService.GetResonseOfAsyncRequest(token, requestGuid);
         // Polls every two seconds for as long as the server reports Processing; any other status
         // ends the loop.
-        while (asyncResponse.ProcessStatus == EnumProcessType.Processing)
+        while (asyncResponse.ProcessStatus == ResonseOfAsyncRequestProcessStatus.Processing)
         {
           Thread.Sleep(2000);
           asyncResponse = this.QueryService.GetResonseOfAsyncRequest(token, requestGuid);
@@ -108,7 +106,7 @@ namespace BrataNia.Client.Sync.Requests
 
         // After polling, any status other than Successful counts as a server failure and is
         // thrown.
-        if (asyncResponse.ProcessStatus == EnumProcessType.Successful)
+        if (asyncResponse.ProcessStatus == ResonseOfAsyncRequestProcessStatus.Successful)
         {
           this._log.Info("resync package is ready for downloading.");
           var datafiles =

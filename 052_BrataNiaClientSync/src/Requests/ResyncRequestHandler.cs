@@ -1,3 +1,4 @@
+using BrataNia.Contracts.ServiceContracts;
 using System;
 using System.Collections.Generic;
 using System.IO;

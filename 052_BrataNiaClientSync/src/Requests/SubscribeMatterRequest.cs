@@ -4,7 +4,6 @@ using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Events;
 using BrataNia.Client.Sync.Model;
 using BrataNia.Client.Sync.Services;
-using BrataNia.Client.Sync.Utils;
 using BrataNia.Common;
 using BrataNia.Common.Xml;
 using BrataNia.Contracts.DataContracts;

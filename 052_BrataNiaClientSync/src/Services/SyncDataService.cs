@@ -1,9 +1,7 @@
 using BrataNia.Client.Sync.Configuration;
 using BrataNia.Client.Sync.Handler;
-using BrataNia.Client.Sync.Logging;
 using BrataNia.Client.Sync.Model;
 using BrataNia.Common;
-using BrataNia.Common.Tables;
 using BrataNia.Common.Utils;
 using BrataNia.Common.Xml;
 using BrataNia.Contracts.DataContracts;
@@ -128,6 +126,14 @@ namespace BrataNia.Client.Sync.Services
         {
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = matter.Data.ToString(), Type = SyncDataType.Matter, Id = matter.MatterGuid };
+
+            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+        }
+
+        public void SyncPrecedentVersions(FirmPrecedentVersions firmPrecedentVersions)
+        {
+            var token = ContextManager.CurrentContext.Token;
+            var syncData = new XmlSyncData { SyncXml = firmPrecedentVersions.Data.ToString(), Type = SyncDataType.FirmPrecedentVersions, Id = Guid.NewGuid() };
 
             _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
         }

@@ -149,7 +149,7 @@ namespace BrataNia.Client.Sync.State
                 Thread.Sleep(10000);
             try
             {
-                _nordeDorCommunicator.Enqueue(new RefreshTokenRequest { Action = Action.RequestRefreshToken });
+                _nordeDorCommunicator.Enqueue(new RefreshTokenRequest { Action = LeapMessages.Action.RequestRefreshToken });
             }
             catch (Exception e)
             {
@@ -245,7 +245,7 @@ namespace BrataNia.Client.Sync.State
                     DisposeCurrentStateAndCreateInitialOnlineState();
             }
 
-            SyncContext hostContext = _contextFactory.Create(_sessionTracker);
+            Runtime.IContext hostContext = _contextFactory.Create(_sessionTracker);
             // States created below, and every later handler, see the new context.
             ContextManager.CurrentContext = hostContext;
             

@@ -9,6 +9,7 @@ public enum FirmType
     Conveyancer,
     Solicitor,
     ValdaLorConveyancer,
+    ValdaLor = ValdaLorConveyancer,
     GarsaRia,
     /// <summary>
     /// The values are fixed numbers, so gaps are left at 4 to 9 and at 12; LEAPWealth gets 11.

@@ -37,7 +37,7 @@ namespace BrataNia.Client.Sync.Messaging.Handlers
 
             var xml = XElement.Parse(message.MessageXml);
             var matter = MatterListEntry.FromXml(xml);
-            Repository.SaveMatterListEntryAndFireChangeNotification(matterListEntry: matter);
+            Repository.SaveMatterListEntryAndFireChangeNotification(matter);
         }
 
         private IMatterListRepository Repository { get; set; }

@@ -38,7 +38,6 @@ namespace BrataNia.Client.Sync.Messaging.Handlers
             var xml = XElement.Parse(message.MessageXml);
             var person = new PersonListEntry(xml);
             Repository.SavePersonListEntryAndFireChangeNotification(
-                personListEntry:
                 person);
         }
 

@@ -31,7 +31,7 @@ namespace BrataNia.Client.Sync.Messaging.Handlers
             try
             {
                 var container = new Container(XElement.Parse(message.MessageXml));
-                _containerRepository.Save(container, deleteBeforeSave: true);
+                _containerRepository.Save(container, true);
             }
             catch (System.Exception e)
             {

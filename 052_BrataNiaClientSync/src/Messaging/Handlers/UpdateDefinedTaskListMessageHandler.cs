@@ -35,7 +35,7 @@ namespace BrataNia.Client.Sync.Messaging.Handlers
         {
             var taskListXml = XElement.Parse(message.MessageXml);
             var taskList = new UserDefinedTaskList(taskListXml);
-            _repo.Save(taskList, deleteBeforeSave: true);
+            _repo.Save(taskList, true);
         }
     }
 }

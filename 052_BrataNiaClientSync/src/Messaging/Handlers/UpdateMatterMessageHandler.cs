@@ -1,3 +1,4 @@
+using Message = Leap.SyncMessage.Common.Models.Read.Message;
 using System;
 using System.Xml.Linq;
 using Leap.SyncMessage.Common.Models;
@@ -43,7 +44,7 @@ namespace BrataNia.Client.Sync.Messaging.Handlers
 
             // The existing record is deleted first, so fields missing from the new record do not
             // survive.
-            MatterRepository.Save(matter: new Matter(xml: matterRecord),deleteBeforeSave: true);
+            MatterRepository.Save(matter: new Matter(matterRecord),true);
         }
 
         private IMatterRepository MatterRepository { get; set; }

@@ -79,7 +79,7 @@ namespace BrataNia.Client.Sync.Messaging.Handlers
             // Only the first zip entry is reported. First throws on an empty archive.
             var entryName = entries.First();
             // overwrite true lets a newer archive replace files from an earlier sync.
-            _compressionService.Unzip(localZipFile, currentSyncFolder, overwrite: true);
+            _compressionService.Unzip(localZipFile, currentSyncFolder, true);
 
             return new SyncFile(Path.Combine(currentSyncFolder, entryName));
         }

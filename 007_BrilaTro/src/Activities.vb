@@ -1,12 +1,7 @@
 Imports System.Xml.Serialization
 
 
-Public Enum HostApplicationTypes
-    UnknownApplication
-    MicrosoftExcel
-    MicrosoftWord
-    MicrosoftOutlook
-End Enum
+' HostApplicationTypes is 002's (ElriZa.Services.Contracts.Enums)
 ''' <summary>
 ''' Values here and in AutoTimeActionType start at 1, so an unset field holds 0, which names no
 ''' member.

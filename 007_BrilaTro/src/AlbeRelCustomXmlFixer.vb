@@ -38,7 +38,7 @@ Public Class AlbeRelCustomXmlFixer
                 If xPath.StartsWith("//AlbeRel") AndAlso
                    cc.XMLMapping.IsMapped = False Then
                     Dim isRichText = cc.Type = WdContentControlType.wdContentControlRichText
-                    Dim newAlbeRel = TryCast(ConvertTagToAlbeRel(jsonReader, tag, isRichText), AlbeRel)
+                    Dim newAlbeRel = TryCast(ConvertTagToAlbeRel(jsonReader, tag, isRichText), ElriZa.Content.Models.AlbeRel)
                     If newAlbeRel IsNot Nothing Then
                         csService.AddAlbeRelCustomXml(wordDocument, newAlbeRel)
                     End If
@@ -67,8 +67,8 @@ Public Class AlbeRelCustomXmlFixer
 
         Dim wordDocumentDataStore = New ElriZa.Content.Repository.WordDocumentDataStore(wordDocument)
 
-        Dim xmlConverter = ElriZa.Content.Repository.XmlConverterFactory.GetXmlConverter(Of AlbeRel)()
-        Dim repository = New ElriZa.Content.Repository.EntityRepository(Of AlbeRel, ElriZa.Content.Repository.WordDocumentDataStore)(xmlConverter, wordDocumentDataStore)
+        Dim xmlConverter = ElriZa.Content.Repository.XmlConverterFactory.GetXmlConverter(Of ElriZa.Content.Models.AlbeRel)()
+        Dim repository = New ElriZa.Content.Repository.EntityRepository(Of ElriZa.Content.Models.AlbeRel, ElriZa.Content.Repository.WordDocumentDataStore)(xmlConverter, wordDocumentDataStore)
         Dim idsToDelete = New List(Of String)
         Dim albeRels = repository.List()
         For Each existingField In albeRels
@@ -124,7 +124,7 @@ Public Class AlbeRelCustomXmlFixer
         Dim mapping = jObjectrReader.ReadJObjectProperty(tag, "mapping")
 
         ' Enum.Parse is case-sensitive and throws when mappingType names no MappingType member.
-        Dim field = New AlbeRel With {.Id = id, .IsRichText = isRichText, .MappingType = CType(System.Enum.Parse(GetType(ElriZa.Content.Contracts.Models.MappingType), mappingTypeString), ElriZa.Content.Contracts.Models.MappingType), .Mapping = mapping, .IsInConditionalField = False, .Format = "", .Value = "", .RawValue = ""}
+        Dim field = New ElriZa.Content.Models.AlbeRel With {.Id = id, .IsRichText = isRichText, .MappingType = CType(System.Enum.Parse(GetType(ElriZa.Content.Contracts.Models.MappingType), mappingTypeString), ElriZa.Content.Contracts.Models.MappingType), .Mapping = mapping, .IsInConditionalField = False, .Format = "", .Value = "", .RawValue = ""}
 
         ' Only table fields carry fieldId, tableId and fileOrder. Other mapping types leave them
         ' unset.
@@ -169,7 +169,7 @@ Public Class AlbeRelCustomXmlFixer
         Dim calcApiService = ElriZa.Services.DI.ServiceLocator.Resolve(Of ElriZa.Services.LocalCalcServiceFactory)().Resolve(ElriZa.Services.Contracts.Enums.CommunicationServiceType.LocalCalcService)
 
         Dim xmlConfig = ElriZa.Content.Repository.XmlConverterFactory.AlbeRelsConfig
-        Dim xmlConverter = ElriZa.Content.Repository.XmlConverterFactory.GetXmlConverter(Of AlbeRel)()
+        Dim xmlConverter = ElriZa.Content.Repository.XmlConverterFactory.GetXmlConverter(Of ElriZa.Content.Models.AlbeRel)()
         Dim wordDocumentDataStore = New ElriZa.Content.Repository.WordDocumentDataStore(wordDocument)
 
         ' The AlbeRels element is read once and edited in memory for every control. It is
@@ -216,7 +216,7 @@ Public Class AlbeRelCustomXmlFixer
 
 
                 Dim albeRelElement = ElriZa.Content.Repository.DataStoreHelper.FindElementById(xmlConfig, albeRelsElement, albeRelId)
-                Dim newAlbeRel As AlbeRel
+                Dim newAlbeRel As ElriZa.Content.Models.AlbeRel
                 Dim isAlbeRelMissing = albeRelElement Is Nothing
                 ' The rebind to "//AlbeRel-{id}" happens before the skip below, so it applies
                 ' even to complete fields. It changes only the control, not isAlbeRelsModified.
@@ -261,7 +261,7 @@ Public Class AlbeRelCustomXmlFixer
                 If isAlbeRelMissing Then
                     ' A missing element is always recreated as a LeapTable field, whatever the
                     ' tag's mappingType says.
-                    newAlbeRel = New AlbeRel With {.MappingType = ElriZa.Content.Contracts.Models.MappingType.LeapTable, .Id = albeRelId, .TableId = fieldDefinition.TableId, .FieldId = fieldDefinition.FieldId, .FileOrder = fieldDefinition.FileOrder, .Mapping = mappingJsPath, .RawValue = String.Empty}
+                    newAlbeRel = New ElriZa.Content.Models.AlbeRel With {.MappingType = ElriZa.Content.Contracts.Models.MappingType.LeapTable, .Id = albeRelId, .TableId = fieldDefinition.TableId, .FieldId = fieldDefinition.FieldId, .FileOrder = fieldDefinition.FileOrder, .Mapping = mappingJsPath, .RawValue = String.Empty}
 
                     Dim xPath = jsonReader.ReadJObjectProperty(tag, "xPath")
                     ' This uses the tag's xPath, which the old-style rebind above may have just

@@ -102,7 +102,7 @@ Public Class ApiLeapTable
     ''' bShowHidden has no effect here, because GetFields always leaves out hidden schema
     ''' properties.
     ''' </summary>
-    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel)
+    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel) Implements LEAPTable.AlbeRels
         Get
             Return GetFieldsFromSchema(authToken)
         End Get

@@ -600,7 +600,11 @@ Partial Public MustInherit Class AppointmentBase
     ''' The Set and Get are specifically handeled in the child object (Meeting, Task, Appointments)
     ''' </summary>
     ''' <remarks></remarks>
-    Public MustOverride WriteOnly Property MatterFileNumber As String
+    Public MustOverride Property MatterFileNumber As String Implements IMatterContactsOutlookItem.MatterFileNumber
+
+    Public MustOverride ReadOnly Property IsMatterBased As Boolean Implements IMatterContactsOutlookItem.IsMatterBased
+
+    Public MustOverride Property MatterGUID As Guid Implements IMatterContactsOutlookItem.MatterGUID
 
     Public MustOverride Property Source As LEAPSource Implements IMatterContactsOutlookItem.Source
 

@@ -41,7 +41,7 @@ Public Class QueryServiceClient
         MyBase.New(binding, remoteAddress)
     End Sub
 
-    Public Function QueryData(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrilaTro.BrataNia.jalvario.data.SyncDataType, ByVal key As Object) As BrilaTro.BrataNia.jalvario.data.SyncData Implements IQueryService.QueryData
+    Public Function QueryData(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) As Global.BrataNia.Contracts.DataContracts.SyncData Implements IQueryService.QueryData
         ' Once the channel faults, every later call on this client throws, and a new client must
         ' be created.
         Return MyBase.Channel.QueryData(token, dataType, key)
@@ -50,26 +50,26 @@ Public Class QueryServiceClient
     ''' <summary>
     ''' This is the Task form of QueryData and runs the same operation.
     ''' </summary>
-    Public Function QueryDataAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrilaTro.BrataNia.jalvario.data.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task(Of BrilaTro.BrataNia.jalvario.data.SyncData) Implements IQueryService.QueryDataAsync
+    Public Function QueryDataAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.SyncData) Implements IQueryService.QueryDataAsync
         Return MyBase.Channel.QueryDataAsync(token, dataType, key)
     End Function
 
     ''' <summary>
     ''' Like QueryData, but sends an array of keys in one call.
     ''' </summary>
-    Public Function QueryDataList(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrilaTro.BrataNia.jalvario.data.SyncDataType, ByVal keys() As Object) As BrilaTro.BrataNia.jalvario.data.SyncData Implements IQueryService.QueryDataList
+    Public Function QueryDataList(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal keys() As Object) As Global.BrataNia.Contracts.DataContracts.SyncData Implements IQueryService.QueryDataList
         Return MyBase.Channel.QueryDataList(token, dataType, keys)
     End Function
 
-    Public Function QueryDataListAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrilaTro.BrataNia.jalvario.data.SyncDataType, ByVal keys() As Object) As System.Threading.Tasks.Task(Of BrilaTro.BrataNia.jalvario.data.SyncData) Implements IQueryService.QueryDataListAsync
+    Public Function QueryDataListAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal keys() As Object) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.SyncData) Implements IQueryService.QueryDataListAsync
         Return MyBase.Channel.QueryDataListAsync(token, dataType, keys)
     End Function
 
-    Public Function QueryAdminData(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrilaTro.BrataNia.Contracts.DataContracts.AdminDataType) As BrilaTro.BrataNia.jalvario.data.SyncData Implements IQueryService.QueryAdminData
+    Public Function QueryAdminData(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.AdminDataType) As Global.BrataNia.Contracts.DataContracts.SyncData Implements IQueryService.QueryAdminData
         Return MyBase.Channel.QueryAdminData(token, dataType)
     End Function
 
-    Public Function QueryAdminDataAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrilaTro.BrataNia.Contracts.DataContracts.AdminDataType) As System.Threading.Tasks.Task(Of BrilaTro.BrataNia.jalvario.data.SyncData) Implements IQueryService.QueryAdminDataAsync
+    Public Function QueryAdminDataAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.AdminDataType) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.SyncData) Implements IQueryService.QueryAdminDataAsync
         Return MyBase.Channel.QueryAdminDataAsync(token, dataType)
     End Function
 
@@ -77,19 +77,19 @@ Public Class QueryServiceClient
     ''' No data comes back from this Sub; the caller-supplied requestId is the only handle on the
     ''' request. GetResonseOfAsyncRequest takes a requestId of the same type.
     ''' </summary>
-    Public Sub QueryDataAsynch(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As BrilaTro.BrataNia.jalvario.data.SyncDataType, ByVal key As Object) Implements IQueryService.QueryDataAsynch
+    Public Sub QueryDataAsynch(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) Implements IQueryService.QueryDataAsynch
         MyBase.Channel.QueryDataAsynch(token, requestId, dataType, key)
     End Sub
 
-    Public Function QueryDataAsynchAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As BrilaTro.BrataNia.jalvario.data.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task Implements IQueryService.QueryDataAsynchAsync
+    Public Function QueryDataAsynchAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task Implements IQueryService.QueryDataAsynchAsync
         Return MyBase.Channel.QueryDataAsynchAsync(token, requestId, dataType, key)
     End Function
 
-    Public Function QueryAdminDataVersionList(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As BrilaTro.BrataNia.Contracts.DataContracts.AdminDataVersionList Implements IQueryService.QueryAdminDataVersionList
+    Public Function QueryAdminDataVersionList(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As Global.BrataNia.Contracts.DataContracts.AdminDataVersionList Implements IQueryService.QueryAdminDataVersionList
         Return MyBase.Channel.QueryAdminDataVersionList(token)
     End Function
 
-    Public Function QueryAdminDataVersionListAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task(Of BrilaTro.BrataNia.Contracts.DataContracts.AdminDataVersionList) Implements IQueryService.QueryAdminDataVersionListAsync
+    Public Function QueryAdminDataVersionListAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.AdminDataVersionList) Implements IQueryService.QueryAdminDataVersionListAsync
         Return MyBase.Channel.QueryAdminDataVersionListAsync(token)
     End Function
 
@@ -104,11 +104,11 @@ Public Class QueryServiceClient
         Return MyBase.Channel.CheckAppVersionAsync(currentVersion)
     End Function
 
-    Public Function GetResyncPackage(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As BrilaTro.BrataNia.Contracts.DataContracts.DataFileList Implements IQueryService.GetResyncPackage
+    Public Function GetResyncPackage(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As Global.BrataNia.Contracts.DataContracts.DataFileList Implements IQueryService.GetResyncPackage
         Return MyBase.Channel.GetResyncPackage(token)
     End Function
 
-    Public Function GetResyncPackageAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task(Of BrilaTro.BrataNia.Contracts.DataContracts.DataFileList) Implements IQueryService.GetResyncPackageAsync
+    Public Function GetResyncPackageAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.DataFileList) Implements IQueryService.GetResyncPackageAsync
         Return MyBase.Channel.GetResyncPackageAsync(token)
     End Function
 
@@ -116,27 +116,27 @@ Public Class QueryServiceClient
     ''' Despite its name, this Sub waits for the call to return like any other. The Task form is
     ''' GetMatterListAsyncAsync.
     ''' </summary>
-    Public Sub GetMatterListAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) Implements IQueryService.GetMatterListAsync
+    Public Sub GetMatterListAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) Implements IQueryService.GetMatterListAsync
         MyBase.Channel.GetMatterListAsync(token, requestId)
     End Sub
 
-    Public Function GetMatterListAsyncAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task Implements IQueryService.GetMatterListAsyncAsync
+    Public Function GetMatterListAsyncAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task Implements IQueryService.GetMatterListAsyncAsync
         Return MyBase.Channel.GetMatterListAsyncAsync(token, requestId)
     End Function
 
-    Public Sub GetCardListAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) Implements IQueryService.GetCardListAsync
+    Public Sub GetCardListAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) Implements IQueryService.GetCardListAsync
         MyBase.Channel.GetCardListAsync(token, requestId)
     End Sub
 
-    Public Function GetCardListAsyncAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task Implements IQueryService.GetCardListAsyncAsync
+    Public Function GetCardListAsyncAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task Implements IQueryService.GetCardListAsyncAsync
         Return MyBase.Channel.GetCardListAsyncAsync(token, requestId)
     End Function
 
-    Public Sub GetPersonListAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) Implements IQueryService.GetPersonListAsync
+    Public Sub GetPersonListAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) Implements IQueryService.GetPersonListAsync
         MyBase.Channel.GetPersonListAsync(token, requestId)
     End Sub
 
-    Public Function GetPersonListAsyncAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task Implements IQueryService.GetPersonListAsyncAsync
+    Public Function GetPersonListAsyncAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task Implements IQueryService.GetPersonListAsyncAsync
         Return MyBase.Channel.GetPersonListAsyncAsync(token, requestId)
     End Function
 
@@ -144,30 +144,30 @@ Public Class QueryServiceClient
     ''' The parameter order here is requestId then token, the reverse of the other requestId
     ''' operations.
     ''' </summary>
-    Public Sub NotifyWhenResyncPackageReady(ByVal requestId As System.Guid, ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) Implements IQueryService.NotifyWhenResyncPackageReady
+    Public Sub NotifyWhenResyncPackageReady(ByVal requestId As System.Guid, ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) Implements IQueryService.NotifyWhenResyncPackageReady
         MyBase.Channel.NotifyWhenResyncPackageReady(requestId, token)
     End Sub
 
-    Public Function NotifyWhenResyncPackageReadyAsync(ByVal requestId As System.Guid, ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task Implements IQueryService.NotifyWhenResyncPackageReadyAsync
+    Public Function NotifyWhenResyncPackageReadyAsync(ByVal requestId As System.Guid, ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task Implements IQueryService.NotifyWhenResyncPackageReadyAsync
         Return MyBase.Channel.NotifyWhenResyncPackageReadyAsync(requestId, token)
     End Function
 
-    Public Function GetResonseOfAsyncRequest(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As BrilaTro.BrataNia.Contracts.DataContracts.AsyncResponse Implements IQueryService.GetResonseOfAsyncRequest
+    Public Function GetResonseOfAsyncRequest(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As Global.BrataNia.Contracts.DataContracts.AsyncResponse Implements IQueryService.GetResonseOfAsyncRequest
         Return MyBase.Channel.GetResonseOfAsyncRequest(token, requestId)
     End Function
 
-    Public Function GetResonseOfAsyncRequestAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task(Of BrilaTro.BrataNia.Contracts.DataContracts.AsyncResponse) Implements IQueryService.GetResonseOfAsyncRequestAsync
+    Public Function GetResonseOfAsyncRequestAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.AsyncResponse) Implements IQueryService.GetResonseOfAsyncRequestAsync
         Return MyBase.Channel.GetResonseOfAsyncRequestAsync(token, requestId)
     End Function
 
     ''' <summary>
     ''' The result is a plain String rather than a data contract.
     ''' </summary>
-    Public Function GetBillingDescriptions(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As String Implements IQueryService.GetBillingDescriptions
+    Public Function GetBillingDescriptions(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As String Implements IQueryService.GetBillingDescriptions
         Return MyBase.Channel.GetBillingDescriptions(token)
     End Function
 
-    Public Function GetBillingDescriptionsAsync(ByVal token As BrilaTro.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task(Of String) Implements IQueryService.GetBillingDescriptionsAsync
+    Public Function GetBillingDescriptionsAsync(ByVal token As Global.BrataNia.Contracts.DataContracts.AccessToken) As System.Threading.Tasks.Task(Of String) Implements IQueryService.GetBillingDescriptionsAsync
         Return MyBase.Channel.GetBillingDescriptionsAsync(token)
     End Function
 End Class

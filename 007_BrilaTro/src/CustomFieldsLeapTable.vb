@@ -198,7 +198,7 @@ Public Class CustomFieldsLeapTable
     ''' Returns the live list, not a copy, so callers that add or remove entries change this
     ''' table.
     ''' </summary>
-    Public Overloads ReadOnly Property AlbeRels(bShowHidden As Boolean, AuthToken As String) As List(Of AlbeRel)
+    Public Overloads ReadOnly Property AlbeRels(bShowHidden As Boolean, AuthToken As String) As List(Of AlbeRel) Implements LEAPTable.AlbeRels
         Get
 
             Return Me.m_listFields

@@ -134,4 +134,8 @@ Public Enum ElriZaActions
     <Description("Precedent_Usage")> PrecedentUsage
     <Description("Open_Attachment")> OpenAttachment
     <Description("Open_And_Overwrite_Body")> OpenAndOverwriteBody
+    <Description("EDIT_DOCUMENT")> EditDocument
+    <Description("VIEW_PRECEDENT")> ViewPrecedent
+    <Description("GET_EMAIL")> GetEmail
+    <Description("COMPOSE_NEW_EMAIL")> ComposeNewPelvaVik
 End Enum

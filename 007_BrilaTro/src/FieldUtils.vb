@@ -87,7 +87,7 @@ Public Class FieldUtils
     ''' adds its own properties, an array adds the properties of each element, and other token
     ''' types add nothing. Errors are logged and shown, not rethrown.
     ''' </summary>
-    Public Shared Sub AddObjectArrayField(ByRef oItemList As List(Of System.Windows.Forms.ListViewItem), oTable As ElriZa.Content.Contracts.ILEAPTable, oJSONField As JToken, sDataType As String)
+    Public Shared Sub AddObjectArrayField(ByRef oItemList As List(Of System.Windows.Forms.ListViewItem), oTable As ILEAPTable, oJSONField As JToken, sDataType As String)
         Try
             If My.AutomationSettings.JSCalculationEngineEnabled = False Then Exit Sub
 
@@ -119,7 +119,7 @@ Public Class FieldUtils
     ''' Adds one ListViewItem per property. The Tag holds the serialised Field XML for that
     ''' property.
     ''' </summary>
-    Public Shared Sub ProcessChildToken(oObjectField As JToken, ByRef oItemList As List(Of System.Windows.Forms.ListViewItem), ByVal sDataType As String, oTable As ElriZa.Content.Contracts.ILEAPTable)
+    Public Shared Sub ProcessChildToken(oObjectField As JToken, ByRef oItemList As List(Of System.Windows.Forms.ListViewItem), ByVal sDataType As String, oTable As ILEAPTable)
         Dim defaultColor As System.Drawing.Color = System.Drawing.Color.Black
 
         Try
@@ -182,7 +182,7 @@ Public Class FieldUtils
     ''' Walks tokens the same way as AddObjectArrayField, but appends Field elements to
     ''' tableFields instead of building list items.
     ''' </summary>
-    Public Shared Sub AppendObjectArrayFields(ByRef tableFields As XElement, oTable As ElriZa.Content.Contracts.ILEAPTable, oJSONField As JToken, sDataType As String)
+    Public Shared Sub AppendObjectArrayFields(ByRef tableFields As XElement, oTable As ILEAPTable, oJSONField As JToken, sDataType As String)
         Try
             If My.AutomationSettings.JSCalculationEngineEnabled = False Then Exit Sub
 
@@ -206,7 +206,7 @@ Public Class FieldUtils
         End Try
     End Sub
 
-    Private Shared Sub AddChildToken(oObjectField As JToken, ByRef tableFields As XElement, ByVal sDataType As String, oTable As ElriZa.Content.Contracts.ILEAPTable)
+    Private Shared Sub AddChildToken(oObjectField As JToken, ByRef tableFields As XElement, ByVal sDataType As String, oTable As ILEAPTable)
         Dim defaultColor As System.Drawing.Color = System.Drawing.Color.Black
 
         Try
@@ -264,7 +264,7 @@ Public Class FieldUtils
     ''' Only fields that HiddenFields reports as visible are added. oField itself is modified:
     ''' the four code elements are appended, so passing the same element twice duplicates them.
     ''' </summary>
-    Public Shared Sub AddStandardField(ByRef oItemList As List(Of System.Windows.Forms.TreeNode), oField As System.Xml.Linq.XElement, oTable As ElriZa.Content.Contracts.ILEAPTable)
+    Public Shared Sub AddStandardField(ByRef oItemList As List(Of System.Windows.Forms.TreeNode), oField As System.Xml.Linq.XElement, oTable As ILEAPTable)
 
         Dim defaultColor As System.Drawing.Color = System.Drawing.Color.Black
 

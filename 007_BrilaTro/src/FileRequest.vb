@@ -491,6 +491,7 @@ Public Class FileRequest
     Public Enum FileRequestFormat
         Original = 0
         PDF = 1
+        HTML = 2
     End Enum
 
     ''' <summary>

@@ -189,7 +189,7 @@ Public Module Global_mMiscellaneous
 
     End Sub
     Friend Function CombinePath(sPathA As String, sPathB As String) As String
-        Return FileIO.FileSystem.CombinePath(sPathA, sPathB)
+        Return FileIO.FileSystem.CombinePath(sPathA, sPathB.Replace("\"c, IO.Path.DirectorySeparatorChar))
     End Function
 
     ''' <summary>

@@ -20,7 +20,7 @@ Public Class HiddenFields
     ''' </summary>
     Private Sub LoadHiddenFields()
         Dim oFieldsXElement As XElement = Nothing
-        If Tools.XML.XML.LoadXMLFile(oFieldsXElement, My.FilePaths.FilePaths.HiddenFields.FullName, False, BrilaTro.LogErrorSeverity.log_severity_SystemError, True) = ElriZaEnums.Xml.SUCCESS Then
+        If Tools.XML.XML.LoadXMLFile(oFieldsXElement, My.FilePaths.FilePaths.HiddenFields.FullName, False, 5, True) = LEAPFunctionResult.Success Then
             If Not oFieldsXElement Is Nothing Then
                 Dim oServerXElement As XElement = (From server As XElement In oFieldsXElement.Descendants("Server") _
                                                    Where server.Attribute("Country").Value.ToUpper = My.AutomationSettings.LEAPServerLocation.ToString).SingleOrDefault

@@ -184,7 +184,7 @@ Public Module HitBuilder
                     source = LEAPSource.NordeDor
 
                 Case Else
-                    GoogleEventCategoryString = HostApplicationTypes.Unknown
+                    GoogleEventCategoryString = HostApplicationTypes.UnknownApplication
                     source = LEAPSource.Unknown
             End Select
 
@@ -233,7 +233,7 @@ Public Module HitBuilder
                     GoogleEventCategoryString = GoogleEventCategory.Excel_Button_Click.ToString
 
                 Case Else
-                    GoogleEventCategoryString = HostApplicationTypes.Unknown
+                    GoogleEventCategoryString = HostApplicationTypes.UnknownApplication
             End Select
 
             'Add User Info

@@ -223,7 +223,7 @@ Public Class HostApplication
 
             If ConnectionFileNamePath.Exists Then
                 'Load XML if .XML file exists and is not currupt...
-                If Tools.XML.LoadXMLFile(oRecordSet, ConnectionFileNamePath.FullName, False, 5, True) <> XMLStatus.Success Then
+                If Tools.XML.LoadXMLFile(oRecordSet, ConnectionFileNamePath.FullName, False, 5, True) <> LEAPFunctionResult.Success Then
                     ConnectionFileNamePath.Delete()
                     oRecordSet = New XElement(New XElement(<Settings></Settings>.Name, ""))
                 Else
@@ -263,7 +263,7 @@ Public Class HostApplication
 
         Dim xmlElement As XElement = Nothing
         Dim status = Tools.XML.LoadXMLFile(xmlElement, ConnectionFileNamePath.FullName, False, 5, True)
-        If status = XMLStatus.Success Then
+        If status = LEAPFunctionResult.Success Then
             If instanceOrigin = HostApplication.InstanceOrigin.HostApplication Then
                 ' This origin returns every PID in the file, whatever its Origin, including
                 ' preview-pane instances.

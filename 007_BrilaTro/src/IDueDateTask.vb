@@ -6,4 +6,7 @@ Friend Interface IDueDateTask
 
     Property DueDateXML() As System.Xml.Linq.XElement
     ReadOnly Property CriticalDatesXML() As IEnumerable(Of System.Xml.Linq.XElement)
+    Property TaskItem() As Object
+    Property MatterGUID() As Guid
+    Property MatterFileNumber() As String
 End Interface

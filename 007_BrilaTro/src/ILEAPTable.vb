@@ -6,6 +6,8 @@ Public Interface ILEAPTable
     Property CardId() As String
     Property BasedOnCard() As Boolean
     Property Name() As String
+    ReadOnly Property TableClassName() As String
+    Default ReadOnly Property Fields(bShowHidden As Boolean) As XElement
     ''' <summary>
     ''' The outcome comes back as a LEAPFunctionResult for the caller to inspect.
     ''' </summary>

@@ -22,56 +22,56 @@ Public Interface IQueryService
     ''' Object too.
     ''' </summary>
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryData", ReplyAction:="http://services.example/svc/IQueryService/QueryDataResponse"),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AccessToken)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataType)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataVersionList)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataVersion)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.DataFileList)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.DataFile)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AsyncResponse)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AccessToken)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataType)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataVersionList)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataVersion)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.DataFileList)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.DataFile)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AsyncResponse)),  _
      System.ServiceModel.ServiceKnownTypeAttribute(GetType(Object())),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.SyncDataType)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.SyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.JsonSyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.FileSyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.XmlSyncData))> _
-    Function QueryData(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.jalvario.data.SyncDataType, ByVal key As Object) As BrataNia.jalvario.data.SyncData
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.SyncDataType)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.SyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.JsonSyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.FileSyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.XmlSyncData))> _
+    Function QueryData(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) As Global.BrataNia.Contracts.DataContracts.SyncData
 
     ''' <summary>
     ''' Shares QueryData's Action, so the two are one operation; the known-type list sits only on
     ''' the blocking method.
     ''' </summary>
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryData", ReplyAction:="http://services.example/svc/IQueryService/QueryDataResponse")>  _
-    Function QueryDataAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.jalvario.data.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task(Of BrataNia.jalvario.data.SyncData)
+    Function QueryDataAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.SyncData)
 
     ''' <summary>
     ''' keys is an Object array, so each element's runtime type must also be known. This list
     ''' matches those on QueryData and QueryDataAsynch; keep all three in step.
     ''' </summary>
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryDataList", ReplyAction:="http://services.example/svc/IQueryService/QueryDataListResponse"),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AccessToken)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataType)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataVersionList)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataVersion)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.DataFileList)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.DataFile)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AsyncResponse)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AccessToken)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataType)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataVersionList)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataVersion)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.DataFileList)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.DataFile)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AsyncResponse)),  _
      System.ServiceModel.ServiceKnownTypeAttribute(GetType(Object())),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.SyncDataType)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.SyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.JsonSyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.FileSyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.XmlSyncData))> _
-    Function QueryDataList(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.jalvario.data.SyncDataType, ByVal keys() As Object) As BrataNia.jalvario.data.SyncData
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.SyncDataType)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.SyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.JsonSyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.FileSyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.XmlSyncData))> _
+    Function QueryDataList(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal keys() As Object) As Global.BrataNia.Contracts.DataContracts.SyncData
 
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryDataList", ReplyAction:="http://services.example/svc/IQueryService/QueryDataListResponse")>  _
-    Function QueryDataListAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.jalvario.data.SyncDataType, ByVal keys() As Object) As System.Threading.Tasks.Task(Of BrataNia.jalvario.data.SyncData)
+    Function QueryDataListAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal keys() As Object) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.SyncData)
 
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryAdminData", ReplyAction:="http://services.example/svc/IQueryService/QueryAdminDataResponse")>  _
-    Function QueryAdminData(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.Contracts.DataContracts.AdminDataType) As BrataNia.jalvario.data.SyncData
+    Function QueryAdminData(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.Contracts.DataContracts.AdminDataType) As Global.BrataNia.Contracts.DataContracts.SyncData
 
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryAdminData", ReplyAction:="http://services.example/svc/IQueryService/QueryAdminDataResponse")>  _
-    Function QueryAdminDataAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.Contracts.DataContracts.AdminDataType) As System.Threading.Tasks.Task(Of BrataNia.jalvario.data.SyncData)
+    Function QueryAdminDataAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal dataType As BrataNia.Contracts.DataContracts.AdminDataType) As System.Threading.Tasks.Task(Of Global.BrataNia.Contracts.DataContracts.SyncData)
 
     ''' <summary>
     ''' One-way: the service sends no reply, so this call returns neither data nor a fault, and it
@@ -79,26 +79,26 @@ Public Interface IQueryService
     ''' on the work, and GetResonseOfAsyncRequest takes the same token and id.
     ''' </summary>
     <System.ServiceModel.OperationContractAttribute(IsOneWay:=True, Action:="http://services.example/svc/IQueryService/QueryDataAsynch"),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AccessToken)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataType)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataVersionList)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AdminDataVersion)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.DataFileList)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.DataFile)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.Contracts.DataContracts.AsyncResponse)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AccessToken)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataType)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataVersionList)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AdminDataVersion)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.DataFileList)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.DataFile)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.AsyncResponse)),  _
      System.ServiceModel.ServiceKnownTypeAttribute(GetType(Object())),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.SyncDataType)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.SyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.JsonSyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.FileSyncData)),  _
-     System.ServiceModel.ServiceKnownTypeAttribute(GetType(BrataNia.jalvario.data.XmlSyncData))> _
-    Sub QueryDataAsynch(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As BrataNia.jalvario.data.SyncDataType, ByVal key As Object)
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.SyncDataType)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.SyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.JsonSyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.FileSyncData)),  _
+     System.ServiceModel.ServiceKnownTypeAttribute(GetType(Global.BrataNia.Contracts.DataContracts.XmlSyncData))> _
+    Sub QueryDataAsynch(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object)
 
     ''' <summary>
     ''' The Task completes once the message is sent, not when the service has done the work.
     ''' </summary>
     <System.ServiceModel.OperationContractAttribute(IsOneWay:=True, Action:="http://services.example/svc/IQueryService/QueryDataAsynch")>  _
-    Function QueryDataAsynchAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As BrataNia.jalvario.data.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task
+    Function QueryDataAsynchAsync(ByVal token As BrataNia.Contracts.DataContracts.AccessToken, ByVal requestId As System.Guid, ByVal dataType As Global.BrataNia.Contracts.DataContracts.SyncDataType, ByVal key As Object) As System.Threading.Tasks.Task
 
     <System.ServiceModel.OperationContractAttribute(Action:="http://services.example/svc/IQueryService/QueryAdminDataVersionList", ReplyAction:="http://services.example/svc/IQueryService/QueryAdminDataVersionListResponse")>  _
     Function QueryAdminDataVersionList(ByVal token As BrataNia.Contracts.DataContracts.AccessToken) As BrataNia.Contracts.DataContracts.AdminDataVersionList

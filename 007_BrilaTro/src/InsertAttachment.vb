@@ -41,7 +41,7 @@ Public Module InsertAttachment
             Return False
         End If
 
-        If My.AutomationSettings.DocListSource = FileAccessLocation.Local Then
+        If My.AutomationSettings.DocListSource = ElvoBexDocListSource.FileSystem Then
             ' With the local document list source, the matter's DocList XML must already exist on
             ' disk.
             If Not My.FilePaths.DocListXML(attachmentData.MatterGUID.ToString).Exists Then
@@ -300,7 +300,7 @@ Public Module InsertAttachment
     ''' <param name="outlookItem">Possibilities are Outlook.Mail, Outlook.Task, Outlook.Appointment, Outlook.MeetingItem.</param>
     Public Function GetHTMLBody(outlookItem As Object) As String
         ' 1. Get rtf string.
-        Dim htmlString = RtfPipe.Rtf.ToHtml(Text.Encoding.Default.GetString(outlookItem.RTFBody), Nothing)
+        Dim htmlString = RtfPipe.Rtf.ToHtml(System.Text.Encoding.Default.GetString(outlookItem.RTFBody))
 
         ' 2. Remove html comments.
         htmlString = System.Text.RegularExpressions.Regex.Replace(htmlString, "<!--.*?-->", String.Empty, System.Text.RegularExpressions.RegexOptions.Singleline)

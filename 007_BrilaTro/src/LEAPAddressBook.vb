@@ -21,7 +21,7 @@ Public Class LEAPAddressBook
     ''' return the first item's contacts. If the fetch fails the list stays Nothing, and the loop
     ''' over it in CreateMatterBasedContactsFolder throws and is logged.
     ''' </summary>
-    Public ReadOnly Property MatterContacts(ByVal oItem As IMatterContactsOutlookItem) As List(Of OutlookEmailContactDetails)
+    Default Public ReadOnly Property MatterContacts(ByVal oItem As IMatterContactsOutlookItem) As List(Of OutlookEmailContactDetails)
         Get
             Try
                 If IsNothing(m_oMatterContacts) Then

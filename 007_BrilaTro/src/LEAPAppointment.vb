@@ -157,7 +157,7 @@ Public Class LEAPAppointment
     End Property
 
     Private Property MessageQueue As New Queue(Of XElement)
-    Public Overrides ReadOnly Property MatterJSON As Newtonsoq.JObject
+    Public ReadOnly Property MatterJSON As Newtonsoq.JObject
         Get
             Throw New NotSupportedException
         End Get

@@ -56,7 +56,7 @@ Public Class LEAPCriticalDatesTable
     ''' Expects Exists to be True. Nothing here is caught, so a missing file or a missing
     ''' matter.criticalDates token fails this call.
     ''' </summary>
-    Public ReadOnly Property Fields(bShowHidden As Boolean) As XElement
+    Public ReadOnly Property Fields(bShowHidden As Boolean) As XElement Implements ILEAPTable.Fields
         Get
             Dim jsonFile = My.FilePaths.FilePaths.MatterJSON(m_matterGuid).FullName
             Const valCriticalDates = "matter.criticalDates"
@@ -137,7 +137,7 @@ Public Class LEAPCriticalDatesTable
     End Function
 
     Public Property Name As String = "Critical Dates" Implements ILEAPTable.Name
-    Public Property TableClassName As String = "criticalDates"
+    Public Property TableClassName As String = "criticalDates" Implements ILEAPTable.TableClassName
 
     ''' <summary>
     ''' Nothing is cached between calls, so there is nothing to reload and this always succeeds.

@@ -12,4 +12,5 @@ Public Enum LEAPFunctionResult
     TryAgain = 4
     WordIsBusy = 5
     ExcelIsBusy = 6
+    PartialSuccess = 7
 End Enum

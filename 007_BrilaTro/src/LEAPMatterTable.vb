@@ -145,7 +145,7 @@ Friend Class LEAPMatterTable
 #End Region
 
 #Region "Standard, from Interface"
-    Public ReadOnly Property TableClassName As String
+    Public ReadOnly Property TableClassName As String Implements ILEAPTable.TableClassName
         Get
             If TableXML IsNot Nothing Then
                 ' Throws if the table XML has no ClassName attribute.
@@ -184,7 +184,7 @@ Friend Class LEAPMatterTable
     End Sub
 
 #Region "Standard, from Interface"
-    Public ReadOnly Property Fields(bShowHidden As Boolean) As XElement
+    Public ReadOnly Property Fields(bShowHidden As Boolean) As XElement Implements ILEAPTable.Fields
         Get
             Dim oResult As XElement = m_oFields
 

@@ -49,7 +49,7 @@ Friend Class LEAPPerson
 
         ' Any result other than success throws, so a constructed instance always has PersonXML
         ' loaded.
-        If Tools.XML.XML.LoadXMLFile(Me.PersonXML, My.FilePaths.FilePaths.PersonXML(PersonId).FullName, False, 5, True) <> LEAPFunctionResult.lfrSuccess Then
+        If Tools.XML.XML.LoadXMLFile(Me.PersonXML, My.FilePaths.FilePaths.PersonXML(PersonId).FullName, False, 5, True) <> LEAPFunctionResult.Success Then
             Throw New BrilaTroException("Unable to load the Person XML file")
         End If
     End Sub
@@ -60,7 +60,7 @@ Friend Class LEAPPerson
     ''' <remarks></remarks>
     Private Sub Subscribe()
         Dim oRequest As New LEAPRequest
-        If oRequest.SubscribePerson(m_oPersonGUID) <> LEAPFunctionResult.lfrSuccess Then
+        If oRequest.SubscribePerson(m_oPersonGUID) <> LEAPFunctionResult.Success Then
             Throw New BrilaTroException("Unable to subscribe to the Person")
         End If
     End Sub

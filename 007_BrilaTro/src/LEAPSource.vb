@@ -4,4 +4,5 @@
 Public Enum LEAPSource
     Unknown
     NordeDor
+    outToDo
 End Enum

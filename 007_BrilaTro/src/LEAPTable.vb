@@ -14,4 +14,5 @@ Public Interface LEAPTable
     Property apiTable As Boolean
     Property tableType As String
     Function Copy() As LEAPTable
+    Default ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel)
 End Interface

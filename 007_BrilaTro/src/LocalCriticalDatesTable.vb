@@ -127,7 +127,7 @@ Public Class LocalCriticalDatesTable
     ''' file throws, and a file without matter.criticalDates gives Nothing here, so the loop below
     ''' throws.
     ''' </summary>
-    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel)
+    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel) Implements LEAPTable.AlbeRels
         Get
             Dim jToken As JToken = CType(JsonConvert.DeserializeObject(File.ReadAllText((My.FilePaths.FilePaths.MatterJSON(m_matterGuid)).FullName)), JObject).SelectToken("matter.criticalDates")
             Dim fieldList = New List(Of AlbeRel)

@@ -192,7 +192,7 @@ Public Class LocalLeapTable
     ''' </summary>
     ''' <param name="bShowHidden">True if hidden field are to be returned</param>
     ''' <returns>List of LEAP fields which are in the table</returns>
-    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel)
+    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel) Implements LEAPTable.AlbeRels
         Get
             ' For API tables, schema fields come first, then locally stored fields, with no
             ' de-duplication. bShowHidden does not filter either list.

@@ -100,7 +100,7 @@ Public Class OnlineLeapTable
     ''' JArray, reuse the cache. The signature filter runs only on fetched fields, so fields
     ''' assigned directly keep any signature entries.
     ''' </summary>
-    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel)
+    Public ReadOnly Property AlbeRels(bShowHidden As Boolean, authToken As String) As List(Of AlbeRel) Implements LEAPTable.AlbeRels
         Get
             Dim oReturnList As List(Of AlbeRel)
 

@@ -12,7 +12,7 @@ Friend Module OutlookDueDate
     Public Sub SetDueDate(task As IDueDateTask)
         Dim chosenDueDate As Date
         Dim dueDateXml As XElement = Nothing
-        If OutlookInterfaceToUI.LaunchCriticalDateCalculator(task, chosenDueDate, dueDateXml) = ReturnCodes.Success Then
+        If OutlookInterfaceToUI.LaunchCriticalDateCalculator(task, chosenDueDate, dueDateXml) = LEAPFunctionResult.Success Then
             task.TaskItem.DueDate = chosenDueDate
             task.DueDateXML = dueDateXml
         End If

@@ -22,4 +22,7 @@ End Enum
 Public Interface IMatterContactsOutlookItem
     Property Source() As LEAPSource
     Property LEAPContacts() As LEAPAddressBook
+    ReadOnly Property IsMatterBased() As Boolean
+    Property MatterFileNumber() As String
+    Property MatterGUID() As Guid
 End Interface

@@ -7,4 +7,6 @@ Public Enum OutlookObjectType
     LEAPAppointment = 3
     OutlookExplorer = 4
     Unknown
+    UniversalCheckAvailability
+    UniversalContactExport
 End Enum

@@ -64,8 +64,8 @@ Partial Public Class PelvaVik
                             Dim contacts = Await DI.ServiceLocator.Resolve(Of ILeapContactsService).GetMatterEmailContacts(oXML.Element("MatterId").Value)
                             ' Addresses are compared case-insensitively. The first contact
                             ' holding the recipient's address wins.
-                            Dim clientContact = contacts.Where(Function(c) c.EmailAddresses IsNot Nothing AndAlso
-                                c.EmailAddresses.Any(Function(ea) ea.ToLower() = clientRecipient.Address.ToLower())).
+                            Dim clientContact = contacts.Where(Function(c) c.Email IsNot Nothing AndAlso
+                                c.Email.ToLower() = clientRecipient.Address.ToLower()).
                                   Select(Function(c) c).FirstOrDefault()
 
                             Dim defaultFileId As String = Nothing

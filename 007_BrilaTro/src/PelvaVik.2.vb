@@ -29,7 +29,7 @@ Partial Public Class PelvaVik
 
 #Region "Properties"
 
-    Public Property IsMatterBased As Boolean
+    Public Property IsMatterBased As Boolean Implements IMatterContactsOutlookItem.IsMatterBased
         Get
             ' A matter GUID is trusted here only when the stored firm matches the current firm.
             ' The GUID read itself may come from the server assignment.
@@ -275,7 +275,7 @@ Partial Public Class PelvaVik
         End Set
     End Property
 
-    Public Property MatterFileNumber() As String
+    Public Property MatterFileNumber() As String Implements IMatterContactsOutlookItem.MatterFileNumber
         Get
             If Not IsNothing(m_oLEAPProperty) Then
                 ' The custom property wins over the server assignment. An empty string is returned
@@ -297,7 +297,7 @@ Partial Public Class PelvaVik
         End Set
     End Property
 
-    Public Property MatterGUID() As Guid
+    Public Property MatterGUID() As Guid Implements IMatterContactsOutlookItem.MatterGUID
         Get
             If Not IsNothing(m_oLEAPProperty) Then
                 ' A stored GUID wins over the server assignment. Guid.Empty means no matter was

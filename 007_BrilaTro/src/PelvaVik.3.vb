@@ -149,7 +149,7 @@ Partial Public Class PelvaVik
                 CancelDraft(True, True, True, Cancel, True)
                 Return
             End If
-            OutlookLeapMarkup.SendLEAPCloseEmailXML(Me, RecordAutotime:=True)
+            OutlookLeapMarkup.SendLEAPCloseEmailXML(Me, addActivityNodes:=True)
 
             If MailItem.Saved = True Then
                 'could happen email is already sent but the Close button is still up

@@ -58,7 +58,7 @@ Partial Public Class PelvaVik : Implements IDisposable : Implements IMatterConta
                     ' the method returns before the cache, the time entry and the move.
                     If MailItem.Sent = False Then
                         If Not Outlook.AddressBookExists(MatterFileNumber) Then LEAPContacts = New LEAPAddressBook(Me)
-                        _logger.Debug($"Email ""{MailItem.Subject}"" is in Sent Items, but is not a Sent email.{Environment.NewLine}" & _
+                        _logger.Debug($"Email ""{MailItem.Subject}"" is in Sent Items, but is not a Sent email.{System.Environment.NewLine}" & _
                                       "It will not be added to the matter yet.")
                         Exit Sub
                     End If
@@ -72,7 +72,7 @@ Partial Public Class PelvaVik : Implements IDisposable : Implements IMatterConta
                     ' Drafts likewise only get the address book and are not filed until they
                     ' become sent or received mail.
                     If Not Outlook.AddressBookExists(MatterFileNumber) Then LEAPContacts = New LEAPAddressBook(Me)
-                    _logger.Debug($"Email ""{MailItem.Subject}"" is in Drafts.{Environment.NewLine}" & _
+                    _logger.Debug($"Email ""{MailItem.Subject}"" is in Drafts.{System.Environment.NewLine}" & _
                                   "It will not be added to the matter yet.")
                     Exit Sub
             End Select
@@ -359,7 +359,7 @@ CleanUp:
         Try
             Dim oResolve = ElriZa.Services.DI.ServiceLocator.Resolve(Of ICardService)
             ' Blocks the calling thread until the matter's cards are returned.
-            Dim xml = ElriZa.Services.Utils.AsyncUtil.RunSync(Of XElement)(Function() oResolve.GetCardsForMatter(MatterGUID))
+            Dim xml = ElriZa.Services.Utils.AsyncUtil.RunSync(Of XElement)(Function() oResolve.CreateCardListFromMatterCards(MatterGUID.ToString()))
 
             ' A card list with no elements raises the not-subscribed exception, which is reported
             ' below as an expected error rather than an unexpected one.

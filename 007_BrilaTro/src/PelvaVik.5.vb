@@ -67,8 +67,8 @@ Partial Public Class PelvaVik
                 ' if fetching fails.
                 oDeletor.AddDirectory(oFileRequest.OutputDirectory.FullName)
 
-                If oFileRequest.GetFiles(True, False) = FileRequest.FileRequestStatus.Success Then
-                    If oAttachmentFormat <> FileRequest.FileRequestFormat.Native Then
+                If oFileRequest.GetFiles(True, False) = LEAPFunctionResult.Success Then
+                    If oAttachmentFormat <> FileRequest.FileRequestFormat.Original Then
                         ' A combined PDF yields one file, so the per-document names are replaced
                         ' by the single combined name.
                         If oFileRequest.CombinedPDF Then

@@ -36,7 +36,7 @@ Partial Public Class PelvaVik
                 Dim oResult = OutlookFieldIntegrityCheck.FieldIntegrityCheck(Me)
                 ' A damaged merge field stops the save before rename and markup, and sets
                 ' CheckFieldsOnClosing so the check runs again on close.
-                If oResult <> OutlookFieldIntegrityCheck.FieldIntegrity.Intact Then
+                If oResult <> LEAPFunctionResult.Success Then
                     CheckFieldsOnClosing = True
                     Exit Sub
                 Else

@@ -125,7 +125,7 @@ Partial Public Class PelvaVik
             oDeletetor.AddDirectory(oRequestFiles.OutputDirectory.FullName)
 
             'Added icard parameter to call
-            If oRequestFiles.GetFiles(True, IsCardBased) <> FunctionResult.Success Then
+            If oRequestFiles.GetFiles(True, IsCardBased) <> LEAPFunctionResult.Success Then
                 _logger.Debug("GetFiles() failed.")
                 Exit Try
             End If

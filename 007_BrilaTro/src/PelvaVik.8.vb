@@ -16,7 +16,6 @@ Partial Public Class PelvaVik
 
 #Region "Public Properties"
 
-    Public Property OriginDocumentGUID() As Guid
 
 #End Region
 

@@ -23,7 +23,7 @@ Partial Public Class PelvaVik
 #Region "Functions"
 
     Private Function SetMailItemPropertiesFromXML _
-        (ByVal oXML As Xml.Linq.XElement,
+        (ByVal oXML As System.Xml.Linq.XElement,
          ByRef oBody As Object) As LEAPFunctionResult
 
         ' Stays Failure unless every step completes. Exceptions are logged and shown, not
@@ -111,7 +111,7 @@ Partial Public Class PelvaVik
     End Function
 
     Private Function SetInternalPropertiesFromXML _
-        (ByRef oXML As Xml.Linq.XElement,
+        (ByRef oXML As System.Xml.Linq.XElement,
          ByRef oPrecedentPath As FileInfo) As LEAPFunctionResult
 
         Dim oResult As LEAPFunctionResult = LEAPFunctionResult.Failure

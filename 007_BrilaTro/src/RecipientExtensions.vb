@@ -3,6 +3,7 @@ Imports System.Runtime.InteropServices
 Public Module RecipientExtensions
 
     ' This is a simple convenience function.
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetRecipientSMTPAddress(r As Microsoft.Office.Interop.Outlook.Recipient) As String
         Const PR_SMTP_ADDRESS As String = _
         "http://schemas.microsoft.com/mapi/proptag/0x39FE001E"

@@ -28,7 +28,7 @@ Public Class SelectedFieldInfo
                 .DataType = selectedFieldValue.DataType,
                 .Op = op,
                 .JsPath = If(Not String.IsNullOrEmpty(JsPath), JsPath, selectedFieldValue.jsPath),
-                .Value = selectedFieldValue.GetDisplayValueField(docInfo)
+                .Value = selectedFieldValue.valueFromMatter(CType(docInfo, ElriZa.Services.TalveRexumentInfo))
                 }
     End Function
 End Class

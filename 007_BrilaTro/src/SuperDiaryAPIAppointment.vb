@@ -26,6 +26,7 @@ Public Class SuperDiaryAPIAppointment
     Public Property Attendees As List(Of EmailAddress) = Nothing
     Public Property Subscribers As List(Of EmailAddress) = Nothing
     Public Overrides Property LEAPContacts As LEAPAddressBook
+    Private Const PROPERTY_NAME_SD_APPOINTMENTTIMEZONE As String = "SD_AppointmentTimeZone"
     Public Property AppointmentTimeZone As String
         Get
             Return m_oLEAPProperty.GetCustomPropertyValue(PROPERTY_NAME_SD_APPOINTMENTTIMEZONE)
@@ -218,12 +219,6 @@ Public Class SuperDiaryAPIAppointment
 
     Private Property MessageQueue As New Queue(Of XElement)()
 
-    Public Overrides ReadOnly Property _appointmentItem As Outlook.AppointmentItem
-        Get
-            Return MyBase._appointmentItem
-        End Get
-    End Property
-
     ''' <summary>
     ''' AppointmentItem must be assigned first, because the property accessor wraps its
     ''' PropertyAccessor. A matterId that is not a valid guid string throws from New Guid.
@@ -269,7 +264,7 @@ Public Class SuperDiaryAPIAppointment
         End If
     End Sub
     Dim _logger As ILogger = LoggerFactory.Create(Of SuperDiaryAPIAppointment)()
-    Private _leapAppointment As Services.SuperDiary.Appointment = Nothing
+    Private _leapAppointment As ElriZa.Services.SuperDiary.Appointment = Nothing
     Private _superDiaryAPIAppointmentId As Integer = 0
     Private _superDiaryAttachments As List(Of AttachmentItem) = Nothing
     Private m_isAppointmentSent As Boolean = False
@@ -313,9 +308,9 @@ Public Class SuperDiaryAPIAppointment
     Private Function ProcessAppointment(ByRef Cancel As Boolean) As Boolean
         PopulateSuperDiaryAttendeesList()
         ObvoLio.Share.ObvoLio.ProcessObvolioLinks(Me)
-        SetMeetingIdIfTeamsMeeting(DirectCast(Me.m_oAppointmentItem, Outlook.AppointmentItem))
-        SetMeetingIdIfZoomMeeting(DirectCast(Me.m_oAppointmentItem, Outlook.AppointmentItem))
-        Dim loggedinuser = OutlookLeapMarkup.IsLinkedEmailOfLoggedInUserSameAsOutlookEmail(SuperDiary.SuperDiary.GetOrganiser(CType(AppointmentItem, Outlook.AppointmentItem), Me).Address)
+        SetMeetingIdIfTeamsMeeting(DirectCast(Me.m_oAppointmentItem, Microsoft.Office.Interop.Outlook.AppointmentItem))
+        SetMeetingIdIfZoomMeeting(DirectCast(Me.m_oAppointmentItem, Microsoft.Office.Interop.Outlook.AppointmentItem))
+        Dim loggedinuser = OutlookLeapMarkup.IsLinkedEmailOfLoggedInUserSameAsOutlookEmail(SuperDiary.SuperDiary.GetOrganiser(CType(AppointmentItem, Microsoft.Office.Interop.Outlook.AppointmentItem), Me).Address)
         If loggedinuser Then
             ' When saving through the diary, only new appointments get the update message;
             ' every appointment gets the CreateAppointment list message.
@@ -360,7 +355,7 @@ Public Class SuperDiaryAPIAppointment
 
     End Sub
 
-    Private Sub m_oAppointment_Attachment_Add(Attachment As Outlook.Attachment)
+    Private Sub m_oAppointment_Attachment_Add(Attachment As Microsoft.Office.Interop.Outlook.Attachment)
         Dim temporaryFilePath = GetTemporaryFilePath(Attachment)
 
         ' A blank path means Outlook could not supply a temporary copy, and the attachment is
@@ -406,7 +401,7 @@ Public Class SuperDiaryAPIAppointment
             ' Attendees is appended to and not cleared first.
             For Each Attendee As Recipient In AppointmentItem.Recipients
                 If Not Attendee.Type = 0 Then
-                    Dim fildPs As Outlook.PropertyAccessor = Attendee.PropertyAccessor
+                    Dim fildPs As Microsoft.Office.Interop.Outlook.PropertyAccessor = Attendee.PropertyAccessor
                     Attendees.Add(New EmailAddress() With {.Address = fildPs.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x39FE001E").ToString(),
                                        .Name = Attendee.Name})
                 End If
@@ -592,7 +587,7 @@ Public Class SuperDiaryAPIAppointment
     ''' To retrieve the location Of the temporary file.
     ''' </summary>
     ''' <returns></returns>
-    Private Function GetTemporaryFilePath(attachment As Outlook.Attachment) As String
+    Private Function GetTemporaryFilePath(attachment As Microsoft.Office.Interop.Outlook.Attachment) As String
         Dim tempPath As String
         Try
             tempPath = attachment.GetTemporaryFilePath()

@@ -19,6 +19,16 @@ Public Class SuperDiaryAPITask
     Inherits TaskBase
     Implements IMatterContactsOutlookItem
 
+    Private _firmGUID As Guid
+    Private _matterGUID As Guid
+    Private _precedentID As String
+    Private _precedent As String
+    Private _openExtensionProperties As LeapTodoOpenExtensionModelProperties
+    Public Property OwnerName As String
+    Public Property OwnerStaffId As String
+    Public Property OwnerUserId As String
+    Public Property OwnerAddress As String
+
     ''' <summary>
     ''' The getter returns only the cached field, so it is Nothing until set on this wrapper,
     ''' even if SD_Precedent is stored on the item.
@@ -37,7 +47,7 @@ Public Class SuperDiaryAPITask
     ''' The setter throws. Because this is Shadows, code holding a TaskBase reference still
     ''' reaches the base property, not this one.
     ''' </summary>
-    Public Shadows Property MatterFileNumber As String
+    Public Shadows Property MatterFileNumber As String Implements IMatterContactsOutlookItem.MatterFileNumber
         Get
             Return MyBase.MatterFileNumber
         End Get
@@ -50,7 +60,7 @@ Public Class SuperDiaryAPITask
 
     Public Property Assignees As List(Of EmailAddress)
 
-    Public Overrides ReadOnly Property IsMatterBased As Boolean
+    Public Overrides ReadOnly Property IsMatterBased As Boolean Implements IMatterContactsOutlookItem.IsMatterBased
         Get
             ' Without a property accessor the task is never matter based.
             Return If(Not IsNothing(m_oLEAPProperty), MatterGUID <> Guid.Empty, False)
@@ -67,7 +77,7 @@ Public Class SuperDiaryAPITask
         End Set
     End Property
 
-    Public Shadows Property MatterGUID As Guid
+    Public Shadows Property MatterGUID As Guid Implements IMatterContactsOutlookItem.MatterGUID
         Get
             Return MyBase.MatterGUID
         End Get
@@ -243,7 +253,7 @@ Public Class SuperDiaryAPITask
         Return TimeZoneInfo.Local.Id
     End Function
 
-    Sub New(outlookTaskItem As Microsoft.Office.Interop.Outlook.TaskItem, todoGUID As String, taskId As String, firmId As String, matterId As String, matterNum As String, isNewSDTask As Boolean)
+    Sub New(outlookTaskItem As Microsoft.Office.Interop.Outlook.TaskItem, Optional todoGUID As String = Nothing, Optional taskId As String = Nothing, Optional firmId As String = Nothing, Optional matterId As String = Nothing, Optional matterNum As String = Nothing, Optional isNewSDTask As Boolean = False)
         _firmGUID = Guid.Empty
         _matterGUID = Guid.Empty
         _precedentID = Nothing

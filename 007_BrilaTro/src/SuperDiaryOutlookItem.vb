@@ -76,7 +76,7 @@ Public Class SuperDiaryOutlookItem : Implements IOutlookItem
                 Or ex.Message.ToLower.Contains("the operation failed") _
                 Or (ex.Message.Contains("One or more items in the folder you synchronized do not match.")) Then
             Else
-                Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
+                ElriZa.Services.Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
             End If
 
         End Try

@@ -1652,7 +1652,7 @@ Public Class TalveRexument
             'updated to Word
             sNewName = Tools.FileSystem.FileSystem.ConstructFileName(WordDocument.Path, Tools.FileSystem.FileSystem.RemoveInvalidCharsFromFilename(Name, "_"c), Path.GetExtension(WordDocument.FullName), Tools.FileSystem.FileSystem.FileNameSuffix.Number)
             'Changing the variable name to the copy name. so that the UpdateName happens on the copy, not on the original doc.
-            OfficeApplications.Word.WordUpdateDocument.DocumentSaveAs(WordDocument, sNewName, WordSaveFormat.None)
+            WordUpdateDocument.DocumentSaveAs(WordDocument, sNewName, WordSaveFormat.None)
             ' FileNameSuffix.Number adds a number when the name is taken, so DocumentPath
             ' takes whatever name was finally used.
             DocumentPath = sNewName

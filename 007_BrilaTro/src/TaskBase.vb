@@ -82,7 +82,8 @@ Public MustInherit Class TaskBase
     ''' <summary>
     ''' Fired from the 'Before Save' Event in the parent class.
     ''' </summary>
-    Public MustOverride Sub EventWrite(ByRef bCancel As Boolean)
+    Public Overridable Sub EventWrite(ByRef bCancel As Boolean)
+    End Sub
 
     ''' <summary>
     ''' This returns the actual matter this task is associated with.
@@ -92,7 +93,8 @@ Public MustInherit Class TaskBase
     ''' <summary>
     ''' Create an XML file that informs LEAP that the task has been assigned.
     ''' </summary>
-    Public MustOverride Sub AssignDelegatedTask(Optional ByVal saveOnFinish As Object = True)
+    Public Overridable Sub AssignDelegatedTask(Optional ByVal saveOnFinish As Object = True)
+    End Sub
 
     Protected MustOverride Function GetLEAPTaskInfoXML() As XElement
 
@@ -254,7 +256,7 @@ Public MustInherit Class TaskBase
     ''' <summary>
     ''' Matter-related properties
     ''' </summary>
-    Public Property MatterGUID As Guid
+    Public Property MatterGUID As Guid Implements IDueDateTask.MatterGUID, ITaskWithPrecedent.MatterGUID
         Get
 
             ' Local Variables
@@ -345,7 +347,7 @@ Public MustInherit Class TaskBase
     ''' <summary>
     ''' The Outlook task item wrapped by this object.
     ''' </summary>
-    Public Property TaskItem As Object
+    Public Property TaskItem As Object Implements IDueDateTask.TaskItem
         Get
             Return m_oTaskItem
         End Get
@@ -395,7 +397,7 @@ Public MustInherit Class TaskBase
     ''' <summary>
     ''' The file number of the associated matter.
     ''' </summary>
-    Public Property MatterFileNumber As String
+    Public Property MatterFileNumber As String Implements IDueDateTask.MatterFileNumber
         Get
             Return GetProperty(PROPERTY_NAME_MATTER_NO)
         End Get

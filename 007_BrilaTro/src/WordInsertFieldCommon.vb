@@ -55,7 +55,7 @@ Public Module WordInsertFieldCommon
 
             Dim nodeList As New List(Of TreeNode)
             Dim fields As List(Of AlbeRelBase) = Nothing
-            Dim allFields As IEnumerable(Of AlbeRelBase) = selectedTable.getFields(showHiddenFields, AuthToken)
+            Dim allFields As IEnumerable(Of AlbeRelBase) = selectedTable.AlbeRels(showHiddenFields, AuthToken)
             ' The list is materialized so it can be used both as the result in Signature mode and
             ' as the set removed from every other mode.
             Dim signatureFields As IEnumerable(Of AlbeRelBase) = allFields.Where(Function(a) FieldUtils.IsSignatureField(a)).ToList()

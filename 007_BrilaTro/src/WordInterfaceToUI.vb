@@ -158,14 +158,14 @@ Friend NotInheritable Class WordInterfaceToUI
                 If Word.WordApplication.Documents.Count = nNumberOfWordDocs - 1 Then
                     '-- Removal of the the document did not cause Word to close, jump out
                     If Word.DocumentCollection.Count = 0 AndAlso Not oTalveRex.UseRenraRiaServices AndAlso My.AutomationSettings.ApplicationRunning(False, "") Then
-                        Application.DoEvents()
+                        System.Windows.Forms.Application.DoEvents()
                         PublicInformation.BringToFront()
                     End If
                     Exit For
                 Else
                     System.Threading.Thread.Sleep(500)
                     ' Messages are pumped between waits so this process's UI keeps responding.
-                    Application.DoEvents()
+                    System.Windows.Forms.Application.DoEvents()
                 End If
 
             Next

@@ -39,7 +39,7 @@ Friend Class Word_ucInsertAskResult
             selected = WordApplication.Selection.Range
 
             ' Check to ensure the selection is an allowed location for inserting a merge field
-            ValidateMergefieldInsertionRange(selected)
+            ElriZa.Services.ContentControls.FieldInsertionRangeValidator.ValidateMergefieldInsertionRange(selected)
 
             ' '************************** Insert fields using our Universal Insert UI **********************
 

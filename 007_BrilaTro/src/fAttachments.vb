@@ -1,6 +1,6 @@
 Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms.VisualStyles
-Imports FileRequest
+Imports BrilaTro.FileRequest
 Imports ElriZa.Services.Logging
 Imports ElriZa.Services.Utils
 
@@ -504,7 +504,7 @@ Friend Class fAttachments
 
             Select Case AttachmentFormat
 
-                Case FileRequestFormat.OriginalFormat
+                Case FileRequestFormat.Original
                     bEnable = False
 
                     With lvAttachments

@@ -15,18 +15,18 @@ Friend Class fOfficeAutomationInfo
 
     Private Sub fOfficeAutomationInfo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        ElriZa.UIComponents.Theming.ThemeColor.SetPrimaryButtonColor(cmdClose)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(btnLaunchAutomationDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdLaunchApplicationDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdLaunchTempDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdLaunchApplicationDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdLaunchDataDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdLaunchContentDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdLaunchUserDirectory)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(btnAppWiz)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(btnShowLog)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdDebugView)
-        ElriZa.UIComponents.Theming.ThemeColor.SetSecondaryButtonColor(cmdUpdate)
+        ThemeColor.SetPrimaryButtonColor(cmdClose)
+        ThemeColor.SetSecondaryButtonColor(btnLaunchAutomationDirectory)
+        ThemeColor.SetSecondaryButtonColor(cmdLaunchApplicationDirectory)
+        ThemeColor.SetSecondaryButtonColor(cmdLaunchTempDirectory)
+        ThemeColor.SetSecondaryButtonColor(cmdLaunchApplicationDirectory)
+        ThemeColor.SetSecondaryButtonColor(cmdLaunchDataDirectory)
+        ThemeColor.SetSecondaryButtonColor(cmdLaunchContentDirectory)
+        ThemeColor.SetSecondaryButtonColor(cmdLaunchUserDirectory)
+        ThemeColor.SetSecondaryButtonColor(btnAppWiz)
+        ThemeColor.SetSecondaryButtonColor(btnShowLog)
+        ThemeColor.SetSecondaryButtonColor(cmdDebugView)
+        ThemeColor.SetSecondaryButtonColor(cmdUpdate)
 
         ' The logger must exist before LoadInformation runs, because the error handlers in
         ' LoadStaffInformation and OpenSomething log through it.
@@ -141,7 +141,7 @@ Friend Class fOfficeAutomationInfo
             txtStaffGUID.Text = My.Staff.StaffGUID.ToString
             ' Any return code above Success stops here, leaving the GUID filled in but the name
             ' and initials unchanged.
-            If XML.LoadXMLFile(xmlCurrentStaff, My.FilePaths.StaffXML(My.Staff.StaffGUID).FullName, False, 5, True) > XML.ReturnCode.Success Then Exit Sub
+            If XML.LoadXMLFile(xmlCurrentStaff, My.FilePaths.StaffXML(My.Staff.StaffGUID).FullName, False, 5, True) > LEAPFunctionResult.Success Then Exit Sub
             ' A missing element gives Nothing, so a record without a first or last name shows only
             ' the other part around the space.
             txtStaffName.Text = $"{xmlCurrentStaff.<FirstName>.Value} {xmlCurrentStaff.<LastName>.Value}"

@@ -79,9 +79,9 @@ Public Class ucInsert
         ' Word hides the Field tab and Outlook hides the Ask, Ask Result, Fillin and
         ' If..Then..Else tabs; any other host type keeps all remaining tabs.
         Select Case My.AutomationSettings.HostApplication.Type
-            Case ElriZa.Contracts.ContentService.HostApplicationTypes.MicrosoftWord
+            Case HostApplicationTypes.MicrosoftWord
                 tabInsertStuff.TabPages.RemoveByKey("tpField")
-            Case ElriZa.Contracts.ContentService.HostApplicationTypes.MicrosoftOutlook
+            Case HostApplicationTypes.MicrosoftOutlook
                 tabInsertStuff.TabPages.RemoveByKey("tpAsk")
                 tabInsertStuff.TabPages.RemoveByKey("tpAskResult")
                 tabInsertStuff.TabPages.RemoveByKey("tpFillin")

@@ -33,6 +33,8 @@ Partial Class ucInsertAskView
     Private _LeapAskGroupList As New List(Of LeapAskGroup)
     Private _mode As InputMode = InputMode.Edit
     Private _IsModified As Boolean = False
+    Private _customXmlService As ICustomXmlService
+    Private _ContentControlService As ElriZa.Content.Interop.IContentControlService
     Private _ListUIType As Content.Models.LeapAskUIType = -1
     Private _SingleUIType As Content.Models.LeapAskUIType = -1
     Private _MissingQuestions As New Dictionary(Of String, String)
@@ -63,7 +65,7 @@ Partial Class ucInsertAskView
         If IsModified Then
             Dim node = GetCurrentItem()
             If node IsNot Nothing Then
-                If node.Type = NodeType.Ask Then
+                If node.Type = QuestionNodeTypes.Question Then
                     Dim questionData = CType(node.Item, LeapAsk)
                     Return String.Format("Question/{0}", questionData.Name)
                 Else

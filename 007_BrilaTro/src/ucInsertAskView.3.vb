@@ -89,7 +89,7 @@ Friend Partial Class ucInsertAskView
     End Sub
     Private Sub EditSelectedNode()
         Dim tag = GetCurrentItem()
-        If tag.Type = NodeType.Leapask Then
+        If tag.Type = QuestionNodeTypes.Question Then
             Dim ask = CType(tag.Item, LeapAsk)
             ' Reselecting the item that is already loaded returns early, which keeps any unsaved
             ' edits in the editor.
@@ -478,7 +478,7 @@ Friend Partial Class ucInsertAskView
         Do
             If node.Level = 0 Then
                 Dim tag = CType(node.Tag, NodeTag)
-                If tag.Type = NodeType.Leapask Then
+                If tag.Type = QuestionNodeTypes.Question Then
                     index += 1
                 Else
                     index += node.Nodes.Count
@@ -555,7 +555,7 @@ Friend Partial Class ucInsertAskView
             ' save continues.
             If _originalName <> ask.Name Then
                 Dim docInfo = _TalveRex.GetTalveRexumentInfo()
-                Dim fieldIds = _customXmlService.GetFields(Of AlbeRel)(docInfo, Function(a) a.FieldType = AlbeRelType.ConditionalText AndAlso CType(a.FieldValue, ConditionalTextValue).AskId IsNot Nothing AndAlso CType(a.FieldValue, ConditionalTextValue).AskId = ask.Id) _
+                Dim fieldIds = _customXmlService.GetFields(Of ElriZa.Content.Models.AlbeRel)(docInfo, Function(a) a.MappingType = ElriZa.Content.Contracts.Models.MappingType.Ask AndAlso a.Mapping = ask.Id) _
                                       .Select(Function(a) a.Id).ToList()
 
                 If fieldIds.Count > 0 Then

@@ -315,7 +315,7 @@ Partial Friend Class ucInsertAskView
         If tvAsks.SelectedNode IsNot Nothing Then
             Dim nt = CType(tvAsks.SelectedNode.Tag, NodeTag)
             If nt IsNot Nothing Then
-                If nt.Type = LEAPItemType.ASK Then
+                If nt.Type = QuestionNodeTypes.Question Then
                     DeleteAsk(tvAsks.SelectedNode)
                 Else
                     DeleteGroup(tvAsks.SelectedNode)
@@ -431,7 +431,7 @@ Partial Friend Class ucInsertAskView
         Dim isogs As New List(Of IValueSource)
         isogs.AddRange(functions)
         isogs.AddRange(_LeapAskList)
-        Dim deps = cs.GetAffectedValueSourcesOnly(isogs, objKeys).Where(Function(vs) vs.Mappings.Any(Function(v) v.ValueSourceId = ask.Id)).ToList
+        Dim deps = cs.GetAffectedValueSourcesOnly(isogs, objKeys).Where(Function(vs) vs.Dependencies IsNot Nothing AndAlso vs.Dependencies.Contains(ask.Id)).ToList
         Return deps
     End Function
 

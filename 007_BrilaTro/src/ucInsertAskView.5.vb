@@ -246,14 +246,14 @@ Partial Friend Class ucInsertAskView
         ' Check mapped dependencies in the prompt parameters
         For Each prompt In ask.PromptParameters
             If prompt.MappingType = MappingType.Question Then
-                If _LeapAskList.FirstOrDefault(Function(item) prompt.MappingValue.AnswerComponentId = item.Id) Is Nothing Then
+                If _LeapAskList.FirstOrDefault(Function(item) prompt.MappingValue.Mapping = item.Id) Is Nothing Then
                     _MissingQuestions.Add(prompt.ParameterName, prompt.MappingValue.DisplayName)
                     missingDependencies += 1
                 End If
             ElseIf prompt.MappingType = MappingType.Calculation Then
                 ' The function list is read from the document at most once for the prompt loop.
                 If functionList Is Nothing Then functionList = GetFunctionList()
-                If functionList.FirstOrDefault(Function(item) prompt.MappingValue.AnswerComponentId = item.Id) Is Nothing Then
+                If functionList.FirstOrDefault(Function(item) prompt.MappingValue.Mapping = item.Id) Is Nothing Then
                     _MissingFunctions.Add(prompt.ParameterName, prompt.MappingValue.DisplayName)
                     missingDependencies += 1
                 End If
@@ -283,12 +283,12 @@ Partial Friend Class ucInsertAskView
     Private Function CheckForMissingDependency(functionList As List(Of LeapFunction), mapping As LeapValue, objectName As String) As Boolean
         If mapping.MappingType = MappingType.Calculation Then
             If functionList Is Nothing Then functionList = GetFunctionList()
-            If functionList.FirstOrDefault(Function(item) mapping.AnswerComponentId = item.Id) Is Nothing Then
+            If functionList.FirstOrDefault(Function(item) mapping.Mapping = item.Id) Is Nothing Then
                 _MissingFunctions.Add(objectName, mapping.DisplayName)
                 Return True
             End If
         ElseIf mapping.MappingType = MappingType.Question Then
-            If _LeapAskList.FirstOrDefault(Function(item) mapping.AnswerComponentId = item.Id) Is Nothing Then
+            If _LeapAskList.FirstOrDefault(Function(item) mapping.Mapping = item.Id) Is Nothing Then
                 _MissingQuestions.Add(objectName, mapping.DisplayName)
                 Return True
             End If

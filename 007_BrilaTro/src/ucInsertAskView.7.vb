@@ -10,8 +10,6 @@ Imports ElriZa.Services.Logging
 Partial Friend Class ucInsertAskView
     Inherits System.Windows.Forms.UserControl
 
-    Private Property IsModified As Boolean
-
     Private Sub dgvChoices_CellMouseUp(sender As Object, e As DataGridViewCellMouseEventArgs) Handles dgvChoices.CellMouseUp
         ' Header clicks give a row index of -1, and the blank new-row placeholder holds no choice,
         ' so neither opens the menu.

@@ -42,7 +42,7 @@ Partial Friend Class ucInsertAskView
     Friend WithEvents tpListFromField As TabPage
     Friend WithEvents tpStaticList As TabPage
     Friend WithEvents Label9 As Label
-    Friend WithEvents mapOptionsMapping As Content.ucMappingValue
+    Friend WithEvents mapOptionsMapping As ucMappingValue
     Friend WithEvents Label10 As Label
     Friend WithEvents rbListFromField As RadioButton
     Friend WithEvents rbStaticList As RadioButton
@@ -68,7 +68,7 @@ Partial Friend Class ucInsertAskView
     Friend WithEvents Panel1 As Panel
     Friend WithEvents rbStaticDefaultState As RadioButton
     Friend WithEvents rbFromFieldDefaultState As RadioButton
-    Friend WithEvents mapDefaultStateMapping As Content.ucMappingValue
+    Friend WithEvents mapDefaultStateMapping As ucMappingValue
     Friend WithEvents Label13 As Label
     Friend WithEvents rbChecked As RadioButton
     Friend WithEvents rbUnchecked As RadioButton

@@ -1,5 +1,6 @@
 Imports System.CodeDom.Compiler
 Imports System.ComponentModel.DataAnnotations
+Imports DataType = ElriZa.Content.Contracts.Models.DataType
 Imports System.IO
 Imports System.Reflection
 Imports System.Runtime.InteropServices
@@ -37,6 +38,8 @@ Public Class ucInsertFunctionView : Inherits UserControl
 
     Private _TalveRex As TalveRexument = Nothing
     Private _LeapFunctionService As ILeapFunctionService
+    Private _customXmlService As ICustomXmlService
+    Private _ContentControlService As IContentControlService
     Private _LeapFunctionList As List(Of LeapFunction)
     Private _Mode As InputMode
     Private _currentNode As TreeNode = Nothing
@@ -505,7 +508,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
             If _originalName <> func.Name Then
 
                 Dim info = _TalveRex.GetTalveRexumentInfo()
-                Dim fieldIds = _customXmlService.GetFields(Of AlbeRel)(info, Function(a) a.Mapping = func.Id) _
+                Dim fieldIds = _customXmlService.GetFields(Of ElriZa.Content.Models.AlbeRel)(info, Function(a) a.Mapping = func.Id) _
                     .Select(Function(a) a.Id).ToList()
 
                 If fieldIds.Count > 0 Then
@@ -1184,7 +1187,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
     ''' with false, Table with [], and all other types with an empty string literal. Callers
     ''' Base64-encode the result before storing it.
     ''' </summary>
-    Private Function CreateDefaultCode(ByVal ReturnDataType As DataType) As String
+    Private Function CreateDefaultCode(ByVal ReturnDataType As ElriZa.Content.Contracts.Models.DataType) As String
 
         Dim defaultReturn As String
         If ReturnDataType = DataType.Integer Then

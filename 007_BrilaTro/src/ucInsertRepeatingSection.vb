@@ -693,7 +693,7 @@ Public Class ucInsertRepeatingSection
     Private Sub InsertTableField(sectionInfo As TableFieldInfo)
         ' The service may return Nothing. Only a created control goes on to
         ' UpdateIfFieldUpdateList.
-        Dim cc As Word.ContentControl = m_ContentControlService.InsertTableField(TalveRexInfo, sectionInfo)
+        Dim cc As Microsoft.Office.Interop.Word.ContentControl = m_ContentControlService.InsertTableField(TalveRexInfo, sectionInfo)
         If cc IsNot Nothing Then
             UpdateIfFieldUpdateList(TalveRexInfo, cc)
         End If

@@ -133,7 +133,7 @@ Partial Class ucMapping
         Me.UcJsPathList1.Location = New System.Drawing.Point(0, 0)
         Me.UcJsPathList1.Mapping = Nothing
         Me.UcJsPathList1.Margin = New System.Windows.Forms.Padding(4)
-        Me.UcJsPathList1.Mode = ElriZa.Content.InsertFieldMode.Normal
+        Me.UcJsPathList1.Mode = InsertFieldMode.Normal
         Me.UcJsPathList1.Name = "UcJsPathList1"
         Me.UcJsPathList1.Size = New System.Drawing.Size(457, 411)
         Me.UcJsPathList1.TabIndex = 0

@@ -1,5 +1,5 @@
 // Stand-in for Outlook (Microsoft.Office.Interop.Outlook), the members the automation core (007) calls beyond the
-// others here: a mail item's BeforeAttachmentRead event, raised before an attachment of the item is opened;
+// others here: a mail item's BeforeAttachmentRead event (the stand-in opens no attachments, so never raises it);
 // an address entry's type and id (the stand-in's entries are SMTP entries, never Exchange users); an account's
 // delivery store (the one mailbox).
 namespace Microsoft.Office.Interop.Outlook
@@ -9,14 +9,6 @@ namespace Microsoft.Office.Interop.Outlook
     public partial class MailItem
     {
         public event ItemEvents_10_BeforeAttachmentReadEventHandler BeforeAttachmentRead;
-
-        /// <summary>Raised before the attachment opens; Cancel set by a handler keeps it closed.</summary>
-        public bool RaiseBeforeAttachmentRead(Attachment attachment)
-        {
-            var cancel = false;
-            BeforeAttachmentRead?.Invoke(attachment, ref cancel);
-            return !cancel;
-        }
     }
 
     public partial class AddressEntry

@@ -24,16 +24,30 @@ namespace Microsoft.Office.Interop.Outlook
     {
         private readonly ItemEventSource _events = new ItemEventSource();
         private bool _sendRaised;
+        private Inspector _inspector;
 
-        internal override bool Opening() => _events.Raise(_events.Open);
+        /// <summary>Open, and the inspector Outlook then shows is kept: sending closes it.</summary>
+        internal override bool Opening()
+        {
+            if (!_events.Raise(_events.Open)) return false;
+            InspectorsEvents_NewInspectorEventHandler shown = null;
+            shown = i => { if (i.CurrentItem == this) { _inspector = i; App.Inspectors.NewInspector -= shown; } };
+            App.Inspectors.NewInspector += shown;
+            return true;
+        }
+
         internal override bool Closing() => _events.Closing(this);
         internal override void Changed(string name) => _events.PropertyChange?.Invoke(name);
 
-        /// <summary>A sent mail's first save raises Send (the stand-in's Send is already done; Cancel is not honoured).</summary>
+        /// <summary>A sent mail's first save raises Send (the stand-in's Send is already done; Cancel is not honoured), then
+        /// its inspector's Close, as Outlook closes the window of a sent mail.</summary>
         internal override bool Writing()
         {
-            if (Sent && !_sendRaised) { _sendRaised = true; _events.Raise(_events.Send); return true; }
-            return _events.Raise(_events.Write);
+            if (!Sent || _sendRaised) return _events.Raise(_events.Write);
+            _sendRaised = true;
+            _events.Raise(_events.Send);
+            _inspector?.RaiseClose();
+            return true;
         }
 
         event ItemEvents_10_OpenEventHandler ItemEvents_10_Event.Open { add => _events.Open += value; remove => _events.Open -= value; }

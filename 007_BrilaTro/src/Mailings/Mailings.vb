@@ -121,7 +121,7 @@ Public Module Mailings
         Try
 
             'Set the timeout value
-            If Tools.XML.XML.LoadXMLFile(requestXML, My.FilePaths.FilePaths.MailingsXML.FullName, False, 5, True) = declarationEnumerations.ReturnCodes.Normal AndAlso requestXML.<Timeout>.Value <> String.Empty AndAlso requestXML.<Timeout>.Value <> 0 Then
+            If Tools.XML.XML.LoadXMLFile(requestXML, My.FilePaths.FilePaths.MailingsXML.FullName, False, 5, True) = LEAPFunctionResult.Success AndAlso requestXML.<Timeout>.Value <> String.Empty AndAlso requestXML.<Timeout>.Value <> 0 Then
                 TimeOutInMinutes = requestXML.<Timeout>.Value
             End If
 

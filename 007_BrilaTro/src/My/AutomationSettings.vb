@@ -1047,7 +1047,7 @@ Public Module AutomationSettings
 
             ' If the refresh fails, this returns Failure with no dialog and without reading any
             ' settings.
-            If DirectoryPaths.DirectoryPaths.RefreshPathReferences(True) <> LEAPFunctionResult.Success Then Exit Function
+            If DirectoryPaths.DirectoryPaths.RefreshPathReferences(True) <> LEAPFunctionResult.Success Then Return eResult
 
             ReadSettingsXML()
             HitBuilder.ReadAnalyticsConfigXML()
@@ -1055,7 +1055,7 @@ Public Module AutomationSettings
 
             ' Failure here means the product variant file is missing or unreadable. The watcher,
             ' action handler and background threads are then not set up.
-            If PopulateResourceInfo() = LEAPFunctionResult.Failure Then Exit Function
+            If PopulateResourceInfo() = LEAPFunctionResult.Failure Then Return eResult
 
             If FilePaths.FilePaths.UserListXML.Exists Then
                 m_oFSWUserList = New FileSystemWatcher(DirectoryPaths.DirectoryPaths.NetClient.FullName, FilePaths.FilePaths.Last.Name) With {.EnableRaisingEvents = True}
@@ -1119,7 +1119,7 @@ Public Module AutomationSettings
             _logger.Debug($"PopulateOnlineAutomationInfo() onlineProductVariantFile.Exists = {onlineProductVariantFile.Exists}")
 
             If onlineProductVariantFile.Exists Then
-                If XML.XML.LoadXMLFile(onlineProductVariantXML, onlineProductVariantFile.FullName, False, 5, True) <> ElriZa.Services.Contracts.Enums.LEAPFunctionResult.Success Then Return
+                If XML.XML.LoadXMLFile(onlineProductVariantXML, onlineProductVariantFile.FullName, False, 5, True) <> LEAPFunctionResult.Success Then Return
 
                 If Not onlineProductVariantXML.Element("ProductName") Is Nothing AndAlso Not String.IsNullOrEmpty(onlineProductVariantXML.Elements(XName.Get("ProductName")).Value) Then
                     productName = onlineProductVariantXML.Elements(XName.Get("ProductName")).Value
@@ -1460,7 +1460,7 @@ Public Module AutomationSettings
     Private Sub AddToDefaultFoldersXml(assignToMatterFormXml As XElement, source As ElriZa.Robin.AssignToMatter.SourceApp, matterId As String, folderId As String)
         If Not String.IsNullOrWhiteSpace(folderId) Then
             ' If folderId = 0, i.e. Inbox, we remove our stored default folder settings for the matter so folder auto-select defaults back to inbox for AssignToMatter.
-            Dim defaultFoldersName As String = IIf(source = ElriZa.Robin.AssignToMatter.SourceApp.Email, "DefaultMailFolders", "DefaultMatterFolders")
+            Dim defaultFoldersName As String = IIf(source = ElriZa.Robin.AssignToMatter.SourceApp.Outlook, "DefaultMailFolders", "DefaultMatterFolders")
             Dim defaultFolders = assignToMatterFormXml.Element(defaultFoldersName)
             If defaultFolders Is Nothing Then
                 defaultFolders = New XElement(defaultFoldersName)
@@ -1489,7 +1489,7 @@ Public Module AutomationSettings
     Public Function GetDefaultFolders(assignToMatterFormXml As XElement, source As ElriZa.Robin.AssignToMatter.SourceApp) As Dictionary(Of String, String)
         Dim defaultFolders As New Dictionary(Of String, String)
         Try
-            Dim defaultFoldersName As String = IIf(source = ElriZa.Robin.AssignToMatter.SourceApp.Email, "DefaultMailFolders", "DefaultMatterFolders")
+            Dim defaultFoldersName As String = IIf(source = ElriZa.Robin.AssignToMatter.SourceApp.Outlook, "DefaultMailFolders", "DefaultMatterFolders")
             Dim savedDefaultFolders = assignToMatterFormXml.Element(defaultFoldersName)
             If Not savedDefaultFolders Is Nothing Then
                 defaultFolders = savedDefaultFolders.Elements("Matter").ToDictionary(Function(a) a.Attribute("Id").Value, Function(a) a.Attribute("FolderId").Value)

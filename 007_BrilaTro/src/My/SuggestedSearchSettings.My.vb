@@ -8,7 +8,7 @@ Namespace My
 ''' Same pattern as WordSettings, for the "SuggestedSearch" section. Both settings are True until
 ''' read.
 ''' </summary>
-Module SuggestedSearchSettings
+Public Module SuggestedSearchSettings
 
 #Region " Val "
 

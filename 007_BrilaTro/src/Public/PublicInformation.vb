@@ -71,7 +71,7 @@ Namespace [Public]
         Public ReadOnly Property WordActionInProgress As Boolean
             Get
                 ' True for any reported Word action other than None.
-                Return WordActions.ActionInProgress(True) <> WordActions.enmActions.None
+                Return WordActions.ActionInProgress(True) <> WordActions.WordAutomationAction.None
             End Get
         End Property
 

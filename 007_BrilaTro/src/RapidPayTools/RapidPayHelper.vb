@@ -187,11 +187,11 @@ Namespace RapidPayTools
 
             Dim oldTable As Table = Nothing
             Dim location As Paragraph = Nothing
-            Dim builder As DocumentBuilder
+            Dim builder As Aspose.Words.DocumentBuilder
 
             Try
 
-                builder = New DocumentBuilder(Document)
+                builder = New Aspose.Words.DocumentBuilder(Document)
                 oldTable = GetOldRapidPayTableUsingBookmark()
 
                 If Not oldTable Is Nothing AndAlso Not oldTable.ParentNode Is Nothing Then
@@ -225,7 +225,7 @@ Namespace RapidPayTools
         ''' Inserts the html at the currect cursor position
         ''' </summary>
         ''' <remarks></remarks>
-        Private Sub InsertHTML(ByVal builder As DocumentBuilder, Optional inFooter As Boolean = False)
+        Private Sub InsertHTML(ByVal builder As Aspose.Words.DocumentBuilder, Optional inFooter As Boolean = False)
 
             Try
 
@@ -262,7 +262,7 @@ Namespace RapidPayTools
 
             Try
 
-                Dim builder As New DocumentBuilder(Document)
+                Dim builder As New Aspose.Words.DocumentBuilder(Document)
                 ' Puts the cursor in the empty anchor paragraph left where the removed table
                 ' stood.
                 builder.MoveTo(location)
@@ -383,7 +383,7 @@ Namespace RapidPayTools
         ''' <remarks></remarks>
         Private Sub InsertHTMLInFirstPageFooter()
 
-            Dim builder As DocumentBuilder = Nothing
+            Dim builder As Aspose.Words.DocumentBuilder = Nothing
             Dim oldRapidPayTable As Table
 
             Try
@@ -392,7 +392,7 @@ Namespace RapidPayTools
                 ' replace it instead of stacking copies.
                 oldRapidPayTable = GetNewRapidpayTableInFooter()
                 If Not oldRapidPayTable Is Nothing Then oldRapidPayTable.Remove()
-                builder = New DocumentBuilder(Document)
+                builder = New Aspose.Words.DocumentBuilder(Document)
                 builder.MoveToHeaderFooter(HeaderFooterType.FooterFirst)
                 InsertHTML(builder, True)
 
@@ -513,7 +513,7 @@ Namespace RapidPayTools
 
                 If Not Document Is Nothing Then
 
-                    Dim builder As New DocumentBuilder(Document)
+                    Dim builder As New Aspose.Words.DocumentBuilder(Document)
                     builder.MoveToHeaderFooter(HeaderFooterType.FooterFirst)
                     Dim footerStory = builder.CurrentStory
 

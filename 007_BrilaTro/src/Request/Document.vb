@@ -3,6 +3,7 @@ Imports System.ServiceModel
 Imports System.Xml
 Imports ElriZa.Services.Logging
 Imports ElriZa.Services.Utils
+Imports ElriZa.Services.Utils.ErrorHandlerUtils
 
 Namespace Request
     ''' <summary>

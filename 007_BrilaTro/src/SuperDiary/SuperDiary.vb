@@ -110,7 +110,7 @@ Public Module SuperDiary
             superDiaryService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
 
             Dim request As SuperDiaryTaskRequest = CreateRequestFromTask(task, authToken)
-            Dim taskResponse As SuperDiaryTaskResponse
+            Dim taskResponse As SuperDiaryTodoResponse
 
             taskResponse = superDiaryService.CreateTask(apiPath, request, authToken)
 
@@ -890,7 +890,7 @@ Public Module SuperDiary
             End If
 
             superDiaryService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
-            Dim appointmentResponse As DTO.SuperDiaryMarkAppointmentResponse = superDiaryService.RemoveAppointment(apiPath, appointmentGuid, True, authToken)
+            Dim appointmentResponse As SuperDiaryAppointmentResponse = superDiaryService.RemoveAppointment(apiPath, appointmentGuid, True, authToken)
             appointmentId = appointmentResponse.Id
 
         Finally
@@ -939,7 +939,7 @@ Public Module SuperDiary
             End If
 
             superDiaryService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
-            Dim appointmentResponse As DTO.SuperDiaryMarkTaskResponse = superDiaryService.RemoveTaskFromMatter(apiPath, todoGuid, authToken)
+            Dim appointmentResponse As SuperDiaryTodoResponse = superDiaryService.RemoveTaskFromMatter(apiPath, todoGuid, authToken)
             appointmentId = appointmentResponse.Id
 
         Finally
@@ -1288,7 +1288,7 @@ Public Module SuperDiary
     Sub ShowUserConsent(reaAuthenticationUrl As String)
         Dim uiService As ElriZa.Robin.Facade.UIApplicationFacadeService = New ElriZa.Robin.Facade.UIApplicationFacadeService()
 
-        Dim oInput As New UserConsentInput() With {
+        Dim oInput As New ElriZa.Robin.Consent.UserConsentInput() With {
             .LeapToken = LeapAuth.GetAuthToken()
         }
         oInput.WindowIcon = My.AutomationSettings.ApplicationIcon
@@ -1371,7 +1371,7 @@ Public Module SuperDiary
     ''' isDelegated is passed through unchanged, including Nothing. Errors propagate after the
     ''' status form is hidden.
     ''' </summary>
-    Friend Function UpdateTaskProperties(ByVal matterId As String, ByVal matterNumber As String, ByVal clientGuid As String, ByVal leapDueDateXML As String, ByVal precedentName As String, ByVal precedentId As String, ByVal isBillable As Boolean, ByVal isDelegated? As Boolean) As Boolean
+    Friend Function UpdateTaskProperties(ByVal matterId As String, ByVal matterNumber As String, ByVal clientGuid As String, ByVal leapDueDateXML As String, ByVal precedentName As String, ByVal precedentId As String, ByVal isBillable As Boolean, Optional ByVal isDelegated? As Boolean = Nothing) As Boolean
 
         Dim result As Boolean
 

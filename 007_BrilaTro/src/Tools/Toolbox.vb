@@ -420,8 +420,8 @@ Public Module Toolbox
                 With ofrm
                     ' Each accepted password ends with the day of the month, so on the 7th the
                     ' suffix is "7".
-                    .ExpectedPasswords.Add($"SUPPORT_PASSWORD_1{Day(Now())}")
-                    .ExpectedPasswords.Add($"SUPPORT_PASSWORD_2{Day(Now())}")
+                    .ExpectedPasswords.Add($"SUPPORT_PASSWORD_1{DateAndTime.Day(Now())}")
+                    .ExpectedPasswords.Add($"SUPPORT_PASSWORD_2{DateAndTime.Day(Now())}")
 
                     If My.Debug.InDebugMode = False AndAlso ofrm.ShowDialog() <> DialogResult.OK Then Exit Sub
                 End With

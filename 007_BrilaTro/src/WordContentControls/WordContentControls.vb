@@ -405,7 +405,7 @@ Public Module WordContentControls
         Return CType(MsgBox(prompt, MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, My.AutomationSettings.ApplicationName), DialogResult)
     End Function
 
-    Public Function ReturnJSPath(ByVal oTable As LEAPTable, ByRef oAlbeRel As AlbeRel, ByVal fileOrder As String, ByVal AuthToken As String, ByVal forceUpdate As Boolean, ByVal useRenraRiaServices As Boolean) As String
+    Public Function ReturnJSPath(ByVal oTable As LEAPTable, ByRef oAlbeRel As AlbeRel, ByVal fileOrder As String, ByVal AuthToken As String, Optional ByVal forceUpdate As Boolean = False, Optional ByVal useRenraRiaServices As Boolean = False) As String
         If forceUpdate = False AndAlso oAlbeRel.jsPath <> String.Empty Then
             Return oAlbeRel.jsPath
         ElseIf oAlbeRel.IsApiTableField() Then

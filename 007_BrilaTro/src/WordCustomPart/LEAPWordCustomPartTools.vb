@@ -3,6 +3,7 @@ Imports ElriZa.Services.Utils
 Imports MSWord = Microsoft.Office.Interop.Word
 Imports MSOCore = Microsoft.Office.Core
 Imports System.Xml
+Imports ElriZa.Services.Utils.ErrorHandlerUtils
 
 Namespace WordCustomPart
 ''' <summary>
@@ -11,6 +12,7 @@ Namespace WordCustomPart
 ''' <remarks>
 ''' </remarks>
 Public Module LEAPWordCustomPartTools
+    Public Const LeapCustomPartNamespaceTable As String = "http://LEAPWordTableFields.com"
     Private ReadOnly _logger As ILogger = LoggerFactory.Create("LEAPWordCustomPartTools")
 
     ''' <summary>

@@ -28,7 +28,7 @@ Namespace Classes.Data
         End Property
 
 
-        Public ReadOnly Property TableClassName() As String
+        Public ReadOnly Property TableClassName() As String Implements ILEAPTable.TableClassName
             Get
                 Return "Legal Accounting Data"
             End Get
@@ -100,12 +100,16 @@ Namespace Classes.Data
 #End Region
 
 #Region "Method Implementations"
+        Public Function ReloadTableXML(bPerformVersionCheck As Boolean) As LEAPFunctionResult Implements ILEAPTable.ReloadTableXML
+            Return LEAPFunctionResult.Success
+        End Function
+
         ''' <summary>
         ''' Returns the table's XML data as a list of fields.
         ''' </summary>
         ''' <value>XElement</value>
         ''' <returns>XElement</returns>
-        Public ReadOnly Property Fields(bShowHidden As Boolean) As XElement
+        Public ReadOnly Property Fields(bShowHidden As Boolean) As XElement Implements ILEAPTable.Fields
             Get
                 ' Rebuilt from TableXml on every read.
                 Return PopulateFields()

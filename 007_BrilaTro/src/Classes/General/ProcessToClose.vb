@@ -153,7 +153,7 @@ Namespace Classes.General
 
                 If WindowProcessId <> Process.Id Then Return True
 
-                Dim className As New Text.StringBuilder(length)
+                Dim className As New System.Text.StringBuilder(length)
                 '        hWnd,windowName     ,nMaxCount
                 WindowsAPI.WindowsAPI.GetWindowText(hWnd, className, length + 1)
 

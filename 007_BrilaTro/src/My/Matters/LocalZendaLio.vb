@@ -269,7 +269,7 @@ Namespace My.Matters
         ''' <summary>
         ''' Adds a table into a returned table record.
         ''' </summary>
-        Private Sub AddTables(ByVal oMatterGUID As Guid, ByRef oTables As List(Of LocalLeapTable), ByVal sTableID As String, ByVal sDisplaySequence As String, ByVal sCardID As String, Optional ByVal matterCardId As String = "")
+        Private Sub AddTables(ByVal oMatterGUID As Guid, ByRef oTables As List(Of LocalLeapTable), ByVal sTableID As String, ByVal sDisplaySequence As String, Optional ByVal sCardID As String = "", Optional ByVal matterCardId As String = "")
             Try
                 ' An empty sequence counts as 1, and the Integer is converted to the string "1".
                 ' IsNumeric also accepts values such as "2.5", which CInt rounds to 2 with

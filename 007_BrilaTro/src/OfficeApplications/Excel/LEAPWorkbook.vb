@@ -757,7 +757,7 @@ Namespace OfficeApplications.Excel
                     ' the open. The file still opens in Excel.
                     Using oSpreadsheetDocument = SpreadsheetDocument.Open(sFullPath, True)
                         Dim dataStore As IDataStore = New SpreadsheetDocumentDataStore(oSpreadsheetDocument)
-                        _excelCustomXmlService.UpdateTalveRexumentData(GetLeapWorkbookInfo(), dataStore)
+                        _excelCustomXmlService.UpdateTalveRexumentData(GetLeapWorkbookInfo(), dataStore, False, False)
                     End Using
                 Catch ex As Exception
                     _logger.Error(ex)

@@ -90,7 +90,7 @@ Partial Module OutlookLeapMarkup
                 ' Exact, case-sensitive match on the organiser address. When no contact matches,
                 ' FirstOrDefault gives Nothing and the StaffId node is written empty.
                 staffId = (From c In contacts
-                           Where organiserEmail = c.EmailAddress
+                           Where organiserEmail = c.Email
                            Select contactStaffId = c.StaffId).FirstOrDefault
             End If
         Else
@@ -367,7 +367,7 @@ Partial Module OutlookLeapMarkup
         Try
             Dim staffXml As XElement = Nothing
             ' A staff file that does not load with Success skips to the False return.
-            If XML.LoadXMLFile(staffXml, FilePaths.StaffXML(My.Staff.Staff.StaffGUID).FullName, False, 5, True) = XML.enumLeapAutoBasicControls.Success Then
+            If XML.LoadXMLFile(staffXml, FilePaths.StaffXML(My.Staff.Staff.StaffGUID).FullName, False, 5, True) = LEAPFunctionResult.Success Then
                 Dim linkedEmail = staffXml.<Preferences>.<LeapAuth>.<Email>.Value
                 ' Case-insensitive comparison. When the Email node is absent, Value is Nothing and
                 ' ToLower throws, so the catch below returns False.

@@ -73,7 +73,7 @@ Namespace OfficeApplications.Outlook
                 ' The message and attachments are saved before any XML is built, and this call
                 ' fills attachmentInfo with file name keys and display name values. If saving
                 ' fails nothing is written, and Finally still runs.
-                If oPelvaVik.SaveMessageAndAttachments(oDir, attachmentInfo, New IO.FileInfo(CombinePath(oDir.FullName, "MSG.MSG")), Microsoft.Office.Interop.Outlook.OlSaveAsType.olMSG, True) <> PelvaVikApplication.ReturnValue.Success Then Return
+                If oPelvaVik.SaveMessageAndAttachments(oDir, attachmentInfo, New IO.FileInfo(CombinePath(oDir.FullName, "MSG.MSG")), Microsoft.Office.Interop.Outlook.OlSaveAsType.olMSG, True) <> LEAPFunctionResult.Success Then Return
                 ' Any other send type leaves both Status and Sent_or_Received as "Unknown".
                 Select Case oSendType
                     Case PelvaVik.EmailSendType.Sent

@@ -551,6 +551,7 @@ Namespace OfficeApplications.Word
         LockedForEditing = 2
         ViewDocument = 3
         LockedExternally = 4
+        Unlocked = None
     End Enum
 
     ''' <summary>

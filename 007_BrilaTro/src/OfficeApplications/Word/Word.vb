@@ -1241,7 +1241,7 @@ Public Module Word
 
     End Function
 
-    Public Function PromptUserToCloseCommentBeforeSavingDocument(oTalveRex As TalveRexument, requestType As String, ByRef showingStatusForm As Boolean) As Boolean
+    Public Function PromptUserToCloseCommentBeforeSavingDocument(oTalveRex As TalveRexument, requestType As String, Optional ByRef showingStatusForm As Boolean = False) As Boolean
 
         Dim result As Boolean
 
@@ -1543,7 +1543,7 @@ Public Module Word
             SaveNewDocumentToLEAP(selected.MatterId, selected.FolderId, selected.IsBillable)
         End If
 
-        My.AutomationSettings.SetSaveToMatterFormSettings(selected.SelectedFilter, selected.SortDirection, selected.SortMemberPath, selected.IsShortName, SourceApp.Document, selected.MatterId, selected.FolderId)
+        My.AutomationSettings.SetSaveToMatterFormSettings(selected.SelectedFilter, selected.SortDirection, selected.SortMemberPath, selected.IsShortName, SourceApp.Word, selected.MatterId, selected.FolderId)
 
     End Sub
 
@@ -1554,7 +1554,7 @@ Public Module Word
             {
                 .StaffId = My.Staff.Staff.StaffGUID.ToString(),
                 .AuthToken = LeapAuth.GetAuthToken(),
-                .Mode = SourceApp.Document
+                .Mode = SourceApp.Word
             }
 
         oAssignToMatterInput.WindowTitle = windowTitle
@@ -1570,7 +1570,7 @@ Public Module Word
             oAssignToMatterInput.SortDirection = CType(savedFormSettings.Element("SortDirection")?.Value, ListSortDirection)
             oAssignToMatterInput.SelectedMatterFilter = savedFormSettings.Element("Filter")?.Value
             oAssignToMatterInput.IsShortName = savedFormSettings.Element("IsShortName")?.Value.ToBoolean()
-            oAssignToMatterInput.DefaultFolders = My.AutomationSettings.GetDefaultFolders(savedFormSettings, SourceApp.Document)
+            oAssignToMatterInput.DefaultFolders = My.AutomationSettings.GetDefaultFolders(savedFormSettings, SourceApp.Word)
         End If
 
         Return uiApplicationServiceFacade.ShowAssignToMatterDialog(oAssignToMatterInput, AddressOf StatusForm.StatusFormHide)
@@ -1596,7 +1596,7 @@ Public Module Word
                 WordActions.SendUpdateDocumentRequest(oTalveRex, UpdateRecordType.Standard)
             End If
 
-            My.AutomationSettings.SetSaveToMatterFormSettings(selected.SelectedFilter, selected.SortDirection, selected.SortMemberPath, selected.IsShortName, SourceApp.Document, selected.MatterId, selected.FolderId)
+            My.AutomationSettings.SetSaveToMatterFormSettings(selected.SelectedFilter, selected.SortDirection, selected.SortMemberPath, selected.IsShortName, SourceApp.Word, selected.MatterId, selected.FolderId)
 
             ' The matter context is updated only for documents using RenraRia services.
             If Not oTalveRex.UseRenraRiaServices Then Exit Try
@@ -1880,7 +1880,7 @@ Public Module Word
             _logger.Debug(ex)
         End Try
 
-        Dim isComputerLocked = ElriZa.Services.Operations.TimeTracking.IsComputerLocked
+        Dim isComputerLocked = TimeTracking.IsComputerLocked
 
         Dim currentActiveDocument = ActiveDocument
 
@@ -2469,7 +2469,7 @@ Public Module Word
     End Sub
 
     Public Sub UpdateDocumentFields(updateBookmarks As Boolean)
-        WordActions.WordEvent(If(updateBookmarks, WordActions.WordAutomationAction.ApplyPrecedentAfterUpdate, WordActions.WordAutomationAction.UpdateDocumentFields))
+        WordActions.WordEvent(If(updateBookmarks, WordActions.WordAutomationAction.SendUpdateMessageWithBookmarkFields, WordActions.WordAutomationAction.SendUpdateMessage))
     End Sub
 
     Public Sub DeleteDocument()

@@ -383,6 +383,14 @@ Namespace OfficeApplications.Word
             End If
         End Sub
 
+        ''' <summary>Gives the document's bookmark fields the matter values they map to.</summary>
+        Private Sub UpdateBookmarkFields(oTalveRex As TalveRexument)
+            Dim bookmarkFields = ServiceLocator.Resolve(Of ElriZa.Services.BookmarkField.IBookmarkFieldXMLService)().GetExistingBookmarkFieldsFromXML(oTalveRex.WordDocument)
+            If bookmarkFields IsNot Nothing AndAlso bookmarkFields.Count > 0 Then
+                ServiceLocator.Resolve(Of ElriZa.Services.BookmarkField.IAlbeRelBookmarkService)().UpdateBookmarkFieldsValues(oTalveRex.GetTalveRexumentInfo(), bookmarkFields)
+            End If
+        End Sub
+
         ''' <summary>
         ''' Formats the selected content controls and legacy merge fields together. The document is
         ''' found by the LEAP_GUID in the active document's custom part. If it is missing, an
@@ -485,7 +493,7 @@ Namespace OfficeApplications.Word
                         Case WordAutomationAction.RenameSaveAndClose
                             ' The document is saved and closed only after a successful rename.
                             ' Otherwise it stays open and unchanged.
-                            If LaunchRenameDocument(oTalveRex) = LEAPFunctionResult.Success Then
+                            If WordInterfaceToUI.LaunchRenameDocument(oTalveRex) = LEAPFunctionResult.Success Then
                                 oTalveRex.SaveDocumentAndClose()
                             End If
 
@@ -889,7 +897,7 @@ Namespace OfficeApplications.Word
 
                             ActionInProgress(True) = WordAutomationAction.RunFillins
 
-                            If oTalveRex.LockType = WordFieldDataTypes.Type_NoLock Then
+                            If oTalveRex.LockType = WordLockTypes.None Then
                                 'Run fillins for the whole document
                                 Dim iRangeStart As Long = Word.WordApplication.Selection.Start
                                 Dim iRangeEnd As Long = Word.WordApplication.Selection.[End]
@@ -935,7 +943,7 @@ Namespace OfficeApplications.Word
             Try
                 Call WordXMLToLEAP.SendMultiplePrintRequest(oTalveRex, multiplrPrintXml)
                 Dim customXmlService = ServiceLocator.Resolve(Of ICustomXmlService)()
-                Dim hasContentControls As Boolean = customXmlService.HasContentControls(oTalveRex.WordDocument)
+                Dim hasContentControls As Boolean = customXmlService.HasContentControls(CType(oTalveRex.WordDocument, Microsoft.Office.Interop.Word.Document))
 
                 If hasContentControls Then
                     oTalveRex.MultiplePrintXml = multiplrPrintXml
@@ -1183,7 +1191,7 @@ Namespace OfficeApplications.Word
 
         Private Sub DeleteDocument(ByRef oTalveRex As TalveRexument)
 
-            LaunchDeleteDocument(oTalveRex)
+            WordInterfaceToUI.LaunchDeleteDocument(oTalveRex)
 
         End Sub
 
@@ -1487,7 +1495,7 @@ Namespace OfficeApplications.Word
         ''' </summary>
         Async Function ReplaceReferencesAsync(oTalveRex As TalveRexument, replacementXml As XElement) As Threading.Tasks.Task
             Try
-                If ServiceLocator.Resolve(Of ICustomXmlService)().HasContentControls(oTalveRex.WordDocument) Then
+                If ServiceLocator.Resolve(Of ICustomXmlService)().HasContentControls(CType(oTalveRex.WordDocument, Microsoft.Office.Interop.Word.Document)) Then
                     Dim userResponse As Boolean = Await WordContentControls.WordContentControls.ReplaceReferencesAsync(oTalveRex, replacementXml)
                     If userResponse = True Then Exit Function
                 End If

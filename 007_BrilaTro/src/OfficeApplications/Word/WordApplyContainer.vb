@@ -928,15 +928,15 @@ Namespace OfficeApplications.Word
 
                 'BUG 5299
                 'Hide the field codes for {Mail Merge} fields.
-                If m_oTalveRex.WordDocument.MailMerge.MainDocumentType = WordMailMergeListSourceType.wdFormLetters Then
+                If m_oTalveRex.WordDocument.MailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters Then
                     m_oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
                 End If
                 ' Hide the field codes for { AddressBlock } and { GreetingLine } fields.
-                If m_oTalveRex.WordDocument.MailMerge.MainDocumentType = WordMailMergeListSourceType.wdFormLetters Then
+                If m_oTalveRex.WordDocument.MailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters Then
                     ' This must stay after the field-code check above. Once the type becomes
                     ' wdNotAMergeDocument, that earlier test would no longer match, so swapping
                     ' the two skips it.
-                    m_oTalveRex.WordDocument.MailMerge.MainDocumentType = WordMailMergeListSourceType.wdNotAMergeDocument
+                    m_oTalveRex.WordDocument.MailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdNotAMergeDocument
                 End If
 
                 'revert the field names so that the template is set up exactly like the document was

@@ -66,7 +66,7 @@ Public Module WordFieldConversion
             End If
 
             'Get and save the new temporary file path
-            Dim oNewFile As New IO.FileInfo(CombinePath(mLEAP.DirectoryPaths.OfficeDocuments.FullName, String.Format("{0}{1}", System.IO.Path.GetFileNameWithoutExtension(oFile.FullName.ToString()), System.IO.Path.GetExtension(oTalveRexument.WordDocument.FullName))))
+            Dim oNewFile As New IO.FileInfo(CombinePath(My.DirectoryPaths.OfficeDocuments.FullName, String.Format("{0}{1}", System.IO.Path.GetFileNameWithoutExtension(oFile.FullName.ToString()), System.IO.Path.GetExtension(oTalveRexument.WordDocument.FullName))))
 
             ' The output file is named after the request file with the Word document's extension,
             ' so "abc.xml" and "doc.docx" give "abc.docx" in OfficeDocuments.
@@ -83,7 +83,7 @@ Public Module WordFieldConversion
             ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName, "")
         Finally
             oOutput.<Result>.Value = CInt(oResult)
-            Dim FrontEndResponsePath As String = mLEAP.FilePaths.FrontEndResponse(IO.Path.GetFileNameWithoutExtension(oFile.FullName.ToString())).ToString
+            Dim FrontEndResponsePath As String = My.FilePaths.FrontEndResponse(IO.Path.GetFileNameWithoutExtension(oFile.FullName.ToString())).ToString
             _logger.AddMethodName("PerformConvertFieldsToText").AddXML(oOutput).Debug($"Saving {FrontEndResponsePath}")
             XML.SaveXML(FrontEndResponsePath, oOutput)
             'close word

@@ -252,7 +252,7 @@ Friend Module WordFunctionalityMessages
             ' Printing happens only when the merge file check returns wdFieldNoError. Any other
             ' result leaves the method without printing or showing a message.
             Select Case Global_mMiscellaneous.FixMergeFile(oTalveRex.MergeFilePath)
-                Case WdFieldCheck.wdFieldNoError
+                Case LEAPFunctionResult.Success
 
                     With oTalveRex
                         ' The fifth argument is LinkToSource, passed as False.

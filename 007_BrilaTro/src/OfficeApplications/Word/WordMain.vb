@@ -46,7 +46,7 @@ Friend Module WordMain
                 Throw New BrilaTroException("Word.Application Is Nothing")
             End If
 
-            For Each Template In Word.WordApplication.Templates
+            For Each Template As Object In Word.WordApplication.Templates
                 ' Marked saved so Word does not ask to save the templates on close.
                 Template.Saved = True
             Next

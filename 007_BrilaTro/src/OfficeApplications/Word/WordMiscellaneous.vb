@@ -359,7 +359,7 @@ Public Module WordMiscellaneous
             End If
 
             ' Add document field flag
-            Dim documentFieldsExist = customXml.HasContentControls(oTalveRex.WordDocument)
+            Dim documentFieldsExist = customXml.HasContentControls(CType(oTalveRex.WordDocument, Microsoft.Office.Interop.Word.Document))
 
             ' Need to clean up the document settings & custom part to ensure it is clean every save.
             customXml.ClearTokenOnTalveRexumentData(oTalveRex.WordDocument)
@@ -770,7 +770,7 @@ Public Module WordMiscellaneous
         ' recorded. The cleaned part is added as a new part after the old one is deleted.
         Dim selectedItems = customXmlParts.SelectByNamespace(LEAP_DOCUMENT_FIELDS_CUSTOMXMLPART)
         If selectedItems.Count > 0 Then
-            Dim item As CustomXMLPart = selectedItems(1)
+            Dim item As Microsoft.Office.Core.CustomXMLPart = selectedItems(1)
             lOriginalXMLs.Add(LEAP_DOCUMENT_FIELDS_CUSTOMXMLPART, item.XML)
             ' Empties every RawValue attribute, including values that span lines. For example,
             ' RawValue="abc" becomes RawValue="". The original XML is kept first so
@@ -784,7 +784,7 @@ Public Module WordMiscellaneous
     Private Sub ClearConditionalFieldsCustomXml(ByRef lOriginalXMLs As Dictionary(Of String, String), ByRef customXmlParts As Microsoft.Office.Core.CustomXMLParts)
         Dim selectedItems = customXmlParts.SelectByNamespace(LEAP_CONDITIONAL_FIELDS_CUSTOMXMLPART)
         If selectedItems.Count > 0 Then
-            Dim item As CustomXMLPart = selectedItems(1)
+            Dim item As Microsoft.Office.Core.CustomXMLPart = selectedItems(1)
             lOriginalXMLs.Add(LEAP_CONDITIONAL_FIELDS_CUSTOMXMLPART, item.XML)
             ' Each expression must have a ConditionalValues element, otherwise Elements is called
             ' on Nothing and throws. Value and DefaultValue may be missing.
@@ -816,7 +816,7 @@ Public Module WordMiscellaneous
     Private Function RemoveContentControlTextNodes(ByVal valueXML As String) As String
         Dim doc As WordprocessingDocument = WordprocessingDocument.FromFlatOpcString(valueXML)
         For Each sdt As DocumentFormat.OpenXml.Wordprocessing.SdtElement In doc.MainDocumentPart.Document.Body.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.SdtElement)
-            For Each text In sdt.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Text)()
+            For Each text As DocumentFormat.OpenXml.Wordprocessing.Text In sdt.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Text)()
                 text.Remove()
             Next
         Next
@@ -1110,7 +1110,7 @@ Public Module WordMiscellaneous
             ' missing key makes .Type throw, and the catch ends the import.
             If applyContainerTempData("NonTalveRexumentVariables").Type <> JTokenType.Null Then
                 Dim docVariables As Dictionary(Of String, String) = applyContainerTempData("NonTalveRexumentVariables").ToObject(Of Dictionary(Of String, String))()
-                For Each documentVariable In docVariables
+                For Each documentVariable As Object In docVariables
                     ' Variables already in the document are kept and never overwritten.
                     If DocumentVariableExists(oTalveRex.WordDocument, documentVariable.Key) = False Then
                         SetDocumentVariable(oTalveRex.WordDocument, documentVariable.Key, documentVariable.Value)

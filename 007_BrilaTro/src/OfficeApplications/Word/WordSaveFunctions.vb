@@ -100,7 +100,7 @@ Module WordSaveFunctions
             ' path. It stays bound to the original while the copy is opened hidden.
             Dim oWordDocument = Word.WordApplication.Documents.Open(oNewFile.FullName, Visible:=False)
 
-            If Not oTalveRexument.LockType = WordDocumentProtection.NoProtection Then
+            If Not oTalveRexument.LockType = WordLockTypes.None Then
 
                 ' Only Leap-locked protection is removed from the copy, using the original's
                 ' password. Other protection types are left on it.

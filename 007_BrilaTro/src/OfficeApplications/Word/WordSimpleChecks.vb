@@ -121,7 +121,7 @@ Friend Module WordSimpleChecks
         Dim result As LEAPFunctionResult = LEAPFunctionResult.Failure
         Try
             If Not oTalveRex.UseRenraRiaServices AndAlso (oTalveRex.IsPrecedent Or oTalveRex.ReplaceDefaultReference) _
-                AndAlso oTalveRex.ForceRenameDocument AndAlso LaunchRenameDocument(oTalveRex) <> 0 Then
+                AndAlso oTalveRex.ForceRenameDocument AndAlso WordInterfaceToUI.LaunchRenameDocument(oTalveRex) <> 0 Then
                 Exit Try
             End If
 

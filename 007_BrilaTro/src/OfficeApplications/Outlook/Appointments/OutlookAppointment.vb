@@ -1758,10 +1758,10 @@ Public Module OutlookAppointment
     Public Function GetBillableLabel(oAppointmentItem As Object,
                 isSuperDiaryItem As Boolean, resourceManager As System.Resources.ResourceManager) As String
         Try
-            Return LabelUtils.GetBillableTextFromResourceFile(IsBillable(oAppointmentItem, isSuperDiaryItem), ElriZa.Services.HostApplicationTypes.MicrosoftOutlook, resourceManager)
+            Return LabelUtils.GetBillableTextFromResourceFile(IsBillable(oAppointmentItem, isSuperDiaryItem), HostApplicationTypes.MicrosoftOutlook, resourceManager)
         Catch ex As Exception
             _logger.Error(ex)
-            Return LabelUtils.GetBillableTextFromResourceFile(False, ElriZa.Services.HostApplicationTypes.MicrosoftOutlook, resourceManager)
+            Return LabelUtils.GetBillableTextFromResourceFile(False, HostApplicationTypes.MicrosoftOutlook, resourceManager)
         End Try
 
     End Function

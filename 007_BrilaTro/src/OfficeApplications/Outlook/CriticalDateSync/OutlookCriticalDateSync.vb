@@ -53,7 +53,7 @@ Module OutlookCriticalDateSync
                 Dim oCriticalDateSync As New XElement(oXML)
 
                 Select Case XML.SaveXML(strCriticalDateSync, oCriticalDateSync)
-                    Case Is <> tryOutcome.Success
+                    Case Is <> LEAPFunctionResult.Success
                         ' If the blank file cannot be saved, the load is skipped and Nothing is
                         ' returned, which makes SyncAll exit quietly.
                         Exit Try

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports BrilaTro.Tools
 
 Namespace OfficeApplications.Outlook.Emails
     ''' <summary>
@@ -144,7 +145,7 @@ Namespace OfficeApplications.Outlook.Emails
             If Not _timeoutDialogOpen Then
                 _logger.Debug("We have timed out waiting for the front end")
                 _timeoutDialogOpen = True
-                mMiscellaneous.CallMessages(42)
+                Global_mMiscellaneous.CallMessages(42)
                 _timeoutDialogOpen = False
 
                 OutlookActionInProgress(False) = EmailEvents.None
@@ -1028,7 +1029,7 @@ CleanExit:
                     Dim matterJSON As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(File.ReadAllText(filePath))
                     If IsNothing(matterJSON) Then Exit Sub
 
-                    For Each documentVariable In wordDocument.Variables
+                    For Each documentVariable As Object In wordDocument.Variables
                         ' Not binds looser than =, so this reads Not (Contains = False) and keeps
                         ' only variables whose name contains "JS.".
                         If Not documentVariable.Name.Contains("JS.") = False Then
@@ -1106,7 +1107,7 @@ CleanExit:
                 End If
 
                 Try
-                    Dim sourceApp As Robin.AssignToMatter.SourceApp = Robin.AssignToMatter.SourceApp.Unknown
+                    Dim sourceApp As Robin.AssignToMatter.SourceApp = Robin.AssignToMatter.SourceApp.Others
                     Dim sourceDocumentName As String = String.Empty
                     ' Several attachments leave the mode Unknown and suggest no name. A single
                     ' attachment with another extension keeps Unknown but suggests its name.
@@ -1118,7 +1119,7 @@ CleanExit:
                             Case ".xlsx", ".xls"
                                 sourceApp = Robin.AssignToMatter.SourceApp.Excel
                             Case ".msg", ".eml"
-                                sourceApp = Robin.AssignToMatter.SourceApp.Email
+                                sourceApp = Robin.AssignToMatter.SourceApp.Outlook
                         End Select
                     End If
 
@@ -1165,8 +1166,8 @@ CleanExit:
                             Next
                         End If
                         ' Saved whenever the dialog returns a result, even when no matter was
-                        ' chosen, and always under SourceApp.Email.
-                        AutomationSettings.SetSaveToMatterFormSettings(output.SelectedFilter, output.SortDirection, output.SortMemberPath, output.IsShortName, Robin.AssignToMatter.SourceApp.Email, output.MatterId, output.FolderId)
+                        ' chosen, and always under SourceApp.Outlook.
+                        AutomationSettings.SetSaveToMatterFormSettings(output.SelectedFilter, output.SortDirection, output.SortMemberPath, output.IsShortName, Robin.AssignToMatter.SourceApp.Outlook, output.MatterId, output.FolderId)
 
                     End If
                 Catch ex As Exception

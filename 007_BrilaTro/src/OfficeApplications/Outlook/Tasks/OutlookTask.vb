@@ -764,7 +764,7 @@ Partial Public Module OutlookTask
 
     Private Function PopulateSubscribersAndAttendeesListFromFrontend(ByVal oXML As XElement, ByRef sdTask As SuperDiaryAPITask)
         If oXML.<Task>.<Assignees>.Nodes.Any Then
-            For Each user In oXML.<Task>.<Assignees>.Elements
+            For Each user As XElement In oXML.<Task>.<Assignees>.Elements
                 If String.IsNullOrEmpty(user.<StaffId>.Value) Then
                     Dim currentUser As New ElriZa.Services.SuperDiary.EmailAddress
                     currentUser.StaffId = user.<StaffId>.Value
@@ -795,9 +795,9 @@ Partial Public Module OutlookTask
                     Case "Body"
                         taskItem.Body = appointmentDetail.Value
                     Case "StartDate"
-                        taskItem.Start = Convert.ToDateTime(appointmentDetail.Value)
+                        taskItem.StartDate = Convert.ToDateTime(appointmentDetail.Value)
                     Case "EndDate"
-                        taskItem.End = Convert.ToDateTime(appointmentDetail.Value)
+                        taskItem.DueDate = Convert.ToDateTime(appointmentDetail.Value)
                 End Select
             Next
         End If

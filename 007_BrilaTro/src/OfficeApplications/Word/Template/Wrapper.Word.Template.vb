@@ -31,7 +31,7 @@ Module WordTemplate
             End If
 
             'Use the .DOTM file if the client has a version 2007 or higher. Otherwise use the .DOT file.
-            If Not IsNothing(oDotmFile) And AutomationSettings.HostApplication.OfficeVersion >= WordVersionMajor.v12_OFFICE_2007 Then
+            If Not IsNothing(oDotmFile) And AutomationSettings.HostApplication.OfficeVersion >= MicrosoftOfficeVersions.Office2007 Then
 
                 oTemplateFile = FilePaths.Template(oDotmFile.Value)
             Else

@@ -1,0 +1,40 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>The LEAP merge file (tab-separated, a header row of field names, then one row per record).</summary>
+Public Class MergeFileTests
+
+    Private Shared Function WriteMergeFile(ByVal sContent As String) As String
+        Dim sPath As String = Path.Combine(Path.GetTempPath(), $"merge_{Guid.NewGuid():N}.txt")
+        File.WriteAllText(sPath, sContent)
+        Return sPath
+    End Function
+
+    <Fact>
+    Public Sub ReadsFieldsAndRecordsOfAMergeFile()
+        Dim sPath = WriteMergeFile("Client_Name" & vbTab & "Matter_No" & vbCrLf & "Smith" & vbTab & "M-1" & vbCrLf & "Jones" & vbTab & "M-2" & vbCrLf)
+        Using oMerge As New DorvoVio(sPath)
+            Assert.Equal(2, oMerge.Fields.Count)
+            Assert.Equal(2, oMerge.RecordCount)
+            Assert.Equal(1, oMerge.ContainsField("matter_no"))
+            Assert.Equal({"M-1", "M-2"}, oMerge.Fields(1).FieldValues.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub QuotedValueKeepsItsLineBreaksAndAMissingFieldIsMinusOne()
+        Dim sPath = WriteMergeFile("Address" & vbTab & "Name" & vbCrLf & """1 Main St" & vbCrLf & "Sydney""" & vbTab & """Smith""" & vbCrLf)
+        Using oMerge As New DorvoVio(sPath)
+            Assert.Equal(1, oMerge.RecordCount)
+            Assert.Equal("1 Main St" & vbCrLf & "Sydney", oMerge.Fields(0).FieldValues(0).Replace(vbLf, vbCrLf).Replace(vbCr & vbCr, vbCr))
+            Assert.Equal(-1, oMerge.ContainsField("Matter_No"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARowWiderThanTheHeaderIsRejected()
+        Dim sPath = WriteMergeFile("Name" & vbCrLf & "Smith" & vbTab & "Extra" & vbCrLf)
+        Assert.Throws(Of BrilaTroException)(Function() New DorvoVio(sPath))
+    End Sub
+
+End Class

@@ -9,4 +9,10 @@ Public Enum OutlookObjectType
     Unknown
     UniversalCheckAvailability
     UniversalContactExport
+    ' The add-ins' names for the same item kinds (only compared, never written out).
+    Email = PelvaVik
+    Task = LEAPTask
+    Appointment = LEAPAppointment
+    Other = Unknown
+    Document = Unknown
 End Enum

@@ -8,6 +8,27 @@ Public Class ThemeWatcher
 
     Private Const PersonalizeKey As String = "Software\Microsoft\Windows\CurrentVersion\Themes\Personalize"
 
+    Private Shared _onThemeChanged As Action(Of Boolean)
+    Private Shared _isDarkMode As Boolean
+
+    ''' <summary>
+    ''' Hands the current mode to onThemeChanged at once, then again each time Windows reports a
+    ''' changed user preference that switches the mode.
+    ''' </summary>
+    Public Shared Sub Start(onThemeChanged As Action(Of Boolean))
+        If _onThemeChanged Is Nothing Then AddHandler SystemEvents.UserPreferenceChanged, AddressOf OnUserPreferenceChanged
+        _onThemeChanged = onThemeChanged
+        _isDarkMode = GetIsDarkMode()
+        onThemeChanged(_isDarkMode)
+    End Sub
+
+    Private Shared Sub OnUserPreferenceChanged(sender As Object, e As UserPreferenceChangedEventArgs)
+        Dim isDarkMode As Boolean = GetIsDarkMode()
+        If isDarkMode = _isDarkMode Then Return
+        _isDarkMode = isDarkMode
+        _onThemeChanged(isDarkMode)
+    End Sub
+
     Public Shared Function GetIsDarkMode() As Boolean
         Try
             Using oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(PersonalizeKey)

@@ -179,7 +179,7 @@ Public Class ucInsertRepeatingSection
 
     Private Sub LoadTemplate()
         Dim repo As ITemplateDataStore = New TemplateDataStore()
-        Dim template = repo.GetTemplate(TalveRexInfo)
+        Dim template = repo.GetTemplate(TalveRexInfo.WordDocument)
         ' A document without template data leaves the tree unchanged.
         If template IsNot Nothing Then
             Dim fields As List(Of FieldInfo) = ConvertTablesToFieldInfo(template.Tables)

@@ -23,13 +23,13 @@ Public NotInheritable Class InterfaceToUI
     Public Shared Sub LaunchOutlookShareForAppointment(ByVal input As Object)
         Try
             'If outlook appoint is superdiary based
-            If SuperDiary.SuperDiary.IsSuperdiaryItem(input) Then
+            If BrilaTro.SuperDiary.SuperDiary.IsSuperdiaryItem(input) Then
                 Dim appointment As SuperDiaryAPIAppointment = Nothing
 
                 ' An input that already is a SuperDiaryAPIAppointment skips the collection lookup.
                 ' Any other input must be non-null and must yield an appointment from the
                 ' collection, or nothing happens.
-                If (Not TypeOf input Is SuperDiaryAPIAppointment) AndAlso (input Is Nothing OrElse Outlook.OutlookMiscellaneous.GetItemFromSuperDiaryApiCollection(input, appointment) <> LEAPFunctionResult.automationSuccess) Then Return
+                If (Not TypeOf input Is SuperDiaryAPIAppointment) AndAlso (input Is Nothing OrElse OutlookMiscellaneous.GetItemFromSuperDiaryApiCollection(input, appointment) <> LEAPFunctionResult.Success) Then Return
 
                 If TypeOf input Is SuperDiaryAPIAppointment Then appointment = input
 
@@ -38,7 +38,7 @@ Public NotInheritable Class InterfaceToUI
                 Dim appointment As LEAPAppointment = Nothing
 
                 ' Null input or a failed lookup returns without showing the dialog.
-                If input Is Nothing OrElse Outlook.OutlookMiscellaneous.GetItemFromCollection(input, appointment) <> LEAPFunctionResult.automationSuccess Then Return
+                If input Is Nothing OrElse OutlookMiscellaneous.GetItemFromCollection(input, appointment) <> LEAPFunctionResult.Success Then Return
                 LaunchOutlookShare(appointment)
             End If
         Catch ex As Exception
@@ -68,12 +68,12 @@ Public NotInheritable Class InterfaceToUI
 
     Public Shared Sub LaunchOutlookShareForTask(ByVal input As Object)
         Try
-            If SuperDiary.SuperDiary.IsSuperdiaryItem(input) Then
+            If BrilaTro.SuperDiary.SuperDiary.IsSuperdiaryItem(input) Then
                 Dim task As SuperDiaryAPITask = Nothing
 
                 ' Same resolution rule as for appointments: a SuperDiaryAPITask is used directly,
                 ' and anything else must resolve from the collection.
-                If (Not TypeOf input Is SuperDiaryAPITask) AndAlso (input Is Nothing OrElse Outlook.OutlookMiscellaneous.GetItemFromSuperDiaryApiCollection(input, task) <> LEAPFunctionResult.automationSuccess) Then Return
+                If (Not TypeOf input Is SuperDiaryAPITask) AndAlso (input Is Nothing OrElse OutlookMiscellaneous.GetItemFromSuperDiaryApiCollection(input, task) <> LEAPFunctionResult.Success) Then Return
 
                 If TypeOf input Is SuperDiaryAPITask Then task = input
 
@@ -81,7 +81,7 @@ Public NotInheritable Class InterfaceToUI
             Else
                 Dim task As LEAPTask = Nothing
 
-                If input Is Nothing OrElse Outlook.OutlookMiscellaneous.GetItemFromCollection(input, task) <> LEAPFunctionResult.automationSuccess Then Return
+                If input Is Nothing OrElse OutlookMiscellaneous.GetItemFromCollection(input, task) <> LEAPFunctionResult.Success Then Return
                 LaunchOutlookShare(task)
             End If
         Catch ex As Exception
@@ -102,7 +102,7 @@ Public NotInheritable Class InterfaceToUI
     Public Shared Sub LaunchOutlookShareForEmail(ByRef input As Object)
         Dim email As PelvaVik = Nothing
 
-        If Outlook.OutlookMiscellaneous.GetItemFromCollection(input, email) <> LEAPFunctionResult.automationSuccess Then Return
+        If OutlookMiscellaneous.GetItemFromCollection(input, email) <> LEAPFunctionResult.Success Then Return
 
         ' DirectCast throws if the item behind the email is not a MailItem. Its HTML body and
         ' existing ObvoLio ids are passed to the dialog.
@@ -145,7 +145,7 @@ Public NotInheritable Class InterfaceToUI
         Dim inputs As OutlookShare.AttachDocumentsInput = New OutlookShare.AttachDocumentsInput() With {
             .Token = BrilaTro.Modules.Auth.LeapAuth.GetAuthToken(),
             .MatterId = matterGuid,
-            .UserId = My.AutomationSettings.UserGuid.ToString(),
+            .UserId = BrilaTro.My.AutomationSettings.UserGuid.ToString(),
             .IsObvoLioAvailable = If(supportsObvoLio, ObvoLio.Share.ObvoLio.IsObvoLioAvailable(), False),
             .ObvoLioWebsiteURL = obvoLioShareService.GetWhatIsObvolioLink(),
             .EmailHtmlBody = htmlBody,
@@ -177,13 +177,13 @@ Public NotInheritable Class InterfaceToUI
             Dim inputs As New ElriZa.Robin.ActivityProperties.ActivityPropertiesInput
 
             Dim email As PelvaVik = Nothing
-            If Outlook.OutlookMiscellaneous.GetItemFromCollection(input, email) <> LEAPFunctionResult.automationSuccess Then Return
+            If OutlookMiscellaneous.GetItemFromCollection(input, email) <> LEAPFunctionResult.Success Then Return
             inputs.AccessToken = BrilaTro.Modules.Auth.LeapAuth.GetAuthToken
             ' The first time, this defaults to the current staff member and the time recorded on
             ' the email. Later, the last saved overrides are reopened so the user edits them
             ' rather than starting over.
             If email.AdvancedActivityProperties Is Nothing Then
-                inputs.TimeRecordingStaffId = Staff.StaffGUID.ToString
+                inputs.TimeRecordingStaffId = BrilaTro.My.Staff.Staff.StaffGUID.ToString
                 inputs.TimeElapsed = email.TimeEntry.Elapsed
             Else
                 inputs.TimeRecordingStaffId = email.AdvancedActivityProperties.TimeRecordingStaffId
@@ -196,7 +196,7 @@ Public NotInheritable Class InterfaceToUI
 
             ' TotalMinutes is fractional. For example, with a limit of 60, an entry of 1h30m gives
             ' 90 > 60 and asks for confirmation. Answering No keeps any earlier overrides.
-            If activityPropertiesOutput.TimeElapsed.TotalMinutes > My.OutlookSettings.MaxActivityPropertyTime Then
+            If activityPropertiesOutput.TimeElapsed.TotalMinutes > BrilaTro.My.OutlookSettings.MaxActivityPropertyTime Then
                 Dim result As MsgBoxResult = MsgBox($"Are you sure you are going to bill {activityPropertiesOutput.TimeElapsed.TotalMinutes} minutes for this email?",
                                          MsgBoxStyle.Question + MsgBoxStyle.YesNo, "LEAP")
                 If result = MsgBoxResult.No Then Return
@@ -220,34 +220,34 @@ Public NotInheritable Class InterfaceToUI
                 ' Settings are not opened while an email action is in progress; the method returns
                 ' silently.
                 Dim currentAction As EmailEvents = OutlookEmail.OutlookActionInProgress(True)
-                If currentAction <> EmailEvents.NoEventActive Then Return
+                If currentAction <> EmailEvents.None Then Return
                 Dim uiLocator As New UIApplicationFacadeService
 
-                Dim inputs As ElriZa.Robin.Settings.SettingsInput = My.AutomationSettings.GetAutomationInfo
+                Dim inputs As ElriZa.Robin.Settings.SettingsInput = BrilaTro.My.AutomationSettings.GetAutomationInfo
                 inputs.CurrentOutlookSession = OfficeApplications.Outlook.Outlook.OutlookApplication.Session
                 inputs.CurrentRDOSession = Outlook.RDOSession
                 inputs.SourceApplication = "Outlook"
-                inputs.ShowEnableAutotimeForAttachmentOption = My.AutomationSettings.TimeTrackingEnabled
+                inputs.ShowEnableAutotimeForAttachmentOption = BrilaTro.My.AutomationSettings.TimeTrackingEnabled
 
                 Dim settingsOutput = uiLocator.ShowSettingsDialog(inputs)
                 ' Nothing means the dialog was cancelled, and no setting changes.
                 If settingsOutput IsNot Nothing Then
-                    My.OutlookSettings.AutoRouting = settingsOutput.AutoRouting
-                    My.OutlookSettings.CleanContactsAtStartup = settingsOutput.CleanContactsAtStartup
-                    My.OutlookSettings.CleanMatterBasedCache = settingsOutput.CleanMatterBasedCache
-                    My.OutlookSettings.CloseAssignedEmail = settingsOutput.CloseAssignedEmail
-                    My.OutlookSettings.CreateDocumentCompletesTask = settingsOutput.CreateDocumentCompletesTask
-                    My.OutlookSettings.IncludeClientNameInSubject = settingsOutput.IncludeClientNameInSubject
-                    My.OutlookSettings.MoveAssignedEmail = settingsOutput.MoveAssignedEmail
-                    My.OutlookSettings.MoveAssignedTask = settingsOutput.MoveAssignedTask
-                    My.OutlookSettings.UseOutlookAddressBook = settingsOutput.UseOutlookAddressBook
-                    My.OutlookSettings.AssignLeapCategoryToEmails = settingsOutput.AssignLeapCategoryToEmails
-                    My.SuggestedSearchSettings.Enabled = settingsOutput.SuggestMatters
-                    My.SuggestedSearchSettings.IncludeSubject = settingsOutput.IncludeSubject
-                    My.OutlookSettings.EnableAutotimeForAttachments = settingsOutput.EnableAutotimeForAttachments
-                    My.OutlookSettings.MaxActivityPropertyTime = settingsOutput.MaxActivityPropertyTime
-                    My.OutlookSettings.SetCurrentDateToEmails = settingsOutput.SetCurrentDateToEmails
-                    My.OutlookSettings.PreviewMailAutotimeEntryMinSeconds = settingsOutput.PreviewMailAutotimeEntryMinSeconds
+                    BrilaTro.My.OutlookSettings.AutoRouting = settingsOutput.AutoRouting
+                    BrilaTro.My.OutlookSettings.CleanContactsAtStartup = settingsOutput.CleanContactsAtStartup
+                    BrilaTro.My.OutlookSettings.CleanMatterBasedCache = settingsOutput.CleanMatterBasedCache
+                    BrilaTro.My.OutlookSettings.CloseAssignedEmail = settingsOutput.CloseAssignedEmail
+                    BrilaTro.My.OutlookSettings.CreateDocumentCompletesTask = settingsOutput.CreateDocumentCompletesTask
+                    BrilaTro.My.OutlookSettings.IncludeClientNameInSubject = settingsOutput.IncludeClientNameInSubject
+                    BrilaTro.My.OutlookSettings.MoveAssignedEmail = settingsOutput.MoveAssignedEmail
+                    BrilaTro.My.OutlookSettings.MoveAssignedTask = settingsOutput.MoveAssignedTask
+                    BrilaTro.My.OutlookSettings.UseOutlookAddressBook = settingsOutput.UseOutlookAddressBook
+                    BrilaTro.My.OutlookSettings.AssignLeapCategoryToEmails = settingsOutput.AssignLeapCategoryToEmails
+                    BrilaTro.My.SuggestedSearchSettings.Enabled = settingsOutput.SuggestMatters
+                    BrilaTro.My.SuggestedSearchSettings.IncludeSubject = settingsOutput.IncludeSubject
+                    BrilaTro.My.OutlookSettings.EnableAutotimeForAttachments = settingsOutput.EnableAutotimeForAttachments
+                    BrilaTro.My.OutlookSettings.MaxActivityPropertyTime = settingsOutput.MaxActivityPropertyTime
+                    BrilaTro.My.OutlookSettings.SetCurrentDateToEmails = settingsOutput.SetCurrentDateToEmails
+                    BrilaTro.My.OutlookSettings.PreviewMailAutotimeEntryMinSeconds = settingsOutput.PreviewMailAutotimeEntryMinSeconds
                     ' Runs after every setting is written, so the refresh sees the new values.
                     Outlook.RefreshAttachmentEvents()
 
@@ -264,8 +264,8 @@ Public NotInheritable Class InterfaceToUI
     ''' Gives every dialog the add-in's icon and name as its window icon and title.
     ''' </summary>
     Private Shared Sub PreprocessInput(ByRef input As ElriZa.Robin.PrismCommon.WindowInputBase)
-        input.WindowIcon = My.AutomationSettings.ApplicationIcon
-        input.WindowTitle = My.AutomationSettings.ApplicationName
+        input.WindowIcon = BrilaTro.My.AutomationSettings.ApplicationIcon
+        input.WindowTitle = BrilaTro.My.AutomationSettings.ApplicationName
     End Sub
 
     Private Shared Sub LaunchOutlookInsertDocument(ByVal task As TaskBase)
@@ -291,12 +291,12 @@ Public NotInheritable Class InterfaceToUI
     ''' <param name="input">The task, or the collection holding the task, that the document links are inserted into</param>
     Public Shared Sub LaunchOutlookInsertDocumentForTask(ByVal input As Object)
         Try
-            If SuperDiary.SuperDiary.IsSuperdiaryItem(input) Then
+            If BrilaTro.SuperDiary.SuperDiary.IsSuperdiaryItem(input) Then
                 Dim task As SuperDiaryAPITask = Nothing
 
                 ' An input that already is a SuperDiaryAPITask is used directly. Any other input
                 ' must be non-null and must yield a task from the collection.
-                If (Not TypeOf input Is SuperDiaryAPITask) AndAlso (input Is Nothing OrElse Outlook.OutlookMiscellaneous.GetItemFromSuperDiaryApiCollection(input, task) <> LEAPFunctionResult.automationSuccess) Then Return
+                If (Not TypeOf input Is SuperDiaryAPITask) AndAlso (input Is Nothing OrElse OutlookMiscellaneous.GetItemFromSuperDiaryApiCollection(input, task) <> LEAPFunctionResult.Success) Then Return
 
                 If TypeOf input Is SuperDiaryAPITask Then task = input
 
@@ -305,7 +305,7 @@ Public NotInheritable Class InterfaceToUI
                 Dim task As LEAPTask = Nothing
 
                 ' Null input or a failed lookup returns without opening the dialog.
-                If input Is Nothing OrElse Outlook.OutlookMiscellaneous.GetItemFromCollection(input, task) <> LEAPFunctionResult.automationSuccess Then Return
+                If input Is Nothing OrElse OutlookMiscellaneous.GetItemFromCollection(input, task) <> LEAPFunctionResult.Success Then Return
                 LaunchOutlookInsertDocument(task)
             End If
         Catch ex As Exception

@@ -49,14 +49,14 @@ Public Class Outlook2013Task
 
 
     Private Sub m_oTaskItem_BeforeDelete(ByVal Item As Object, ByRef Cancel As Boolean) Handles m_oTaskItem.BeforeDelete
-        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.OutlookTaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.BeforeDelete, Cancel, "")
+        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.OutlookTaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.TaskBeforeDelete, Cancel, "")
     End Sub
 
     Private Sub m_oTaskItem_Close(ByRef Cancel As Boolean) Handles m_oTaskItem.Close
         If Me.m_oTaskItem IsNot Nothing Then
             'Check to see if it is an unsaved new item out of Super Diary and delete it.
             BrilaTro.SuperDiary.SuperDiary.RemoveItemFromList(Me.m_oTaskItem)
-            BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.tcClose, Cancel)
+            BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.TaskClose, Cancel)
             ' A cancelled close keeps the wrapper in the collection and undisposed.
             If Cancel = False Then
                 g_oTaskCollection.Remove(Me)
@@ -66,7 +66,7 @@ Public Class Outlook2013Task
     End Sub
 
     Private Sub m_oTaskItem_CustomPropertyChange(ByVal Name As String) Handles m_oTaskItem.CustomPropertyChange
-        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.OutlookTaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.tcPropertyChange, Nothing, Name)
+        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.OutlookTaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.PropertyChange, Nothing, Name)
     End Sub
 
     Private Sub m_oTaskItem_Open(ByRef Cancel As Boolean) Handles m_oTaskItem.Open
@@ -74,12 +74,12 @@ Public Class Outlook2013Task
         If Me.m_oTaskItem IsNot Nothing AndAlso Not m_hasTaskOpenbeenCalled Then
             m_hasTaskOpenbeenCalled = True
             'Only allow open to be run once.  changing the task due date can cause it to open twice.
-            BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.tcOpen, Cancel)
+            BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.TaskOpen, Cancel)
         End If
     End Sub
 
     Private Sub m_oTaskItem_PropertyChange(ByVal Name As String) Handles m_oTaskItem.PropertyChange
-        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.OutlookTaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.tcPropertyChange, Nothing, Name)
+        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.OutlookTaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.PropertyChange, Nothing, Name)
     End Sub
 
     ''' <summary>
@@ -88,13 +88,13 @@ Public Class Outlook2013Task
     Private taskSaved As Boolean = False
 
     Private Sub m_oTaskItem_Send(ByRef Cancel As Boolean) Handles m_oTaskItem.Send
-        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.tcSend, Cancel)
+        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.TaskSend, Cancel)
         taskSaved = True
     End Sub
 
     Private Sub m_oTaskItem_Write(ByRef Cancel As Boolean) Handles m_oTaskItem.Write
         If Not taskSaved Then
-            BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.tcWrite, Cancel)
+            BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskEvent(Me.m_oTaskItem, BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTaskEvents.TaskWrite, Cancel)
             taskSaved = True
         End If
     End Sub

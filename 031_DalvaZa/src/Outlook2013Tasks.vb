@@ -10,7 +10,7 @@ Public Class Outlook2013Tasks
 
     'An item has changed
     Private Shared Sub Items_ItemChange(ByVal Item As Object) Handles Items.ItemChange
-        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskItemsEvent(Item, BrilaTro.OfficeApplications.Outlook.Tasks.TaskItemsEvents.tiChange)
+        BrilaTro.OfficeApplications.Outlook.Tasks.OutlookTask.TaskItemsEvent(Item, BrilaTro.OfficeApplications.Outlook.Tasks.TaskItemsEvents.ItemChange)
     End Sub
 
 End Class

@@ -43,7 +43,7 @@ Partial Public Class RenmeNiaRibbon
 
                                                        ' olPromptForSave lets the user save or discard
                                                        ' pending edits instead of closing without asking.
-                                                       Inspector.GetCurrentInspector.Close(OlInspectorClose.olPromptForSave)
+                                                       Globals.ThisAddIn.Application.ActiveInspector.Close(OlInspectorClose.olPromptForSave)
 
                                                    End Sub)
     End Sub
@@ -293,7 +293,7 @@ Partial Public Class RenmeNiaRibbon
 
         ' The culture is the one resolved for Outlook as host. Both the set for that culture and
         ' the default set are passed, so the label code receives both.
-        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.Outlook)
+        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.MicrosoftOutlook)
         Dim resourceManager As ResourceManager = GetResourceManager()
 
         Dim resourceSet As ResourceSet = LanguageUtils.GetResourceSet(resourceManager, culture)
@@ -307,7 +307,7 @@ Partial Public Class RenmeNiaRibbon
 
     Function TabReadMessageGrpRenmeNia_mnuReadMessage_GetLabel(control As IRibbonControl) As String
 
-        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.Outlook)
+        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.MicrosoftOutlook)
         Dim resourceManager As ResourceManager = GetResourceManager()
 
         Dim resourceSet As ResourceSet = LanguageUtils.GetResourceSet(resourceManager, culture)
@@ -362,7 +362,7 @@ Partial Public Class RenmeNiaRibbon
 
     Function TabNewMailMessageGrpRenmeNia_mnuNewMailMessage_GetLabel(control As IRibbonControl) As String
 
-        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.Outlook)
+        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.MicrosoftOutlook)
         Dim resourceManager As ResourceManager = GetResourceManager()
 
         Dim resourceSet As ResourceSet = LanguageUtils.GetResourceSet(resourceManager, culture)
@@ -413,7 +413,7 @@ Partial Public Class RenmeNiaRibbon
 
         ' The culture and resource lookups sit outside the Try, so exceptions from them are not
         ' caught here.
-        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.Outlook)
+        Dim culture As CultureInfo = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.MicrosoftOutlook)
         Dim resourceManager As ResourceManager = GetResourceManager()
 
         Dim resourceSet As ResourceSet = LanguageUtils.GetResourceSet(resourceManager, culture)

@@ -333,7 +333,7 @@ Partial Public Class RenmeNiaRibbon
         ' In every other case the click does nothing.
         If LeapAuth.GetAuthToken Is Nothing Then
             If AutomationSettings.ApplicationRunning = True Then
-                StatusFormShow("Loading Share Correspondence...")
+                StatusForm.StatusFormShow("Loading Share Correspondence...")
                 Try
                     SendEventNameToGoogle(oControl.Id.ToString, OutlookObjectType.Email, oControl.Context.CurrentItem)
                     InterfaceToUI.LaunchOutlookShareForEmail(oControl.Context.CurrentItem)
@@ -356,7 +356,7 @@ Partial Public Class RenmeNiaRibbon
     Public Sub TabNewMailMessageGrpRenmeNia_btnShareFile_Click(ByVal oControl As Microsoft.Office.Core.IRibbonControl)
         If LeapAuth.GetAuthToken Is Nothing Then
             If AutomationSettings.ApplicationRunning = True Then
-                StatusFormShow("Loading Share Correspondence...")
+                StatusForm.StatusFormShow("Loading Share Correspondence...")
                 Try
                     SendEventNameToGoogle(oControl.Id.ToString, OutlookObjectType.Email, oControl.Context.CurrentItem)
                     InterfaceToUI.LaunchOutlookShareForEmail(oControl.Context.CurrentItem)

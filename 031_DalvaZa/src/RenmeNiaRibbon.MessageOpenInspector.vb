@@ -49,7 +49,7 @@ Partial Public Class RenmeNiaRibbon
             If Not String.IsNullOrWhiteSpace(output.MatterId) Then
                 ' The document name is passed only when the dialog reports a rename, otherwise "".
                 ' IsBillable comes from the dialog, where the compose window passes Nothing.
-                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.ReadEmailNewMatterForm, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, True, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
+                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.LaunchInspectorEmailAssignment, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, True, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
             End If
         End If
         ConfigureRibbon()
@@ -76,7 +76,7 @@ Partial Public Class RenmeNiaRibbon
             If Not String.IsNullOrWhiteSpace(output.MatterId) Then
                 ' Differs from the plain read-window assign only in the sixth argument, False
                 ' instead of True.
-                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.ReadEmailNewMatterForm, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, False, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
+                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.LaunchInspectorEmailAssignment, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, False, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
             End If
         End If
         ConfigureRibbon()

@@ -11,11 +11,6 @@ Imports NLog
 Partial Public Class RenmeNiaRibbon
 
     ''' <summary>
-    ''' Declared once here; the handlers in every partial file of this class log through this one
-    ''' logger.
-    ''' </summary>
-    Dim _logger As Logger = LogManager.GetCurrentClassLogger
-    ''' <summary>
     ''' Analytics failures are logged and swallowed so the assign action still runs. The control Id
     ''' is sent as the event name, so renaming a ribbon button changes what analytics records.
     ''' </summary>
@@ -35,7 +30,7 @@ Partial Public Class RenmeNiaRibbon
             If Not String.IsNullOrWhiteSpace(output.MatterId) Then
                 ' MatterId must hold a GUID string. New Guid throws FormatException otherwise, and
                 ' nothing here catches it.
-                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.NewMailOnOutgoingMessage, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, Nothing, Nothing, output.DocumentName)
+                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.LaunchInspectorEmailAssignment, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, Nothing, Nothing, output.DocumentName)
             End If
         End If
 
@@ -77,7 +72,7 @@ Partial Public Class RenmeNiaRibbon
             If Not String.IsNullOrWhiteSpace(output.MatterId) Then
                 ' Same call as the plain assign button, except the sixth argument is False instead
                 ' of Nothing.
-                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.NewMailOnOutgoingMessage, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, False, Nothing, output.DocumentName)
+                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.LaunchInspectorEmailAssignment, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, False, Nothing, output.DocumentName)
             End If
         End If
 

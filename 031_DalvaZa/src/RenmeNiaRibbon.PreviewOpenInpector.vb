@@ -48,7 +48,7 @@ Partial Public Class RenmeNiaRibbon
             If Not String.IsNullOrWhiteSpace(output.MatterId) Then
                 ' The sixth argument is True here and False in the by-file-number handler.
                 ' Otherwise the two calls match.
-                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.ReadEmailNewMatterForm, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, True, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
+                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.LaunchInspectorEmailAssignment, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, True, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
             End If
         End If
         ' Runs whether or not anything was assigned.
@@ -69,7 +69,7 @@ Partial Public Class RenmeNiaRibbon
 
         If Not output Is Nothing Then
             If Not String.IsNullOrWhiteSpace(output.MatterId) Then
-                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.ReadEmailNewMatterForm, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, False, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
+                OutlookEmail.AssignToMatter(control.Context.CurrentItem, EmailEvents.LaunchInspectorEmailAssignment, New Guid(output.MatterId), output.MatterFileNumber, output.FolderId, False, output.IsBillable, If(output.IsRenamed, output.DocumentName, ""))
             End If
         End If
         ConfigureRibbon()

@@ -109,7 +109,7 @@ Partial Public Class RenmeNiaRibbon
     Private Function GetButtonLabel(buttonName As String, control As Microsoft.Office.Core.IRibbonControl) As String
         ' The culture is taken for Outlook as the host application. The default resource set
         ' is fetched as well, so GetResourceString is given both sets to look in.
-        Dim currentUICulture = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.Outlook)
+        Dim currentUICulture = LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.MicrosoftOutlook)
         Dim resourceManager = GetResourceManager()
         Dim resourceSet As ResourceSet = LanguageUtils.GetResourceSet(resourceManager, currentUICulture)
         Dim resourceSetDefault = LanguageUtils.GetDefaultResourceSet(resourceManager)
@@ -139,7 +139,7 @@ Partial Public Class RenmeNiaRibbon
         ' body runs inside CorrelatedRibbonOnAction instead of being called directly, so every
         ' ribbon action goes through that one wrapper.
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonSelectMatterContact(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonSelectMatterContact(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -157,7 +157,7 @@ Partial Public Class RenmeNiaRibbon
                                                                  ' matter/contact, while the appointment tab uses
                                                                  ' RibbonButtonSelectMatterContact. Keep each window
                                                                  ' on its own variant.
-                                                                 InterfaceToUI.RibbonButtonSelectMatterContactMessage(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonSelectMatterContactMessage(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -176,7 +176,7 @@ Partial Public Class RenmeNiaRibbon
                                                                  ' RibbonButtonOpenTimeTab with the read message time
                                                                  ' button and the task add to matter button, so
                                                                  ' changing that call affects all three.
-                                                                 InterfaceToUI.RibbonButtonOpenTimeTab(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonOpenTimeTab(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -186,7 +186,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabAppointmentGrpRenmeNiaMnuReadMessage_btnAddTimeEntry_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonAddTimeEntry(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonAddTimeEntry(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -196,7 +196,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabAppointmentGrpRenmeNiaMnuReadMessage_btnAddVideoAppointment_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonVideoCall(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonVideoCall(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -206,7 +206,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabAppointmentGrpRenmeNiaMnuReadMessage_btnChangeMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -220,7 +220,7 @@ Partial Public Class RenmeNiaRibbon
                                                                  ' remove actions as the mail and task tabs. Changing
                                                                  ' RibbonButtonRemoveFromMatter therefore affects
                                                                  ' every window type.
-                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -254,7 +254,7 @@ Partial Public Class RenmeNiaRibbon
                                                                  ' RibbonButtonIsBillable call with Outlook as the
                                                                  ' host. None of them passes the control on, so the
                                                                  ' button pressed makes no difference to the call.
-                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 #End Region
@@ -340,14 +340,6 @@ Partial Public Class RenmeNiaRibbon
 
 #End Region
     
-    ''' <summary>
-    ''' Event - Show email advanced properties (when hide table is disabled
-    ''' </summary>
-    Private Sub ShowEmailAdvancedProperties(oControl As Microsoft.Office.Core.IRibbonControl)
-        CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.ShowEmailAdvancedProperties()
-                                                             End Sub)
-    End Sub
 
 #End Region
 
@@ -376,20 +368,6 @@ Partial Public Class RenmeNiaRibbon
 
 #Region "Group RenmeNia"
 
-    ''' <summary>
-    ''' Event - Assign emails to a matter
-    ''' </summary>
-    ''' <remarks></remarks>
-    Public Sub TabReadMessageGrpRenmeNia_btnAssignToMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
-        CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 ' Read messages are filed through
-                                                                 ' RibbonButtonAddMessagesToMatter, while the compose
-                                                                 ' window uses AssignMessageToMatter. The two windows
-                                                                 ' take separate paths even though the buttons have
-                                                                 ' the same purpose.
-                                                                 InterfaceToUI.RibbonButtonAddMessagesToMatter(HostApplicationTypes.Outlook)
-                                                             End Sub)
-    End Sub
 
     ''' <summary>
     ''' Event - Assign time to a matter
@@ -397,7 +375,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabReadMessageGrpRenmeNia_btnTimeAssignToMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonOpenTimeTab(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonOpenTimeTab(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -407,7 +385,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabReadMessageGrpRenmeNia_btnAddTimeEntry_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonAddTimeEntry(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonAddTimeEntry(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -421,7 +399,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabReadMessageGrpRenmeNiaMnuReadMessage_btnChangeMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -434,7 +412,7 @@ Partial Public Class RenmeNiaRibbon
                                                                  ' Go to matter on a read message and on a task both
                                                                  ' call RibbonButtonGoToMatter with Outlook as the
                                                                  ' host.
-                                                                 InterfaceToUI.RibbonButtonGoToMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonGoToMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -444,7 +422,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabReadMessageGrpRenmeNiaMnuReadMessage_btnRemoveFromMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -456,18 +434,6 @@ Partial Public Class RenmeNiaRibbon
 
 #Region "Group RenmeNia"
 
-    ''' <summary>
-    ''' Event - Assign email message to a matter
-    ''' </summary>
-    ''' <remarks></remarks>
-    Public Sub TabNewMailMessageGrpRenmeNia_btnAssignToMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
-        CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 ' The compose window's filing button is the only
-                                                                 ' handler here that calls AssignMessageToMatter, and
-                                                                 ' it passes True for the second argument.
-                                                                 InterfaceToUI.AssignMessageToMatter(HostApplicationTypes.Outlook, True)
-                                                             End Sub)
-    End Sub
 
 #End Region
 
@@ -479,7 +445,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabNewMailMessageGrpRenmeNiaMnuNewMailMessage_btnChangeMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -489,7 +455,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub TabNewMailMessageGrpRenmeNiaMnuNewMailMessage_btnRemoveFromMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -562,7 +528,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_MatterAdd_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonOpenTimeTab(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonOpenTimeTab(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -571,7 +537,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_GoToMatter_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonGoToMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonGoToMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -580,7 +546,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_MatterChange_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonChangeMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -589,7 +555,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_MatterRemove_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonRemoveFromMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -607,7 +573,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_AddTimeEntry_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonAddTimeEntry(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonAddTimeEntry(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -616,7 +582,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_CreateDocument_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonCreateDocumentFromTemplate(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonCreateDocumentFromTemplate(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -625,7 +591,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub btnTask_IsBillable_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -761,7 +727,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <remarks></remarks>
     Public Sub btnAttachments_AssignAttachments_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonAssignAttachmentsToMatter(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonAssignAttachmentsToMatter(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -824,7 +790,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub TabNewMailMessageGrpRenmeNia_btnIsBillable_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 
@@ -833,7 +799,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub TabReadMessageGrpRenmeNia_btnIsBillable_Click(oControl As Microsoft.Office.Core.IRibbonControl)
         CorrelationIdUtil.CorrelatedRibbonOnAction(oControl, Sub(control)
-                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.Outlook)
+                                                                 InterfaceToUI.RibbonButtonIsBillable(HostApplicationTypes.MicrosoftOutlook)
                                                              End Sub)
     End Sub
 

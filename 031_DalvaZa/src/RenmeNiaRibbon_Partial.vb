@@ -210,9 +210,9 @@ Partial Public Class RenmeNiaRibbon
         Try
             Dim uiApplicationFacadeService As New UIApplicationFacadeService()
             Dim saveToMatterInput As New AssignToMatterInput()
-            saveToMatterInput.StaffId = Staff.Staff.StaffGUID.ToString()
+            saveToMatterInput.StaffId = BrilaTro.My.Staff.Staff.StaffGUID.ToString()
             saveToMatterInput.AuthToken = BrilaTro.Modules.Auth.LeapAuth.GetAuthToken()
-            saveToMatterInput.Mode = SourceApp.MS_OUTLOOK
+            saveToMatterInput.Mode = SourceApp.Outlook
             ' Both branches below set these flags again whatever this parameter is. The parameter
             ' only matters when the context is neither an explorer nor a mail item.
             If hasBillableToggle Then
@@ -255,7 +255,7 @@ Partial Public Class RenmeNiaRibbon
                 saveToMatterInput.SortDirection = CInt(formSettings.Element("SortDirection")?.Value)
                 saveToMatterInput.SelectedMatterFilter = formSettings.Element("Filter")?.Value
                 saveToMatterInput.IsShortName = formSettings.Element("IsShortName")?.Value.ToBoolean()
-                saveToMatterInput.DefaultFolders = BrilaTro.My.AutomationSettings.GetDefaultFolders(formSettings, SourceApp.MS_OUTLOOK)
+                saveToMatterInput.DefaultFolders = BrilaTro.My.AutomationSettings.GetDefaultFolders(formSettings, SourceApp.Outlook)
             End If
             ' Passing the hide action lets the dialog close the "Loading Matters..." status once
             ' it is ready to show.
@@ -272,7 +272,7 @@ Partial Public Class RenmeNiaRibbon
                 ' Filter, sort, name style, matter and folder are stored only when the dialog
                 ' returns output, so the next open restores them.
                 BrilaTro.My.AutomationSettings.SetSaveToMatterFormSettings(output.SelectedFilter, output.SortDirection,
-                                                                  output.SortMemberPath, output.IsShortName, SourceApp.MS_OUTLOOK, output.MatterId, output.FolderId)
+                                                                  output.SortMemberPath, output.IsShortName, SourceApp.Outlook, output.MatterId, output.FolderId)
             End If
         Catch ex As System.Exception
             _logger.Debug(ex)

@@ -16,7 +16,7 @@ Partial Public Class RenmeNiaRibbon
     ''' The analytics call sits in its own Try so that a tracking failure is only logged and never
     ''' stops the export.
     ''' </summary>
-    Private Sub getAttachmentsPDF_Click(control As IRibbonControl)
+    Public Sub getAttachmentsPDF_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Document, control.Context.CurrentItem)
         Catch ex As Exception
@@ -25,7 +25,7 @@ Partial Public Class RenmeNiaRibbon
         OutlookEmail.ShowEmailAttachments(control.Context.CurrentItem, FileRequestFormat.PDF)
     End Sub
 
-    Private Sub getAttachmentsHTML_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
+    Public Sub getAttachmentsHTML_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Document, control.Context.CurrentItem)
         Catch ex As Exception
@@ -38,7 +38,7 @@ Partial Public Class RenmeNiaRibbon
 
 #Region "Sort by Sender"
 
-    Private Sub buttonAssignToMatter_Click(control As IRibbonControl)
+    Public Sub buttonAssignToMatter_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Email, Nothing)
         Catch ex As Exception
@@ -74,7 +74,7 @@ Partial Public Class RenmeNiaRibbon
 
 #Region "Tasks"
 
-    Private Sub buttonCreateTaskWrite_Click(control As IRibbonControl)
+    Public Sub buttonCreateTaskWrite_Click(control As IRibbonControl)
         InterfaceToUI.LaunchOutlookInsertDocumentForTask(control.Context.CurrentItem)
     End Sub
 
@@ -83,7 +83,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     ''' <param name="control"></param>
     ''' <remarks></remarks>
-    Private Sub buttonSaveToMatter_Click(control As IRibbonControl)
+    Public Sub buttonSaveToMatter_Click(control As IRibbonControl)
         ' Only SuperDiary items are gated. Any other task item goes straight to the matter window.
         Try
             Dim enableTask As Boolean = True
@@ -128,7 +128,7 @@ Partial Public Class RenmeNiaRibbon
         End Try
     End Sub
 
-    Private Sub buttonShowTaskInMatter_Click(control As IRibbonControl)
+    Public Sub buttonShowTaskInMatter_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
@@ -143,7 +143,7 @@ Partial Public Class RenmeNiaRibbon
         ConfigureRibbon()
     End Sub
 
-    Private Sub buttonChangeMatter_Click(control As IRibbonControl)
+    Public Sub buttonChangeMatter_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
         Catch ex As Exception
@@ -177,7 +177,7 @@ Partial Public Class RenmeNiaRibbon
         ConfigureRibbon()
     End Sub
 
-    Private Sub buttonRemoveFromMatter_Click(control As IRibbonControl)
+    Public Sub buttonRemoveFromMatter_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
         Catch ex As Exception
@@ -210,7 +210,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <summary>
     ''' Analytics failures in this handler are ignored without being logged.
     ''' </summary>
-    Private Sub buttonTaskDueDates_Click(control As IRibbonControl)
+    Public Sub buttonTaskDueDates_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
 
@@ -227,7 +227,7 @@ Partial Public Class RenmeNiaRibbon
     End Sub
 
 
-    Private Sub buttonTaskTimeEntry_Click(control As IRibbonControl)
+    Public Sub buttonTaskTimeEntry_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
 
@@ -243,7 +243,7 @@ Partial Public Class RenmeNiaRibbon
 
     End Sub
 
-    Private Sub buttonTaskButtonNewDocument_Click(control As IRibbonControl)
+    Public Sub buttonTaskButtonNewDocument_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
         Catch ex As Exception
@@ -260,7 +260,7 @@ Partial Public Class RenmeNiaRibbon
 
     End Sub
 
-    Private Sub buttonToggleTaskBillable_Click(control As IRibbonControl)
+    Public Sub buttonToggleTaskBillable_Click(control As IRibbonControl)
         Try
             OutlookTask.ToggleBillable(control.Context.CurrentItem)
             ' This is inside the Try, so the ribbon is refreshed only when the toggle succeeded.
@@ -275,15 +275,15 @@ Partial Public Class RenmeNiaRibbon
 
 #Region "Email Properties Billable"
 
-    Private Sub toggleEmailBillableMail_Click(control As IRibbonControl)
+    Public Sub toggleEmailBillableMail_Click(control As IRibbonControl)
         OutlookEmail.ShowEmailProperties(control.Context.CurrentItem)
     End Sub
 
-    Private Sub toggleEmailBillable_Click(control As IRibbonControl)
+    Public Sub toggleEmailBillable_Click(control As IRibbonControl)
         OutlookEmail.ShowEmailProperties(control.Context.CurrentItem)
     End Sub
 
-    Private Sub buttonTaskProperties_Click(control As IRibbonControl)
+    Public Sub buttonTaskProperties_Click(control As IRibbonControl)
         OutlookTask.ShowTaskProperties(control.Context.CurrentItem)
     End Sub
 
@@ -291,7 +291,7 @@ Partial Public Class RenmeNiaRibbon
 
 #Region "Precedent"
 
-    Private Sub buttonReturnToNormalMessage_Click(control As IRibbonControl)
+    Public Sub buttonReturnToNormalMessage_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
@@ -301,7 +301,7 @@ Partial Public Class RenmeNiaRibbon
 
     End Sub
 
-    Private Sub buttonCancelPrecedent_Click(control As IRibbonControl)
+    Public Sub buttonCancelPrecedent_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
@@ -311,7 +311,7 @@ Partial Public Class RenmeNiaRibbon
 
     End Sub
 
-    Private Sub insertMergeField_Click(control As IRibbonControl)
+    Public Sub insertMergeField_Click(control As IRibbonControl)
         Try
             SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
         Catch ex As Exception

@@ -93,7 +93,7 @@ Public NotInheritable Class ThisAddIn
 
             AddHandler SystemEvents.SessionSwitch, AddressOf SystemEvents_SessionSwitch
 
-            Utils.ThemeWatcher.Start(AddressOf UpdateTheme)
+            ThemeWatcher.Start(AddressOf UpdateTheme)
 
             ' The shared OutlookApplication, ApplicationVersion and LEAPCustomTaskPanes members
             ' read these fields and return Nothing until this point.
@@ -105,7 +105,7 @@ Public NotInheritable Class ThisAddIn
 
             ' Exit Try still runs the timing log after the Try block. m_bAddinActive stays False,
             ' so no windows are tracked and shutdown cleanup is skipped.
-            If AddinAccessable.Initialise(HostApplicationTypes.Outlook) <> LEAPFunctionResult.lfrSuccess Then
+            If AddinAccessable.Initialise(HostApplicationTypes.MicrosoftOutlook) <> LEAPFunctionResult.Success Then
                 _logger.Error(My.Resources.InitialiseFailure)
                 Exit Try
             End If
@@ -119,7 +119,7 @@ Public NotInheritable Class ThisAddIn
 
             ' Unlike the Exit Try above, Exit Sub also skips the elapsed-time debug log at the end
             ' of this method.
-            If OfficeApplications.Outlook.Outlook.Initialise <> LEAPFunctionResult.lfrSuccess Then
+            If OfficeApplications.Outlook.Outlook.Initialise <> LEAPFunctionResult.Success Then
                 _logger.Info("Outlook Initialise routine failed")
                 Exit Sub
             End If
@@ -156,7 +156,7 @@ Public NotInheritable Class ThisAddIn
 
             InitializeIdleDetection()
 
-            If AddinAccessable.CompleteStartup <> LEAPFunctionResult.lfrSuccess Then
+            If AddinAccessable.CompleteStartup <> LEAPFunctionResult.Success Then
                 _logger.Error(My.Resources.InitialiseFailure)
                 Exit Try
             End If

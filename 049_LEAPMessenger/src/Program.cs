@@ -1,5 +1,6 @@
 using System;
 using BrilaTro;
+using ElriZa.Services.Contracts.Enums;
 
 namespace LEAPMessenger
 {
@@ -16,7 +17,7 @@ namespace LEAPMessenger
             if (args.Length > 0)
             {
                 // The LEAP initialisation needs to be in the main program thread
-                AddinAccessable.Initialise(HostApplicationTypes.Unknown);
+                AddinAccessable.Initialise(HostApplicationTypes.UnknownApplication);
 
                 MessageService service = new MessageService();
                 service.ProcessArguments(args);

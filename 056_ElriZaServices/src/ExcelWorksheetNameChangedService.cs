@@ -24,6 +24,16 @@ namespace ElriZa.Services
 
         public event WorksheetNameChangedEventHandler WorksheetNameChangedEvent;
 
+        public ExcelWorksheetNameChangedService(Excel.Workbook workbook)
+        {
+            _workbook = workbook;
+            _workbook.SheetDeactivate += _workbook_SheetDeactivate;
+            _workbook.SheetActivate += _workbook_SheetActivate;
+            _workbook.SheetSelectionChange += _workbook_SheetSelectionChange;
+            // The sheet active at start is the first baseline.
+            DetectSheetNameChange(DetectSheetNameChangeCaller.SheetActivate);
+        }
+
         private void _workbook_SheetDeactivate(object Sh)
         {
             // The index is stored before detection runs because the deactivate branch reads it to

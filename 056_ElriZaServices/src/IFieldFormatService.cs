@@ -8,6 +8,7 @@ namespace ElriZa.Services
         /// <summary>
         /// Content controls and legacy merge fields each take their own format string.
         /// </summary>
+        string GetFormatString(IList<ContentControl> contentControls, IList<Field> fields, ElriZa.Services.Contracts.ITalveRexumentInfo talveRexumentInfo);
         void FormatContentControls(IList<ContentControl> contentControls, string formatString);
         void FormatLegacyFields(IList<Field> fields, string mergeFieldFormatString);
         void FormatContentControl(ContentControl cc, string formatString);

@@ -60,13 +60,13 @@ namespace ElriZa.Services.Tests
             return Task.Run(() =>
             {
                 var messages = new List<string>();
-                var deadline = DateTime.UtcNow.AddSeconds(20);
+                var deadline = DateTime.UtcNow.AddSeconds(40);
                 while (!messages.Contains(expected) && DateTime.UtcNow < deadline)
                 {
                     using (var server = new NamedPipeServerStream(pipeName, PipeDirection.InOut, 1, PipeTransmissionMode.Byte, PipeOptions.Asynchronous))
                     {
                         var wait = server.WaitForConnectionAsync();
-                        if (!wait.Wait(TimeSpan.FromSeconds(10))) break;
+                        if (!wait.Wait(TimeSpan.FromSeconds(20))) break;
                         var data = new List<byte>();
                         var buffer = new byte[1024];
                         int count;

@@ -17,11 +17,5 @@ namespace ElriZa.Services.Contracts.Enums
 
 		[Description("OUTLOOK")]
 		MicrosoftOutlook, //Outlook
-
-		// names the add-ins use (Visual Basic callers write WORD and Word alike)
-		Unknown = UnknownApplication, None = UnknownApplication,
-		[Description("EXCEL")] Excel = MicrosoftExcel,
-		[Description("WORD")] Word = MicrosoftWord,
-		[Description("OUTLOOK")] Outlook = MicrosoftOutlook
 	}
 }

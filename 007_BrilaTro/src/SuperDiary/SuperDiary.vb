@@ -1288,7 +1288,7 @@ Public Module SuperDiary
     Sub ShowUserConsent(reaAuthenticationUrl As String)
         Dim uiService As ElriZa.Robin.Facade.UIApplicationFacadeService = New ElriZa.Robin.Facade.UIApplicationFacadeService()
 
-        Dim oInput As New ElriZa.Robin.Consent.UserConsentInput() With {
+        Dim oInput As New Global.UserConsentInput() With {
             .LeapToken = LeapAuth.GetAuthToken()
         }
         oInput.WindowIcon = My.AutomationSettings.ApplicationIcon

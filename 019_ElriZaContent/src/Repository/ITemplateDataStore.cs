@@ -1,4 +1,5 @@
 using ElriZa.Content.Models;
+using ElriZa.Services.Contracts;
 using ElriZa.Templates.AppData;
 using Microsoft.Office.Interop.Word;
 
@@ -14,5 +15,11 @@ namespace ElriZa.Content.Repository
         /// word document.
         /// </summary>
         LeapTemplate GetTemplate(Document wordDocument);
+
+        LeapTemplate GetTemplate(IWordDocumentProvider wordDocumentProvider);
+
+        string GetTemplateRawValue(IWordDocumentProvider wordDocumentProvider, string xpath);
+
+        void Save(IWordDocumentProvider wordDocumentProvider, LeapTemplate template);
     }
 }

@@ -18,7 +18,7 @@ namespace ElriZa.Robin.ActivityProperties
         /// <summary>
         /// The module must be loaded before resolving, or IContext and IMapper are not registered.
         /// </summary>
-        public ActivityPropertiesWindow(ActivityPropertiesInput activityPropertiesInput) :base(module: typeof(ActivityPropertiesModule), windowInputBase: activityPropertiesInput)
+        public ActivityPropertiesWindow(ActivityPropertiesInput activityPropertiesInput) :base(moduleType: typeof(ActivityPropertiesModule), windowInputBase: activityPropertiesInput)
         {
             moduleManager.LoadModule(moduleName: nameof(ActivityPropertiesModule));
             var context = bootstrapper.Container.Resolve(typeof(IContext)) as IContext;

@@ -2,7 +2,6 @@ using ElriZa.Services.Contracts;
 using System.Windows;
 using System.Windows.Controls;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.Shortcuts;
 using Prism.Mvvm;
 
 namespace ElriZa.Robin.AddressBook

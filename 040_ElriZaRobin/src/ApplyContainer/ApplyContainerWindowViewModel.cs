@@ -85,7 +85,7 @@ namespace ElriZa.Robin.ApplyContainer
         private void Init(bool viewAllDocumentTypes = false)
         {
             ContainerInfoList = _containerService
-                .GetContainerList(resetCache: viewAllDocumentTypes, includeAllDocumentTypes: viewAllDocumentTypes);
+                .GetContainerList(viewAllDocumentTypes: viewAllDocumentTypes, viewDeletedDocuments: false);
         }
 
         /// <summary>
@@ -108,7 +108,7 @@ namespace ElriZa.Robin.ApplyContainer
             catch (Exception ex)
             {
                 _logger.Error(ex);
-                ex.ShowUnexpectedError();
+                ErrorHandlerUtils.ShowUnexpectedError(ex);
             }
         }
 

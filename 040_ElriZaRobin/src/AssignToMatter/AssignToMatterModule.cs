@@ -10,6 +10,8 @@ namespace ElriZa.Robin.AssignToMatter
     using ElriZa.Robin.AssignToMatter.Footer;
     using ElriZa.Robin.AssignToMatter.MatterList;
     using ElriZa.Robin.AssignToMatter.SearchMatter;
+    using ElriZa.Robin.AssignToMatter.FolderSelection;
+    using Prism.Services.Dialogs;
 
     /// <summary>
     /// Wires the window's regions and pins each view to its view model explicitly, instead of
@@ -39,6 +41,21 @@ namespace ElriZa.Robin.AssignToMatter
             ViewModelLocationProvider.Register(typeof(AttachmentOptionsView).ToString(), typeof(AttachmentOptionsViewModel));
             ViewModelLocationProvider.Register(typeof(FooterView).ToString(), typeof(FooterViewModel));
             ViewModelLocationProvider.Register(typeof(AssignToMatterWindow).ToString(), typeof(AssignToMatterWindowViewModel));
+        }
+
+        public void RegisterTypes(IContainerRegistry containerRegistry)
+        {
+            // One context for the window and all its views, filled from the input by the mapper.
+            containerRegistry.Register<IContext, Context>().RegisterSingleton<Context>();
+            containerRegistry.Register<IFolderService, FolderService>();
+            containerRegistry.RegisterDialog<FolderSelectionDialog, FolderSelectionDialogViewModel>(nameof(FolderSelectionDialog));
+            containerRegistry.RegisterDialogWindow<FolderSelectionWindow>();
+            var automapperConfig = new MapperConfiguration(mapperConfig =>
+            {
+                mapperConfig.CreateMap<AssignToMatterInput, IContext>();
+                mapperConfig.CreateMap<System.Drawing.Icon, System.Drawing.Bitmap>().ConvertUsing(icon => System.Drawing.Bitmap.FromHicon(icon.Handle));
+            });
+            containerRegistry.Register<IMapper>(() => automapperConfig.CreateMapper());
         }
         
     }

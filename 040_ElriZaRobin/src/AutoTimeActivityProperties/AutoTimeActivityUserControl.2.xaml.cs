@@ -10,13 +10,10 @@ using Prism.Mvvm;
 using ElriZa.Services.Logging;
 using ElriZa.Services.Contracts;
 using System.Collections.Generic;
-using Prism.Common;
 using ElriZa.Robin.Common.CustomMessageBox;
 using ElriZa.Robin.Common.Localisation;
 using System.Threading.Tasks;
 using ElriZa.Services.DI;
-using ElriZa.Services.Context;
-using ElriZa.JsInterop;
 using System.Reactive.Linq;
 using static ElriZa.Services.EventAggregatorService;
 

@@ -1,8 +1,6 @@
-using ElriZa.Robin.Bootstrapper;
 using ElriZa.Robin.PrismCommon;
 using ElriZa.Services;
 using ElriZa.Services.Contracts;
-using ElriZa.Services.Types;
 using Prism.Modularity;
 using Prism.Regions;
 using System.Collections.Generic;

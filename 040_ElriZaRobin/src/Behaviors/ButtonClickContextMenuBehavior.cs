@@ -11,7 +11,7 @@ namespace ElriZa.Robin.Behaviors
     public class ButtonClickContextMenuBehavior
     {
         public static readonly DependencyProperty IsLeftClickEnabledProperty =
-            DependencyProperty.RegisterAttached(nameof(IsLeftClickEnabled), typeof(bool), typeof(ButtonClickContextMenuBehavior),
+            DependencyProperty.RegisterAttached("IsLeftClickEnabled", typeof(bool), typeof(ButtonClickContextMenuBehavior),
                 new UIPropertyMetadata(false, OnIsLeftClickEnabledChanged));
 
         public static bool GetIsLeftClickEnabled(DependencyObject obj)

@@ -4,6 +4,7 @@ using System.Windows;
 using System.Windows.Controls;
 using AutoMapper;
 using ElriZa.Robin.Common.MatterFields;
+using Prism.Modularity;
 
 namespace ElriZa.Robin.BookmarkFields
 {

@@ -1,12 +1,10 @@
 using System;
 using System.Threading.Tasks;
 using System.Windows;
-using ElriZa.Content.Contracts.Models.Logging;
 using ElriZa.Robin.Common.CustomMessageBox;
 using ElriZa.Robin.Common.JSPaths;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Robin.Common.MatterFields;
-using ElriZa.Robin.Common.WordDocument;
 using ElriZa.Services.BookmarkField;
 using ElriZa.Services.ContentControls;
 using ElriZa.Services.Contracts;

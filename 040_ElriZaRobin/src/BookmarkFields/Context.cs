@@ -1,4 +1,5 @@
 using ElriZa.Services.Contracts.Enums;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.BookmarkFields
 {
@@ -7,6 +8,7 @@ namespace ElriZa.Robin.BookmarkFields
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public bool ContentDevelopmentEnabled { get; set; }
         public InsertFieldsMode Mode { get; set; }
     }

@@ -1,5 +1,6 @@
 using ElriZa.Services.Contracts.Enums;
 using Prism.Events;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.BookmarkFields
 {
@@ -8,6 +9,7 @@ namespace ElriZa.Robin.BookmarkFields
     /// </summary>
     public interface IContext
     {
+        TalveRexumentInfo CurrentDocument { get; set; }
         bool ContentDevelopmentEnabled { get; set; }
         InsertFieldsMode Mode { get; set; }
     }

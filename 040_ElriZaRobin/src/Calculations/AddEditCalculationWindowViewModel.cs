@@ -46,6 +46,7 @@ using Prism.Events;
 using Prism.Mvvm;
 using MediatR;
 using ValbeLio.Api.Model;
+using Environment = System.Environment;
 
 namespace ElriZa.Robin.Calculations
 {
@@ -911,7 +912,7 @@ namespace ElriZa.Robin.Calculations
             catch (Exception e)
             {
                 _logger.Error(e);
-                e.ShowUnexpectedError();
+                ErrorHandlerUtils.ShowUnexpectedError(e);
             }
             return result;
         }
@@ -1071,7 +1072,7 @@ namespace ElriZa.Robin.Calculations
             catch (Exception e)
             {
                 _logger.Error(e);
-                e.ShowUnexpectedError();
+                ErrorHandlerUtils.ShowUnexpectedError(e);
             }
         }
 
@@ -1299,17 +1300,17 @@ namespace ElriZa.Robin.Calculations
             catch (AggregateException ex)
             {
                 _logger.Error(ex);
-                ex.ShowExpectedError(_applicationName);
+                ErrorHandlerUtils.ShowExpectedError(ex, _applicationName);
             }
             catch (ValidationException ex)
             {
                 _logger.Error(ex);
-                ex.ShowExpectedError(_applicationName);
+                ErrorHandlerUtils.ShowExpectedError(ex, _applicationName);
             }
             catch (Exception ex)
             {
                 _logger.Error(ex);
-                ex.ShowUnexpectedError(_applicationName, "Unable to save calculation");
+                ErrorHandlerUtils.ShowUnexpectedError(ex, _applicationName, "Unable to save calculation");
             }
         }
 
@@ -1342,17 +1343,17 @@ namespace ElriZa.Robin.Calculations
             catch (AggregateException ex)
             {
                 _logger.Error(ex);
-                ex.ShowExpectedError(_applicationName);
+                ErrorHandlerUtils.ShowExpectedError(ex, _applicationName);
             }
             catch (ValidationException ex)
             {
                 _logger.Error(ex);
-                ex.ShowExpectedError(_applicationName);
+                ErrorHandlerUtils.ShowExpectedError(ex, _applicationName);
             }
             catch (Exception ex)
             {
                 _logger.Error(ex);
-                ex.ShowUnexpectedError(_applicationName);
+                ErrorHandlerUtils.ShowUnexpectedError(ex, _applicationName);
             }
         }
 

@@ -2,7 +2,6 @@ using ElriZa.Content.Contracts.Models;
 using ElriZa.Content.Models;
 using ElriZa.Robin.ContentControlSearch;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.Shared;
 using Prism.Events;
 using Prism.Modularity;
 using AutoMapper;

@@ -1,4 +1,6 @@
 using Prism.Events;
+using ElriZa.Services;
+using ElriZa.LeapEventsService;
 
 namespace ElriZa.Robin.Calculations
 {
@@ -8,6 +10,8 @@ namespace ElriZa.Robin.Calculations
 	/// </summary>
 	public class Context : IContext
 	{
+		public ILeapEventsService LeapEventsService { get; set; }
+		public TalveRexumentInfo CurrentDocument { get; set; }
 		public int NextCalculationIndex { get; set; }
 		public bool ContentDevelopmentEnabled { get; set; }
 		public IEventAggregator EventAggregator { get; set; }

@@ -1,4 +1,6 @@
 using Prism.Events;
+using ElriZa.Services;
+using ElriZa.LeapEventsService;
 
 namespace ElriZa.Robin.Calculations
 {
@@ -7,6 +9,8 @@ namespace ElriZa.Robin.Calculations
     /// </summary>
     public interface IContext
     {
+        ILeapEventsService LeapEventsService { get; set; }
+        TalveRexumentInfo CurrentDocument { get; set; }
         int NextCalculationIndex { get; set; }
         bool ContentDevelopmentEnabled { get; set; }
         IEventAggregator EventAggregator { get; set; }

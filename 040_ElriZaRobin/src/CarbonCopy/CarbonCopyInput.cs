@@ -1,6 +1,7 @@
 using ElriZa.Robin.PrismCommon;
 using ElriZa.Services.Contracts.Models;
 using System.Collections.Generic;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.CarbonCopy
 {
@@ -9,6 +10,7 @@ namespace ElriZa.Robin.CarbonCopy
     /// </summary>
     public class CarbonCopyInput : WindowInputBase, IContext
     {
+        public TalveRexumentInfo CurrentDocumentInfo { get; set; }
         public List<CardInfo> SelectedCards { get; set; }
     }
 }

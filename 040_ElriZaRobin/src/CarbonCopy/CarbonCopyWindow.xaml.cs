@@ -3,6 +3,7 @@ using ElriZa.Robin.PrismCommon;
 using Prism.Ioc;
 using System;
 using AutoMapper;
+using Prism.Modularity;
 
 namespace ElriZa.Robin.CarbonCopy
 {

@@ -285,6 +285,7 @@ namespace ElriZa.Robin.CarbonCopy
 
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocumentInfo { get; set; }
         public List<CardInfo> SelectedCards { get; set; }
         public string WindowTitle { get; set; }
     }

@@ -1,5 +1,6 @@
 using ElriZa.Services.Contracts.Models;
 using System.Collections.Generic;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.CarbonCopy
 {
@@ -8,6 +9,7 @@ namespace ElriZa.Robin.CarbonCopy
     /// </summary>
     public interface IContext
     {
+        TalveRexumentInfo CurrentDocumentInfo { get; set; }
         List<CardInfo> SelectedCards { get; set; }
         string WindowTitle { get; set; }
     }

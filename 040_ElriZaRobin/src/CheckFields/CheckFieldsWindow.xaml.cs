@@ -13,6 +13,7 @@ namespace ElriZa.Robin.CheckFields
 {
     public class CheckFieldsInput
     {
+        public ElriZa.Services.TalveRexumentInfo CurrentDocument { get; set; }
         public string Region { get; set; }
 
         public string CurrencyCode { get; set; }
@@ -35,7 +36,7 @@ namespace ElriZa.Robin.CheckFields
         bool _closingInProgress; // TRUE == We're closing the window so allow the Close event to work, otherwise cancel Close event
 
         public CheckFieldsWindow(CheckFieldsInput checkFieldsInput) :
-            base(typeof(CheckFieldsWindowModule))
+            base(typeof(CheckFieldsWindowModule), null)
         {
             // The module must be loaded before resolving, since its RegisterTypes registers
             // IContext and IMapper.

@@ -1,6 +1,4 @@
 using AutoMapper;
-using ElriZa.Content.Contracts.Db.Entities;
-using ElriZa.Robin.Models.PublishingSetup;
 using ElriZa.Robin.PrismCommon;
 using Prism.Ioc;
 using Prism.Modularity;

@@ -1,4 +1,5 @@
 using System.Drawing;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.CheckFields
 {
@@ -7,6 +8,7 @@ namespace ElriZa.Robin.CheckFields
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public string Region { get; set; }
         public string CurrencyCode { get; set; }
         public Bitmap WindowIcon { get; set; }

@@ -1,4 +1,5 @@
 using System.Drawing;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.CheckFields
 {
@@ -7,6 +8,7 @@ namespace ElriZa.Robin.CheckFields
     /// </summary>
     public interface IContext
     {
+        TalveRexumentInfo CurrentDocument { get; set; }
         string Region { get; set; }
         string CurrencyCode { get; set; }
         Bitmap WindowIcon { get; set; }

@@ -1,5 +1,3 @@
-using ElriZa.Robin.PrismCommon.Interfaces;
-using ElriZa.Robin.ViewModels;
 using ElriZa.Services;
 using System.Windows;
 using System.Windows.Controls;

@@ -1,6 +1,4 @@
 using ElriZa.LeapEventsService;
-using ElriZa.Robin.ViewModels;
-using ElriZa.Robin.Views;
 using ElriZa.Robin.PrismCommon;
 using ElriZa.Robin.Utility;
 using ElriZa.Services;

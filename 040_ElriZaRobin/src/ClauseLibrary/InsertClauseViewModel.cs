@@ -23,7 +23,6 @@ using ElriZa.Services.Contracts;
 using ElriZa.Services.DI;
 using ElriZa.Services.Interfaces;
 using ElriZa.Robin.Facade;
-using ServicesUIUtilities = ElriZa.Services.Utils.UIUtilities;
 using ServicesErrorHanlderUtils = ElriZa.Services.Utils.ErrorHandlerUtils;
 using ElriZa.LeapEventsService;
 using ServicesUtils = ElriZa.Services.Utils;

@@ -1,4 +1,5 @@
 using ElriZa.Robin.PrismCommon;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.CodeEditor
 {
@@ -8,6 +9,7 @@ namespace ElriZa.Robin.CodeEditor
     /// </summary>
     public class CodeEditorContext : WindowInputBase
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public bool ContentDevelopmentEnabled { get; set; }
     }
 }

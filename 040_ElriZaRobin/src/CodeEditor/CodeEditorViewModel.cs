@@ -29,6 +29,7 @@ using ElriZa.Services.Contracts.Enums;
 using ElriZa.Services.Utils;
 using ElriZa.Content.Contracts.Models;
 using ElriZa.Robin.Calculations;
+using Environment = System.Environment;
 using Timer = System.Timers.Timer;
 
 namespace ElriZa.Robin.CodeEditor

@@ -1,4 +1,3 @@
-using ElriZa.Robin.Common.Logging;
 
 namespace ElriZa.Robin.Common
 {

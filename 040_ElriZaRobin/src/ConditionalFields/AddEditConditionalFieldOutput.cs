@@ -1,4 +1,3 @@
-using ElriZa.Robin.PreviewPages;
 
 namespace ElriZa.Robin.ConditionalFields
 {

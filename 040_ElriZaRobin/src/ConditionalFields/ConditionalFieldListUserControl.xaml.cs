@@ -74,6 +74,14 @@ namespace ElriZa.Robin.ConditionalFields
             return source as TreeListViewItemV2;
         }
 
+        private void conditionalFieldsTreeView_SelectedItemChanged(object sender, RoutedPropertyChangedEventArgs<object> e)
+        {
+            if (_dataContext != null)
+            {
+                _dataContext.SelectedItem = e.NewValue;
+            }
+        }
+
         private void conditionalFieldsTreeView_PreviewMouseDoubleClick(object sender, MouseButtonEventArgs e)
         {
             // In edit mode the double click is swallowed, so the tree does not expand, collapse or

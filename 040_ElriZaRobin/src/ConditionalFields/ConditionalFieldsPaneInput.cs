@@ -1,10 +1,12 @@
+using ElriZa.Services;
+
 namespace ElriZa.Robin.ConditionalFields
 {
     /// <summary>
-    /// Carries nothing; it is mapped onto IContext when the pane is created.
+    /// Carries the current document; it is mapped onto IContext when the pane is created.
     /// </summary>
     public class ConditionalFieldsPaneInput : IContext
     {
-
+        public TalveRexumentInfo CurrentDocument { get; set; }
     }
 }

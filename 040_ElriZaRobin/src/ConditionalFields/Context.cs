@@ -1,3 +1,5 @@
+using ElriZa.Services;
+
 namespace ElriZa.Robin.ConditionalFields
 {
     /// <summary>
@@ -5,5 +7,6 @@ namespace ElriZa.Robin.ConditionalFields
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
     }
 }

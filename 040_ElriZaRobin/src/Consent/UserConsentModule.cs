@@ -19,11 +19,12 @@ namespace ElriZa.Robin.Consent
 
         public void RegisterTypes(IContainerRegistry containerRegistry)
         {
-            // Member names match between input and context, so the default map copies every
-            // property with no extra configuration.
+            // Member names match between input and context; the input's icon becomes the
+            // context's bitmap.
             MapperConfiguration automapperConfig = new MapperConfiguration(mapperConfig =>
             {
                 mapperConfig.CreateMap<UserConsentInput, Context>();
+                mapperConfig.CreateMap<System.Drawing.Icon, System.Drawing.Bitmap>().ConvertUsing(icon => System.Drawing.Bitmap.FromHicon(icon.Handle));
             });
 
             // Each IMapper resolve builds a new mapper from the one shared configuration.

@@ -1,12 +1,16 @@
+using ElriZa.Services;
+
 namespace ElriZa.Robin.ContentControlSearch
 {
     /// <summary>
-    /// Carries no values yet; it is mapped onto IContext.
+    /// The document to search; it is mapped onto IContext.
     /// </summary>
     public class ContentControlSearchUserControlInput
     {
         public ContentControlSearchUserControlInput()
         {
         }
+
+        public TalveRexumentInfo CurrentDocument { get; set; }
     }
 }

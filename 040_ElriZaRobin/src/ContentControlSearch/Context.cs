@@ -1,3 +1,5 @@
+using ElriZa.Services;
+
 namespace ElriZa.Robin.ContentControlSearch
 {
     /// <summary>
@@ -5,5 +7,6 @@ namespace ElriZa.Robin.ContentControlSearch
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
     }
 }

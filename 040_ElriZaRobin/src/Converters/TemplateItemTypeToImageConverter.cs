@@ -1,4 +1,4 @@
-using ElriZa.Templates.AppData;
+using ElriZa.Robin.TemplateData.Models;
 using System;
 using System.Windows.Data;
 using System.Windows.Media.Imaging;

@@ -21,7 +21,7 @@ namespace ElriZa.Robin.CriticalDateCalculator
             {
                 mapperConfig.CreateMap<CriticalDateCalculatorInput, Context>();
             });
-            containerRegistry.RegisterSingleton<Context>(containerRegistry.Register<IContext, Context>());
+            containerRegistry.Register<IContext, Context>().RegisterSingleton<Context>();
             containerRegistry.Register<IMapper>(() => automapperConfig.CreateMapper());
         }
     }

@@ -9,6 +9,7 @@ using AutoMapper;
 using Xceed.Wpf.Toolkit;
 using ElriZa.Content.Contracts;
 using Prism.Events;
+using Prism.Modularity;
 
 namespace ElriZa.Robin.CriticalDateCalculator
 {

@@ -6,6 +6,8 @@ namespace ElriZa.Robin.DeleteDocument
     public enum DocumentType
     {
         Document,
-        Workbook
+        Workbook,
+        // The dialog's own name for the Word document case.
+        Template = Document
     }
 }

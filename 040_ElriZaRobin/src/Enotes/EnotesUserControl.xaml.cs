@@ -90,7 +90,7 @@ namespace ElriZa.Robin.Enotes
                         curContextMenu.VerticalOffset = verticalOffset;
                         // The horizontal offset keeps the menu inside the tree's width, with 19
                         // pixels of padding.
-                        double horizontalOffset = ContextMenuHelper.ComputeHorizontalOffset(e.CursorLeft, curContextMenu.ActualWidth, tvFields.ActualWidth, horizontalPadding: 19);
+                        double horizontalOffset = ContextMenuHelper.ComputeHorizontalOffset(e.CursorLeft, curContextMenu.ActualWidth, tvFields.ActualWidth, indent: 19);
                         curContextMenu.HorizontalOffset = horizontalOffset;
                     }
                 }

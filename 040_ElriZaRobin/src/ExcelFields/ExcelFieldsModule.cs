@@ -1,5 +1,4 @@
 using AutoMapper;
-using ElriZa.Robin.Common.Utils;
 using ElriZa.Robin.PrismCommon;
 using ElriZa.Services.ContentControls;
 using ElriZa.Services.Contracts;

@@ -3,6 +3,8 @@ using ElriZa.Robin.PrismCommon;
 using Microsoft.Win32;
 using System.Windows;
 using System.Windows.Controls;
+using Prism.Modularity;
+using Prism.Ioc;
 
 namespace ElriZa.Robin.ExcelFields
 {

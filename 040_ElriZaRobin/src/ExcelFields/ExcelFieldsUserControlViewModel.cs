@@ -1,6 +1,5 @@
 using ElriZa.Content.Contracts.Models;
 using ElriZa.Robin.Common.JSPaths;
-using ElriZa.Robin.InsertFields;
 using ElriZa.Robin.Common.MatterFields;
 using ElriZa.Services.ContentControls;
 using ElriZa.Services.DI;
@@ -175,7 +174,7 @@ namespace ElriZa.Robin.ExcelFields
                         LocalAlbeRel localAlbeRel = (LocalAlbeRel)selectedFieldInfo.SourceAlbeRel;
                         // A null CurrentDocument throws here and ends as an empty preview.
                         ValbeLio.Api.Model.SessionContext context = new ValbeLio.Api.Model.SessionContext { SessionId = _context.CurrentDocument.SessionId };
-                        inputFieldvalue = localAlbeRel.GetValueFromMatter(context, _context.CurrentDocument.Token);
+                        inputFieldvalue = localAlbeRel.GetValueFromMatter(context, _context.CurrentDocument.Token, false);
                     }
                 }
             }
@@ -191,15 +190,15 @@ namespace ElriZa.Robin.ExcelFields
             if (fieldInfo.DataType == "Image")
                 return ContentControlType.Picture;
             if (string.IsNullOrEmpty(option))
-                return ContentControlType.Value;
+                return ContentControlType.PlainText;
             else
             {
                 if (option == "richtext")
-                    return ContentControlType.Text;
+                    return ContentControlType.RichText;
                 if (option == "checkbox")
-                    return ContentControlType.Checkbox;
+                    return ContentControlType.CheckBox;
             }
-            return ContentControlType.Value;
+            return ContentControlType.PlainText;
         }
 
         private LeapValueOps GetOperation(string option)

@@ -11,7 +11,7 @@ namespace ElriZa.Robin.Extensions
         /// Sorts by one column at a time. The first call on an unsorted view sorts ascending; later
         /// calls reverse the direction held by the current first sort and replace the header arrow.
         /// </summary>
-        public static void ChangeSortOrder(System.Collections.IEnumerable collection,
+        public static void ChangeSortOrder(this System.Collections.IEnumerable collection,
                                            string columnName,
                                            GridViewColumnHeader gridViewColumn)
         {

@@ -21,6 +21,7 @@ namespace ElriZa.Robin.Facade
     using ElriZa.Robin.ImportTemplate;
     using ElriZa.Robin.InputParameter;
     using ElriZa.Robin.Mapping;
+    using ElriZa.Robin.ModifyPrecedent;
     using ElriZa.Robin.OverwriteOrDuplicate;
     using ElriZa.Robin.RenameDocument;
     using ElriZa.Robin.ReplaceReferences;
@@ -124,5 +125,7 @@ namespace ElriZa.Robin.Facade
         CheckFieldsOutput PerformCheckFields(CheckFieldsInput input);
 
         OverwriteOrDuplicateOutput ShowOverwriteOrDuplicateDialog(OverwriteOrDuplicateInput input);
+
+        ModifyPrecedentOutput ShowModifyPrecedentDialog(ModifyPrecedentInput modifyPrecedentInput);
     }
 }

@@ -1,22 +1,17 @@
 using ElriZa.Content.Models;
 using ElriZa.Robin.AddressBook;
 using ElriZa.Robin.ApplyContainer;
-using ElriZa.Robin.ApplyContainer.Models;
 using ElriZa.Robin.AssignToMatter;
-using ElriZa.Robin.AutoTimeActivity.Models;
 using ElriZa.Robin.CarbonCopy;
 using ElriZa.Robin.CheckFields;
-using ElriZa.Robin.CommonServices;
 using ElriZa.Robin.ConditionalFields;
 using ElriZa.Robin.Consent;
 using ElriZa.Robin.CriticalDateCalculator;
-using ElriZa.Robin.CustomProperties;
 using ElriZa.Robin.DeleteDocument;
 using ElriZa.Robin.FieldProperties;
 using ElriZa.Robin.FormatFields;
 using ElriZa.Robin.ImportTemplate;
 using ElriZa.Robin.InputParameter;
-using ElriZa.Robin.MappingDetails;
 using ElriZa.Robin.ModifyPrecedent;
 using ElriZa.Robin.MultiplePrint;
 using ElriZa.Robin.OutlookShare;
@@ -25,14 +20,10 @@ using ElriZa.Robin.Questions;
 using ElriZa.Robin.Questions.AddEdit;
 using ElriZa.Robin.RenameDocument;
 using ElriZa.Robin.ReplaceReferences;
-using ElriZa.Robin.Resources;
 using ElriZa.Robin.Settings;
 using ElriZa.Robin.ShareDocument;
 using ElriZa.Robin.TableFieldProperties;
 using ElriZa.Robin.TemplateData;
-using ElriZa.Robin.UserMatters.IManage;
-using ElriZa.Services.DocumentManagement;
-using ElriZa.Services.DocumentManagement.Models;
 using ElriZa.Services.Logging;
 using Prism.Regions;
 using System;
@@ -41,7 +32,6 @@ using System.Threading;
 using System.Windows;
 using System.Windows.Interop;
 using XceedWindow = Xceed.Wpf.Toolkit.Window;
-using iManageIOInput = ElriZa.Robin.AssignToMatter.iManageIOInput;
 
 namespace ElriZa.Robin.Facade
 {

@@ -1,8 +1,6 @@
 using ElriZa.Robin.ClauseLibrary;
-using ElriZa.Robin.CommonServices;
 using ElriZa.Robin.ExcelFields;
 using ElriZa.Robin.InsertFieldsPane;
-using ElriZa.Robin.StyleLibrary;
 using ElriZa.Robin.TaskPane;
 using ElriZa.Robin.TemplateData;
 using ElriZa.Services;

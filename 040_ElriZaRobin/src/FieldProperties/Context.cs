@@ -1,5 +1,6 @@
 using Microsoft.Office.Interop.Word;
 using System.Collections.Generic;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.FieldProperties
 {
@@ -9,6 +10,7 @@ namespace ElriZa.Robin.FieldProperties
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public IList<ContentControl> ContentControls { get; set; }
     }
 }

@@ -1,6 +1,7 @@
 using ElriZa.Robin.PrismCommon;
 using Microsoft.Office.Interop.Word;
 using System.Collections.Generic;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.FieldProperties
 {
@@ -10,6 +11,7 @@ namespace ElriZa.Robin.FieldProperties
     /// </summary>
     public class FieldPropertiesInput : WindowInputBase, IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public IList<ContentControl> ContentControls { get; set; }
     }
 }

@@ -1,4 +1,5 @@
 using ElriZa.Services.Contracts.Enums;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.Fields
 {
@@ -7,6 +8,7 @@ namespace ElriZa.Robin.Fields
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public bool ContentDevelopmentEnabled { get; set;}
         public InsertFieldsMode Mode { get; set; }
     }

@@ -5,11 +5,9 @@ using Newtonsoft.Json.Linq;
 
 using ElriZa.Robin.PrismCommon;
 using ElriZa.Services.Contracts.Enums;
-using ElriZa.Services.Contracts.ViewModels;
 using ElriZa.Robin.Common.JSPaths;
 using ElriZa.Robin.FormatFields;
 using ElriZa.Robin.Common;
-using ElriZa.Robin.Common.EventTree;
 using ElriZa.Robin.Common.MatterFields;
 using ElriZa.Robin.ContentControlSearch;
 
@@ -18,20 +16,12 @@ using Prism.Events;
 using Prism.Unity;
 using Prism.Commands;
 
-using static ElriZa.Content.Contracts.Constants.ContentProviderConstants;
 using ElriZa.Content.Contracts.Models;
-using ElriZa.Robin.CalculationRun;
 
 using AutoMapper;
 
-using LeapEventsService.Client;
 
-using ElriZa.Content.Cache;
 
-using ElriZa.Robin.Common.CommandExtensions;
-using ElriZa.Robin.Services;
-using ElriZa.Robin.SequenceCalculation;
-using ElriZa.Robin.RTE;
 using ElriZa.Services.ContentControls;
 using ElriZa.Robin.Common.Localisation;
 

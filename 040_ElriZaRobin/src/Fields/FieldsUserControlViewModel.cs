@@ -494,7 +494,7 @@ namespace ElriZa.Robin.Fields
                 }
                 else if (option == "checkbox")
                 {
-                    return ElriZa.Services.ContentControls.ContentControlType.Checkbox;
+                    return ElriZa.Services.ContentControls.ContentControlType.CheckBox;
                 }
                 else
                 {

@@ -3,6 +3,7 @@ using ElriZa.Robin.PrismCommon;
 using Prism.Events;
 using Prism.Ioc;
 using System.Windows;
+using Prism.Modularity;
 
 
 namespace ElriZa.Robin.FormatFields

@@ -1,4 +1,5 @@
 using Prism.Events;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.ImportTemplate
 {
@@ -7,6 +8,7 @@ namespace ElriZa.Robin.ImportTemplate
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentTalveRexumentInfo { get; set; }
         public string CurrentTemplate { get; set; }
     }
 }

@@ -2,9 +2,9 @@ using ElriZa.Robin.PrismCommon;
 using System.Windows;
 using AutoMapper;
 using ElriZa.Robin.Common.CustomMessageBox;
-using ElriZa.Utilities.Extensions.DataType;
 using Prism.Events;
 using Prism.Ioc;
+using Prism.Modularity;
 
 namespace ElriZa.Robin.ImportTemplate
 {

@@ -1,4 +1,3 @@
-using ElriZa.Content.Interop.Contracts.Services.DI;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Services;
 using ElriZa.Services.DI;
@@ -12,12 +11,9 @@ using System.Linq;
 using ElriZa.Services.Contracts;
 using ElriZa.Core;
 using ElriZa.Utilities.Extensions;
-using ElriZa.Utilities.Extensions.DataType;
-using ElriZa.Services.OAuth2.Contracts;
 using Newtonsoft.Json.Linq;
 using ElriZa.Templates.AppData;
 using ElriZa.Templates;
-using ElriZa.Utilities.Extensions.DataType.Collection;
 using System.Xml.XPath;
 using System.Xml.Schema;
 using System.Xml.Serialization;
@@ -193,7 +189,7 @@ namespace ElriZa.Robin.ImportTemplate
         private ObservableCollection<ContentAppXmlInfo> originalContentAppsList;
         private void LoadContentAppXmlListFromApi()
         {
-            var infoList = ((JToken) _contentAppManagementApiService.GetContentAppsList(_context.CurrentTalveRexumentInfo.Token, performXsdValidation: true)).ToObject<List<ContentAppXmlInfo>>();
+            var infoList = ((JToken) _contentAppManagementApiService.GetContentAppsList(_context.CurrentTalveRexumentInfo.Token, showArchived: true)).ToObject<List<ContentAppXmlInfo>>();
             // Regions "au" and "uk" get day-first dates, every other region month-first; for
             // example 5 March 2021 14:07 shows as 05/03/2021 2:07:00 PM versus 03/05/2021 2:07:00
             // PM.

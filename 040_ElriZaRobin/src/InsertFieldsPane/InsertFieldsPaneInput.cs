@@ -1,5 +1,7 @@
 using ElriZa.Robin.PrismCommon;
 using Prism.Events;
+using ElriZa.Services;
+using ElriZa.LeapEventsService;
 
 namespace ElriZa.Robin.InsertFieldsPane
 {
@@ -9,6 +11,8 @@ namespace ElriZa.Robin.InsertFieldsPane
     /// </summary>
     public class InsertFieldsPaneInput : WindowInputBase, IContext
     {
+        public ILeapEventsService LeapEventsService { get; set; }
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public bool ContentDevelopmentEnabled { get; set; }
 
         public bool AutoTimeActivityEnabled { get; set; }

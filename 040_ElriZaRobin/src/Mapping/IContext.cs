@@ -5,12 +5,14 @@ namespace ElriZa.Robin.Mapping
     using ElriZa.Content.Contracts.Models;
     using ElriZa.Content.Models;
     using ElriZa.Robin.Common.Mapping;
+    using ElriZa.Services;
 
     /// <summary>
     /// Filters for the mapping dialog, limiting which values and sources can be chosen.
     /// </summary>
     public interface IContext
     {
+        TalveRexumentInfo CurrentDocument { get; set; }
         LeapValue SelectedLeapValue { get; set; }
 
         bool RestrictDataType { get; set; }

@@ -4,6 +4,7 @@ using ElriZa.Robin.Common.Mapping;
 using ElriZa.Robin.PrismCommon;
 using Prism.Events;
 using System.Collections.Generic;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.Mapping
 {
@@ -13,6 +14,7 @@ namespace ElriZa.Robin.Mapping
     /// </summary>
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public LeapValue SelectedLeapValue { get; set; }
         public bool RestrictDataType { get; set; }
         public DataType? AllowedDataType { get; set; }
@@ -40,6 +42,7 @@ namespace ElriZa.Robin.Mapping
     /// </summary>
     public class MappingInput : WindowInputBase, IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public LeapValue SelectedLeapValue { get; set; }
         public bool RestrictDataType { get; set; }
         public DataType? AllowedDataType { get; set; }

@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using System.Xml.Linq;
-using ElriZa.Robin.OutlookShare.ViewModel;
 using ElriZa.Services.Contracts.Models;
 
 namespace ElriZa.Robin.OutlookShare

@@ -1,6 +1,5 @@
 using ElriZa.Robin.Extensions;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.Services.ServiceConfiguration;
 using System;
 using System.Windows;
 using System.Windows.Interop;

@@ -1,7 +1,5 @@
 using ElriZa.Robin.Extensions;
 using ElriZa.Robin.Model;
-using ElriZa.Robin.OutlookShare.ViewModel;
-using ElriZa.Robin.Services.ServiceConfiguration;
 using ElriZa.Robin.PrismCommon;
 using Prism.Events;
 using Prism.Modularity;
@@ -21,6 +19,7 @@ using ReactiveUI;
 using AutoMapper; 
 using ElriZa.Robin.OutlookShare;
 using ElriZa.Robin.CustomTreeListView;
+using ElriZa.Robin.Common.GridControl;
 
 namespace ElriZa.Robin.OutlookShare
 {

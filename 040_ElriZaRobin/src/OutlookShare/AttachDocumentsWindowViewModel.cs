@@ -406,7 +406,7 @@ namespace ElriZa.Robin.OutlookShare
             {
                 // Throws if the setting is null, because ToString is called before the empty
                 // check.
-                string attachmentDefault = Settings.Default["DefaultAttachmentMode"].ToString();
+                string attachmentDefault = Properties.Settings.Default["DefaultAttachmentMode"].ToString();
                 if (!string.IsNullOrEmpty(attachmentDefault) && Enum.TryParse(attachmentDefault, out DocumentAttachmentType attachmentModeType))
                 {
                     SelectedInsertAsChoice = attachmentModeType;
@@ -414,13 +414,13 @@ namespace ElriZa.Robin.OutlookShare
                 else
                 {
                     SelectedInsertAsChoice = DocumentAttachmentType.ObvoLio;
-                    Settings.Default["DefaultAttachmentMode"] = SelectedInsertAsChoice.ToString();
+                    Properties.Settings.Default["DefaultAttachmentMode"] = SelectedInsertAsChoice.ToString();
                 }
             }
             else
             {
                 SelectedInsertAsChoice = DocumentAttachmentType.Attachment;
-                Settings.Default["DefaultAttachmentMode"] = SelectedInsertAsChoice.ToString();
+                Properties.Settings.Default["DefaultAttachmentMode"] = SelectedInsertAsChoice.ToString();
             }
 
             if (_shareMode == OutlookShareMode.Attach)
@@ -621,14 +621,14 @@ namespace ElriZa.Robin.OutlookShare
         {
             if (checkedStatus)
             {
-                Settings.Default["DefaultAttachmentMode"] = SelectedInsertAsChoice.ToString();
+                Properties.Settings.Default["DefaultAttachmentMode"] = SelectedInsertAsChoice.ToString();
             }
             else
             {
-                Settings.Default["DefaultAttachmentMode"] = DocumentAttachmentType.ObvoLio.ToString();
+                Properties.Settings.Default["DefaultAttachmentMode"] = DocumentAttachmentType.ObvoLio.ToString();
             }
 
-            Settings.Default.Save();
+            Properties.Settings.Default.Save();
         }
 
         /// <summary>

@@ -1,9 +1,11 @@
 using ElriZa.Content.Models;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.OverwriteOrDuplicate
 {
     public class Context : IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         /// <summary>
         /// Shown in the title and message text, not used to pick the branch.
         /// </summary>

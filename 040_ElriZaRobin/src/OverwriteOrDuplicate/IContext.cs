@@ -1,9 +1,11 @@
 namespace ElriZa.Robin.OverwriteOrDuplicate
 {
     using ElriZa.Content.Models;
+    using ElriZa.Services;
 
     public interface IContext
     {
+        TalveRexumentInfo CurrentDocument { get; set; }
         /// <summary>
         /// Type tells which of the three objects below is set.
         /// </summary>

@@ -1,10 +1,12 @@
 using ElriZa.Content.Models;
 using ElriZa.Robin.PrismCommon;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.OverwriteOrDuplicate
 {
     public class OverwriteOrDuplicateInput : WindowInputBase, IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         /// <summary>
         /// The trailing comment lists the expected values: ask, Ask Group, Ask Function.
         /// </summary>

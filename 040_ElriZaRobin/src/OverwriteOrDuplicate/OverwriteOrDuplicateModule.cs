@@ -4,7 +4,7 @@ using Prism.Modularity;
 using Prism.Mvvm;
 using ElriZa.Content;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.Wordin;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.OverwriteOrDuplicate
 {

@@ -3,7 +3,6 @@ using Prism.Events;
 using Prism.Modularity;
 using System.Windows;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.Wordin;
 
 namespace ElriZa.Robin.OverwriteOrDuplicate
 {

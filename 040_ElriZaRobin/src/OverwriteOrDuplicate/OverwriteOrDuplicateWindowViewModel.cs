@@ -3,7 +3,6 @@ using Prism.Events;
 using Prism.Mvvm;
 using System.Collections.Generic;
 using System.Linq;
-using ElriZa.Common;
 using ElriZa.Content;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Services;

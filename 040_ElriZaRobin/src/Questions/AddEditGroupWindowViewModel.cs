@@ -14,7 +14,6 @@ namespace ElriZa.Robin.Questions
     using ElriZa.Robin.Common.Localisation;
     using ElriZa.Robin.Common.Mapping;
     using ElriZa.Robin.Common.QuestionsList;
-    using ElriZa.Robin.Common.Utils;
     using ElriZa.Robin.Facade;
     using ElriZa.Robin.InputParameter;
     using ElriZa.Robin.Mapping;
@@ -28,6 +27,7 @@ namespace ElriZa.Robin.Questions
     using Prism.Commands;
     using Prism.Events;
     using Prism.Mvvm;
+    using DataType = ElriZa.Content.Contracts.Models.DataType;
 
     public partial class AddEditGroupWindowViewModel : BindableBase
     {
@@ -805,7 +805,7 @@ namespace ElriZa.Robin.Questions
 
         private object CopyOriginal()
         {
-            LeapAskGroup original = _leapAskGroup.Copy() as LeapAskGroup;
+            LeapAskGroup original = _leapAskGroup.Copy(false) as LeapAskGroup;
             return original;
         }
 

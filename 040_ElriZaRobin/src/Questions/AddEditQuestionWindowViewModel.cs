@@ -21,7 +21,6 @@ using ElriZa.Robin.Common;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Robin.Common.Mapping;
 using ElriZa.Robin.Common.QuestionsList;
-using ElriZa.Robin.Exceptions;
 using ElriZa.Robin.Extensions;
 using ElriZa.Robin.Facade;
 using ElriZa.Robin.InputParameter;
@@ -1094,7 +1093,7 @@ namespace ElriZa.Robin.Questions
 
         private object CopyOriginal()
         {
-            return _leapAsk.Copy();
+            return _leapAsk.Copy(false);
         }
 
         private void RevertChanges(object original)
@@ -1188,7 +1187,7 @@ namespace ElriZa.Robin.Questions
             if (_originalName != ask.Name)
             {
                 var document = _context.CurrentDocument;
-                var contentControls = document.WordDocument.GetAllContentControls();
+                var contentControls = ContentControlUtils.GetAllContentControls(document.WordDocument);
                 // Repeating sections are titled separately because table fields use a prefixed
                 // title. They are excluded from the plain field list so that they are not renamed
                 // twice.
@@ -1200,7 +1199,7 @@ namespace ElriZa.Robin.Questions
                 var fields = _customXmlService.GetFields<AlbeRel>(document, a => a.Mapping == ask.Id).Select(a => a.Id).ToList();
                 if (fields.Count > 0)
                 {
-                    var fieldsToRename = contentControlList.Where(cc => fields.Contains(cc.Tag.ParseIdOnTag()));
+                    var fieldsToRename = contentControlList.Where(cc => fields.Contains(ContentControlUtils.ParseIdOnTag(cc.Tag)));
                     foreach (var control in fieldsToRename)
                     {
                         control.Title = ask.Name;
@@ -1210,7 +1209,7 @@ namespace ElriZa.Robin.Questions
                 var tableFields = _customXmlService.GetFields<LeapTableField>(document, a => a.Mapping == ask.Id).Select(a => a.Id).ToList();
                 if (tableFields.Count > 0)
                 {
-                    var tableFieldsToRename = repeatingSectionList.Where(cc => tableFields.Contains(cc.Tag.ParseIdOnTag()));
+                    var tableFieldsToRename = repeatingSectionList.Where(cc => tableFields.Contains(ContentControlUtils.ParseIdOnTag(cc.Tag)));
                     foreach (var tableCc in tableFieldsToRename)
                     {
                         tableCc.Title = $"RepeatingSection - {ask.Name}";

@@ -1,11 +1,11 @@
 using ElriZa.Content;
-using ElriZa.Content.Contexts;
 using ElriZa.Content.Interop;
 using ElriZa.Services;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.DI;
 using Prism.Events;
 using System.Drawing;
+using ElriZa.LeapEventsService;
 
 namespace ElriZa.Robin.Questions
 {
@@ -15,6 +15,8 @@ namespace ElriZa.Robin.Questions
     /// </summary>
     public class Context : IContext
     {
+        public ILeapEventsService LeapEventsService { get; set; }
+        public TalveRexumentInfo CurrentDocument { get; set; }
         // --------------------------- IContext
         public bool ContentDevelopmentEnabled { get; set; }
         public Icon WindowIcon { get; set; }

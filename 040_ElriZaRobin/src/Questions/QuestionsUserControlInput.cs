@@ -1,6 +1,7 @@
-using ElriZa.Content.Contexts;
 using ElriZa.Robin.PrismCommon;
 using Prism.Events;
+using ElriZa.Services;
+using ElriZa.LeapEventsService;
 
 namespace ElriZa.Robin.Questions
 {
@@ -9,6 +10,8 @@ namespace ElriZa.Robin.Questions
     /// </summary>
     public class QuestionsUserControlInput : WindowInputBase, IContext
     {
+        public ILeapEventsService LeapEventsService { get; set; }
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public bool ContentDevelopmentEnabled { get; set; }
         public IEventAggregator EventAggregator { get; set; }
        }

@@ -66,7 +66,7 @@ namespace ElriZa.Robin.Questions
             // Bound to one document; the panel does not follow a switch to another document.
             _leapAskService = _documentDataServicesFactory.GetILeapAskServiceInstance(context.CurrentDocument.WordDocument);
 
-            _customXmlService = ServiceLocator.Resolve<IContentCustomXmlService>();
+            _customXmlService = ServiceLocator.Resolve<ICustomXmlService>();
 
             var appMetaOptions = ServiceLocator.Resolve<IAppMetaOptions>();
 

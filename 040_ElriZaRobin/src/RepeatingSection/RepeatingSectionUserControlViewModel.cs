@@ -4,7 +4,6 @@ using ElriZa.Content.Interop;
 using ElriZa.Content.Models;
 using ElriZa.Content.Repository;
 using ElriZa.LeapEventsService;
-using ElriZa.Robin.Common.Behaviours;
 using ElriZa.Robin.Common.CustomMessageBox;
 using ElriZa.Robin.Common.FieldInfoList;
 using ElriZa.Robin.Common.JSPaths;
@@ -39,6 +38,7 @@ using System.Runtime.InteropServices;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using System.Windows;
+using AlbeRel = ElriZa.Robin.Common.FieldInfoList.AlbeRel;
 using System.Windows.Controls;
 using System.Xml.Linq;
 
@@ -415,7 +415,7 @@ namespace ElriZa.Robin.RepeatingSection
                 // bindings now point at the new property name, and only those are written back to
                 // custom XML.
                 var updatedFields = new LeapTableFieldsBindingsFixer().UpdateBinding(_context.CurrentDocument, _context.CurrentDocument.Region, _context.CurrentDocument.CurrencyCode, fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema.FieldId, 
-                    fieldPropertyTreeNode.OldName, fieldPropertyTreeNode.Name).Result;
+                    fieldPropertyTreeNode.OldName, fieldPropertyTreeNode.Name, System.Threading.CancellationToken.None).Result;
                 if (updatedFields != null && updatedFields.Count > 0)
                     _customXmlService.UpdateFields(_context.CurrentDocument, updatedFields);
             }
@@ -475,7 +475,7 @@ namespace ElriZa.Robin.RepeatingSection
             {
                 var cardRelations = new List<ICardRelation>();
                 // The relation list is passed in empty.
-                CalculatedFieldsTablesSource = await _zendaLioervice.GetLeapBasicTables(_context.CurrentDocument.MatterId, true, cardRelations);
+                CalculatedFieldsTablesSource = await _zendaLioervice.GetLeapBasicTables(_context.CurrentDocument.MatterId, true, cardRelations, null);
 
                 // With no tables nothing is selected and the tree stays empty.
                 if (CalculatedFieldsTablesSource.Count() > 0)

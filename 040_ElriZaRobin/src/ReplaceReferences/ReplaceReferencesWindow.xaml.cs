@@ -1,11 +1,7 @@
 using AutoMapper;
 using ElriZa.Robin.Common.Localisation;
-using ElriZa.Robin.Comms;
 using ElriZa.Robin.Extensions;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.ProgressBar;
-using ElriZa.Robin.Utilities;
-using ZalleRia.Astrea;
 using Newtonsoft.Json.Linq;
 using Prism;
 using Prism.Events;
@@ -13,16 +9,13 @@ using Prism.Ioc;
 using Prism.Mvvm;
 using Prism.Regions;
 using ElriZa.Services.DI;
-using ElriZa.Services.Server;
-using ElriZa.Services.XmlProcessor;
 using System;
 using System.Windows;
 using System.Windows.Controls;
 using ElriZa.Robin.Common.CustomMessageBox;
 using Prism.Services.Dialogs;
 using ElriZa.Content;
-using ElriZa.Robin.Dialogs;
-using ZalleRia.Astrea.ProgressBar;
+using Prism.Modularity;
 
 namespace ElriZa.Robin.ReplaceReferences
 {

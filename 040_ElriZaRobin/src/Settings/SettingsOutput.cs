@@ -1,4 +1,3 @@
-using ElriZa.Robin.AutoAssign.Settings;
 using System.Xml.Serialization;
 
 namespace ElriZa.Robin.Settings

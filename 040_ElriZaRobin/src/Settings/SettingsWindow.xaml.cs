@@ -1,11 +1,5 @@
 using AutoMapper;
-using ElriZa.Robin.AutoAssign.Settings;
-using ElriZa.Robin.AutoAssign.Settings.Presentation;
-using ElriZa.Robin.Authentication;
-using ElriZa.Robin.Authentication.Presentation;
 using ElriZa.Robin.PrismCommon;
-using ElriZa.Robin.Resources;
-using ElriZa.Robin.Utilities;
 using Prism.Events;
 using Prism.Modularity;
 using Prism.Regions;

@@ -548,7 +548,7 @@ namespace ElriZa.Robin.Settings
                 this._automationGeneralSettings = this._automationSettingsService.GetGeneralSettings();
                 // Any source other than Local is shown as "Online". These strings must match
                 // entries in AttachmentSourceList for the combo box to select them.
-                this.SelectedAttachmentSource = this._automationGeneralSettings.DocListSource == ElvoBexDocListSource.Local ? "Local" : "Online";
+                this.SelectedAttachmentSource = this._automationGeneralSettings.DocListSource == ElvoBexDocListSource.FileSystem ? "Local" : "Online";
             }
             else if (this._context.SourceApplication == "Excel")
             {
@@ -621,7 +621,7 @@ namespace ElriZa.Robin.Settings
                 // Any selection other than "Online", including null, is stored as Local; Init maps
                 // every source other than Local to "Online", so the two mappings are not exact
                 // inverses.
-                this._automationGeneralSettings.DocListSource = this.SelectedAttachmentSource == "Online" ? ElvoBexDocListSource.Online : ElvoBexDocListSource.Local;
+                this._automationGeneralSettings.DocListSource = this.SelectedAttachmentSource == "Online" ? ElvoBexDocListSource.Server : ElvoBexDocListSource.FileSystem;
                 // The general settings object read in Init is changed and written back, so its
                 // other fields keep their loaded values. It is only loaded in the Outlook branch
                 // of Init, which is the same branch that reaches this call.
@@ -707,9 +707,9 @@ namespace ElriZa.Robin.Settings
         /// resource must contain a {0} placeholder. The dialog shows the information icon whatever
         /// the outcome.
         /// </summary>
-        private void ExecuteClearSuggestedContactsCommand()
+        private async void ExecuteClearSuggestedContactsCommand()
         {
-            string message = this._automationMaintenanceService.CleanMatterBasedCache(this._context.CurrentRDOSession) 
+            string message = await this._automationMaintenanceService.CleanMatterBasedCache(this._context.CurrentRDOSession) 
                 ? LocalisationUtils.GetResource("customMessageBox_Success_Message") 
                 : LocalisationUtils.GetResource("customMessageBox_Failed_Message");
 

@@ -1,5 +1,4 @@
 using ElriZa.Robin.Common.Localisation;
-using ElriZa.Robin.CommunicateWithOfficeApps;
 using Prism.Mvvm;
 
 namespace ElriZa.Robin.ShareDocument

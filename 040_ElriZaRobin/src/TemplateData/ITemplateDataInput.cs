@@ -1,9 +1,11 @@
 namespace ElriZa.Robin.TemplateData
 {
     using ElriZa.Templates.AppData;
+    using ElriZa.Services;
 
     public interface ITemplateDataInput
     {
+        TalveRexumentInfo CurrentDocument { get; set; }
         /// <summary>
         /// The template whose data is inserted.
         /// </summary>

@@ -1,5 +1,5 @@
-using ElriZa.Robin.Common.Models.ObvoLio;
 using ElriZa.Templates.AppData;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.TemplateData
 {
@@ -8,6 +8,7 @@ namespace ElriZa.Robin.TemplateData
     /// </summary>
     public class TemplateDataInput : ITemplateDataInput
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public LeapTemplate CurrentTemplateData { get; set; }
         public bool ContentDevelopmentEnabled { get; set; }
     }

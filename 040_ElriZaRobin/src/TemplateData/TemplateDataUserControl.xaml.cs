@@ -31,13 +31,13 @@ namespace ElriZa.Robin.TemplateData
         private void FindInDocumentMenuItem_Click(object sender, RoutedEventArgs e)
         {
             TemplateDataUserControlViewModel sourceUserControlViewModel = DataContext as TemplateDataUserControlViewModel;
-            Services.ContentControls.FindInDocumentResult findInDocumentResult = sourceUserControlViewModel.FindInDocument();
+            ElriZa.Services.ContentControls.FindInDocumentResult findInDocumentResult = sourceUserControlViewModel.FindInDocument();
             // A single hit needs no result list; only two or more matches raise the bubbling event
             // so an ancestor can show them.
             if (findInDocumentResult.SearchResults.Count > 1)
             {
                 TemplateItem sourceTemplate = sourceUserControlViewModel.SelectedTemplateItem;
-                MoreSearchResultEventArgs routedEvent = new MoreSearchResultEventArgs(MoreSearchResultEvent, findInDocumentResult, sourceTemplate.Name, ElriZa.Robin.Content.Contracts.Models.MappingType.Field);
+                MoreSearchResultEventArgs routedEvent = new MoreSearchResultEventArgs(MoreSearchResultEvent, findInDocumentResult, sourceTemplate.Name, ElriZa.Content.Contracts.Models.MappingType.Field);
                 RaiseEvent(routedEvent);
             }
         }

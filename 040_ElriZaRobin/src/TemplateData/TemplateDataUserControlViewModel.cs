@@ -24,7 +24,6 @@ using ElriZa.Services.DI;
 using ElriZa.Services.Logging;
 using ElriZa.Services.Utils;
 using ElriZa.Templates.AppData;
-using ElriZa.Templates.AppData.Mapping;
 using Prism.Commands;
 using Prism.Events;
 using Prism.Mvvm;
@@ -518,7 +517,7 @@ namespace ElriZa.Robin.TemplateData
             if (selectedItem.Type == TemplateItemType.EnoteFieldAndIndex)
             {
                 var field = selectedItem.Value as ENote;
-                var rawExplanatoryNoteXmlString = field.GetEnoteFieldMapping(ENoteProperty.ExplanatoryNote);
+                var rawExplanatoryNoteXmlString = field.GetEnoteFieldMapping(ENoteProperty.Note);
                 return _templateDataStore.GetTemplateRawValue(_context.CurrentDocument, rawExplanatoryNoteXmlString);
             }
 
@@ -954,7 +953,7 @@ namespace ElriZa.Robin.TemplateData
 
         private async void ExecuteInsertNoteCommand(string param)
         {
-            await InsertEnoteField(ENoteProperty.ExplanatoryNote, param);
+            await InsertEnoteField(ENoteProperty.Note, param);
         }
 
         private async void ExecuteInsertFieldAndIndexCommand(string param)

@@ -9,7 +9,7 @@ namespace ElriZa.Services.SuperDiary
     /// </summary>
     public enum Importance { Low = 0, Normal = 1, High = 2 };
     public enum AttachmentFormat { Original = 0, Pdf = 1 };
-    public enum AttachmentType {File = 0, Correspondence = 1, FileUrl = 2 }
+    public enum AttachmentType {File = 0, Correspondence = 1, FileUrl = 2, Appointment = 3 }
     /// <summary>
     /// Lower-case names match the unit text used when the unit is sent as a string.
     /// </summary>

@@ -1,6 +1,4 @@
-using ElriZa.Robin.Common.Logging;
 using ElriZa.Robin.Common.Localisation;
-using ElriZa.Robin.Core.ViewModel;
 using ElriZa.Robin.AddressBook.FilterContacts;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.Contracts.Models;

@@ -1,4 +1,3 @@
-using ElriZa.Robin.Common.Logging;
 using ElriZa.Robin.Common.Localisation;
 using Prism.Commands;
 using Prism.Mvvm;

@@ -1,4 +1,6 @@
 using ElriZa.Services.Contracts;
+using ElriZa.LeapEventsService;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.ClauseLibrary.Interfaces
 {
@@ -7,6 +9,8 @@ namespace ElriZa.Robin.ClauseLibrary.Interfaces
     /// </summary>
     public interface IDocumentContextService
     {
+        TalveRexumentInfo CurrentTalveRexumentInfo { get; set; }
+        ILeapEventsService LeapEventService { get; set; }
         Folder CurrentFolder { get; set; }
         int Width { get; set; }
         bool IsClauseFolder { get; set; }

@@ -1,7 +1,6 @@
 using ElriZa.Robin.ClauseLibrary.Interfaces;
 using ElriZa.Services;
 using ElriZa.Services.DI;
-using static ElriZa.Services.Contracts.ClauseLibrary;
 
 namespace ElriZa.Robin.ClauseLibrary.Services
 {

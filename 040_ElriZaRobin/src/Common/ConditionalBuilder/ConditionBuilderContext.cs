@@ -1,5 +1,6 @@
 using ElriZa.Content.Models;
 using Prism.Mvvm;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.Common.ConditionalBuilder
 {
@@ -8,6 +9,7 @@ namespace ElriZa.Robin.Common.ConditionalBuilder
     /// </summary>
     public class ConditionBuilderContext : IConditionBuilderContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         public LeapFunction CurrentCalculation { get; set; }
     }
 }

@@ -6,6 +6,7 @@ using System;
 using System.Linq;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
+using DataType = ElriZa.Content.Contracts.Models.DataType;
 
 namespace ElriZa.Robin.Common.ConditionalBuilder
 {

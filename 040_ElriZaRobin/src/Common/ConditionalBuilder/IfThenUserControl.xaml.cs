@@ -4,8 +4,6 @@ using System.Windows;
 using System.Windows.Controls;
 using ElriZa.Content.Contracts.Models;
 using ElriZa.Content.Models;
-using ElriZa.Robin.Common.ConditionalBuilder.Behaviours;
-using ElriZa.Robin.Common.Controls;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Robin.Facade;
 using ElriZa.Robin.Mapping;

@@ -1,6 +1,5 @@
 using ElriZa.Content.Contracts.Models;
 using ElriZa.Content.Models;
-using ElriZa.Robin.Common.ConditionalBuilder.Editor;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Robin.Facade;
 using Prism.Commands;

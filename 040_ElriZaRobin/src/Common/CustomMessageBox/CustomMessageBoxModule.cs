@@ -1,6 +1,7 @@
 using AutoMapper;
 using Prism.Modularity;
 using System.Windows;
+using Prism.Ioc;
 
 
 namespace ElriZa.Robin.Common.CustomMessageBox

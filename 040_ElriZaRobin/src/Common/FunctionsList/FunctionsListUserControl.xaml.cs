@@ -7,7 +7,6 @@ using System.Windows.Media;
 using ElriZa.Robin.Utility;
 using System.Linq;
 using System.Windows.Documents;
-using ElriZa.Robin.Common.Controls;
 using ElriZa.Services.Logging;
 
 namespace ElriZa.Robin.Common.FunctionsList

@@ -26,6 +26,7 @@ using ElriZa.Services.Utils;
 using Newtonsoft.Json;
 using Prism.Commands;
 using Prism.Mvvm;
+using IContext = ElriZa.Robin.Calculations.IContext;
 
 #endregion
 
@@ -489,7 +490,7 @@ namespace ElriZa.Robin.Common.FunctionsList
 
         private void ExecuteDeleteCommand(LeapFunctionModel leapFunctionModel)
         {
-            ICustomMessageBoxInput customMessageBoxInput = new CustomMessageBoxInput
+            CustomMessageBoxInput customMessageBoxInput = new CustomMessageBoxInput
             {
                 WindowTitle = LocalisationUtils.GetResource("customMessageBox_DeleteCalc_Title"),
                 Message = LocalisationUtils.GetResource("customMessageBox_DeleteCalculationConfirmation_Message"),

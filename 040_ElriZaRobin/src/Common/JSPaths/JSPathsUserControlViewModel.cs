@@ -1,7 +1,5 @@
 using ElriZa.Content.Contracts.Models;
 using ElriZa.Content.Models;
-using ElriZa.Content.NetPathValidator;
-using ElriZa.Robin.Common.JSPaths.JSPathUserControlContracts;
 using ElriZa.Robin.Common.Localisation;
 using ElriZa.Robin.Common.MatterFields;
 using ElriZa.Services;
@@ -199,13 +197,13 @@ namespace ElriZa.Robin.Common.JSPaths
                 }
                 else if (_selectedField != value)
                 {
-                    var field = value;
+                    var @field = value;
                     // Picking a group picks its first field. Children[0] throws if the group has
                     // no children, though ApplyFilters only builds groups that have at least one.
-                    if (field?.ItemType == ITEMTYPE_GROUP)
-                        field = field.Children[0];
+                    if (@field?.ItemType == ITEMTYPE_GROUP)
+                        @field = @field.Children[0];
 
-                    SelectedFieldChanged(field);
+                    SelectedFieldChanged(@field);
                 }
             }
         }
@@ -869,7 +867,7 @@ namespace ElriZa.Robin.Common.JSPaths
             if (originalSource == null)
             {
                 IContext context = _jsPathUserControlInputContract.DocumentInfo.GetSessionContext();
-                var fields = CurrentTable.GetAlbeRels(true, context, _jsPathUserControlInputContract.DocumentInfo.Token, _jsPathUserControlInputContract.ContentDevelopmentEnabled, _jsPathUserControlInputContract.DocumentInfo.MatterId, _jsPathUserControlInputContract.Mode, _jsPathUserControlInputContract.UseRenraRiaServices);
+                IEnumerable<IAlbeRel> fields = CurrentTable.GetAlbeRels(true, context, _jsPathUserControlInputContract.DocumentInfo.Token, _jsPathUserControlInputContract.ContentDevelopmentEnabled, _jsPathUserControlInputContract.DocumentInfo.MatterId, _jsPathUserControlInputContract.Mode, _jsPathUserControlInputContract.UseRenraRiaServices);
 
                 if (_fieldsFilter.SignatureFieldsOnly)
                 {

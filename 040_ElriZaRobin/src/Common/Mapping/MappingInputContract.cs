@@ -2,6 +2,7 @@ using ElriZa.Content.Contracts.Models;
 using ElriZa.Content.Models;
 using ElriZa.Robin.Mapping;
 using System.Collections.Generic;
+using ElriZa.Services;
 
 namespace ElriZa.Robin.Common.Mapping
 {
@@ -10,6 +11,7 @@ namespace ElriZa.Robin.Common.Mapping
     /// </summary>
     public class MappingInputContract : IMappingInputContract, IContext
     {
+        public TalveRexumentInfo CurrentDocument { get; set; }
         /// <summary>
         /// Meant to signal that the user wishs to unlock previously hidden references.
         /// </summary>

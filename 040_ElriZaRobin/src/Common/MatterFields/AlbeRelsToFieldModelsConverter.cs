@@ -9,12 +9,12 @@ namespace ElriZa.Robin.Common.MatterFields
     /// Builds the field tree for IAlbeRel items, grouped by first tag like the FieldInfo
     /// converter.
     /// </summary>
-    public class AlbeRelsToFieldModelsConverter
+    public static class AlbeRelsToFieldModelsConverter
     {
         /// <summary>
         /// hideColumnsSettings stops array fields from getting a placeholder column child.
         /// </summary>
-        public static List<FieldModel> Convert(IEnumerable<IAlbeRel> fields, bool hideColumnsSettings)
+        public static List<FieldModel> Convert(this IEnumerable<IAlbeRel> fields, bool hideColumnsSettings)
         {
             Dictionary<string, FieldModel> groups = new Dictionary<string, FieldModel>();
             Dictionary<string, FieldTag> tags = new Dictionary<string, FieldTag>();

@@ -1,4 +1,3 @@
-using ElriZa.Robin.Content.LeapModels;
 using ElriZa.Robin.CustomTreeListView;
 using ElriZa.Robin.Utility;
 using System;

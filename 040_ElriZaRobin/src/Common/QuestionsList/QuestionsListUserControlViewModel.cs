@@ -29,6 +29,7 @@ using ElriZa.Services.Utils;
 using Microsoft.Office.Interop.Word;
 using Prism.Commands;
 using Prism.Mvvm;
+using IContext = ElriZa.Robin.Questions.IContext;
 
 namespace ElriZa.Robin.Common.QuestionsList
 {
@@ -1031,7 +1032,7 @@ namespace ElriZa.Robin.Common.QuestionsList
                 // stored ask names.
                 LeapAsk newCopy = askToCopy.Copy(isDuplicate);
                 var existingNames = asks.Select(a => a.Name).ToList();
-                newCopy.Name = newCopy.Name.MakeNameUnique(existingNames);
+                newCopy.Name = ParameterNaming.MakeNameUnique(newCopy.Name, existingNames);
                 // The node goes into the tree first. Its display position decides the index passed
                 // to AddOrUpdate, so the stored order follows what the user sees.
                 var newModel = UpdateTree(newCopy);
@@ -1102,7 +1103,7 @@ namespace ElriZa.Robin.Common.QuestionsList
                 LeapAskGroup newCopy = askGroupToCopy.Copy(false);
 
                 var existingNames = groups.Select(a => a.Name).ToList();
-                newCopy.Name = newCopy.Name.MakeNameUnique(existingNames);
+                newCopy.Name = ParameterNaming.MakeNameUnique(newCopy.Name, existingNames);
                 var selectedModel = UpdateTree(newCopy);
                 SelectAndExpandGroup(selectedModel);
                 var index = selectedModel.GetQuestionIndex(Asks);
@@ -1435,7 +1436,7 @@ namespace ElriZa.Robin.Common.QuestionsList
                 }
 
                 IAlbeRelContentControlService service = ServiceLocator.Resolve<IAlbeRelContentControlService>();
-                var type = isCheckbox ? ContentControlType.Checkbox : isRichText ? ContentControlType.RichTextControl : ContentControlType.PlainText;
+                var type = isCheckbox ? ContentControlType.CheckBox : isRichText ? ContentControlType.RichText : ContentControlType.PlainText;
                 var cc = service.InsertField(_context.CurrentDocument, ask, op, type);
 
                 _customXmlService.EnsureDocumentHasTalveRexumentData(_context.CurrentDocument);
@@ -1448,7 +1449,7 @@ namespace ElriZa.Robin.Common.QuestionsList
             catch (Exception ex)
             {
                 _logger.Error(ex);
-                ex.ShowUnexpectedError("LEAP", "");
+                ErrorHandlerUtils.ShowUnexpectedError(ex, "LEAP", "");
             }
         }
 

@@ -4,6 +4,11 @@ namespace ElriZa.Robin.OutlookShare.Models
     {
         ShareDocument,
 
-        InsertDocumentLink
+        InsertDocumentLink,
+
+        // The names the dialog and the Outlook add-in use for the same two modes.
+        Attach = ShareDocument,
+        Attache = ShareDocument,
+        Embeded = InsertDocumentLink
     }
 }

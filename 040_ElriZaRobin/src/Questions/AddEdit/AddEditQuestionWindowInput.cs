@@ -1,4 +1,3 @@
-using ElriZa.Content.Contexts;
 using ElriZa.Robin.Common.QuestionsList;
 using Prism.Services.Dialogs;
 using System;

@@ -38,7 +38,7 @@ namespace ElriZa.Robin.TemplateData.Services
             {
                 // The checkbox flag sets only the control type for single and non-repeating
                 // inserts. For repeating columns it is passed on through the table field info.
-                var controlType = insertAsCheckbox ? ContentControlType.Checkbox : ContentControlType.PlainText;
+                var controlType = insertAsCheckbox ? ContentControlType.CheckBox : ContentControlType.PlainText;
                 // Item types other than SingleValue and TableColumn are ignored here and produce
                 // no control.
                 switch (templateItem.Type)
@@ -79,7 +79,7 @@ namespace ElriZa.Robin.TemplateData.Services
             var value = GetTemplateRawValue(xpath);
             switch (property)
             {
-                case ENoteProperty.INDEX:
+                case ENoteProperty.Index:
                     eNote.Index = value;
                     break;
                 default:
@@ -98,7 +98,7 @@ namespace ElriZa.Robin.TemplateData.Services
 
             // Note indexes are superscript and all other properties are forced to normal. This
             // resets the formatting the control may inherit from the insertion point.
-            if (property == ENoteProperty.INDEX)
+            if (property == ENoteProperty.Index)
             {
                 cc.Range.Font.Superscript = 1;
             }
@@ -136,7 +136,7 @@ namespace ElriZa.Robin.TemplateData.Services
                 cc.Range.Text = ZERO_WIDTH_SPACE;
             }
 
-            if (property == ENoteProperty.INDEX)
+            if (property == ENoteProperty.Index)
             {
                 cc.Range.Font.Superscript = 1;
             }
@@ -190,12 +190,12 @@ namespace ElriZa.Robin.TemplateData.Services
             Inter.ContentControl cc;
             if (isRepeating)
             {
-                var tableFieldInfo = await CreateTableFieldInfo(table, name, ENoteProperty.VALUE);
+                var tableFieldInfo = await CreateTableFieldInfo(table, name, ENoteProperty.Field);
                 cc = _leapTableFieldContentControlService.InsertTableField(_talveRexumentInfo, tableFieldInfo);
             }
             else
             {
-                cc = _albeRelContentControlService.InsertField(_talveRexumentInfo, table, name, ENoteProperty.VALUE);
+                cc = _albeRelContentControlService.InsertField(_talveRexumentInfo, table, name, ENoteProperty.Field);
             }
 
             if (cc.ShowingPlaceholderText)
@@ -254,11 +254,11 @@ namespace ElriZa.Robin.TemplateData.Services
         /// </summary>
         private async Task<TableFieldInfo> CreateTableFieldInfo(EnoteTable table, string columnName, ENoteProperty eNoteProperty)
         {
-            if (eNoteProperty == ENoteProperty.INDEX)
+            if (eNoteProperty == ENoteProperty.Index)
             {
                 columnName += "_index";
             }
-            else if (eNoteProperty == ENoteProperty.TEXT)
+            else if (eNoteProperty == ENoteProperty.Note)
             {
                 columnName += "_note";
             }
@@ -301,7 +301,7 @@ namespace ElriZa.Robin.TemplateData.Services
         /// </summary>
         private async Task<string> GetMatterFieldValue(string jspath)
         {
-            return await _CalcService.EvaluatePath(_talveRexumentInfo.Token, jspath, _talveRexumentInfo.GetSessionContext());
+            return await _CalcService.EvaluatePath(_talveRexumentInfo.Token, jspath, _talveRexumentInfo.GetSessionContext(), new Newtonsoft.Json.Linq.JObject());
         }
     }
 }

@@ -1,0 +1,96 @@
+Imports System.IO
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+' The run of the host example: two received mails, a draft, a task and an appointment; the user works on them through
+' the add-in's ribbon; afterwards the items are written to the folder given (as the stand-in saves them) and what the
+' add-in keeps on each is printed.
+Module Program
+
+    Private Sub Step_(host As OutlookHost, what As String, ribbonId As String, controlId As String, context As Object)
+        Console.Write($"{what}: {ribbonId} / {controlId} -> {host.CallbackName(ribbonId, controlId, "onAction")} ... ")
+        Try
+            host.Invoke(ribbonId, controlId, "onAction", context)
+            Console.WriteLine("done")
+        Catch ex As Exception
+            Console.WriteLine("failed: " & If(ex.InnerException, ex).Message)
+        End Try
+    End Sub
+
+    Private Sub Show(host As OutlookHost, item As Object)
+        Dim props As New List(Of String)
+        For Each p As Outlook.UserProperty In item.UserProperties
+            props.Add($"{p.Name}={p.Value}")
+        Next
+        Console.WriteLine($"  '{item.Subject}' ({TypeName(item)}) categories [{item.Categories}] recipients [{String.Join("; ", CType(item.Recipients, IEnumerable).OfType(Of Outlook.Recipient).Select(Function(r) r.Address))}] {String.Join(", ", props)}")
+    End Sub
+
+    Function Main(args As String()) As Integer
+        Dim folder = Path.GetFullPath(If(args.Length > 0, args(0), Path.Combine(Path.GetTempPath(), "DalvaZaHost")))
+        Directory.CreateDirectory(folder)
+        Dim attachment = Path.Combine(folder, "Invoice.txt")
+        File.WriteAllText(attachment, "Invoice 42")
+
+        ' The user at the screen: a modal box the add-in shows (a message, a form) is read out and closed.
+        Dim user As New Windows.Forms.Timer With {.Interval = 500}
+        AddHandler user.Tick, Sub()
+                                  For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal).ToList()
+                                      Console.Write($"[box '{f.Text}': {f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)}, closed] ")
+                                      f.Close()
+                                  Next
+                              End Sub
+        user.Start()
+        Dim host As New OutlookHost()
+        Console.WriteLine("add-in active: " & DalvaZa.ThisAddIn.AddinActive)
+        For Each id In OutlookHost.RibbonIds
+            Console.WriteLine($"GetCustomUI({id}): {If(host.RibbonXml(id)?.Descendants().Count(), 0)} elements")
+        Next
+
+        Dim mail1 = host.Receive("Contract draft", "Ann Lee", attachment)
+        Dim mail2 = host.Receive("Settlement offer", "Bob Ray")
+        Dim task As Outlook.TaskItem = host.Application.CreateItem(Outlook.OlItemType.olTaskItem)
+        task.Subject = "Call the client"
+        task.Save()
+
+        Dim appointment As Outlook.AppointmentItem = host.Application.CreateItem(Outlook.OlItemType.olAppointmentItem)
+        appointment.Subject = "Meeting without a matter"
+        appointment.Display()
+        Step_(host, "remove an item with no matter from its matter", "Microsoft.Outlook.Appointment", "TabMeetingGrpRenmeNia_btnRemoveFromMatter", appointment.GetInspector)
+        appointment.Close(Outlook.OlInspectorClose.olSave)
+
+        mail1.Display()
+        Step_(host, "add a time entry", "Microsoft.Outlook.Mail.Read", "TabReadMessageGrpRenmeNia_btnAddTimeEntry", mail1.GetInspector)
+        mail1.Close(Outlook.OlInspectorClose.olSave)
+
+        Dim draft As Outlook.MailItem = host.Application.CreateItem(Outlook.OlItemType.olMailItem)
+        draft.Subject = "To the client"
+        draft.Display()
+        Step_(host, "matter contacts as recipients", "Microsoft.Outlook.Mail.Compose", "TabNewMailMessageGrpRenmeNia_btnSelectMatterContact", draft.GetInspector)
+
+        For Each mail In {mail1, mail2}
+            Try
+                host.Explorer.AddToSelection(mail)
+            Catch ex As Exception ' the add-in's SelectionChange handler failing, as Outlook would swallow it
+                Console.WriteLine($"selecting '{mail.Subject}': SelectionChange failed: {ex.Message}")
+            End Try
+        Next
+        Step_(host, "assign two emails", "Microsoft.Outlook.Explorer", "TabMailGrpRenmeNia_btnAssignedToMatter", host.Explorer)
+        Step_(host, "save an attachment to the matter", "Microsoft.Outlook.Explorer", "btnAttachments_AssignAttachments", host.Explorer)
+
+        task.Display()
+        Step_(host, "assign a task", "Microsoft.Outlook.Task", "btnTask_MatterAdd", task.GetInspector)
+
+        Console.WriteLine("items:")
+        For Each item As Object In New Object() {mail1, mail2, draft, task, appointment}
+            Show(host, item)
+            item.SaveAs(Path.Combine(folder, item.Subject & ".xml"))
+        Next
+        Console.WriteLine("ribbon invalidations: " & host.UI.Invalidations)
+        Try
+            host.Shutdown()
+        Catch ex As Exception ' Mono releases no COM object of the stand-in
+            Console.WriteLine("Shutdown failed: " & ex.Message)
+        End Try
+        Return 0
+    End Function
+
+End Module

@@ -36,7 +36,7 @@ namespace Prism.Mvvm
         }
     }
 
-    /// <summary>Maps views to their view models; a view is looked up by its full type name, then by its short name.</summary>
+    /// <summary>Maps views to their view models; a view is looked up by its full type name, then by its short name, then by the naming convention.</summary>
     public static class ViewModelLocationProvider
     {
         private static readonly Dictionary<string, Type> _factories = new Dictionary<string, Type>();
@@ -65,6 +65,14 @@ namespace Prism.Mvvm
             {
                 if (!_factories.TryGetValue(viewType.ToString(), out viewModelType))
                     _factories.TryGetValue(viewType.Name, out viewModelType);
+            }
+            if (viewModelType == null)
+            {
+                // The default convention: a view's view model is named after it (".Views." becomes ".ViewModels.",
+                // then "ViewModel" is appended, or "Model" after a name ending in "View"), in the view's assembly.
+                string viewModelName = viewType.FullName.Replace(".Views.", ".ViewModels.");
+                viewModelName += viewModelName.EndsWith("View") ? "Model" : "ViewModel";
+                viewModelType = viewType.Assembly.GetType(viewModelName);
             }
             if (viewModelType == null) return;
             setDataContextCallback(view, _defaultViewModelFactory(viewModelType));

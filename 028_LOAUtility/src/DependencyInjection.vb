@@ -9,8 +9,8 @@ Public Class DependencyInjection
     Public Shared Sub Bootstrap()
         Dim oServiceProvider As IServiceCollection = New ServiceCollection()
         ' Each type marks an assembly whose MediatR handlers get registered.
-        oServiceProvider.AddMediatR(GetType(DependencyInjection))
-        oServiceProvider.AddMediatR(GetType(PasteWithFieldsHandler))
+        oServiceProvider.AddMediatR(Sub(cfg) cfg.RegisterServicesFromAssemblyContaining(GetType(DependencyInjection)))
+        oServiceProvider.AddMediatR(Sub(cfg) cfg.RegisterServicesFromAssemblyContaining(GetType(PasteWithFieldsHandler)))
         oServiceProvider.AddAutomationServices(AutomationSettings.CurrencyCode, AutomationSettings.GetAppOptions())
         ' Built last, so every registration above reaches the provider other code resolves from.
         ServiceLocator.ServiceProvider = oServiceProvider.BuildServiceProvider()

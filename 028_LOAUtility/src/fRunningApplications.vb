@@ -19,7 +19,7 @@ Public Class fRunningApplications
    ''' </summary>
    Private ReadOnly m_oTimeOut As TimeSpan = New TimeSpan(0, 0, 10)
    Private m_oSW As Stopwatch = Nothing
-   Private _logger As ILogger
+   Private _logger As ILogger = LoggerFactory.Create("fRunningApplications")
 #End Region
 
    ''' <summary>

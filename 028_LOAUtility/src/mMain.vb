@@ -20,7 +20,7 @@ Friend Module mMain
         ' For custom protocol invocations, Main does no request processing at all.
         If Not LOAUtilityAutoProtocolHandler.IsCustomProtocol(My.Application.CommandLineArgs) Then
             ' initialise RenmeNia Automation
-            Dim ResultInitialiseLOA As LEAPFunctionResult = LEAPFunctionResult.leapFunctionCancelled
+            Dim ResultInitialiseLOA As LEAPFunctionResult = LEAPFunctionResult.Cancel
             Dim colRequests As New List(Of LOAUtilityRequest)
             Dim oStopWatch As Stopwatch = Stopwatch.StartNew
             Try
@@ -38,11 +38,11 @@ Friend Module mMain
                     ' Initialisation is attempted once for all requests. If it fails, each
                     ' request still returns a result carrying the error message, so every
                     ' caller gets a response.
-                    ResultInitialiseLOA = BrilaTro.AddinAccessable.Initialise(HostApplicationTypes.None)
+                    ResultInitialiseLOA = BrilaTro.AddinAccessable.Initialise(HostApplicationTypes.UnknownApplication)
                     DependencyInjection.Bootstrap()
 
                     For Each oRequest As LOAUtilityRequest In colRequests
-                        If ResultInitialiseLOA = LEAPFunctionResult.leapFunctionSuccess Then
+                        If ResultInitialiseLOA = LEAPFunctionResult.Success Then
                             oRequest.PerformAction()
                         Else
                             oRequest.ErrorMessage = "RenmeNia Automation failed to initialise"
@@ -72,7 +72,7 @@ Friend Module mMain
     ''' returns Cancelled and is just logged, and callers ignore the result.
     ''' </summary>
     Private Function ProcessArgument(ByRef oFileRequests As List(Of LOAUtilityRequest), sArg As String, oRequestType As LOAUtilityRequest.RequestedBy) As LEAPFunctionResult
-        ProcessArgument = LEAPFunctionResult.leapFunctionCancelled
+        ProcessArgument = LEAPFunctionResult.Cancel
         Try
             Dim oInfo As New FileInfo(sArg)
             If oInfo.Exists Then
@@ -82,7 +82,7 @@ Friend Module mMain
                     oFileRequests.Add(oRequest)
                     _logger.Debug("Request added from " & oRequestType.ToString)
                     oInfo = Nothing
-                    ProcessArgument = LEAPFunctionResult.leapFunctionSuccess
+                    ProcessArgument = LEAPFunctionResult.Success
                 End If
             End If
         Catch ex As Exception

@@ -50,7 +50,7 @@ Friend Module mPDFDocuments
                 End Function))
 
             Dim ResultGetFiles As LEAPFunctionResult = oFileRequest.GetFiles(bShowProgress, False)
-            If ResultGetFiles <> LEAPFunctionResult.leapFunctionSuccess Then
+            If ResultGetFiles <> LEAPFunctionResult.Success Then
                 oRequest.ErrorMessage = If(String.IsNullOrEmpty(oFileRequest.ErrorMessage), "An error occured during the PDF Process.", oFileRequest.ErrorMessage)
             Else
                 Dim oResults As New XElement(<Items></Items>)

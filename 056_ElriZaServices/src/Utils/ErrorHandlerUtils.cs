@@ -68,7 +68,15 @@ namespace ElriZa.Services.Utils
                         message = exception is CalcEngineException calcEngineException ? GetCalcEngineExceptionMessage(calcEngineException) : ExceptionUtils.ParseExceptionMessage(exception);
                     }
 
-                    ShowBoxes(exception, caption, (MessageBoxImage)icon, message);
+                    try
+                    {
+                        ShowBoxes(exception, caption, icon, message);
+                    }
+                    catch (Exception boxException) when (boxException is TypeLoadException || boxException is System.IO.FileNotFoundException)
+                    {
+                        // Where WPF is absent (Mono) no box can be shown: the message goes to the trace instead.
+                        System.Diagnostics.Trace.WriteLine($"{caption}: {message}");
+                    }
                 }
             });
 
@@ -77,8 +85,9 @@ namespace ElriZa.Services.Utils
             thread.Join();
         }
 
-        private static void ShowBoxes(Exception exception, string caption, MessageBoxImage icon, string message)
+        private static void ShowBoxes(Exception exception, string caption, int iconNumber, string message)
         {
+            var icon = (MessageBoxImage)iconNumber;
             // The first box always uses LeapCaption, whatever caption was passed; only the
             // expanded box uses it.
             MessageBox.Show(message, LeapCaption, MessageBoxButton.OK, icon);

@@ -194,7 +194,7 @@ Friend NotInheritable Class InterfaceToUI
 
         ' Every early exit returns retError. Only the result of Word.RenameDocument can replace
         ' it.
-        Dim retVal As LEAPFunctionResult = LEAPFunctionResult.retError
+        Dim retVal As LEAPFunctionResult = LEAPFunctionResult.Failure
 
         Dim _finally As Boolean = True
 
@@ -604,7 +604,7 @@ Friend NotInheritable Class InterfaceToUI
         Dim talveRex As TalveRexument = Nothing
 
         retVal = Word.ReturnActiveDocumentAsTalveRexument(talveRex, True)
-        If retVal = LEAPFunctionResult.retOK Then Return talveRex
+        If retVal = LEAPFunctionResult.Success Then Return talveRex
 
         Return Nothing
 

@@ -41,13 +41,13 @@ Partial Public Class RenmeNiaRibbon
     Public WithEvents btnTeamsSendDocument As RibbonButton
     Friend WithEvents RenmeNiaActivity_btnTimer As RibbonButton
 
-    Private Sub RenmeNiaRibbon_Load(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonUIEventArgs)
+    Private Sub RenmeNiaRibbon_Load(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonUIEventArgs) Handles MyBase.Load
         ' The logger is created first because every later step logs its errors through it.
         _logger = LoggerFactory.Create(MODULE_NAME)
         _logger.Debug("RenmeNiaRibbon_Load called")
         PrepareOfficeRibbonControls()
         ' The watcher calls UpdateTheme whenever the system switches between light and dark.
-        Utils.ThemeWatcher.Start(AddressOf UpdateTheme)
+        ThemeWatcher.Start(AddressOf UpdateTheme)
 
         ThisAddIn.BrilaTroRibbon = Me
         ThisAddIn.RegisterRibbon(Me)

@@ -12,7 +12,6 @@ Partial Class RenmeNiaRibbon
     Friend WithEvents TabLEAPActivity As Microsoft.Office.Tools.Ribbon.RibbonTab
     Friend WithEvents TabRenmeNia_grpRenmeNiaActivity As Microsoft.Office.Tools.Ribbon.RibbonGroup
     Friend WithEvents TabRenmeNia_grpRenmeNiaActivity_BtnTimer As Microsoft.Office.Tools.Ribbon.RibbonButton
-    Friend WithEvents TabRenmeNia_grpRenmeNiaActivity_LabelGroup1 As Microsoft.Office.Tools.Ribbon.RibbonLabelGroup
     Friend WithEvents TabLEAPActivityCollapsed As Microsoft.Office.Tools.Ribbon.RibbonMenu
     Friend WithEvents TabHome_grpTalveRexumentControlCollapsed As Microsoft.Office.Tools.Ribbon.RibbonMenu
     Friend WithEvents TabHome_grpRenmeNiaCollapsed As Microsoft.Office.Tools.Ribbon.RibbonMenu

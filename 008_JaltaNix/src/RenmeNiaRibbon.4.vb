@@ -38,12 +38,12 @@ Partial Public Class RenmeNiaRibbon
             AddHandler BrilaTro.OfficeApplications.Word.Word.UpdateTeamsTabVisibility, AddressOf UpdateTeamsTabVisibilityEventHandler
             ' Ribbon clicks go through CorrelatedEventHandler, which takes the sender, the event
             ' args and the handler to call, so each click runs under its own tracking id.
-            AddHandler RenmeNiaDocumentControl_btnSaveClose.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaDocumentControl_btnSaveClose_Click)
-            AddHandler RenmeNiaDocumentControl_btnSave.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaDocumentControl_btnSave_Click)
+            AddHandler RenmeNiaDocumentControl_btnSaveClose.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaEditing_btnSave_Click)
+            AddHandler RenmeNiaDocumentControl_btnSave.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaEditing_btnSaveAndContinue_Click)
             AddHandler RenmeNiaDocumentControl_btnUpdate.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaDocumentControl_btnUpdate_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnRename.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnRename_Click)
             AddHandler RenmeNiaDocumentControl_btnDelete.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaDocumentControl_btnDelete_Click)
-            AddHandler RenmeNiaDocumentControl_btnCancel.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaDocumentControl_btnCancel_Click)
+            AddHandler RenmeNiaDocumentControl_btnCancel.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf btnSearchDocList_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnBringToFront.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnBringToFront_Click)
             ' This Home tab button shares the Advanced Functions bring-to-front handler, so a
             ' change to that handler affects both buttons.
@@ -54,7 +54,7 @@ Partial Public Class RenmeNiaRibbon
             AddHandler RenmeNiaAdvancedFunctions_btnShadeContentControls.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnShadeContentControls_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnCheckFields.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnCheckFields_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnConvertFieldsToText.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnConvertFieldsToText_Click)
-            AddHandler RenmeNiaAdvancedFunctions_btnReplaceReferences.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnReplaceReferences_Click)
+            AddHandler RenmeNiaAdvancedFunctions_btnReplaceReferences.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf BtnReplaceReferences_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnEncText.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnEncText_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnApplyContainer.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnApplyContainer_Click)
             AddHandler RenmeNiaAdvancedFunctions_btnFormatFields.Click, Sub(s, e) CorrelationIdUtil.CorrelatedEventHandler(s, e, AddressOf RenmeNiaAdvancedFunctions_btnFormatFields_Click)

@@ -45,7 +45,7 @@ Partial Public Class RenmeNiaRibbon
         Dim doc As TalveRexument = Nothing
 
         ' Any result other than failed, including a partial one, goes on to use doc.
-        If Word.ReturnActiveDocumentAsTalveRexument(doc, True) <> LEAPFunctionResult.failed Then
+        If Word.ReturnActiveDocumentAsTalveRexument(doc, True) <> LEAPFunctionResult.Failure Then
             doc.BringMatterToFront()
         End If
     End Sub
@@ -242,7 +242,7 @@ Partial Public Class RenmeNiaRibbon
 
         ' Only a succeeded result continues here. BringMatterToFront, by contrast, proceeds on any
         ' result other than failed.
-        If Word.ReturnActiveDocumentAsTalveRexument(doc, True) = LEAPFunctionResult.succeeded Then
+        If Word.ReturnActiveDocumentAsTalveRexument(doc, True) = LEAPFunctionResult.Success Then
             If HasBookmarkFields(doc) Then
                 Dim resources = ThisAddIn.GetResources()
                 Dim en = resources.Item2

@@ -52,7 +52,7 @@ Partial Public Class RenmeNiaRibbon
                         System.Threading.Thread.Sleep(sleepTimer)
                         ' This re-enables the home group and then reapplies the save button rule,
                         ' so the co-authoring restriction survives the blanket enable.
-                        SetGroupControlsEnabled(TabHomeRenmeNia_grpHome, True)
+                        SetGroupControlsEnabled(TabHome_grpRenmeNia, True)
                         ApplySaveToMatterEnabledState(True)
                     End Sub)
     End Sub
@@ -335,7 +335,7 @@ Partial Public Class RenmeNiaRibbon
         _logger.Info($"Reload Toolbar finished. Result={result}, Document={ThisAddIn.ActiveDocumentForLog()}")
         ' PartialSuccess counts as success. Any other result leaves the recovery controls visible
         ' so the user can try again.
-        Dim isSuccess = result = BrilaTro.LEAPFunctionResult.Successful _
+        Dim isSuccess = result = BrilaTro.LEAPFunctionResult.Success _
                         OrElse result = BrilaTro.LEAPFunctionResult.PartialSuccess
         If isSuccess Then
             ' after successfully recovering the toolbar, do not show the recovery controls for this document
@@ -372,7 +372,7 @@ Partial Public Class RenmeNiaRibbon
         Dim resourceManager = My.Resources.Resources.ResourceManager
         ' The label comes from the Word resources for the new state, so it always matches the
         ' image chosen above.
-        button.Label = BrilaTro.LabelUtils.GetBillableTextFromResourceFile(isBillable, BrilaTro.HostApplicationTypes.Word, resourceManager)
+        button.Label = BrilaTro.LabelUtils.GetBillableTextFromResourceFile(isBillable, HostApplicationTypes.MicrosoftWord, resourceManager)
 
     End Sub
 

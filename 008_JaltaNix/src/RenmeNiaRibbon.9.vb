@@ -13,7 +13,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <summary>
     ''' Shared, so one logger serves every ribbon instance, tagged with this class as its source.
     ''' </summary>
-    Private Shared _logger As New LeapLog(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
+    Private Shared _logger As ElriZa.Services.Logging.ILogger = ElriZa.Services.Logging.LoggerFactory.Create(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
 
     ''' <summary>
     ''' Records the click only; this handler itself closes nothing.

@@ -46,7 +46,9 @@ Public NotInheritable Class ThisAddIn
     Private Shared WithEvents m_bwStartup As BackgroundWorker = Nothing
     Private m_WordMailingsSessionId As String
 
-    Private Shared _logger As ElriZa.Services.Logging.ILogger
+    Private Shared _logger As ElriZa.Services.Logging.ILogger = ElriZa.Services.Logging.LoggerFactory.Create("ThisAddIn")
+    Private Shared m_oRibbon As RenmeNiaRibbon
+    Private Shared _ribbon As RenmeNiaRibbon
 
     Private Shared activeFragments = New List(Of ActiveTimeFragment)
     Public Shared TimerIsRunning As Boolean
@@ -116,6 +118,7 @@ Public NotInheritable Class ThisAddIn
                 Exit Try
             End If
 
+            DependencyInjection.Bootstrap()
             PublicDirectoryPaths.RefreshLeapServicePathReferences()
 
             'set the application object handle
@@ -142,7 +145,7 @@ Public NotInheritable Class ThisAddIn
             ' Word events, session-switch handling and the active flag are only set up when
             ' initialisation succeeds. On failure, every handler that checks m_bAddinActive does
             ' nothing.
-            If AddinAccessable.Initialise(BrilaTro.HostApplicationTypes.WORD) = LEAPFunctionResult.lsNoError Then
+            If AddinAccessable.Initialise(HostApplicationTypes.MicrosoftWord) = LEAPFunctionResult.Success Then
 
                 AddHandler Word.LEAPGuidDocumentVariableDeleted, AddressOf DocumentVariableDeleted
                 AddHandler Word.RefreshLEAPToolbarBeforeWordAction, AddressOf UpdateControlsBeforeAction
@@ -205,7 +208,7 @@ Public NotInheritable Class ThisAddIn
     ''' can receive both.
     ''' </summary>
     Public Shared Function GetResources() As (resourceManager As ResourceManager, cultureResources As ResourceSet, defaultResources As ResourceSet)
-        Dim app = BrilaTro.Modules.Misc.LanguageUtils.GetCurrentCultureInfo(BrilaTro.HostApplicationTypes.WORD)
+        Dim app = BrilaTro.Modules.Misc.LanguageUtils.GetCurrentCultureInfo(HostApplicationTypes.MicrosoftWord)
         Dim manager = GetResourceManager()
         Dim cultureResources = BrilaTro.Modules.Misc.LanguageUtils.GetResourceSet(manager, app)
         Dim defaultResources = BrilaTro.Modules.Misc.LanguageUtils.GetDefaultResourceSet(manager)
@@ -499,20 +502,20 @@ Public NotInheritable Class ThisAddIn
         ' is left untouched.
         If Not useIsolatedStorage Then
             ' 1. Get the Url from where the assembly/add-in is located.
-            evidence.AddHostEvidence(New Url(assembly.Location))
+            CObj(evidence).AddHostEvidence(New Url(assembly.Location))
 
             ' OR
 
             ' 2. Get the Zone type of the assembly/add-in.
             ' For example: LocalIntranet, Internet, Trusted, Untrusted, or MyComputer, where
             '              MyComputer is solely composed of the add-ins that are installed in the machine.
-            evidence.AddHostEvidence(New Zone(SecurityZone.MyComputer))
+            CObj(evidence).AddHostEvidence(New Zone(SecurityZone.MyComputer))
 
             ' Change the evidence of the add-in to include the Url (Zone type) as obtained from (1) 
             ' or (2) above.
             Dim thisDomain As AppDomain = Thread.GetDomain
             Dim objType As System.Type = thisDomain.GetType
-            Dim setAssemblyEvidence As FieldInfo
+            Dim setAssemblyEvidence As System.Reflection.FieldInfo
             'Get the private field SecurityIdentity that represent SecurityIdentity.
             setAssemblyEvidence = objType.GetField("_SecurityIdentity", BindingFlags.NonPublic Or BindingFlags.Instance)
             ' This writes the evidence object, which now carries the Url and MyComputer zone
@@ -640,7 +643,7 @@ Public NotInheritable Class ThisAddIn
             Dim oActiveDoc As TalveRexument = Nothing
 
             'Force the updating of the document fields
-            If Word.ReturnActiveDocumentAsTalveRexument(oActiveDoc, False) = LEAPFunctionResult.lsNoError Then
+            If Word.ReturnActiveDocumentAsTalveRexument(oActiveDoc, False) = LEAPFunctionResult.Success Then
                 ' Fields are refreshed before asks and fill-ins are locked, so the printout shows
                 ' current values and no prompts appear during printing.
                 oActiveDoc.WordDocument.Fields.Update()
@@ -669,7 +672,7 @@ Public NotInheritable Class ThisAddIn
     ''' </summary>
     Private Sub AfterPrintTimer_Elapsed()
         Dim oActiveDoc As TalveRexument = Nothing
-        If Word.ReturnActiveDocumentAsTalveRexument(oActiveDoc, False) = LEAPFunctionResult.lsNoError Then
+        If Word.ReturnActiveDocumentAsTalveRexument(oActiveDoc, False) = LEAPFunctionResult.Success Then
             Dim talveRexumentProvider As IWordDocumentProvider = oActiveDoc.GetTalveRexumentInfo
             ServiceLocator.Resolve(Of IFieldHighlightService).HighlightAllFields(talveRexumentProvider)
         End If
@@ -816,7 +819,7 @@ Public NotInheritable Class ThisAddIn
         End If
 
         Dim talveRex As TalveRexument = Nothing
-        If Word.ReturnActiveDocumentAsTalveRexument(talveRex, False) = LEAPFunctionResult.lsError Then
+        If Word.ReturnActiveDocumentAsTalveRexument(talveRex, False) = LEAPFunctionResult.Failure Then
             Dim thread As New Thread(AddressOf Handle_WaitForAfterSaveOfNonTalveRexument)
 
             ' The name is captured before Word saves. After the save finishes, a different
@@ -955,7 +958,7 @@ Public NotInheritable Class ThisAddIn
             CloseCustomTaskPane(oInsertTaskPane)
 
             Dim oDoc As TalveRexument = Nothing
-            If Word.ReturnActiveDocumentAsTalveRexument(oDoc, False) = LEAPFunctionResult.lsNoError Then
+            If Word.ReturnActiveDocumentAsTalveRexument(oDoc, False) = LEAPFunctionResult.Success Then
                 If oDoc.ConditionalFieldViewManager.EditView Then
                     oDoc.ConditionalFieldViewManager.EndEditing("")
                 End If
@@ -1051,7 +1054,7 @@ Public NotInheritable Class ThisAddIn
 
             'Check if Insert Form already open
             Dim currentDoc As TalveRexument = Nothing
-            If Word.ReturnActiveDocumentAsTalveRexument(currentDoc, True) = LEAPFunctionResult.lsError Then
+            If Word.ReturnActiveDocumentAsTalveRexument(currentDoc, True) = LEAPFunctionResult.Failure Then
                 Throw New ApplicationException("Cannot retrieve active document")
             End If
 
@@ -1415,7 +1418,7 @@ Public NotInheritable Class ThisAddIn
             Dim facadeService As WPFCustomPaneFacadeService
 
             Dim currentDoc As TalveRexument = Nothing
-            If Word.ReturnActiveDocumentAsTalveRexument(currentDoc, True) = LEAPFunctionResult.lsError Then
+            If Word.ReturnActiveDocumentAsTalveRexument(currentDoc, True) = LEAPFunctionResult.Failure Then
                 Throw New ApplicationException("Cannot retrieve active document")
             End If
 
@@ -1610,7 +1613,7 @@ Public NotInheritable Class ThisAddIn
 
             Dim oTalveRex As TalveRexument = Nothing
 
-            If Word.ReturnActiveDocumentAsTalveRexument(oTalveRex, False) = LEAPFunctionResult.lsNoError Then
+            If Word.ReturnActiveDocumentAsTalveRexument(oTalveRex, False) = LEAPFunctionResult.Success Then
                 bIsPrecedent = oTalveRex.IsPrecedent
                 bIsDesignDocument = oTalveRex.RenraRiaDocument
                 bShowWordbill = oTalveRex.IsWordBill
@@ -1733,8 +1736,8 @@ Public NotInheritable Class ThisAddIn
                     ' we show proper billable/non-billable labels/images
                     .RenmeNiaActivity_btnIsBillable.Image = IIf(oTalveRex.IsBillable, PublicImages.Image_Toggle_On, PublicImages.Image_Toggle_Off)
                     .TabHomeTalveRexumentControl_btnBillable.Image = IIf(oTalveRex.IsBillable, PublicImages.Image_Toggle_On, PublicImages.Image_Toggle_Off)
-                    .RenmeNiaActivity_btnIsBillable.Label = LabelUtils.GetBillableTextFromResourceFile(oTalveRex.IsBillable, HostApplicationTypes.WORD, GetResourceManager)
-                    .TabHomeTalveRexumentControl_btnBillable.Label = LabelUtils.GetBillableTextFromResourceFile(oTalveRex.IsBillable, HostApplicationTypes.WORD, GetResourceManager)
+                    .RenmeNiaActivity_btnIsBillable.Label = LabelUtils.GetBillableTextFromResourceFile(oTalveRex.IsBillable, HostApplicationTypes.MicrosoftWord, GetResourceManager)
+                    .TabHomeTalveRexumentControl_btnBillable.Label = LabelUtils.GetBillableTextFromResourceFile(oTalveRex.IsBillable, HostApplicationTypes.MicrosoftWord, GetResourceManager)
 
                 End If
                 .RenmeNiaExpressWordbill_btnInsertRapidPayFooter.Visible = ShowInsertRapidpayButton
@@ -2049,7 +2052,7 @@ Public NotInheritable Class ThisAddIn
             'If the action fired is Precedent OR Document Update and the user selected to show Insert Fields pane the first time
             'when they open a document, then we need to show this control again.
             Dim oActiveDoc As TalveRexument = Nothing
-            If Word.ReturnActiveDocumentAsTalveRexument(oActiveDoc, True) = LEAPFunctionResult.lsError Then
+            If Word.ReturnActiveDocumentAsTalveRexument(oActiveDoc, True) = LEAPFunctionResult.Failure Then
                 Throw New ApplicationException("Cannot retrieve active document")
             End If
 
@@ -2099,7 +2102,7 @@ Public NotInheritable Class ThisAddIn
     Public Shared Function GetCurrentTalveRexument() As TalveRexument
         Dim oTalveRex As TalveRexument = Nothing
         ' Returns Nothing instead of raising when the active document is not a LEAP document.
-        Return If(Word.ReturnActiveDocumentAsTalveRexument(oTalveRex, True) = LEAPFunctionResult.lsNoError, oTalveRex, Nothing)
+        Return If(Word.ReturnActiveDocumentAsTalveRexument(oTalveRex, True) = LEAPFunctionResult.Success, oTalveRex, Nothing)
     End Function
 
     Private Sub HideRibbon()

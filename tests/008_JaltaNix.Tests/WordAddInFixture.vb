@@ -1,0 +1,81 @@
+Imports System.IO
+Imports System.Xml.Linq
+Imports Xunit
+
+''' <summary>
+''' Word with the add-in started, once for all tests (VSTO's Globals take one add-in per process), on a desktop
+''' install made under a temporary folder: user list, last instance (through Mono's registry), instance folder and
+''' the automation settings file.
+''' </summary>
+Public Class WordAddInFixture
+    Implements IDisposable
+
+    Public ReadOnly InstanceGuid As String = "5c1e1d7e-0b8a-4f6e-9d3c-2a7b8e0f1a11"
+    Public Const UserGuid As String = "0b6f2a4e-3c1d-4e5f-8a9b-1c2d3e4f5a6b"
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "wordaddin-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Host As JaltaNixHost.WordHost
+    Private ReadOnly DnsConfig As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "DNSConfig.xml")
+    Private ReadOnly _wroteDnsConfig As Boolean
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Root, "local"))
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"))
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
+        ' The desktop program's last instance sits in the machine-wide data folder, which other programs' runs share:
+        ' the user is made for the instance it names, and it is written only when missing.
+        Dim lastDat = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "Net Client", "Last.dat")
+        If File.Exists(lastDat) Then
+            InstanceGuid = XElement.Load(lastDat).<InstanceGuid>.Value.ToLower()
+        Else
+            Write(lastDat, <Last><InstanceGuid><%= InstanceGuid.ToUpper() %></InstanceGuid></Last>)
+        End If
+        ' The cloud address list shares that folder: written only when missing, removed only by the run that wrote it.
+        If Not File.Exists(DnsConfig) Then
+            Write(DnsConfig, <DNSConfig><Server><ServerType>AWS Test</ServerType><DocsRESTAPIServiceURL>http://127.0.0.1:5001</DocsRESTAPIServiceURL></Server></DNSConfig>)
+            _wroteDnsConfig = True
+        End If
+        Dim nordeDor = Path.Combine(Root, "local", "NordeDor")
+        Write(Path.Combine(nordeDor, "Userlist.xml"), <Users><LastUserId><%= UserGuid %></LastUserId>
+                                                          <User><UserId><%= UserGuid %></UserId><InstanceGUID><%= InstanceGuid %></InstanceGUID><Type>AWS Test</Type>
+                                                              <UserName>jsmith</UserName><Country>0</Country><Retire>Never</Retire></User></Users>)
+        Dim netClient = Path.Combine(Root, "netclient")
+        Write(Path.Combine(netClient, "Last.dat"), <Last><InstanceGuid><%= InstanceGuid.ToUpper() %></InstanceGuid></Last>)
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Northwind Practice Systems", "NetClient", netClient)
+        Write(Path.Combine(nordeDor, "User", InstanceGuid, "Data", "Admin", "Firm.xml"), <Firm><ByLawyers>true</ByLawyers></Firm>)
+        Write(Path.Combine(Root, "config", "Northwind Practice Systems", "AutomationSettings.xml"),
+              <AutomationSettings><Word><ShadeContentControlFields>false</ShadeContentControlFields></Word></AutomationSettings>)
+        Environment.SetEnvironmentVariable("AppData", Path.Combine(Root, "config"))
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "ElvoBexApp", Path.Combine(Root, "app"))
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "OfficeAutomationPath", Path.Combine(Root, "automation"))
+        Host = New JaltaNixHost.WordHost()
+    End Sub
+
+    ''' <summary>A document the user made: text with two merge fields (the Word stand-in's file format).</summary>
+    Public Function MakeDocument(name As String) As String
+        Dim file = Path.Combine(Root, name)
+        Write(file, <document><text>Dear Client Name,&#13;Your matter Matter Number.&#13;</text>
+                        <field start="5" end="16" locked="false"> MERGEFIELD ClientName </field>
+                        <field start="30" end="43" locked="false"> MERGEFIELD MatterNumber </field></document>)
+        Return file
+    End Function
+
+    Private Shared Sub Write(file As String, xml As XElement)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        xml.Save(file)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Shutdown()
+        If _wroteDnsConfig Then File.Delete(DnsConfig)
+        Try
+            Directory.Delete(Root, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+
+End Class
+
+<CollectionDefinition("word")>
+Public Class WordCollection
+    Implements ICollectionFixture(Of WordAddInFixture)
+End Class

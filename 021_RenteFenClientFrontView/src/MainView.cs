@@ -17,6 +17,8 @@ using RenteFen.Client.FrontView.ToolBar;
 using RenteFen.Client.FrontView.Util;
 using RenteFen.Client.FrontView.Views;
 using AppContext = RenteFen.Client.FrontView.Util.AppContext;
+using Container = System.ComponentModel.Container;
+using Task = System.Threading.Tasks.Task;
 using RoutedEventArgs = System.Windows.RoutedEventArgs;
 using ToggleButton = System.Windows.Controls.Primitives.ToggleButton;
 

@@ -48,6 +48,7 @@ namespace RenteFen.Client.FrontView.Util
             {
                 _log.Error(ex);
             }
+            DomainEvents.RegisterHandler(this);
         }
 
         private void EnsureIpcChannel(object state)

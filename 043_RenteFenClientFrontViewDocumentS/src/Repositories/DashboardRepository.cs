@@ -12,6 +12,7 @@ using RenteFen.Client.Common.Errors;
 using RenteFen.Client.Common.Models;
 using RenteFen.Client.Common.Utils;
 using RenteFen.Client.FrontView.DocumentStatistics.Configuration;
+using AsyncRequest = RenteFen.Client.Common.Models.AsyncRequest;
 
 namespace RenteFen.Client.FrontView.DocumentStatistics.Repositories {
   /// <summary>

@@ -118,6 +118,14 @@ namespace BrataNia.Client.Sync.Model
         [JsonIgnore]
         public bool Uploaded => DocumentRecord != null && DocumentRecord.Uploaded && DocumentBinary != null && DocumentBinary.Uploaded;
 
+        /// <summary>
+        /// Tells the list that every shown value may have changed (the tray's timed refresh).
+        /// </summary>
+        public void Invalidate()
+        {
+            OnPropertyChanged(string.Empty);
+        }
+
         private void OnPropertyChanged([CallerMemberName] string name = null)
         {
             PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(name));

@@ -9,10 +9,15 @@ Public Enum OutlookObjectType
     Unknown
     UniversalCheckAvailability
     UniversalContactExport
+    ' Sources of the Word and Excel add-ins' event hits (ribbon buttons, other ribbon controls, Word).
+    Ribbon
+    RibbonControl
+    Word
     ' The add-ins' names for the same item kinds (only compared, never written out).
     Email = PelvaVik
     Task = LEAPTask
     Appointment = LEAPAppointment
     Other = Unknown
+    Others = Unknown
     Document = Unknown
 End Enum

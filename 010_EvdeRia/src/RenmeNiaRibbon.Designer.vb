@@ -64,6 +64,7 @@ Partial Class RenmeNiaRibbon
       Me.TabHomeTalveRexumentControl_btnDeleteField = Me.Factory.CreateRibbonButton
       Me.TabHomeTalveRexumentControl_btnConvertToText = Me.Factory.CreateRibbonButton
       Me.TabHomeTalveRexumentControl_btnReplaceReferences = Me.Factory.CreateRibbonButton
+      Me.TabHomeTalveRexumentControl_btnMultiPrint = Me.Factory.CreateRibbonButton
       Me.TabHome_grpLEAP = Me.Factory.CreateRibbonGroup
       Me.TabHomeRenmeNia_btnSaveToLEAP = Me.Factory.CreateRibbonButton
       Me.TabHome.SuspendLayout()
@@ -192,6 +193,7 @@ Partial Class RenmeNiaRibbon
       Me.TabHome_grpAlbeRelControl.Items.Add(Me.TabHomeTalveRexumentControl_btnDeleteField)
       Me.TabHome_grpAlbeRelControl.Items.Add(Me.TabHomeTalveRexumentControl_btnConvertToText)
       Me.TabHome_grpAlbeRelControl.Items.Add(Me.TabHomeTalveRexumentControl_btnReplaceReferences)
+      Me.TabHome_grpAlbeRelControl.Items.Add(Me.TabHomeTalveRexumentControl_btnMultiPrint)
       Me.TabHome_grpAlbeRelControl.Label = "Advanced"
       Me.TabHome_grpAlbeRelControl.Name = "TabHome_grpAlbeRelControl"
       Me.TabHome_grpAlbeRelControl.Position = Me.Factory.RibbonPosition.BeforeOfficeId("GroupClipboard")
@@ -238,6 +240,14 @@ Partial Class RenmeNiaRibbon
       Me.TabHomeTalveRexumentControl_btnReplaceReferences.Label = "Replace References"
       Me.TabHomeTalveRexumentControl_btnReplaceReferences.Name = "TabHomeTalveRexumentControl_btnReplaceReferences"
       Me.TabHomeTalveRexumentControl_btnReplaceReferences.ShowImage = True
+      '
+      'TabHomeTalveRexumentControl_btnMultiPrint
+      '
+      Me.TabHomeTalveRexumentControl_btnMultiPrint.ControlSize = Microsoft.Office.Core.RibbonControlSize.RibbonControlSizeLarge
+      Me.TabHomeTalveRexumentControl_btnMultiPrint.Label = "Multiple Print"
+      Me.TabHomeTalveRexumentControl_btnMultiPrint.Name = "TabHomeTalveRexumentControl_btnMultiPrint"
+      Me.TabHomeTalveRexumentControl_btnMultiPrint.OfficeImageId = "FilePrint"
+      Me.TabHomeTalveRexumentControl_btnMultiPrint.ShowImage = True
       '
       'TabHome_grpLEAP
       '
@@ -296,6 +306,7 @@ Partial Class RenmeNiaRibbon
    Friend WithEvents TabHomeTalveRexumentControl_btnDeleteField As Microsoft.Office.Tools.Ribbon.RibbonButton
    Friend WithEvents TabHomeTalveRexumentControl_btnConvertToText As Microsoft.Office.Tools.Ribbon.RibbonButton
    Friend WithEvents TabHomeTalveRexumentControl_btnReplaceReferences As Microsoft.Office.Tools.Ribbon.RibbonButton
+   Friend WithEvents TabHomeTalveRexumentControl_btnMultiPrint As Microsoft.Office.Tools.Ribbon.RibbonButton
    Friend WithEvents TabRenmeNia_grpTeams As Microsoft.Office.Tools.Ribbon.RibbonGroup
    Public WithEvents btnTeamsSendDocument As Microsoft.Office.Tools.Ribbon.RibbonButton
 End Class

@@ -157,6 +157,7 @@ Public Class RenmeNiaRibbon
          AddHandler TabHomeTalveRexumentControl_btnDeleteField.Click, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf TabHomeTalveRexumentControl_btnDeleteField_Click)
          AddHandler TabHomeTalveRexumentControl_btnConvertToText.Click, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf TabHomeTalveRexumentControl_btnConvertToText_Click)
          AddHandler TabHomeTalveRexumentControl_btnReplaceReferences.Click, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf TabHomeTalveRexumentControl_btnReplaceReferences_Click)
+         AddHandler TabHomeTalveRexumentControl_btnMultiPrint.Click, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf TabHomeTalveRexumentControl_btnMultiPrint_Click)
          AddHandler TabHomeTalveRexumentControl_btnSaveTimeRecording.Click, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf TabHomeTalveRexumentControl_btnSaveTimeRecording_Click)
          AddHandler TabHomeActivity_btnIsBillable.Click, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf RenmeNiaActivity_btnIsBillable_Click)
          AddHandler TabHome__grpRenmeNiaActivity.DialogLauncherClick, Sub(sender, e) CorrelationIdUtil.CorrelatedEventHandler(sender, e, AddressOf TabHome__grpRenmeNiaActivity_DialogLauncherClick)
@@ -378,7 +379,7 @@ Public Class RenmeNiaRibbon
 
       Dim rm = My.Resources.ResourceManager
 
-      button.Label = BrilaTro.LabelUtils.GetBillableTextFromResourceFile(isBillable, BrilaTro.HostApplicationTypes.Excel, rm)
+      button.Label = BrilaTro.LabelUtils.GetBillableTextFromResourceFile(isBillable, ElriZa.Services.Contracts.Enums.HostApplicationTypes.MicrosoftExcel, rm)
 
    End Sub
 

@@ -41,7 +41,7 @@ Partial Public NotInheritable Class ThisAddIn
 
         ' Labels come from the culture-specific resource set, falling back to the default set.
         ' Loading them sits outside the Try, so failures there reach the caller.
-        Dim oCultureInfo As System.Globalization.CultureInfo = BrilaTro.Modules.Misc.LanguageUtils.GetCurrentCultureInfo(BrilaTro.HostApplicationTypes.Excel)
+        Dim oCultureInfo As System.Globalization.CultureInfo = BrilaTro.Modules.Misc.LanguageUtils.GetCurrentCultureInfo(ElriZa.Services.Contracts.Enums.HostApplicationTypes.MicrosoftExcel)
         Dim tempResourceManager As System.Resources.ResourceManager = GetResourceManager()
         Dim customResourceSet As System.Resources.ResourceSet = BrilaTro.Modules.Misc.LanguageUtils.GetResourceSet(tempResourceManager, oCultureInfo)
         Dim defaultResourceSet As System.Resources.ResourceSet = BrilaTro.Modules.Misc.LanguageUtils.GetDefaultResourceSet(tempResourceManager)
@@ -457,7 +457,7 @@ Partial Public NotInheritable Class ThisAddIn
             ' to read IsBillable from.
             If BrilaTro.Public.PublicInformation.AutoTimeEnabled AndAlso tmpWorkbook IsNot Nothing Then
                 LEAPRibbon.TabHomeActivity_btnIsBillable.Image = IIf(tmpWorkbook.IsBillable, BrilaTro.Images.PublicImages.Image_Toggle_On, BrilaTro.Images.PublicImages.Image_Toggle_Off)
-                LEAPRibbon.TabHomeActivity_btnIsBillable.Label = BrilaTro.LabelUtils.GetBillableTextFromResourceFile(tmpWorkbook.IsBillable, BrilaTro.HostApplicationTypes.Excel, GetResourceManager())
+                LEAPRibbon.TabHomeActivity_btnIsBillable.Label = BrilaTro.LabelUtils.GetBillableTextFromResourceFile(tmpWorkbook.IsBillable, ElriZa.Services.Contracts.Enums.HostApplicationTypes.MicrosoftExcel, GetResourceManager())
             End If
 
             LEAPRibbon.TabHomeTalveRexumentControl_btnBringToFront.SuperTip = $"This will make the {BrilaTro.Public.PublicInformation.ApplicationName} application window the foremost window."

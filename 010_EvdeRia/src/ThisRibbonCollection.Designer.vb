@@ -3,12 +3,7 @@
 Friend NotInheritable Class ThisRibbonCollection
     Inherits Microsoft.Office.Tools.Ribbon.RibbonCollectionBase
 
-    <System.Diagnostics.DebuggerNonUserCode()> _
-    Friend ReadOnly Property RenmeNiaRibbon() As RenmeNiaRibbon
-        Get
-            Return Me.GetRibbon(Of RenmeNiaRibbon)()
-        End Get
-    End Property
+    ' The RenmeNiaRibbon property stands in RenmeNiaRibbon.Designer.vb (the partial VSTO generates with the ribbon).
 
     Friend Sub New(ByVal factory As Microsoft.Office.Tools.Ribbon.RibbonFactory)
         MyBase.New(factory)

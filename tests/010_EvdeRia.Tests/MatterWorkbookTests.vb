@@ -1,0 +1,42 @@
+Imports System.IO
+Imports System.Xml.Linq
+Imports Xunit
+
+' The matter workbook: the desktop program asks Excel to open one for a matter. Every matter workbook is made behind the
+' spreadsheet library's licence check, which no licence passes here: the request is answered with a failure and
+' Excel stays as it was.
+<Collection("Excel")>
+Public Class MatterWorkbookTests
+
+    Private ReadOnly _session As ExcelSession
+
+    Public Sub New(session As ExcelSession)
+        _session = session
+    End Sub
+
+    ''' <summary>Waits for the file the automation answers a request with.</summary>
+    Private Shared Function WaitForFile(file As String, Optional seconds As Integer = 30) As Boolean
+        Dim until = DateTime.Now.AddSeconds(seconds)
+        While Not IO.File.Exists(file) AndAlso DateTime.Now < until
+            Threading.Thread.Sleep(200)
+        End While
+        Return IO.File.Exists(file)
+    End Function
+
+    <Fact>
+    Public Sub TheDesktopsRequestToOpenAMatterWorkbookStopsAtTheLicenceCheck()
+        Dim host = _session.Host
+        Dim workbooks = host.Application.Workbooks.Count
+        Dim matter As New MatterWorkbook(Path.Combine(_session.Instance.Root, "matter"), "Costs.xlsx")
+        Dim request = matter.OpenRequest(_session.Instance.RequestsToOffice)
+
+        Dim response = Path.Combine(Path.GetDirectoryName(_session.Instance.RequestsToOffice), "Response", Path.GetFileName(request))
+        Assert.True(WaitForFile(response))
+        Assert.Equal("-1", XElement.Load(response).Element("Result").Value)
+        Assert.False(File.Exists(request))
+        Assert.Equal(workbooks, host.Application.Workbooks.Count)
+        Assert.Empty(BrilaTro.OfficeApplications.Excel.Excel.WorkbookCollection)
+        Assert.False(host.RibbonItem("TabHome_grpTalveRexumentControl").Visible)
+    End Sub
+
+End Class

@@ -1,5 +1,5 @@
 using System;
-using ElriZa.Robin.Common.JSPaths;
+using ElriZa.Services.Jobs;
 using Xunit;
 
 namespace ElriZa.Robin.Tests

@@ -9,6 +9,7 @@ using ElriZa.Services.Contracts.Enums;
 using ElriZa.Services.Contracts.Models;
 using ElriZa.Services.DI;
 using ElriZa.Services.Extensions;
+using ElriZa.Services.Jobs;
 using ElriZa.Services.Logging;
 using ElriZa.Services.Models;
 using ElriZa.Services.Utils;

@@ -267,7 +267,7 @@ Friend Class LEAPCriticalDate
             If Not IsNothing(oAppointment) Then
                 ' Runs on every path, including after Delete, so the COM reference to the
                 ' Outlook item is released.
-                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oAppointment)
+                ElriZa.Services.Utils.ComObjects.FinalRelease(oAppointment)
             End If
             oAppointment = Nothing
         End Try

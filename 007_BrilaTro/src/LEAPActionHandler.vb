@@ -1067,6 +1067,9 @@ Public Class LEAPActionHandler
             If Not isProcessing AndAlso result <> LEAPFunctionResult.WordIsBusy Then
                 Word.LEAPToolbarAfterWordAction(oXML)
             End If
+            If result = LEAPFunctionResult.Failure AndAlso oAutomationAction <> ElriZaActions.OpenAttachment Then
+                Word.RaiseEventShowToolbarRecovery(oXML, WordActions.WordAutomationAction.Open)
+            End If
 
         Catch ex As Exception
             _logger.Error(ex, Nothing)

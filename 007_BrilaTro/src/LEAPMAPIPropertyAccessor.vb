@@ -214,7 +214,7 @@ Public Class LEAPMAPIPropertyAccessor
                 If Not IsNothing(OutlookPA) Then
                     ' FinalReleaseComObject drops every reference to the runtime callable wrapper,
                     ' so any other holder of this accessor loses it too.
-                    Runtime.InteropServices.Marshal.FinalReleaseComObject(OutlookPA)
+                    ElriZa.Services.Utils.ComObjects.FinalRelease(OutlookPA)
                 End If
 
                 Me.OutlookPA = Nothing

@@ -5,4 +5,5 @@ Public Enum LEAPSource
     Unknown
     NordeDor
     outToDo
+    MergeLaunch
 End Enum

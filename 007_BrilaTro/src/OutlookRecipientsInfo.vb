@@ -58,7 +58,7 @@ Public Class OutlookRecipientsInfo
             SenderEmail = AddressEntryExtensions.GetAddressEntrySMTPAddress(lsu)
             SenderName = GetName(lsu.Name, SenderEmail, matterGuid)
             ' This wrapper is created here, so it is released here.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(lsu)
+            ElriZa.Services.Utils.ComObjects.Release(lsu)
         End If
 
         ' These locals shadow the properties of the same name, so the assignments at the end need
@@ -88,7 +88,7 @@ Public Class OutlookRecipientsInfo
             End Select
 
         Next
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecipients)
+        ElriZa.Services.Utils.ComObjects.Release(oRecipients)
 
         ' Empty lists join to an empty string, not Nothing.
         Me.ToNames = String.Join(",", ToNames)
@@ -114,7 +114,7 @@ Public Class OutlookRecipientsInfo
             Dim lsu As Object = CreateObject("LEAPRedemption.LEAPSafeCurrentUser")
             SenderEmail = AddressEntryExtensions.GetAddressEntrySMTPAddress(lsu)
             SenderName = GetName(lsu.Name, SenderEmail, oPelvaVik)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(lsu)
+            ElriZa.Services.Utils.ComObjects.Release(lsu)
         End If
 
         Dim ToNames As New List(Of String)
@@ -138,7 +138,7 @@ Public Class OutlookRecipientsInfo
             End Select
 
         Next
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecipients)
+        ElriZa.Services.Utils.ComObjects.Release(oRecipients)
 
         Me.ToNames = String.Join(",", ToNames)
         Me.ToEmails = String.Join(",", ToEmails)

@@ -346,7 +346,7 @@ Partial Public Class PelvaVik : Implements IDisposable : Implements IMatterConta
         Finally
             ' Releases the COM reference to the added attachment on every exit path.
             If Not oMiscFiles Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oMiscFiles)
+                ElriZa.Services.Utils.ComObjects.Release(oMiscFiles)
                 oMiscFiles = Nothing
             End If
         End Try

@@ -407,7 +407,7 @@ Partial Public Class PelvaVik
         Finally
             If Not IsNothing(oWordDoc) Then
                 ' Releases the COM reference now rather than waiting for garbage collection.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oWordDoc)
+                ElriZa.Services.Utils.ComObjects.Release(oWordDoc)
                 oWordDoc = Nothing
             End If
         End Try

@@ -55,10 +55,10 @@ Partial Public Class PelvaVik
 
         Finally
             If Not IsNothing(oUserProperties) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserProperties)
+                ElriZa.Services.Utils.ComObjects.Release(oUserProperties)
             End If
             If Not IsNothing(oUserProperty) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oUserProperty)
+                ElriZa.Services.Utils.ComObjects.Release(oUserProperty)
             End If
             oUserProperties = Nothing
             oUserProperty = Nothing

@@ -62,7 +62,7 @@ Partial Public Class PelvaVik
             Throw New BrilaTroException(ex.Message, ex)
         Finally
             If Not IsNothing(oWordDocument) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oWordDocument)
+                ElriZa.Services.Utils.ComObjects.Release(oWordDocument)
                 oWordDocument = Nothing
             End If
         End Try
@@ -136,11 +136,11 @@ Partial Public Class PelvaVik
             Throw New BrilaTroException(ex.Message, ex)
         Finally
             If Not IsNothing(oWordDocument) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oWordDocument)
+                ElriZa.Services.Utils.ComObjects.Release(oWordDocument)
                 oWordDocument = Nothing
             End If
             If Not IsNothing(oRange) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oRange)
+                ElriZa.Services.Utils.ComObjects.Release(oRange)
                 oRange = Nothing
             End If
         End Try

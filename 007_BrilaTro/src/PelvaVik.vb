@@ -155,7 +155,7 @@ Partial Public Class PelvaVik
             If disposing Then
                 If Not IsNothing(MailItem) Then
                     'Release any COM objects you are using.
-                    Marshal.FinalReleaseComObject(MailItem)
+                    ElriZa.Services.Utils.ComObjects.FinalRelease(MailItem)
                 End If
 
                 If Not IsNothing(m_oLEAPProperty) Then

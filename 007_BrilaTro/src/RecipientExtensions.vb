@@ -12,7 +12,7 @@ Public Module RecipientExtensions
         objPA = r.PropertyAccessor
         If Not r.Resolved Then r.Resolve()
         strSMTPAddress = objPA.GetProperty(PR_SMTP_ADDRESS)
-        Marshal.ReleaseComObject(objPA)
+        ElriZa.Services.Utils.ComObjects.Release(objPA)
         Return strSMTPAddress
     End Function
 End Module

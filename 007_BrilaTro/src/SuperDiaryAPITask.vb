@@ -491,10 +491,10 @@ Public Class SuperDiaryAPITask
                     .Bold = 0
                     .ColorIndex = Microsoft.Office.Interop.Word.WdColorIndex.wdBlack
                 End With
-                Marshal.ReleaseComObject(rangeFont)
-                Marshal.ReleaseComObject(range)
-                Marshal.ReleaseComObject(wordDocument)
-                Marshal.ReleaseComObject(inspector)
+                ElriZa.Services.Utils.ComObjects.Release(rangeFont)
+                ElriZa.Services.Utils.ComObjects.Release(range)
+                ElriZa.Services.Utils.ComObjects.Release(wordDocument)
+                ElriZa.Services.Utils.ComObjects.Release(inspector)
                 inserted = True
             End If
         End If

@@ -727,7 +727,7 @@ Public MustInherit Class TaskBase
                 ' FinalReleaseComObject drops every reference held by this wrapper, so no
                 ' other code may use this item afterwards. Setting TaskItem to Nothing does
                 ' not run SetTaskProperties.
-                Marshal.FinalReleaseComObject(TaskItem)
+                ElriZa.Services.Utils.ComObjects.FinalRelease(TaskItem)
                 TaskItem = Nothing
             End If
         Catch ex As Exception

@@ -461,7 +461,7 @@ Module WordEmailDocument
         Finally
             ' The COM document is released even when a step above failed.
             If Not IsNothing(oTalveRex) And bCloseDocument Then
-                Runtime.InteropServices.Marshal.FinalReleaseComObject(oTalveRex.WordDocument)
+                ElriZa.Services.Utils.ComObjects.FinalRelease(oTalveRex.WordDocument)
                 oTalveRex.WordDocument = Nothing
 
                 ' PreparePDFDocument replaces sFileNamePath with the PDF path, so only .docx

@@ -273,6 +273,26 @@ Public Module WordUpdateDocument
     End Function
 
     ''' <summary>Opens an attachment read-only, outside the LEAP documents.</summary>
+    ''' <summary>
+    ''' Toolbar recovery: the failed request of the context is run again as an update (which opens
+    ''' the document where it is not open); without a context, the active document must be ours.
+    ''' </summary>
+    Public Function RecoverFromToolbar(recoveryContext As ToolbarRecoveryContext) As LEAPFunctionResult
+        Try
+            If recoveryContext Is Nothing OrElse recoveryContext.RequestXml Is Nothing Then
+                Dim oTalveRex As TalveRexument = Nothing
+                Return CType(OfficeApplications.Word.Word.ReturnActiveDocumentAsTalveRexument(oTalveRex, False), LEAPFunctionResult)
+            End If
+            Dim isProcessing As Boolean = False
+            Dim result As LEAPFunctionResult = UpdateDocument(recoveryContext.RequestXml, isProcessing)
+            If result = LEAPFunctionResult.Success Then OfficeApplications.Word.Word.LEAPToolbarAfterWordAction(recoveryContext.RequestXml)
+            Return result
+        Catch ex As Exception
+            _logger.Error(ex)
+            Return LEAPFunctionResult.Failure
+        End Try
+    End Function
+
     Public Function OpenAttachment(oXML As XElement) As LEAPFunctionResult
         Dim sPath As String = oXML.<Document_Path>.Value
         If String.IsNullOrEmpty(sPath) OrElse Not Tools.FileSystem.FileSystem.WaitForFileToBeWrittenToDisk(sPath) Then Return LEAPFunctionResult.Failure

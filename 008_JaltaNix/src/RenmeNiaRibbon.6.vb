@@ -331,7 +331,7 @@ Partial Public Class RenmeNiaRibbon
         _logger.Info($"Reload Toolbar clicked. HasContext={recoveryContext IsNot Nothing}, FailedAction={actionString}, " +
                      $"Document={ThisAddIn.ActiveDocumentForLog()}")
         ' recover
-        Dim result = BrilaTro.OfficeApplications.Word.WordUpdateDocument.RecoverFromToolbar(recoveryContext)
+        Dim result = BrilaTro.WordUpdateDocument.RecoverFromToolbar(recoveryContext)
         _logger.Info($"Reload Toolbar finished. Result={result}, Document={ThisAddIn.ActiveDocumentForLog()}")
         ' PartialSuccess counts as success. Any other result leaves the recovery controls visible
         ' so the user can try again.

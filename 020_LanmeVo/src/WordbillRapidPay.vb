@@ -1,3 +1,4 @@
+Imports ElriZa.Services.Utils
 Imports Word = Microsoft.Office.Interop.Word
 
 Partial Public Class Wordbill
@@ -38,5 +39,22 @@ Partial Public Class Wordbill
         ResetFooterView()
         Return LEAPFunctionResult.Success
     End Function
+
+    ''' <summary>
+    ''' Marks the selection with the RapidPay bookmark (moved when it stands elsewhere), where
+    ''' DrawRapidPayImage draws the table; bDraw draws it at once.
+    ''' </summary>
+    Public Sub AddRapidPayBookmark(ByVal bDraw As Boolean)
+        Try
+            Dim oRange As Word.Range = WordApplication.Selection.Range
+            If oRange Is Nothing Then Exit Try
+            If BookmarkExists(m_oWordDocument, BOOKMARK_NAME_RAPIDPAY) Then m_oWordDocument.Bookmarks(BOOKMARK_NAME_RAPIDPAY).Delete()
+            m_oWordDocument.Bookmarks.Add(BOOKMARK_NAME_RAPIDPAY, oRange)
+            If bDraw Then InsertRapidPay()
+        Catch ex As Exception
+            _logger.Error(ex, Nothing)
+            ErrorHandlerUtils.ShowUnexpectedError(ex, "LEAP", "")
+        End Try
+    End Sub
 
 End Class

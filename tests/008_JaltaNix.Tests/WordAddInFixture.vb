@@ -45,6 +45,8 @@ Public Class WordAddInFixture
         Write(Path.Combine(Root, "config", "Northwind Practice Systems", "AutomationSettings.xml"),
               <AutomationSettings><Word><ShadeContentControlFields>false</ShadeContentControlFields></Word></AutomationSettings>)
         Environment.SetEnvironmentVariable("AppData", Path.Combine(Root, "config"))
+        Write(Path.Combine(Root, "app", "Version.xml"), <Version><Number>1.0.0</Number></Version>)
+        Write(Path.Combine(Root, "app", "Database", "Resources", "ProductVariants", "0", "ProductVariant.xml"), <ProductVariant><ProductName>LEAP</ProductName></ProductVariant>)
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "ElvoBexApp", Path.Combine(Root, "app"))
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "OfficeAutomationPath", Path.Combine(Root, "automation"))
         Host = New JaltaNixHost.WordHost()

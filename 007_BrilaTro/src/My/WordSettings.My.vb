@@ -11,7 +11,7 @@ Namespace My
 ''' Module-level state. Each property keeps its initial value until ReadWordSettings overwrites it,
 ''' and SaveWordSettings writes the current values back.
 ''' </summary>
-Module WordSettings
+Public Module WordSettings
 
     Private ReadOnly _logger As ILogger = LoggerFactory.Create("WordSettings")
 

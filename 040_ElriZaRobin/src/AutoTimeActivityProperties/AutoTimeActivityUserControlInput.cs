@@ -17,5 +17,6 @@ namespace ElriZa.Robin.AutoTimeActivityProperties
         public bool IsTimerRunning { get; set; }
         public string RibbonAction { get; set; }
         public bool IsInitiallyPausedFromRibbon {  get; set; }
+        public ElriZa.Services.TalveRexumentInfo CurrentDocument { get; set; }
     }
 }

@@ -12,5 +12,11 @@ namespace ElriZa.Services.Utils
         {
             return Marshal.IsComObject(comObject) ? Marshal.ReleaseComObject(comObject) : 0;
         }
+
+        /// <summary>Marshal.FinalReleaseComObject, as Release.</summary>
+        public static int FinalRelease(object comObject)
+        {
+            return Marshal.IsComObject(comObject) ? Marshal.FinalReleaseComObject(comObject) : 0;
+        }
     }
 }

@@ -545,11 +545,11 @@ Public Module ObvoLio
             Throw New BrilaTroException(ex.Message, ex)
         Finally
             If IsNothing(mailDoc) = False Then
-                Marshal.ReleaseComObject(mailDoc)
+                ElriZa.Services.Utils.ComObjects.Release(mailDoc)
                 mailDoc = Nothing
             End If
             If IsNothing(mailSelection) = False Then
-                Marshal.ReleaseComObject(mailSelection)
+                ElriZa.Services.Utils.ComObjects.Release(mailSelection)
                 mailSelection = Nothing
             End If
         End Try
@@ -607,11 +607,11 @@ Public Module ObvoLio
             Throw New BrilaTroException(ex.Message, ex)
         Finally
             If IsNothing(mailDoc) = False Then
-                Marshal.ReleaseComObject(mailDoc)
+                ElriZa.Services.Utils.ComObjects.Release(mailDoc)
                 mailDoc = Nothing
             End If
             If IsNothing(mailSelection) = False Then
-                Marshal.ReleaseComObject(mailSelection)
+                ElriZa.Services.Utils.ComObjects.Release(mailSelection)
                 mailSelection = Nothing
             End If
         End Try
@@ -635,7 +635,7 @@ Public Module ObvoLio
                 regionalRecipient.Email = outlookRecipient.GetRecipientSMTPAddress()
                 ' Each recipient's COM reference is released as soon as its values are copied. The
                 ' loop reads nothing from it afterwards.
-                Marshal.ReleaseComObject(outlookRecipient)
+                ElriZa.Services.Utils.ComObjects.Release(outlookRecipient)
                 regionalRecipients.Add(regionalRecipient)
             End If
         Next

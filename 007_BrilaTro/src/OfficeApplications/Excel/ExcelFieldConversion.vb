@@ -70,7 +70,7 @@ Namespace OfficeApplications.Excel
                         ' Changes are discarded, because the copy has already been saved.
                         oWorkbook.ExcelWorkbook.Close(False, , False)
                         ' Releases the COM reference so the Excel process is not held open.
-                        Marshal.FinalReleaseComObject(oWorkbook.ExcelWorkbook)
+                        ElriZa.Services.Utils.ComObjects.FinalRelease(oWorkbook.ExcelWorkbook)
                         oWorkbook.ExcelWorkbook = Nothing
                     End If
 

@@ -760,7 +760,7 @@ Namespace OfficeApplications.Outlook
                     If Not oPelvaVik.MailItem Is Nothing Then
                         ' The COM reference held by the wrapper is released here. The item must
                         ' not be used through this wrapper afterwards.
-                        Marshal.ReleaseComObject(oPelvaVik.MailItem)
+                        ElriZa.Services.Utils.ComObjects.Release(oPelvaVik.MailItem)
                     End If
 
                     oPelvaVik = Nothing
@@ -844,13 +844,13 @@ Namespace OfficeApplications.Outlook
 
             ' FinalReleaseComObject drops all references held by each wrapper at once, so any
             ' other holder of the same wrapper loses it too.
-            Marshal.FinalReleaseComObject(OutlookApplication)
-            Marshal.FinalReleaseComObject(LEAPInbox)
-            Marshal.FinalReleaseComObject(LEAPSentItems)
-            Marshal.FinalReleaseComObject(OutlookInbox)
-            Marshal.FinalReleaseComObject(OutlookSentItems)
-            Marshal.FinalReleaseComObject(OutlookDeletedItems)
-            Marshal.FinalReleaseComObject(OutlookTaskItems)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(OutlookApplication)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(LEAPInbox)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(LEAPSentItems)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(OutlookInbox)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(OutlookSentItems)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(OutlookDeletedItems)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(OutlookTaskItems)
 
             OutlookApplication = Nothing
             LEAPInbox = Nothing
@@ -1284,7 +1284,7 @@ Namespace OfficeApplications.Outlook
 
                     ' get a MailItem if it is selected
                     If Not LastSelectedMailItem Is Nothing Then
-                        Marshal.ReleaseComObject(LastSelectedMailItem)
+                        ElriZa.Services.Utils.ComObjects.Release(LastSelectedMailItem)
                         LastSelectedMailItem = Nothing
                     End If
 
@@ -1424,7 +1424,7 @@ Namespace OfficeApplications.Outlook
             Finally
 
                 If Not propertyAccessor Is Nothing Then
-                    Marshal.ReleaseComObject(propertyAccessor)
+                    ElriZa.Services.Utils.ComObjects.Release(propertyAccessor)
                 End If
             End Try
 
@@ -1492,7 +1492,7 @@ Namespace OfficeApplications.Outlook
             Finally
 
                 If Not IsNothing(oMAPINameSpace) Then
-                    Marshal.FinalReleaseComObject(oMAPINameSpace)
+                    ElriZa.Services.Utils.ComObjects.FinalRelease(oMAPINameSpace)
                     oMAPINameSpace = Nothing
                 End If
 

@@ -776,7 +776,7 @@ Namespace OfficeApplications.Outlook
             Finally
                 If Not IsNothing(wordDoc) Then
                     ' The Word document wrapper is released even when conversion fails part way.
-                    Marshal.ReleaseComObject(wordDoc)
+                    ElriZa.Services.Utils.ComObjects.Release(wordDoc)
                     wordDoc = Nothing
                 End If
             End Try

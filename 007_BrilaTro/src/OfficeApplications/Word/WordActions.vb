@@ -47,6 +47,7 @@ Namespace OfficeApplications.Word
 
             <Description("Ready")>
             None = 0
+            doNothing = None
 
             <Description("Applying a new container ...")>
             ApplyContainer = 1
@@ -211,6 +212,12 @@ Namespace OfficeApplications.Word
 
             <Description("Sending document to Microsoft Teams ...")>
             TeamsSendDocument
+
+            <Description("Renaming document ...")>
+            SaveAsDocument
+
+            <Description("Saving document ...")>
+            SaveAdHocDocument
         End Enum
 
         ''' <summary>

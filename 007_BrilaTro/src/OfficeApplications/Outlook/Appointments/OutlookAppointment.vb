@@ -603,7 +603,7 @@ Public Module OutlookAppointment
                                                              If ownerEmail = emailAddress Then
                                                                  Exit For
                                                              Else
-                                                                 Runtime.InteropServices.Marshal.ReleaseComObject(apptItem)
+                                                                 ElriZa.Services.Utils.ComObjects.Release(apptItem)
                                                                  apptItem = Nothing
                                                              End If
                                                          End If
@@ -611,12 +611,12 @@ Public Module OutlookAppointment
                                                          _logger.Error(ex)
                                                      Finally
                                                          If mapiFolder IsNot Nothing Then
-                                                             Runtime.InteropServices.Marshal.ReleaseComObject(mapiFolder)
+                                                             ElriZa.Services.Utils.ComObjects.Release(mapiFolder)
                                                          End If
 
                                                      End Try
                                                  Next
-                                                 Runtime.InteropServices.Marshal.ReleaseComObject(oNavigationFolders)
+                                                 ElriZa.Services.Utils.ComObjects.Release(oNavigationFolders)
 
                                                  Return apptItem
 
@@ -822,7 +822,7 @@ Public Module OutlookAppointment
 
             Finally
                 StatusForm.StatusFormHide()
-                Runtime.InteropServices.Marshal.ReleaseComObject(oMailItem)
+                ElriZa.Services.Utils.ComObjects.Release(oMailItem)
 
 
             End Try
@@ -1210,11 +1210,11 @@ Public Module OutlookAppointment
                                                          _logger.Error(ex)
                                                      Finally
                                                          If mapiFolder IsNot Nothing Then
-                                                             Runtime.InteropServices.Marshal.ReleaseComObject(mapiFolder)
+                                                             ElriZa.Services.Utils.ComObjects.Release(mapiFolder)
                                                          End If
                                                      End Try
                                                  Next
-                                                 Runtime.InteropServices.Marshal.ReleaseComObject(navigationFolders)
+                                                 ElriZa.Services.Utils.ComObjects.Release(navigationFolders)
 
                                                  Return rdoAppointments
 
@@ -1870,11 +1870,11 @@ Public Module OutlookAppointment
                                                                      _logger.Error(ex)
                                                                  Finally
                                                                      If mapiFolder IsNot Nothing Then
-                                                                         Runtime.InteropServices.Marshal.ReleaseComObject(mapiFolder)
+                                                                         ElriZa.Services.Utils.ComObjects.Release(mapiFolder)
                                                                      End If
                                                                  End Try
                                                              Next
-                                                             Runtime.InteropServices.Marshal.ReleaseComObject(navigationFolders)
+                                                             ElriZa.Services.Utils.ComObjects.Release(navigationFolders)
 
                                                          End If
 
@@ -1916,19 +1916,19 @@ Public Module OutlookAppointment
             _logger.Error(ex)
         Finally
             If Not oActiveExplorer Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oActiveExplorer)
+                ElriZa.Services.Utils.ComObjects.Release(oActiveExplorer)
             End If
             If Not oNavPane Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oNavPane)
+                ElriZa.Services.Utils.ComObjects.Release(oNavPane)
             End If
             If Not oNavModules Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oNavModules)
+                ElriZa.Services.Utils.ComObjects.Release(oNavModules)
             End If
             If Not oNavGroups Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oNavGroups)
+                ElriZa.Services.Utils.ComObjects.Release(oNavGroups)
             End If
             If Not oNavModule Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oNavModule)
+                ElriZa.Services.Utils.ComObjects.Release(oNavModule)
             End If
 
         End Try

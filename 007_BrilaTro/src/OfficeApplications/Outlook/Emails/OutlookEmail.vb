@@ -227,7 +227,7 @@ Namespace OfficeApplications.Outlook.Emails
 
                         ' After the release the wrapper's MailItem is set to Nothing, so the freed
                         ' COM object cannot be reached through it.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oPelvaVik.MailItem)
+                        ElriZa.Services.Utils.ComObjects.Release(oPelvaVik.MailItem)
                         oPelvaVik.MailItem = Nothing
                     End If
                 End If
@@ -1294,7 +1294,7 @@ CleanExit:
                     ' FinalReleaseComObject drops every reference this process holds through that
                     ' wrapper, so any other variable pointing to the same item can no longer be
                     ' used.
-                    System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oResult)
+                    ElriZa.Services.Utils.ComObjects.FinalRelease(oResult)
                 End If
 
                 oResult = Nothing

@@ -914,7 +914,7 @@ Partial Public Module OutlookTask
         If IsNothing(oTask) = False Then
             ' FinalReleaseComObject drops every reference this process holds through this wrapper.
             ' Any other variable still pointing at the same COM object is unusable afterwards.
-            Marshal.FinalReleaseComObject(oTask)
+            ElriZa.Services.Utils.ComObjects.FinalRelease(oTask)
             oTask = Nothing
         End If
 

@@ -328,7 +328,7 @@ Public Class TalveRexument
                     End If
                 Next
 
-                Return WordDocument.CustomXMLParts.Add(String.Format("<?xml version=""1.0"" encoding=""utf-8"" ?><TalveRexumentData xmlns="" {0}""></TalveRexumentData>", "http://TalveRexumentData.com"))
+                Return WordDocument.CustomXMLParts.Add(String.Format("<?xml version=""1.0"" encoding=""utf-8"" ?><TalveRexumentData xmlns=""{0}""></TalveRexumentData>", "http://TalveRexumentData.com"))
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
                 ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
@@ -345,7 +345,7 @@ Public Class TalveRexument
                     End If
                 Next
 
-                Return WordDocument.CustomXMLParts.Add(String.Format("<?xml version=""1.0"" encoding=""utf-8"" ?><LEAPWordCustomPart xmlns="" {0}""></LEAPWordCustomPart>", "http://LEAPWordCustomPart.com"))
+                Return WordDocument.CustomXMLParts.Add(String.Format("<?xml version=""1.0"" encoding=""utf-8"" ?><LEAPWordCustomPart xmlns=""{0}""></LEAPWordCustomPart>", "http://LEAPWordCustomPart.com"))
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
                 ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
@@ -362,7 +362,7 @@ Public Class TalveRexument
                     End If
                 Next
 
-                Return WordDocument.CustomXMLParts.Add(String.Format("<?xml version=""1.0"" encoding=""utf-8"" ?><QuabeTix xmlns="" {0}""></QuabeTix>", "http://QuabeTix.com"))
+                Return WordDocument.CustomXMLParts.Add(String.Format("<?xml version=""1.0"" encoding=""utf-8"" ?><QuabeTix xmlns=""{0}""></QuabeTix>", "http://QuabeTix.com"))
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
                 ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")

@@ -170,15 +170,15 @@ Friend Class WordFieldEnumerator
 
         Try
             For Each oStoryRange In TalveRex.WordDocument.StoryRanges
-                ' StoryType is compared late-bound. Only the six listed values are scanned, and
-                ' every other story is skipped.
+                ' StoryType is compared late-bound. The six header and footer stories are skipped
+                ' here: ProcessSections takes them, section by section.
                 Dim iStoryType As Object = oStoryRange.StoryType
-                If iStoryType = 8 OrElse
+                If Not (iStoryType = 8 OrElse
                     iStoryType = 6 OrElse
                     iStoryType = 11 OrElse
                     iStoryType = 10 OrElse
                     iStoryType = 9 OrElse
-                    iStoryType = 7 Then
+                    iStoryType = 7) Then
                     ' A failing story ends the whole enumeration before any section is processed.
                     If ProcessFields(oStoryRange.Fields) <> LEAPFunctionResult.Success Then
                         Exit Function

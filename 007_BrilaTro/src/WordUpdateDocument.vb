@@ -164,6 +164,10 @@ Public Module WordUpdateDocument
             oTalveRex.WordDocument = oDocument
             oTalveRex.DocumentJustOpened = True
             If oTalveRex.InternalGUID = Guid.Empty Then oTalveRex.InternalGUID = Guid.NewGuid()
+            ' The document is known as ours by the LEAP_GUID of its custom part.
+            oTalveRex.CustomElementsDictionary("LEAPUniqueCode") = oTalveRex.CodeUnique
+            oTalveRex.CustomElementsDictionary("LEAP_GUID") = oTalveRex.InternalGUID.ToString()
+            WordCustomPart.LEAPWordCustomPartTools.WriteElements(oTalveRex.LEAPWordCustomPart, oTalveRex.CustomElementsDictionary)
             If Not OfficeApplications.Word.Word.DocumentCollection.Contains(oTalveRex) Then OfficeApplications.Word.Word.DocumentCollection.Add(oTalveRex)
 
             If missingFields IsNot Nothing AndAlso Not String.IsNullOrEmpty(oTalveRex.MergeFilePath) AndAlso IO.File.Exists(oTalveRex.MergeFilePath) Then
@@ -207,6 +211,14 @@ Public Module WordUpdateDocument
         If oTalveRex.RunNameChange Then WordRunNameChange.ChangeWordNameReference(oTalveRex, True)
         oTalveRex.DocumentJustOpened = False
         oTalveRex.InsertFieldOrTableIntoDocument()
+        ' The merge file is the document's data source: a form letter showing its record.
+        If oTalveRex.MergeFieldsAndAutoFieldsCount > 0 AndAlso oTalveRex.MergeFilePath <> String.Empty Then
+            With DocumentOf(oTalveRex).MailMerge
+                .MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
+                .OpenDataSource(oTalveRex.MergeFilePath)
+                .ViewMailMergeFieldCodes = False
+            End With
+        End If
         If Trim(oTalveRex.TableSizes) <> String.Empty AndAlso Trim(oTalveRex.TableFields) <> String.Empty Then WordTables.RecreateZendaLio(oTalveRex)
         WordFunctionalityMessages.RelinkHeaderAndFooterFields(oTalveRex.WordDocument)
         Return LEAPFunctionResult.Success

@@ -23,7 +23,8 @@ Friend Class Word_fFindField
         StartPosition = FormStartPosition.CenterParent
         MinimizeBox = False
         MaximizeBox = False
-        Dim pnlButtons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
+        ' As wide as the form from the start, so the buttons anchored to its right edge stay inside it.
+        Dim pnlButtons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40, .Width = ClientSize.Width}
         cmdOK.SetBounds(230, 8, 80, 26)
         cmdCancel.SetBounds(318, 8, 80, 26)
         pnlButtons.Controls.AddRange({cmdOK, cmdCancel})

@@ -41,9 +41,10 @@ Friend Class Word_ucInsertIfThenElse
         Controls.Add(New Label With {.Text = "If", .Location = New Point(8, iTop + 3), .AutoSize = True})
         Controls.AddRange({rbField, rbFillin})
         iTop += 28
-        ucField.SetBounds(8, iTop, 402, 90) : ucFillin.SetBounds(8, iTop, 402, 90)
+        ' Each keeps its designed height (its labels and Select button are placed for it).
+        ucField.SetBounds(8, iTop, 402, ucField.Height) : ucFillin.SetBounds(8, iTop, 402, ucFillin.Height)
         Controls.AddRange({ucField, ucFillin})
-        iTop += 98
+        iTop += Math.Max(ucField.Height, ucFillin.Height) + 8
         cboOperator.Items.AddRange({"=", "<>", "<", ">", "<=", ">="})
         cboOperator.SelectedIndex = 0
         AddRow("Is", cboOperator, 24)

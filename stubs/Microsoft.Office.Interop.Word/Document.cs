@@ -156,6 +156,7 @@ namespace Microsoft.Office.Interop.Word
             var path = System.IO.Path.GetFullPath(System.Convert.ToString(FileName ?? FullName));
             var format = FileFormat == null ? WdSaveFormat.wdFormatDocumentDefault : (WdSaveFormat)System.Convert.ToInt32(FileFormat);
             if (format == WdSaveFormat.wdFormatHTML || format == WdSaveFormat.wdFormatFilteredHTML) DocumentFile.WriteHtml(this, path);
+            else if (format == WdSaveFormat.wdFormatPDF) DocumentFile.WritePdf(this, path);
             else DocumentFile.Write(this, path);
             FullName = path;
             Saved = true;

@@ -1,7 +1,8 @@
 // Stand-in for Word's file formats: a document is written as plain XML of what the stand-in holds (text, fields,
 // tables, content controls, bookmarks, highlights, variables, custom XML parts) and read back; any other file opens as plain
-// text. The HTML formats get the text as paragraphs.
+// text. The HTML formats get the text as paragraphs, the PDF format as lines on pages.
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
@@ -36,6 +37,35 @@ namespace Microsoft.Office.Interop.Word
         public static void WriteHtml(Document doc, string path) =>
             File.WriteAllText(path, new XElement("html", new XElement("body",
                 doc.Main.Text.ToString().Replace("\a", "").Split('\r').Select(p => new XElement("p", p)))).ToString());
+
+        /// <summary>The PDF format: the text as lines on A4 pages in a standard font (Helvetica, not embedded); one byte a
+        /// character (ISO-8859-1), so the lengths and offsets are counted in characters.</summary>
+        public static void WritePdf(Document doc, string path)
+        {
+            var lines = doc.Main.Text.ToString().Replace("\a", "").TrimEnd('\r').Split('\r');
+            var objects = new List<string> { "<< /Type /Catalog /Pages 2 0 R >>", null, "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>" };
+            var kids = new List<string>();
+            for (int first = 0; first < lines.Length; first += 50)
+            {
+                var content = "BT /F1 11 Tf 14 TL 56 786 Td " + string.Concat(lines.Skip(first).Take(50)
+                    .Select(l => "(" + l.Replace("\\", "\\\\").Replace("(", "\\(").Replace(")", "\\)") + ") Tj T* ")) + "ET";
+                objects.Add($"<< /Length {content.Length} >>\nstream\n{content}\nendstream");
+                objects.Add($"<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 3 0 R >> >> /Contents {objects.Count} 0 R >>");
+                kids.Add($"{objects.Count} 0 R");
+            }
+            objects[1] = $"<< /Type /Pages /Kids [{string.Join(" ", kids)}] /Count {kids.Count} >>";
+            var pdf = new System.Text.StringBuilder("%PDF-1.4\n");
+            var offsets = new List<int>();
+            for (int i = 0; i < objects.Count; i++)
+            {
+                offsets.Add(pdf.Length);
+                pdf.Append($"{i + 1} 0 obj\n{objects[i]}\nendobj\n");
+            }
+            int xref = pdf.Length;
+            pdf.Append($"xref\n0 {objects.Count + 1}\n0000000000 65535 f \n").Append(string.Concat(offsets.Select(o => $"{o:D10} 00000 n \n")));
+            pdf.Append($"trailer\n<< /Size {objects.Count + 1} /Root 1 0 R >>\nstartxref\n{xref}\n%%EOF\n");
+            File.WriteAllBytes(path, System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(pdf.ToString()));
+        }
 
         public static void Read(Document doc, string path)
         {

@@ -1,5 +1,6 @@
-// Stand-in for the Word objects the Visual Basic add-ins call typed (Microsoft.Office.Interop.Word): mail merge,
-// comments, shapes, protected view, borders; plain state the add-ins set and read back, only the members they call.
+// Stand-in for the Word objects the Visual Basic add-ins call typed (Microsoft.Office.Interop.Word): mail merge (the
+// data source's first record shown in the merge fields), comments, shapes, protected view, borders; plain state the
+// add-ins set and read back, only the members they call.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -11,7 +12,25 @@ namespace Microsoft.Office.Interop.Word
     public partial class MailMerge
     {
         public WdMailMergeMainDocType MainDocumentType { get; set; } = WdMailMergeMainDocType.wdNotAMergeDocument;
-        public bool ViewMailMergeFieldCodes { get; set; }
+        private bool _viewFieldCodes;
+
+        /// <summary>False with a data source attached shows its first record in the merge fields, as Word does.</summary>
+        public bool ViewMailMergeFieldCodes
+        {
+            get => _viewFieldCodes;
+            set
+            {
+                _viewFieldCodes = value;
+                if (value || DataSource.Name == "") return;
+                var rows = File.ReadAllLines(DataSource.Name).Select(l => l.Split('\t').Select(c => c.Trim('"')).ToList()).ToList();
+                if (rows.Count < 2) return;
+                foreach (var merge in Document.FieldList.Where(f => f.Type == WdFieldType.wdFieldMergeField).ToList())
+                {
+                    var column = rows[0].FindIndex(n => string.Equals(n, merge.Code.Text.Trim().Split(' ').Skip(1).FirstOrDefault(), StringComparison.OrdinalIgnoreCase));
+                    if (column >= 0 && column < rows[1].Count) merge.Anchor.Text = rows[1][column];
+                }
+            }
+        }
         public bool SuppressBlankLines { get; set; }
         public int Destination { get; set; }
         public MailMergeDataSource DataSource { get; } = new MailMergeDataSource();

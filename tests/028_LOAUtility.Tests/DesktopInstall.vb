@@ -3,7 +3,8 @@ Imports System.Xml.Linq
 
 ''' <summary>
 ''' The desktop program's side, laid out on disk the way the automation core reads it: the registry values (in a Mono
-''' registry of its own), the product variant and version files, the user list and Last.dat. Request files are named relative to the work folder
+''' registry of its own, with Word's App Paths entry naming the Word stand-in), the product variant and version files, the
+''' user list, the firm and Last.dat. Request files are named relative to the work folder
 ''' (an absolute Unix path begins with "/", which the utility reads as a switch). The utility runs in it as its own process, as
 ''' the desktop program starts it.
 ''' </summary>
@@ -24,6 +25,8 @@ Public NotInheritable Class DesktopInstall
                                                                    <value name="ElvoBexAppType" type="int">0</value>
                                                                </values>)
         Save(Path.Combine(software, "northwind practice systems", "values.xml"), <values><value name="NetClient" type="string"><%= Path.Combine(Root, "netclient") %></value></values>)
+        Save(Path.Combine(software, "microsoft", "windows", "currentversion", "app paths", "winword.exe", "values.xml"),
+             <values><value name="" type="string"><%= Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.Office.Interop.Word.dll") %></value></values>)
         Save(Path.Combine(Root, "netclient", "Last.dat"), <Last><InstanceGuid><%= InstanceGuid %></InstanceGuid></Last>)
         Save(Path.Combine(Root, "app", "Database", "Resources", "ProductVariants", "0", "ProductVariant.xml"),
              <ProductVariant><ProductName>LEAP</ProductName></ProductVariant>)
@@ -31,6 +34,7 @@ Public NotInheritable Class DesktopInstall
         Save(Path.Combine(Root, "local", "NordeDor", "Userlist.xml"),
              <Users>
                  <LastUserId><%= UserGuid %></LastUserId>
+                 <LastInstanceGUID><%= InstanceGuid.ToLower() %></LastInstanceGUID>
                  <User>
                      <UserId><%= UserGuid %></UserId>
                      <InstanceGUID><%= InstanceGuid %></InstanceGUID>
@@ -40,6 +44,7 @@ Public NotInheritable Class DesktopInstall
                      <Retire>Never</Retire>
                  </User>
              </Users>)
+        Save(Path.Combine(Root, "local", "NordeDor", "User", InstanceGuid.ToLower(), "Data", "Admin", "Firm.xml"), <Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><Name>Smith Legal</Name></Firm>)
         Save(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "Net Client", "Last.dat"),
              <Last><InstanceGuid><%= InstanceGuid %></InstanceGuid></Last>)
         Dim sDnsConfig = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "DNSConfig.xml")
@@ -75,6 +80,7 @@ Public NotInheritable Class DesktopInstall
         psi.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(Root, "local")
         psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "config")
         psi.EnvironmentVariables("AppData") = Path.Combine(Root, "config")
+        psi.EnvironmentVariables("LocalAppData") = Path.Combine(Root, "local")
         Using p = Process.Start(psi)
             p.StandardInput.Write(sStandardIn)
             p.StandardInput.Close()

@@ -11,6 +11,20 @@ Public Class LOAUtilityTests
         _desktop.Dispose()
     End Sub
 
+    ''' <summary>A letter with two merge fields (the Word stand-in's file format) and the desktop program's merge file for it.</summary>
+    Private Function Letter() As XElement()
+        Dim sLetter = Path.Combine(_desktop.Work, "Letter.doc")
+        File.WriteAllText(sLetter, "<document><text>Dear Client Name,&#13;Your matter Matter Number.&#13;</text>" &
+                                   "<field start=""5"" end=""16"" locked=""false""> MERGEFIELD ClientName </field>" &
+                                   "<field start=""30"" end=""43"" locked=""false""> MERGEFIELD MatterNumber </field></document>")
+        File.WriteAllText(Path.Combine(_desktop.Work, "Letter.txt"), "ClientName" & vbTab & "MatterNumber" & vbCrLf & "Jane Smith" & vbTab & "M-42" & vbCrLf)
+        Return {<Document_Path><%= sLetter %></Document_Path>, <Merge_File_Path><%= Path.Combine(_desktop.Work, "Letter.txt") %></Merge_File_Path>}
+    End Function
+
+    Private Function FrontEndResponse(sName As String) As XElement
+        Return XElement.Load(Path.Combine(_desktop.CDEUser, "LEAP2Office", "Response", sName & ".xml"))
+    End Function
+
     <Fact>
     Public Sub RequestFile_WithAnUnknownAction_IsRunAndRemovedWithoutAResponse()
         DesktopInstall.Save(Path.Combine(_desktop.Work, "Unknown.xml"), <LEAP_Data><Action>Make_Coffee</Action></LEAP_Data>)
@@ -21,5 +35,91 @@ Public Class LOAUtilityTests
         Assert.False(File.Exists(Path.Combine(_desktop.Work, "Unknown.xml")))
         Assert.False(File.Exists(Path.Combine(_desktop.Work, "Response_Unknown.xml")))
         Assert.True(File.Exists(Path.Combine(_desktop.Work, "Notes.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertFieldsToText_SavesAMergedCopyWithoutFields()
+        DesktopInstall.Save(Path.Combine(_desktop.Work, "Convert.xml"), <LEAP_Data><Action>Convert_Fields_To_Text</Action><%= Letter() %></LEAP_Data>)
+
+        _desktop.Run("Convert.xml")
+
+        Dim oResponse = FrontEndResponse("Convert")
+        Assert.Equal("0", oResponse.<Result>.Value)
+        Dim oCopy = XElement.Load(oResponse.<Document_Path>.Value)
+        Assert.Contains("Dear Jane Smith,", oCopy.<text>.Value)
+        Assert.Contains("Your matter M-42.", oCopy.<text>.Value)
+        Assert.Empty(oCopy.<field>)
+        Assert.False(File.Exists(Path.Combine(_desktop.Work, "Convert.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub PdfDocuments_MakesAPdfOfEachItem()
+        DesktopInstall.Save(Path.Combine(_desktop.Work, "Pdf.xml"),
+            <LEAP_Data><Action>PDF_Documents</Action><ShowProgress>false</ShowProgress><Items><Item Name="Letter"><%= Letter()(0).Value %></Item></Items></LEAP_Data>)
+
+        _desktop.Run("Pdf.xml")
+
+        Dim oResponse = XElement.Load(Path.Combine(_desktop.Work, "Response_Pdf.xml"))
+        Assert.Equal("0", oResponse.<Result>.Value)
+        Assert.Equal("Letter", oResponse.<Items>.<Item>.@Name)
+        Dim sPdf = File.ReadAllText(oResponse.<Items>.<Item>.Value.Replace("\", "/"))
+        Assert.StartsWith("%PDF", sPdf)
+        Assert.Contains("(Dear Client Name,) Tj", sPdf)
+    End Sub
+
+    <Fact>
+    Public Sub PdfMultipleDocuments_CombinesTheItemsIntoOneProtectedPdf()
+        Dim sNotes = Path.Combine(_desktop.Work, "Notes.doc")
+        DesktopInstall.Save(sNotes, <document><text>File note</text></document>)
+        DesktopInstall.Save(Path.Combine(_desktop.Work, "Pdfs.xml"),
+            <LEAP_Data><Action>PDF_Multiple_Documents</Action><ShowProgress>false</ShowProgress><Combine>true</Combine><CombinedName>Bundle</CombinedName>
+                <Secure>true</Secure><SecurePassword>s3cret</SecurePassword>
+                <Items><Item Name="Letter"><%= Letter()(0).Value %></Item><Item Name="Notes"><%= sNotes %></Item></Items></LEAP_Data>)
+
+        _desktop.Run("Pdfs.xml")
+
+        Dim oResponse = XElement.Load(Path.Combine(_desktop.Work, "Response_Pdfs.xml"))
+        Assert.Equal("0", oResponse.<Result>.Value)
+        Dim oItem = Assert.Single(oResponse.<Items>.<Item>)
+        Assert.Equal("Bundle", oItem.@Name)
+        Assert.Contains("/Encrypt", File.ReadAllText(oItem.Value.Replace("\", "/")))
+    End Sub
+
+    ''' <summary>Outlook runs (a program of that name, all the code asks of it): the email goes to its request folder.</summary>
+    <Fact>
+    Public Sub CreateEmailFromPrecedent_HandsOutlookTheDocumentAsTheEmailBody()
+        Dim sOutlook = Path.Combine(_desktop.Root, "Outlook")
+        File.Copy("/bin/sleep", sOutlook)
+        Using oOutlook = Process.Start(sOutlook, "120")
+            DesktopInstall.Save(Path.Combine(_desktop.Work, "Email.xml"), <LEAP_Data><Action>Create_Email_From_Precedent</Action><Name>Letter to client</Name><%= Letter() %></LEAP_Data>)
+
+            _desktop.Run("Email.xml")
+
+            oOutlook.Kill()
+            Assert.Equal("0", FrontEndResponse("Email").<Result>.Value)
+            Dim oEmail = XElement.Load(Assert.Single(Directory.GetFiles(Path.Combine(_desktop.CDEUser, "LEAP2Office", "Request"), oOutlook.Id & "_*.xml")))
+            Assert.Equal("Create_Email", oEmail.<Action>.Value)
+            Assert.Equal("Letter to client", oEmail.<EmailInformation>.<Subject>.Value)
+            Assert.Contains("<p>Dear Client Name,</p>", File.ReadAllText(oEmail.<EmailInformation>.<PathToHTMLBody>.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PrepareWordMailing_AnswersWithTheMailing()
+        DesktopInstall.Save(Path.Combine(_desktop.Work, "Mailing.xml"),
+            <LEAP_Data><Action>Prepare_Word_Mailing</Action><Mailing_GUID>9d2b7c1e-4f3a-4b5c-8d6e-7f8091a2b3c4</Mailing_GUID><%= Letter() %></LEAP_Data>)
+
+        _desktop.Run("Mailing.xml")
+
+        Dim oResponse = FrontEndResponse("Mailing")
+        Assert.Equal("0", oResponse.<Result>.Value)
+        Assert.Equal("9d2b7c1e-4f3a-4b5c-8d6e-7f8091a2b3c4", oResponse.<Mailing_GUID>.Value)
+    End Sub
+
+    ''' <summary>/C asks the user to close the running Office program; with none running it answers Success at once.</summary>
+    <Fact>
+    Public Sub SwitchC_AnswersSuccessWithNoWordRunningAndFailureForAnUnknownProgram()
+        Assert.Equal("0", _desktop.Run("/C 1")(0))
+        Assert.Equal("-1", _desktop.Run("/C 9")(0))
     End Sub
 End Class

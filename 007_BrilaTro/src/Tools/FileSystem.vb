@@ -20,10 +20,11 @@ Namespace Tools.FileSystem
         Private ReadOnly ReservedNames As String() = {"CON", "PRN", "AUX", "NUL", "COM1", "COM2", "COM3", "COM4", "COM5", "COM6", "COM7", "COM8", "COM9", "LPT1", "LPT2", "LPT3", "LPT4", "LPT5", "LPT6", "LPT7", "LPT8", "LPT9"}
 
         ''' <summary>
-        ''' A full path in sDirectory for sName with sExtension (".docx" or "docx") that no file holds yet.
+        ''' A full path in sDirectory for sName (which may already end in it) with sExtension (".docx" or "docx") that no file holds yet.
         ''' </summary>
         Public Function ConstructFileName(ByVal sDirectory As String, ByVal sName As String, ByVal sExtension As String, ByVal eSuffix As FileNameSuffix) As String
             If Not String.IsNullOrEmpty(sExtension) AndAlso Not sExtension.StartsWith(".") Then sExtension = "." & sExtension
+            If Not String.IsNullOrEmpty(sExtension) AndAlso sName.EndsWith(sExtension, StringComparison.OrdinalIgnoreCase) Then sName = sName.Substring(0, sName.Length - sExtension.Length)
             If eSuffix = FileNameSuffix.DateTime Then sName &= "_" & Date.Now.ToString("yyyyMMddHHmmssfff")
             Dim sPath As String = Path.Combine(sDirectory, sName & sExtension)
             Dim iNumber As Integer = 1

@@ -51,6 +51,12 @@ Namespace Tools.WindowsAPI
             Return SetForegroundWindow(hWnd)
         End Function
 
+        ''' <summary>The same for the first running process of that name ("winword" or "winword.exe").</summary>
+        Public Function ChangeApplicationWindow(ByVal sProcessName As String, ByVal eState As ShowWindowCommands) As Boolean
+            Dim oProcess As Process = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(sProcessName)).FirstOrDefault()
+            Return oProcess IsNot Nothing AndAlso ChangeApplicationWindow(oProcess.Id, eState)
+        End Function
+
         Public Function BringWindowToFront(ByVal hWnd As IntPtr) As Boolean
             If hWnd = IntPtr.Zero Then Return False
             Return SetForegroundWindow(hWnd)

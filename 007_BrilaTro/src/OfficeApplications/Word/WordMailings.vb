@@ -124,10 +124,10 @@ Namespace OfficeApplications.Word
 
 				While (CreatedWord <> 5)
 					Try
-						' Starts a fresh Word instance from its CLSID on each call rather than
-						' attaching to a running one. A failed attempt is only logged, and the
-						' loop tries again.
-						wordApp = CType(Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(New Guid("000209FF-0000-0000-C000-000000000046"))), Microsoft.Office.Interop.Word.Application)
+						' Starts a fresh Word instance (the Word.Application coclass, CLSID 000209FF-...)
+						' on each call rather than attaching to a running one. A failed attempt is only
+						' logged, and the loop tries again.
+						wordApp = New Microsoft.Office.Interop.Word.Application
 						' Only the mailing path passes a session id, so only mailing instances get
 						' the session caption. In both paths the window is hidden again below.
 						If Not String.IsNullOrEmpty(sessionId) Then

@@ -12,9 +12,11 @@ Namespace Global.Leap.PdfPrinting
         Implements IDisposable
 
         Private _wordApplication As Object
+        Private _didWeStartWord As Boolean
 
-        ''' <summary>Saves sInputFile as the PDF sOutputFile.</summary>
+        ''' <summary>Saves sInputFile as the PDF sOutputFile (Word is started when none runs, as for printing).</summary>
         Public Sub Convert(ByVal sInputFile As String, ByVal sOutputFile As String, ByVal sPassword As String, ByVal bLeapLocked As Boolean)
+            If _wordApplication Is Nothing Then BrilaTro.CaptureWordSession(_didWeStartWord, False)
             If _wordApplication Is Nothing Then _wordApplication = BrilaTro.OfficeApplications.Word.Word.WordApplication
             Dim oDocument As Object = _wordApplication.Documents.Open(sInputFile, ReadOnly:=True, Visible:=False)
             Try
@@ -61,6 +63,7 @@ Namespace Global.Leap.PdfPrinting
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            If _didWeStartWord Then BrilaTro.CleanUpWordSession()
             _wordApplication = Nothing
         End Sub
 

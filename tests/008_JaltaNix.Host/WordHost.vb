@@ -2,6 +2,7 @@
 ' makes ThisAddIn with the VSTO stand-in's factory, loads the ribbon, raises Startup, opens a document and "clicks"
 ' ribbon buttons by their names, then raises Shutdown.
 '   mono JaltaNixHost.exe <document> [<ribbon control name> ...]
+' "@N" puts the caret at character N. A document "-" opens none: Word waits (up to a minute) for the desktop program's request to open one.
 Imports System.Reflection
 Imports Microsoft.Office.Tools.Ribbon
 Imports Microsoft.VisualStudio.Tools.Applications.Runtime
@@ -34,6 +35,10 @@ Public Class WordHost
 
     ''' <summary>The user clicks the ribbon control of that name (a group's name clicks its dialog launcher).</summary>
     Public Sub Click(name As String)
+        If name.StartsWith("@") Then ' the user puts the caret at that character
+            Application.Selection.End = CInt(name.Substring(1)) : Application.Selection.Start = CInt(name.Substring(1))
+            Return
+        End If
         Dim control = Ribbon.GetType().GetProperty(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase)?.GetValue(Ribbon)
         If TypeOf control Is RibbonButton Then
             DirectCast(control, RibbonButton).PerformClick()
@@ -54,19 +59,25 @@ Module Program
 
     Function Main(args As String()) As Integer
         If args.Length = 0 Then
-            Console.Error.WriteLine("usage: JaltaNixHost.exe <document> [<ribbon button name> ...]")
+            Console.Error.WriteLine("usage: JaltaNixHost.exe <document|-> [<ribbon button name>|@<caret position> ...]")
             Return 2
         End If
         Dim host As New WordHost()
         Console.WriteLine("add-in active: " & JaltaNix.ThisAddIn.AddinActive)
-        Dim document = host.Open(IO.Path.GetFullPath(args(0)))
-        Console.WriteLine("opened: " & document.FullName)
+        Dim until = DateTime.Now.AddMinutes(1)
+        While args(0) = "-" AndAlso host.Application.Documents.Count = 0 AndAlso DateTime.Now < until
+            Threading.Thread.Sleep(200)
+        End While
+        ' The user looks at the document once the add-in has finished with it.
+        Threading.Thread.Sleep(3000)
+        Dim document = If(args(0) <> "-", host.Open(IO.Path.GetFullPath(args(0))), If(host.Application.Documents.Count > 0, host.Application.ActiveDocument, Nothing))
+        Console.WriteLine("opened: " & If(document?.FullName, "none"))
         For Each name In args.Skip(1)
             Try
                 host.Click(name)
                 Threading.Thread.Sleep(500)
             Catch ex As Exception
-                Console.WriteLine("clicked {0}: {1}: {2}", name, ex.GetType().Name, ex.Message)
+                Console.WriteLine("clicked {0}: {1}: {2}", name, ex.GetType().Name, ex.Message) : If Environment.GetEnvironmentVariable("HOST_TRACE") IsNot Nothing Then Console.WriteLine(ex.StackTrace)
                 Continue For
             End Try
             Dim active = If(host.Application.Documents.Count > 0, host.Application.ActiveDocument, Nothing)

@@ -199,7 +199,7 @@ Public Module InsertAttachment
 
                 Tools.FileSystem.FileSystem.HandleLongNames(oRequestFiles.OutputDirectory.FullName, fName, fInfo.Extension, 255)   'to respect max file name length of 255
                 Dim newName As String
-                newName = oRequestFiles.OutputDirectory.FullName & "\" & fName & fInfo.Extension
+                newName = CombinePath(oRequestFiles.OutputDirectory.FullName, fName & fInfo.Extension)
                 ' The rename is skipped when only letter case differs from the target name.
                 If Not fInfo.FullName.Equals(newName, StringComparison.InvariantCultureIgnoreCase) Then
                     ' A file already at the target name is overwritten. Display names were made

@@ -84,10 +84,10 @@ Partial Public Class PelvaVik
 
         Try
 
-            Dim oItemsCleansed = From oCriteria In oXML.Elements("EmailInformation").Elements("Items")
+            Dim oItemsCleansed = From oCriteria In oXML.Elements("EmailInformation").Elements("Items").Elements("Item")
                 Select oCriteria
 
-            ' A request with no Items elements succeeds without fetching anything.
+            ' A request with no Item elements succeeds without fetching anything.
             If oItemsCleansed.Count = 0 Then
                 eReturn = LEAPFunctionResult.Success
                 Exit Try
@@ -96,7 +96,7 @@ Partial Public Class PelvaVik
             oItems = (From oCriteria In oItemsCleansed
                       Where Not String.IsNullOrEmpty(oCriteria.Value)).ToList()
 
-            ' The status form is shown only when at least one Items element has an empty
+            ' The status form is shown only when at least one Item element has an empty
             ' value, and the Finally block removes it only in that case.
             bDisplayWarning = (oItemsCleansed.Count <> oItems.Count)
             If bDisplayWarning Then
@@ -104,7 +104,7 @@ Partial Public Class PelvaVik
             End If
 
             oRequestFiles = New FileRequest(MatterGUID)
-            ' Every Items element goes into the request, including those with an empty value;
+            ' Every Item element goes into the request, including those with an empty value;
             ' oItems only serves the count comparison above.
             For Each oItem In oItemsCleansed
                 oRequestFiles.InputRecords.Add(oItem)

@@ -31,7 +31,8 @@ namespace Microsoft.Office.Interop.Outlook
         public abstract OlObjectClass Class { get; }
         public string MessageClass { get; set; }
         public string EntryID { get; private set; }
-        public object Parent => Home;
+        /// <summary>The folder the item is in; an unsaved one's is the folder it will be saved to.</summary>
+        public object Parent => Home ?? App.Session.GetDefaultFolder(DefaultFolder);
         public DateTime CreationTime { get; }
         public DateTime LastModificationTime { get; private set; }
         public bool Saved { get; private set; } = true;
@@ -89,6 +90,18 @@ namespace Microsoft.Office.Interop.Outlook
 
         public Inspector GetInspector => App.Inspectors.For(this, false);
 
+        /// <summary>The body as RTF bytes (the stand-in writes plain text in a minimal RTF wrapper).</summary>
+        public object RTFBody
+        {
+            get => System.Text.Encoding.ASCII.GetBytes("{\\rtf1 " + Body.Replace("\\", "\\\\").Replace("{", "\\{").Replace("}", "\\}") + "}");
+            set
+            {
+                var rtf = System.Text.Encoding.ASCII.GetString((byte[])value);
+                Body = rtf.StartsWith("{\\rtf1 ") && rtf.EndsWith("}")
+                    ? rtf.Substring(7, rtf.Length - 8).Replace("\\}", "}").Replace("\\{", "{").Replace("\\\\", "\\") : rtf;
+            }
+        }
+
         public void Display(object Modal = null)
         {
             if (Opening()) App.Inspectors.For(this, true);
@@ -126,6 +139,7 @@ namespace Microsoft.Office.Interop.Outlook
         public string ConversationID { get; } = Guid.NewGuid().ToString("N");
         public string ConversationIndex { get; } = Guid.NewGuid().ToString("N").ToUpperInvariant();
         public MAPIFolder SaveSentMessageFolder { get; set; }
+        public string Mileage { get; set; }
         public string To { get => Recipients.Joined(OlMailRecipientType.olTo); set => Recipients.Replace(OlMailRecipientType.olTo, value); }
         public string CC { get => Recipients.Joined(OlMailRecipientType.olCC); set => Recipients.Replace(OlMailRecipientType.olCC, value); }
         public string BCC { get => Recipients.Joined(OlMailRecipientType.olBCC); set => Recipients.Replace(OlMailRecipientType.olBCC, value); }
@@ -198,18 +212,6 @@ namespace Microsoft.Office.Interop.Outlook
 
         public TimeZone StartTimeZone { get; set; } = new TimeZone(TimeZoneInfo.Local);
         public TimeZone EndTimeZone { get; set; } = new TimeZone(TimeZoneInfo.Local);
-
-        /// <summary>The body as RTF bytes (the stand-in writes plain text in a minimal RTF wrapper).</summary>
-        public object RTFBody
-        {
-            get => System.Text.Encoding.ASCII.GetBytes("{\\rtf1 " + Body.Replace("\\", "\\\\").Replace("{", "\\{").Replace("}", "\\}") + "}");
-            set
-            {
-                var rtf = System.Text.Encoding.ASCII.GetString((byte[])value);
-                Body = rtf.StartsWith("{\\rtf1 ") && rtf.EndsWith("}")
-                    ? rtf.Substring(7, rtf.Length - 8).Replace("\\}", "}").Replace("\\{", "{").Replace("\\\\", "\\") : rtf;
-            }
-        }
 
         public AddressEntry GetOrganizer() => App.Session.CurrentUser.AddressEntry;
 

@@ -1,7 +1,7 @@
 #!/bin/sh
 # Makes a desktop install for a run of the Word host example under the folder given (as the test's LeapInstance does):
 # Mono's registry (under $ROOT/registry, for MONO_REGISTRY_PATH), the user list, Last.dat, the product variant and the
-# version file, the firm and the automation settings. Prints the environment the host is then started with.
+# version file, the firm, the automation settings and a matter (7a1b2c3d-0000-4000-8000-000000000042). Prints the environment the host is then started with.
 #   sh make-instance.sh <root> <path of Microsoft.Office.Interop.Word.dll beside the host>
 set -e
 ROOT=$(realpath -m "$1"); WORD=$(realpath "$2")
@@ -16,8 +16,9 @@ echo '<ProductVariant><ProductName>LEAP</ProductName></ProductVariant>' > "$ROOT
 echo "<Users><LastUserId>$USER</LastUserId><LastInstanceGUID>$INSTANCE</LastInstanceGUID><User><UserId>$USER</UserId><InstanceGUID>$INSTANCE</InstanceGUID><Type>AWS Test</Type><UserName>jsmith</UserName><Country>0</Country><Retire>Never</Retire></User></Users>" > "$ROOT/local/NordeDor/Userlist.xml"
 echo '<Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><Name>Smith Legal</Name></Firm>' > "$ROOT/local/NordeDor/User/$INSTANCE/Data/Admin/Firm.xml"
 echo '<AutomationSettings><Word><ShadeContentControlFields>false</ShadeContentControlFields></Word></AutomationSettings>' > "$ROOT/config/Northwind Practice Systems/AutomationSettings.xml"
+mkdir -p "$ROOT/local/NordeDor/User/$INSTANCE/Data/Matters" && echo '<Matter><Financial><TimeRecordedMatter>false</TimeRecordedMatter></Financial></Matter>' > "$ROOT/local/NordeDor/User/$INSTANCE/Data/Matters/7a1b2c3d-0000-4000-8000-000000000042.xml"
 LAST="<Last><InstanceGuid>$(echo $INSTANCE | tr a-f A-F)</InstanceGuid></Last>"
 echo "$LAST" > "$ROOT/netclient/Last.dat"
 mkdir -p "/usr/share/RenmeNia/Cloud/Net Client" && echo "$LAST" > "/usr/share/RenmeNia/Cloud/Net Client/Last.dat"
 [ -f /usr/share/RenmeNia/Cloud/DNSConfig.xml ] || echo '<DNSConfig><Server><ServerType>AWS Test</ServerType><DocsRESTAPIServiceURL>http://127.0.0.1:5001</DocsRESTAPIServiceURL></Server></DNSConfig>' > /usr/share/RenmeNia/Cloud/DNSConfig.xml
-echo "export MONO_REGISTRY_PATH='$ROOT/registry' XDG_DATA_HOME='$ROOT/local' XDG_CONFIG_HOME='$ROOT/config' AppData='$ROOT/config' LocalAppData='$ROOT/local'"
+echo "export MONO_REGISTRY_PATH='$ROOT/registry' XDG_DATA_HOME='$ROOT/local' XDG_CONFIG_HOME='$ROOT/config' AppData='$ROOT/config' LocalAppData='$ROOT/local' ProgramData='$ROOT/programdata'"

@@ -4,6 +4,9 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 ' The run of the host example: two received mails, a draft, a task and an appointment; the user works on them through
 ' the add-in's ribbon; afterwards the items are written to the folder given (as the stand-in saves them) and what the
 ' add-in keeps on each is printed.
+'   mono DalvaZaHost.exe <folder> <seconds>: no user steps; Outlook stays up that long for the requests of the desktop
+'   program and of the Word add-in (e.g. Email as PDF), then the items it holds (open, drafts, sent) and their
+'   attachments are written out.
 Module Program
 
     Private Sub Step_(host As OutlookHost, what As String, ribbonId As String, controlId As String, context As Object)
@@ -41,6 +44,7 @@ Module Program
         user.Start()
         Dim host As New OutlookHost()
         Console.WriteLine("add-in active: " & DalvaZa.ThisAddIn.AddinActive)
+        If args.Length > 1 Then Return Serve(host, folder, CInt(args(1)))
         For Each id In OutlookHost.RibbonIds
             Console.WriteLine($"GetCustomUI({id}): {If(host.RibbonXml(id)?.Descendants().Count(), 0)} elements")
         Next
@@ -90,6 +94,29 @@ Module Program
         Catch ex As Exception ' Mono releases no COM object of the stand-in
             Console.WriteLine("Shutdown failed: " & ex.Message)
         End Try
+        Return 0
+    End Function
+
+    Private Function Serve(host As OutlookHost, folder As String, seconds As Integer) As Integer
+        Console.WriteLine($"Outlook (process {Process.GetCurrentProcess().Id}) serves requests for {seconds} s")
+        Dim until = Now.AddSeconds(seconds)
+        While Now < until
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(100)
+        End While
+        Console.WriteLine("items:")
+        Dim items = host.Application.Inspectors.Cast(Of Outlook.Inspector)().Select(Function(i) i.CurrentItem).ToList()
+        For Each f In {Outlook.OlDefaultFolders.olFolderDrafts, Outlook.OlDefaultFolders.olFolderSentMail}
+            items.AddRange(host.Application.Session.GetDefaultFolder(f).Items.Cast(Of Object)().Where(Function(i) Not items.Contains(i)))
+        Next
+        For Each item In items
+            Show(host, item)
+            For Each a As Outlook.Attachment In item.Attachments
+                Console.WriteLine($"    attachment {a.DisplayName} ({a.Size} bytes)")
+                a.SaveAsFile(Path.Combine(folder, a.FileName))
+            Next
+            item.SaveAs(Path.Combine(folder, item.Subject & ".xml"))
+        Next
         Return 0
     End Function
 

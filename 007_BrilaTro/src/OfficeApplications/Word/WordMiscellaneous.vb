@@ -1322,7 +1322,7 @@ Public Module WordMiscellaneous
         Else
             StatusBarText = "Requesting additional information"
         End If
-        WordActions.ActionInProgress = True
+        WordActions.ActionInProgress(True) = WordActions.WordAutomationAction.None
     End Sub
 
     'This procedure will append the fieldnames that have NOT been output to the datasource

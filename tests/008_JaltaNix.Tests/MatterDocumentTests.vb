@@ -1,0 +1,78 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>A matter document: opened and updated by the desktop program's request, then worked on from the ribbon.</summary>
+<Collection("word")>
+Public Class MatterDocumentTests
+
+    Private ReadOnly _word As WordAddInFixture
+
+    Public Sub New(word As WordAddInFixture)
+        _word = word
+    End Sub
+
+    <Fact>
+    Public Sub OpenAndUpdateRequest_MergesTheMatterDataAndMakesTheDocumentOurs()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        Dim response = _word.OpenMatterDocument("Merged", document)
+        Assert.Equal("0", response.<Result>.Value)
+        Assert.StartsWith("Dear Jane Citizen," & vbCr & "Your matter 2026/0042.", document.Content.Text.Replace(vbLf, vbCr))
+        Dim talveRex As BrilaTro.TalveRexument = Nothing
+        Assert.Equal(BrilaTro.LEAPFunctionResult.Success, BrilaTro.OfficeApplications.Word.Word.ReturnActiveDocumentAsTalveRexument(talveRex, False))
+    End Sub
+
+    ''' <summary>Toggle shows and hides the merge field codes; convert unlinks only the field the caret is in.</summary>
+    <Fact>
+    Public Sub ToggleAndConvertFields_WorkOnTheMergeFields()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Fields", document)
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnToggleFields")
+        Assert.True(document.MailMerge.ViewMailMergeFieldCodes)
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnToggleFields")
+        Assert.False(document.MailMerge.ViewMailMergeFieldCodes)
+        _word.Host.Click("@7")
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnConvertFieldsToText")
+        Assert.Contains("MatterNumber", Assert.Single(document.Fields.Cast(Of Microsoft.Office.Interop.Word.Field)).Code.Text)
+        Assert.Contains("Dear Jane Citizen", document.Content.Text)
+    End Sub
+
+    ''' <summary>Save: the document is saved and the desktop program is asked to file it on its matter.</summary>
+    <Fact>
+    Public Sub Save_SavesTheDocumentAndAsksTheDesktopProgramToFileIt()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Saved", document)
+        _word.Host.Click("RenmeNiaDocumentControl_btnSave")
+        Dim request = Directory.GetFiles(Path.Combine(_word.Root, "local", "NordeDor", "CDE", WordAddInFixture.UserGuid, "Office2LEAP", "Request"), "DocToLeap_*.xml").
+            Select(Function(f) XElement.Load(f)).Single(Function(x) x.<Name>.Value = "Saved")
+        Assert.Equal("Save_Document", request.<Action>.Value)
+        Assert.Equal("7a1b2c3d-0000-4000-8000-000000000042", request.<MatterId>.Value)
+        Assert.Contains("Jane Citizen", File.ReadAllText(request.<Current_Path>.Value))
+    End Sub
+
+End Class
+
+<Collection("word")>
+Public Class ToolbarRecoveryTests
+
+    Private ReadOnly _word As WordAddInFixture
+
+    Public Sub New(word As WordAddInFixture)
+        _word = word
+    End Sub
+
+    ''' <summary>A request that fails to open its document shows the recovery button; once the document is there,
+    ''' the button runs the request again and hides itself.</summary>
+    <Fact>
+    Public Sub FailedOpen_ShowsRecovery_AndTheButtonOpensTheDocument()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        Assert.Equal("-1", _word.OpenMatterDocument("Late", document, documentExists:=False).<Result>.Value)
+        Dim ribbon = _word.Host.Ribbon
+        Assert.True(ribbon.TabHome_grpRecoverToolbar.Visible)
+        _word.MakeDocument("Late.doc")
+        _word.Host.Click("TabHomeRecoverToolbar_btnRecoverToolbar")
+        Assert.EndsWith("Late.doc", _word.Host.Application.ActiveDocument.FullName)
+        Assert.Contains("Jane Citizen", _word.Host.Application.ActiveDocument.Content.Text)
+        Assert.False(ribbon.TabHome_grpRecoverToolbar.Visible)
+    End Sub
+
+End Class

@@ -85,13 +85,13 @@ namespace Microsoft.Office.Interop.Word
         internal readonly List<Comment> CommentList = new List<Comment>();
         internal readonly List<(Range Range, WdColorIndex Color)> Highlights = new List<(Range, WdColorIndex)>();
 
-        /// <summary>The stand-in has no PDF writer: the export holds the document's text.</summary>
+        /// <summary>The export is the PDF that SaveAs writes for the PDF format.</summary>
         public void ExportAsFixedFormat(string OutputFileName, WdExportFormat ExportFormat, bool OpenAfterExport = false,
             WdExportOptimizeFor OptimizeFor = WdExportOptimizeFor.wdExportOptimizeForPrint, WdExportRange Range = WdExportRange.wdExportAllDocument,
             int From = 1, int To = 1, WdExportItem Item = WdExportItem.wdExportDocumentContent, bool IncludeDocProps = false, bool KeepIRM = true,
             WdExportCreateBookmarks CreateBookmarks = WdExportCreateBookmarks.wdExportCreateNoBookmarks, bool DocStructureTags = true,
             bool BitmapMissingFonts = true, bool UseISO19005_1 = false, object FixedFormatExtClassPtr = null) =>
-            File.WriteAllText(OutputFileName, Main.Text.ToString().Replace("\r", Environment.NewLine));
+            DocumentFile.WritePdf(this, OutputFileName);
         public Bookmarks Bookmarks => new Bookmarks(this, null);
         public Fields Fields => new Fields(this, Main, 0, Main.Length);
         public Tables Tables => new Tables(this, TableList.Where(t => t.Story == Main));

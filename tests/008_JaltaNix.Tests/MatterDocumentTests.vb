@@ -49,6 +49,36 @@ Public Class MatterDocumentTests
         Assert.Contains("Jane Citizen", File.ReadAllText(request.<Current_Path>.Value))
     End Sub
 
+    ''' <summary>Email as PDF: Outlook (a program of that name runs) is asked for an email on the matter with the
+    ''' document's PDF.</summary>
+    <Fact>
+    Public Sub EmailAsPdf_AsksOutlookForAnEmailWithThePdf()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Emailed", document)
+        Dim outlookProgram = Path.Combine(_word.Root, "Outlook")
+        If Not File.Exists(outlookProgram) Then File.Copy("/bin/sleep", outlookProgram)
+        Using outlook = Process.Start(outlookProgram, "120")
+            _word.Host.Click("RenmeNiaAdvancedFunctions_btnEmailAsPDF")
+            outlook.Kill()
+            Dim email = XElement.Load(Assert.Single(Directory.GetFiles(Path.Combine(_word.LEAP2Office, "Request"), outlook.Id & "_*.xml")))
+            Assert.Equal("Create_Email", email.<Action>.Value)
+            Assert.Equal("2026/0042", email.<FileNumber>.Value)
+            Dim item = email.<EmailInformation>.<Items>.<Item>.Single()
+            Assert.Equal("Emailed", item.@Name)
+            Assert.StartsWith("%PDF", File.ReadAllText(item.Value))
+        End Using
+    End Sub
+
+    ''' <summary>Mail-merge navigation asks the desktop program for the next record of the document's matter.</summary>
+    <Fact>
+    Public Sub NextRecord_AsksTheDesktopProgramForTheNextRecord()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Mailing", document)
+        _word.Host.Click("RenmeNia_grpMailingControl_btnNextRecord")
+        Assert.Contains(Directory.GetFiles(Path.Combine(_word.Root, "local", "NordeDor", "CDE", WordAddInFixture.UserGuid, "Office2LEAP", "Request"), "DocToLeap_*.xml").Select(Function(f) XElement.Load(f)),
+                        Function(x) x.<Action>.Value = "Update_Next_Record" AndAlso x.<Name>.Value = "Mailing")
+    End Sub
+
 End Class
 
 <Collection("word")>

@@ -44,6 +44,7 @@ Public Class WordAddInFixture
         Write(Path.Combine(netClient, "Last.dat"), <Last><InstanceGuid><%= InstanceGuid.ToUpper() %></InstanceGuid></Last>)
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Northwind Practice Systems", "NetClient", netClient)
         Write(Path.Combine(nordeDor, "User", InstanceGuid, "Data", "Matters", "7a1b2c3d-0000-4000-8000-000000000042.xml"), <Matter><Financial><TimeRecordedMatter>false</TimeRecordedMatter></Financial></Matter>)
+        Write(Path.Combine(nordeDor, "User", InstanceGuid, "Data", "Matters", "MatterList.xml"), <Matters><Matter guid="7a1b2c3d-0000-4000-8000-000000000042"><FileNumber>2026/0042</FileNumber><DeleteCode>0</DeleteCode></Matter></Matters>)
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\winword.exe", "", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.Office.Interop.Word.dll"))
         Write(Path.Combine(nordeDor, "User", InstanceGuid, "Data", "Admin", "Firm.xml"), <Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><ByLawyers>true</ByLawyers></Firm>)
         Write(Path.Combine(Root, "config", "Northwind Practice Systems", "AutomationSettings.xml"),

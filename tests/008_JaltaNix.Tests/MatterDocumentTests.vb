@@ -21,6 +21,15 @@ Public Class MatterDocumentTests
         Assert.Equal(BrilaTro.LEAPFunctionResult.Success, BrilaTro.OfficeApplications.Word.Word.ReturnActiveDocumentAsTalveRexument(talveRex, False))
     End Sub
 
+    ''' <summary>The desktop program's update request merges the matter's new data into the open document.</summary>
+    <Fact>
+    Public Sub UpdateRequest_MergesTheNewDataIntoTheOpenDocument()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Updated", document)
+        Assert.Equal("0", _word.OpenMatterDocument("Updated", Nothing, action:="UPDATE_DOCUMENT", client:="John Doe").<Result>.Value)
+        Assert.Contains("Dear John Doe,", document.Content.Text)
+    End Sub
+
     ''' <summary>Toggle shows and hides the merge field codes; convert unlinks only the field the caret is in.</summary>
     <Fact>
     Public Sub ToggleAndConvertFields_WorkOnTheMergeFields()

@@ -70,13 +70,15 @@ Public Class WordAddInFixture
 
     ''' <summary>The desktop program's part: a matter document with its merge file, opened and updated by a request to
     ''' this Word (named with its process id). Returns the response; the document is Word's active one.</summary>
-    Public Function OpenMatterDocument(name As String, ByRef document As Microsoft.Office.Interop.Word.Document, Optional documentExists As Boolean = True) As XElement
-        Dim file = If(documentExists, MakeDocument(name & ".doc"), Path.Combine(Root, name & ".doc"))
+    Public Function OpenMatterDocument(name As String, ByRef document As Microsoft.Office.Interop.Word.Document, Optional documentExists As Boolean = True,
+                                       Optional action As String = "OPEN_AND_UPDATE_DOCUMENT", Optional client As String = "Jane Citizen") As XElement
+        Dim file = Path.Combine(Root, name & ".doc")
+        If documentExists AndAlso Not IO.File.Exists(file) Then MakeDocument(name & ".doc")
         Dim mergeFile = Path.Combine(Root, name & ".mrg")
-        IO.File.WriteAllText(mergeFile, """ClientName""" & vbTab & """MatterNumber""" & vbCrLf & """Jane Citizen""" & vbTab & """2026/0042""" & vbCrLf)
+        IO.File.WriteAllText(mergeFile, """ClientName""" & vbTab & """MatterNumber""" & vbCrLf & """" & client & """" & vbTab & """2026/0042""" & vbCrLf)
         Dim request = Process.GetCurrentProcess().Id & "_" & Guid.NewGuid().ToString()
         Write(Path.Combine(LEAP2Office, "Request", request & ".xml"),
-              <LEAP_Data><Action>OPEN_AND_UPDATE_DOCUMENT</Action><Document_Path><%= file %></Document_Path><Merge_File_Path><%= mergeFile %></Merge_File_Path>
+              <LEAP_Data><Action><%= action %></Action><Document_Path><%= file %></Document_Path><Merge_File_Path><%= mergeFile %></Merge_File_Path>
                   <MatterId>7a1b2c3d-0000-4000-8000-000000000042</MatterId><Code_Document><%= Guid.NewGuid() %></Code_Document><Name><%= name %></Name></LEAP_Data>)
         Dim response = Path.Combine(LEAP2Office, "Response", request & ".xml")
         Dim until = DateTime.Now.AddSeconds(30)

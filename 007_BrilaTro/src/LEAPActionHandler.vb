@@ -1067,9 +1067,11 @@ Public Class LEAPActionHandler
             If Not isProcessing AndAlso result <> LEAPFunctionResult.WordIsBusy Then
                 Word.LEAPToolbarAfterWordAction(oXML)
             End If
-            If result = LEAPFunctionResult.Failure AndAlso oAutomationAction <> ElriZaActions.OpenAttachment Then
-                Word.RaiseEventShowToolbarRecovery(oXML, WordActions.WordAutomationAction.Open)
-            End If
+            ' A document that failed to open or update is offered to the toolbar's recovery, which runs the request again.
+            Select Case If(result = LEAPFunctionResult.Failure, oAutomationAction, ElriZaActions.OpenAttachment)
+                Case ElriZaActions.OpenDocument, ElriZaActions.OpenAndUpdateDocument, ElriZaActions.ViewDocument, ElriZaActions.UpdateDocument
+                    Word.RaiseEventShowToolbarRecovery(oXML, WordActions.WordAutomationAction.Open)
+            End Select
 
         Catch ex As Exception
             _logger.Error(ex, Nothing)

@@ -88,17 +88,6 @@ Public Class MatterDocumentTests
                         Function(x) x.<Action>.Value = "Update_Next_Record" AndAlso x.<Name>.Value = "Mailing")
     End Sub
 
-End Class
-
-<Collection("word")>
-Public Class ToolbarRecoveryTests
-
-    Private ReadOnly _word As WordAddInFixture
-
-    Public Sub New(word As WordAddInFixture)
-        _word = word
-    End Sub
-
     ''' <summary>A request that fails to open its document shows the recovery button; once the document is there,
     ''' the button runs the request again and hides itself.</summary>
     <Fact>

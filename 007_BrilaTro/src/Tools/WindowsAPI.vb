@@ -53,8 +53,8 @@ Namespace Tools.WindowsAPI
 
         ''' <summary>The same for the first running process of that name ("winword" or "winword.exe").</summary>
         Public Function ChangeApplicationWindow(ByVal sProcessName As String, ByVal eState As ShowWindowCommands) As Boolean
-            Dim oProcess As Process = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(sProcessName)).FirstOrDefault()
-            Return oProcess IsNot Nothing AndAlso ChangeApplicationWindow(oProcess.Id, eState)
+            Dim iProcessId As Integer = Toolbox.GetProcessID(sProcessName)
+            Return iProcessId <> -1 AndAlso ChangeApplicationWindow(iProcessId, eState)
         End Function
 
         Public Function BringWindowToFront(ByVal hWnd As IntPtr) As Boolean

@@ -51,7 +51,7 @@ Public Class MatterDocumentTests
         Dim document As Microsoft.Office.Interop.Word.Document = Nothing
         _word.OpenMatterDocument("Saved", document)
         _word.Host.Click("RenmeNiaDocumentControl_btnSave")
-        Dim request = Directory.GetFiles(Path.Combine(_word.Root, "local", "NordeDor", "CDE", WordAddInFixture.UserGuid, "Office2LEAP", "Request"), "DocToLeap_*.xml").
+        Dim request = Directory.GetFiles(_word.Instance.RequestsToDesktop, "DocToLeap_*.xml").
             Select(Function(f) XElement.Load(f)).Single(Function(x) x.<Name>.Value = "Saved")
         Assert.Equal("Save_Document", request.<Action>.Value)
         Assert.Equal("7a1b2c3d-0000-4000-8000-000000000042", request.<MatterId>.Value)
@@ -84,7 +84,7 @@ Public Class MatterDocumentTests
         Dim document As Microsoft.Office.Interop.Word.Document = Nothing
         _word.OpenMatterDocument("Mailing", document)
         _word.Host.Click("RenmeNia_grpMailingControl_btnNextRecord")
-        Assert.Contains(Directory.GetFiles(Path.Combine(_word.Root, "local", "NordeDor", "CDE", WordAddInFixture.UserGuid, "Office2LEAP", "Request"), "DocToLeap_*.xml").Select(Function(f) XElement.Load(f)),
+        Assert.Contains(Directory.GetFiles(_word.Instance.RequestsToDesktop, "DocToLeap_*.xml").Select(Function(f) XElement.Load(f)),
                         Function(x) x.<Action>.Value = "Update_Next_Record" AndAlso x.<Name>.Value = "Mailing")
     End Sub
 

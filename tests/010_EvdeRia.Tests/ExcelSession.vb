@@ -4,7 +4,8 @@ Imports Xunit
 ''' <summary>One Excel with the add-in started in it, on a desktop install made for the run (the add-in is started once
 ''' per process, as Office starts it).</summary>
 Public Class ExcelSession
-    Public ReadOnly Instance As New LeapInstance()
+    ' Office registers where its program is; the Excel stand-in's assembly takes the place of Excel.exe.
+    Public ReadOnly Instance As New LeapInstance("Excel.exe", GetType(Microsoft.Office.Interop.Excel.Application).Assembly.Location)
     Public ReadOnly Host As New EvdeRiaHost.ExcelHost()
 
     ''' <summary>A plain workbook file (comma-separated cells) that no matter knows.</summary>

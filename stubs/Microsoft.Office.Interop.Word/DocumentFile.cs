@@ -1,6 +1,6 @@
-// Stand-in for Word's file formats: a document is written as plain XML of what the stand-in holds (text, fields,
-// tables, content controls, bookmarks, highlights, variables, custom XML parts) and read back; any other file opens as plain
-// text. The HTML formats get the text as paragraphs, the PDF format as lines on pages.
+// Stand-in for Word's file formats: a document is written as plain XML of what the stand-in holds (text, fields, tables,
+// content controls, bookmarks, highlights, revisions, variables, custom XML parts) and read back; any other file opens
+// as plain text. The HTML formats get the text as paragraphs, the PDF format as lines on pages.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -28,6 +28,8 @@ namespace Microsoft.Office.Interop.Word
                 doc.BookmarkMap.Select(b => new XElement("bookmark", new XAttribute("name", b.Key), new XAttribute("start", b.Value.Start), new XAttribute("end", b.Value.End))),
                 doc.Highlights.Where(h => h.Range.Story == doc.Main).Select(h => new XElement("highlight",
                     new XAttribute("start", h.Range.Start), new XAttribute("end", h.Range.End), new XAttribute("color", h.Color))),
+                doc.Revisions.Select(r => new XElement("revision", new XAttribute("start", r.Range.Start), new XAttribute("end", r.Range.End),
+                    new XAttribute("type", r.Inserted ? "insert" : "delete"))),
                 doc.VariableMap.Select(v => new XElement("variable", new XAttribute("name", v.Key), v.Value)),
                 doc.CustomXMLParts.Items.Select(p => new XElement("customXml", new XAttribute("id", p.Id), p.XML)));
             new XDocument(root).Save(path);
@@ -97,6 +99,8 @@ namespace Microsoft.Office.Interop.Word
                 partIds[(string)p.Attribute("id")] = doc.CustomXMLParts.Add(p.Value);
             foreach (var h in root.Elements("highlight"))
                 doc.Highlights.Add((new Range(doc.Main, (int)h.Attribute("start"), (int)h.Attribute("end")), (WdColorIndex)Enum.Parse(typeof(WdColorIndex), (string)h.Attribute("color"))));
+            foreach (var r in root.Elements("revision"))
+                doc.Revisions.Add((new Range(doc.Main, (int)r.Attribute("start"), (int)r.Attribute("end")), (string)r.Attribute("type") == "insert"));
             foreach (var v in root.Elements("variable")) doc.VariableMap[(string)v.Attribute("name")] = v.Value;
             foreach (var b in root.Elements("bookmark"))
                 doc.BookmarkMap[(string)b.Attribute("name")] = new Range(doc.Main, (int)b.Attribute("start"), (int)b.Attribute("end"));

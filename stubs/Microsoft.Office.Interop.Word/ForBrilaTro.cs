@@ -1,8 +1,13 @@
 // Stand-in for Word (Microsoft.Office.Interop.Word), the members the automation core (007) calls beyond the others
-// here: the mail-merge fields of a document as MailMergeField items (its MERGEFIELD fields), and the window-state
-// and built-in-property names.
+// here: the mail-merge fields of a document as MailMergeField items (its MERGEFIELD fields), the window-state
+// and built-in-property names, and the comparison of two documents (a new document with the revised text, the
+// differences marked as inserted and deleted words).
+using System;
 using System.Collections;
+using System.Collections.Generic;
 using System.Linq;
+using System.Text;
+using System.Text.RegularExpressions;
 
 namespace Microsoft.Office.Interop.Word
 {
@@ -22,5 +27,47 @@ namespace Microsoft.Office.Interop.Word
     public partial class MailMergeFields : IEnumerable
     {
         public IEnumerator GetEnumerator() => _doc.FieldList.Where(f => f.Type == WdFieldType.wdFieldMergeField).Select(f => new MailMergeField(f)).ToList().GetEnumerator();
+    }
+
+    public partial class ApplicationClass
+    {
+        private static int _compared;
+
+        /// <summary>Word's comparison into a new document: the revised text, word by word, with the original's words that the
+        /// revised one lacks kept as deletions and its new words marked as insertions (before them).</summary>
+        public Document CompareDocuments(Document OriginalDocument, Document RevisedDocument)
+        {
+            string[] Words(Document d) => Regex.Matches(d.Main.Text.ToString(), @"\S+\s*|\s+").Cast<Match>().Select(m => m.Value).ToArray();
+            string[] a = Words(OriginalDocument), b = Words(RevisedDocument);
+            var common = new int[a.Length + 1, b.Length + 1];
+            for (int i = a.Length - 1; i >= 0; i--)
+                for (int j = b.Length - 1; j >= 0; j--)
+                    common[i, j] = a[i] == b[j] ? common[i + 1, j + 1] + 1 : Math.Max(common[i + 1, j], common[i, j + 1]);
+            var text = new StringBuilder();
+            var marks = new List<(int Start, int End, bool Inserted)>();
+            void Put(string word, bool? inserted)
+            {
+                int last = marks.Count - 1;
+                if (inserted is bool ins && last >= 0 && marks[last].Inserted == ins && marks[last].End == text.Length) marks[last] = (marks[last].Start, text.Length + word.Length, ins);
+                else if (inserted != null) marks.Add((text.Length, text.Length + word.Length, inserted.Value));
+                text.Append(word);
+            }
+            for (int i = 0, j = 0; i < a.Length || j < b.Length;)
+                if (i < a.Length && j < b.Length && a[i] == b[j]) { Put(a[i++], null); j++; }
+                else if (j == b.Length || (i < a.Length && common[i + 1, j] >= common[i, j + 1])) Put(a[i++], false);
+                else Put(b[j++], true);
+            var result = new Document(this, "Compare Result " + ++_compared);
+            result.Main.Replace(0, 0, text.ToString());
+            result.Revisions.AddRange(marks.Select(m => (new Range(result.Main, m.Start, m.End), m.Inserted)));
+            Documents.Items.Add(result);
+            Activate(result);
+            return result;
+        }
+    }
+
+    public partial class Document
+    {
+        /// <summary>Tracked changes: the range and whether it was inserted (else deleted).</summary>
+        internal readonly List<(Range Range, bool Inserted)> Revisions = new List<(Range, bool)>();
     }
 }

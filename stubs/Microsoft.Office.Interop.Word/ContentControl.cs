@@ -1,5 +1,6 @@
 // Stand-in for Word's content controls and their XML mapping (Microsoft.Office.Interop.Word): controls over spans
-// of the document's text, bound to custom XML nodes; only the members the parts call.
+// of the document's text, bound to custom XML nodes (a mapping whose part is deleted finds its data in the part of the
+// same root namespace, as Word's data binding does); only the members the parts call.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -128,7 +129,20 @@ namespace Microsoft.Office.Interop.Word
         public bool IsMapped => CustomXMLPart != null && XPath != null;
         public string XPath { get; private set; }
         public string PrefixMappings => _prefixes ?? "";
-        public CustomXMLPart CustomXMLPart { get; private set; }
+        private CustomXMLPart _part;
+
+        /// <summary>The part the control was mapped to while the document holds it; once that part is gone, as in Word's data
+        /// binding, the document's part whose root namespace the mapping's prefixes name (the control is bound to it from then on).</summary>
+        public CustomXMLPart CustomXMLPart
+        {
+            get
+            {
+                if (_part == null || _part.Parts.Items.Contains(_part)) return _part;
+                var namespaces = CustomXMLPrefixMappings.ParsePrefixes(_prefixes).Select(p => p.Value).ToList();
+                return _part = _cc.Anchor.Document.CustomXMLParts.Items.FirstOrDefault(p => namespaces.Contains(p.NamespaceURI)) ?? _part;
+            }
+            private set => _part = value;
+        }
         public CustomXMLNode CustomXMLNode => IsMapped ? Find() : null;
 
         public bool SetMapping(string XPath, string PrefixMapping = "", CustomXMLPart Source = null)

@@ -46,6 +46,7 @@ namespace Microsoft.Office.Core
             var part = new CustomXMLPart(this);
             if (!string.IsNullOrEmpty(XML)) part.LoadXML(XML);
             Items.Add(part);
+            OnChanged(part); // once it is in the collection, so that mappings can find it
             return part;
         }
 

@@ -104,6 +104,31 @@ namespace ElriZa.Services.Tests
         }
 
         [Fact]
+        public async Task Updating_the_fields_shows_the_matters_values_in_the_documents_text()
+        {
+            using (new PipeServer(new CalcEngine(), "LEAP2CALC", true))
+            {
+                var info = await OpenDocument(null);
+                info.WordDocument.Content.Text = "Client: ";
+                info.WordDocument.Range(8, 8).Select();
+                var store = new WordDocumentDataStore(info.WordDocument);
+                // The document holds each part that the update reads (an empty one where it has no entries).
+                foreach (var config in new[] { XmlConverterFactory.LeapTableFieldsConfig, XmlConverterFactory.LeapAsksConfig, XmlConverterFactory.LeapFunctionsConfig,
+                    XmlConverterFactory.LeapConditionalFieldsConfig, XmlConverterFactory.LeapTemplateDataConfig, XmlConverterFactory.LeapBookmarkFieldsConfig })
+                    store.Save(config, new System.Xml.Linq.XElement((System.Xml.Linq.XNamespace)config.XmlNameSpace + config.RootElemenName).ToString(), true);
+                ServiceLocator.Resolve<ElriZa.Services.ContentControls.IAlbeRelContentControlService>().InsertField(info, new ElriZa.Services.ContentControls.MatterFieldInfo
+                {
+                    TableId = "1", FieldId = "F7", FileOrder = "1", TableDocName = "Client", FieldDocName = "Name",
+                    JsPath = "matter.client.name", Value = "Client name", DataType = "string", Name = "Name"
+                }, ElriZa.Services.ContentControls.ContentControlType.PlainText);
+
+                ServiceLocator.Resolve<ICustomXmlService>().UpdateFields(info, null);
+
+                Assert.Equal("Client: Jo Smith", info.WordDocument.Content.Text);
+            }
+        }
+
+        [Fact]
         public async Task A_set_value_event_without_data_is_answered_with_an_error()
         {
             var info = new TalveRexumentInfo { WordDocument = new Application().Documents.Add(), SessionId = "S" };

@@ -1,5 +1,6 @@
 // Stand-in for Redemption's RDO objects (LEAPRedemption.LEAPRDOSession and what it gives): a session over the Outlook
-// stand-in's store, the nickname (auto-complete) cache, messages and folders with a simple SQL-style Find.
+// stand-in's store, the nickname (auto-complete) cache, messages (their attachments, named properties, sending) and
+// folders with a simple SQL-style Find; an Outlook folder, item or attachment given gets its RDO object.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -31,7 +32,17 @@ namespace LEAPRedemption
         public RDOMail GetMessageFromId(string EntryID, object EntryIDStore = null, object Flags = null) =>
             new RDOMail((OutlookItem)Session.GetItemFromID(EntryID));
 
-        public RDOFolder GetRDOObjectFromOutlookObject(object OutlookObject) => new RDOFolder((MAPIFolder)OutlookObject);
+        /// <summary>The RDO object of the Outlook folder, item or attachment given.</summary>
+        public object GetRDOObjectFromOutlookObject(object OutlookObject)
+        {
+            switch (OutlookObject)
+            {
+                case MAPIFolder folder: return new RDOFolder(folder);
+                case OutlookItem item: return new RDOMail(item);
+                case Attachment attachment: return new RDOAttachment(attachment);
+                default: throw new COMException("The object is not an Outlook object.");
+            }
+        }
 
         public RDOFolder GetDefaultFolder(int FolderType) => new RDOFolder(Session.GetDefaultFolder((OlDefaultFolders)FolderType));
     }
@@ -78,6 +89,48 @@ namespace LEAPRedemption
         public string EntryID => Item.EntryID;
         public string Subject => Item.Subject;
         public string Categories { get => Item.Categories; set => Item.Categories = value; }
+        public RDOAttachments Attachments => new RDOAttachments(Item.Attachments);
+
+        /// <summary>Below zero: the stand-in's mails are never encrypted.</summary>
+        public int EncryptionKind => -1;
+
+        /// <summary>A named property by the name Outlook's PropertyAccessor gives it; Nothing when it is not set.</summary>
+        public object Fields(string Name)
+        {
+            try { return (object)Item.PropertyAccessor.GetProperty(Name); }
+            catch (COMException) { return null; }
+        }
+
+        /// <summary>Sends through MAPI: the mail goes to Sent Items without Outlook's Send event.</summary>
+        public void Send() => ((MailItem)Item).Submit();
+    }
+
+    public partial class RDOAttachments
+    {
+        private readonly Attachments _attachments;
+        internal RDOAttachments(Attachments attachments) { _attachments = attachments; }
+        public int Count => _attachments.Count;
+        public RDOAttachment _Item(int Index) => new RDOAttachment(_attachments[Index]);
+    }
+
+    /// <summary>An attachment: its file name can be changed, and it is hidden when its PR_ATTACHMENT_HIDDEN is set.</summary>
+    public partial class RDOAttachment
+    {
+        private readonly Attachment _attachment;
+        internal RDOAttachment(Attachment attachment) { _attachment = attachment; }
+        public string FileName { get => _attachment.FileName; set => _attachment.FileName = value; }
+        public string DisplayName => _attachment.DisplayName;
+
+        public bool Hidden
+        {
+            get
+            {
+                try { return Convert.ToBoolean((object)_attachment.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x7FFE000B")); }
+                catch (COMException) { return false; }
+            }
+        }
+
+        public void SaveAsFile(string Path) => _attachment.SaveAsFile(Path);
     }
 
     public partial class RDOFolder

@@ -80,7 +80,7 @@ namespace Microsoft.Office.Interop.Outlook
             foreach (var r in x.Elements("recipient")) mail.Recipients.Add(r.Value).Type = (int)r.Attribute("type");
             return mail;
         }
-        public Inspector ActiveInspector() => Inspectors.Items.LastOrDefault();
+        public Inspector ActiveInspector() => Inspectors.Active;
 
         private ApplicationEvents_11_QuitEventHandler _quit;
         event ApplicationEvents_11_QuitEventHandler ApplicationEvents_11_Event.Quit { add => _quit += value; remove => _quit -= value; }

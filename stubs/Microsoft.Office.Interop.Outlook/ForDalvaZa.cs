@@ -1,7 +1,7 @@
 // Stand-in for Outlook's item and inspector events (Microsoft.Office.Interop.Outlook) that the Outlook add-in (031) hooks
 // through ItemEvents_10_Event and InspectorEvents_10_Event, as in Outlook: a mail item or appointment raises Open when
-// displayed, Write when saved, Close when closed (then its inspector's Close), Send when sent; the attachments selected in a
-// window; only what 031 handles.
+// displayed, Write when saved, Close when closed (then its inspector's Close), Send when sent (not when sent through
+// Redemption); the attachments selected in a window; only what 031 handles.
 using System.Linq;
 
 namespace Microsoft.Office.Interop.Outlook
@@ -38,6 +38,13 @@ namespace Microsoft.Office.Interop.Outlook
 
         internal override bool Closing() => _events.Closing(this);
         internal override void Changed(string name) => _events.PropertyChange?.Invoke(name);
+
+        /// <summary>Sent through MAPI (Redemption) rather than Outlook: no Send event is raised.</summary>
+        internal void Submit()
+        {
+            _sendRaised = true;
+            Send();
+        }
 
         /// <summary>A sent mail's first save raises Send (the stand-in's Send is already done; Cancel is not honoured), then
         /// its inspector's Close, as Outlook closes the window of a sent mail.</summary>

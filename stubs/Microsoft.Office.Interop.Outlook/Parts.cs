@@ -1,5 +1,6 @@
 // Stand-in for Outlook's recipients, attachments, properties, inspectors, explorers and selections
-// (Microsoft.Office.Interop.Outlook): plain state held in memory; only the members the parts call.
+// (Microsoft.Office.Interop.Outlook): plain state held in memory (the active inspector is the one last shown or
+// activated); only the members the parts call.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -107,7 +108,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         internal Attachment(Attachments owner, string fileName, byte[] content) { _owner = owner; FileName = fileName; Content = content; }
 
-        public string FileName { get; }
+        public string FileName { get; internal set; }
         public string DisplayName { get; set; }
         public int Size => Content.Length;
         public int Index => _owner.List.IndexOf(this) + 1;
@@ -123,7 +124,8 @@ namespace Microsoft.Office.Interop.Outlook
             return path;
         }
         public PropertyAccessor PropertyAccessor { get; } = new PropertyAccessor();
-        public void SaveAsFile(string Path) => File.WriteAllBytes(Path, Content);
+        /// <summary>Writes the attachment's bytes; a path with Windows' long-path prefix (\\?\) is the path after it.</summary>
+        public void SaveAsFile(string Path) => File.WriteAllBytes(Path.StartsWith(@"\\?\") ? Path.Substring(4) : Path, Content);
         public void Delete() => _owner.List.Remove(this);
     }
 
@@ -198,8 +200,19 @@ namespace Microsoft.Office.Interop.Outlook
     {
         private readonly ApplicationClass _app;
         internal readonly List<Inspector> Items = new List<Inspector>();
+        private readonly List<Inspector> _front = new List<Inspector>();
 
         internal Inspectors(ApplicationClass app) { _app = app; }
+
+        /// <summary>The window the user is in: of the open inspectors, the one last shown or activated.</summary>
+        internal Inspector Active => _front.LastOrDefault();
+
+        internal void ToFront(Inspector inspector)
+        {
+            if (!Items.Contains(inspector)) return;
+            _front.Remove(inspector);
+            _front.Add(inspector);
+        }
 
         public int Count => Items.Count;
         public Inspector this[object Index] => Items[Convert.ToInt32(Index) - 1];
@@ -210,17 +223,22 @@ namespace Microsoft.Office.Interop.Outlook
         internal Inspector For(OutlookItem item, bool show)
         {
             var inspector = Items.FirstOrDefault(i => i.CurrentItem == item);
-            if (inspector != null) return inspector;
-            inspector = new Inspector(item);
-            if (show)
+            if (inspector == null)
             {
+                inspector = new Inspector(item);
+                if (!show) return inspector;
                 Items.Add(inspector);
                 NewInspector?.Invoke(inspector);
             }
+            if (show) ToFront(inspector);
             return inspector;
         }
 
-        internal void Closed(OutlookItem item) => Items.RemoveAll(i => i.CurrentItem == item);
+        internal void Closed(OutlookItem item)
+        {
+            Items.RemoveAll(i => i.CurrentItem == item);
+            _front.RemoveAll(i => i.CurrentItem == item);
+        }
 
         public IEnumerator GetEnumerator() => Items.ToList().GetEnumerator();
     }
@@ -257,7 +275,7 @@ namespace Microsoft.Office.Interop.Outlook
         public Microsoft.Office.Core.CommandBars CommandBars { get; } = new Microsoft.Office.Core.CommandBars();
         public void Display(object Modal = null) => Item.Display(Modal);
         public void Close(OlInspectorClose SaveMode) => Item.Close(SaveMode);
-        public void Activate() { }
+        public void Activate() => Item.App.Inspectors.ToFront(this);
     }
 
     public partial class Selection : IEnumerable

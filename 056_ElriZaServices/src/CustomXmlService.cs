@@ -57,7 +57,8 @@ namespace ElriZa.Services
 
         private static UpdateCustomXmlPartsRequest CreateRequest(ITalveRexumentInfo info, IDataStore dataStore, List<string> changedFields)
         {
-            string Part(XmlConfig config) => dataStore.Get(config.XmlNameSpace)?.ToString(SaveOptions.DisableFormatting).Base64Encode();
+            // A part the document does not hold goes as empty text, which the builder reads as a part with no entries.
+            string Part(XmlConfig config) => dataStore.Get(config.XmlNameSpace)?.ToString(SaveOptions.DisableFormatting).Base64Encode() ?? string.Empty;
             return new UpdateCustomXmlPartsRequest
             {
                 MatterId = info.MatterId,

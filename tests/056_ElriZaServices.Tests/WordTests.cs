@@ -126,6 +126,27 @@ namespace ElriZa.Services.Tests
         }
 
         [Fact]
+        public async System.Threading.Tasks.Task Updating_a_document_that_holds_only_fields_puts_the_matters_values_in_them()
+        {
+            using (new LocalCalcEngine.PipeServer(new LocalCalcEngine.CalcEngine(), "LEAP2CALC", true))
+            {
+                var document = NewDocument("Client: ");
+                document.Range(8, 8).Select();
+                var session = await ServiceLocator.Resolve<LocalCalcEngineFactory>().Resolve(Contracts.Enums.CommunicationServiceType.Leap2Calc)
+                    .CreateSession(new ValbeLio.Api.Model.SessionlessContext { MatterJson = "{ \"client\": { \"name\": \"Jo Smith\" } }" }, "token", LeapHost.SignInCodes.Code);
+                var info = new TalveRexumentInfo { WordDocument = document, SessionId = session, MatterId = "M1" };
+                var field = ClientName();
+                field.Value = "Client name";
+                ServiceLocator.Resolve<IAlbeRelContentControlService>().InsertField(info, field, ContentControlType.PlainText);
+
+                ServiceLocator.Resolve<ICustomXmlService>().UpdateFields(info, null);
+
+                var store = new ElriZa.Content.Repository.WordDocumentDataStore(document);
+                Assert.Equal("Jo Smith", store.Get(ElriZa.Content.Repository.XmlConverterFactory.AlbeRelsConfig.XmlNameSpace).Elements().Single().Value);
+            }
+        }
+
+        [Fact]
         public void A_plain_text_field_is_refused_around_other_content_controls()
         {
             var document = NewDocument("Client: ");

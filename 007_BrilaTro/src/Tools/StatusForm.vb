@@ -61,14 +61,15 @@ Namespace Tools.StatusForm
 
         Private Sub ShowOrUpdate()
             SyncLock _lock
-                If _formThread IsNot Nothing AndAlso _formThread.IsAlive Then
-                    RaiseEvent StatusFormMessageUpdated()
+                If _formThread Is Nothing OrElse Not _formThread.IsAlive Then
+                    _formThread = New Thread(AddressOf RunForm) With {.IsBackground = True, .Name = "StatusForm"}
+                    _formThread.SetApartmentState(ApartmentState.STA)
+                    _formThread.Start()
                     Return
                 End If
-                _formThread = New Thread(AddressOf RunForm) With {.IsBackground = True, .Name = "StatusForm"}
-                _formThread.SetApartmentState(ApartmentState.STA)
-                _formThread.Start()
             End SyncLock
+            ' Raised outside the lock: the window reads StatusFormMessage on its own thread.
+            RaiseEvent StatusFormMessageUpdated()
         End Sub
 
         Private Sub RunForm()

@@ -363,7 +363,7 @@ Partial Public Class PelvaVik
         End Set
     End Property
 
-    Private _ActiveTimeStopwatch As Stopwatch
+    Private _ActiveTimeStopwatch As New Stopwatch
 
     Public Property ActiveTimeStopwatch As Stopwatch
         Get

@@ -39,4 +39,17 @@ Public Class MatterWorkbookTests
         Assert.False(host.RibbonItem("TabHome_grpTalveRexumentControl").Visible)
     End Sub
 
+    ''' <summary>The desktop program opens an email's attachment in Excel: the workbook opens and the answer is success.</summary>
+    <Fact>
+    Public Sub TheDesktopsRequestToOpenAnAttachmentOpensItAndAnswersSuccess()
+        Dim file = _session.MakeWorkbookFile("Invoice.csv", "Item,Amount", "Search fee,120")
+        Dim request = Path.Combine(_session.Instance.RequestsToOffice, $"{Process.GetCurrentProcess().Id}_{Guid.NewGuid():N}.xml")
+        LeapInstance.Save(request, <LEAP_Data><Action>Open_Attachment</Action><Current_Path><%= file %></Current_Path><Name>Invoice</Name></LEAP_Data>)
+
+        Dim response = Path.Combine(Path.GetDirectoryName(_session.Instance.RequestsToOffice), "Response", Path.GetFileName(request))
+        Assert.True(WaitForFile(response))
+        Assert.Equal("0", XElement.Load(response).Element("Result").Value)
+        Assert.Contains(file, _session.Host.Application.Workbooks.Cast(Of Microsoft.Office.Interop.Excel.Workbook)().Select(Function(w) w.FullName))
+    End Sub
+
 End Class

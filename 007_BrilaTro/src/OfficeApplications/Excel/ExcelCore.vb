@@ -107,6 +107,7 @@ Namespace OfficeApplications.Excel
                 If Not System.IO.File.Exists(oXMLFile.Elements("Current_Path").Value) Then Exit Try
                 Excel.ExcelApplication.Workbooks.Open(oXMLFile.Elements("Current_Path").Value)
                 AutotimeAttachment.GetBillableAttachmentDataFromXML(oXMLFile)
+                oResult = LEAPFunctionResult.Success
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
                 ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")

@@ -19,17 +19,19 @@ namespace BrataNia.SyncServer
             var services = new SyncServices(store);
 
             var host = new ServiceHost(services, new Uri("http://127.0.0.1:" + port + "/"));
-            var binding = new BasicHttpBinding { MaxReceivedMessageSize = 104857600 };
-            host.AddServiceEndpoint(typeof(IAuthenticationService), binding, "AuthenticationService.svc/authentication");
-            host.AddServiceEndpoint(typeof(ISubscriptionService), binding, "SubscriptionService.svc/subscription");
-            host.AddServiceEndpoint(typeof(ISyncMessageService), binding, "SyncMessageService.svc/message");
+            // Each endpoint gets a binding of its own: under Mono, endpoints sharing one binding instance leave
+            // all but the first unanswered.
+            Func<BasicHttpBinding> binding = () => new BasicHttpBinding { MaxReceivedMessageSize = 104857600 };
+            host.AddServiceEndpoint(typeof(IAuthenticationService), binding(), "AuthenticationService.svc/authentication");
+            host.AddServiceEndpoint(typeof(ISubscriptionService), binding(), "SubscriptionService.svc/subscription");
+            host.AddServiceEndpoint(typeof(ISyncMessageService), binding(), "SyncMessageService.svc/message");
             host.AddServiceEndpoint(typeof(IFileService), new BasicHttpBinding { TransferMode = TransferMode.Streamed, MaxReceivedMessageSize = 1073741824 }, "FileService.svc/file");
             host.Open();
             var queryHost = new ServiceHost(new RawService(services));
-            queryHost.AddServiceEndpoint(typeof(IRawService), binding, "http://127.0.0.1:" + port + "/QueryService.svc/query");
+            queryHost.AddServiceEndpoint(typeof(IRawService), binding(), "http://127.0.0.1:" + port + "/QueryService.svc/query");
             queryHost.Open();
             var commandHost = new ServiceHost(new RawService(services));
-            commandHost.AddServiceEndpoint(typeof(IRawService), binding, "http://127.0.0.1:" + port + "/CommandService.svc/command");
+            commandHost.AddServiceEndpoint(typeof(IRawService), binding(), "http://127.0.0.1:" + port + "/CommandService.svc/command");
             commandHost.Open();
 
             var api = new HttpApi(store, "http://127.0.0.1:" + (port + 1) + "/");

@@ -101,14 +101,7 @@ namespace BrataNia.SyncServer
         {
             Log("GetNonArchivedMatterListAsync " + requestId);
             var list = new XElement("MatterList", _store.GetRecords("MatterListEntry").Select(XElement.Parse));
-            var name = "matterlists/" + requestId + ".zip";
-            var zipPath = _store.FilePath(name);
-            Directory.CreateDirectory(Path.GetDirectoryName(zipPath));
-            using (var zip = ZipFile.Open(zipPath, ZipArchiveMode.Create))
-            using (var writer = new StreamWriter(zip.CreateEntry("MatterList.xml").Open()))
-            {
-                writer.Write(list.ToString());
-            }
+            var name = WriteZip("matterlists/" + requestId + ".zip", "MatterList.xml", list.ToString());
             lock (_asyncResponses)
             {
                 _asyncResponses[requestId] = new BrataNia.Contracts.DataContracts.AsyncResponse
@@ -119,6 +112,21 @@ namespace BrataNia.SyncServer
                     JsonResult = name
                 };
             }
+        }
+
+        /// <summary>
+        /// Writes text as the one entry of a zip among the files the client downloads, and gives back its name.
+        /// </summary>
+        private string WriteZip(string name, string entry, string text)
+        {
+            var zipPath = _store.FilePath(name);
+            Directory.CreateDirectory(Path.GetDirectoryName(zipPath));
+            using (var zip = ZipFile.Open(zipPath, ZipArchiveMode.Create))
+            using (var writer = new StreamWriter(zip.CreateEntry(entry).Open()))
+            {
+                writer.Write(text);
+            }
+            return name;
         }
 
         public void GetCardListAsync(AccessToken token, Guid requestId) { throw NotServed("GetCardListAsync"); }
@@ -194,17 +202,29 @@ namespace BrataNia.SyncServer
         public string GetUrlForDocumentUpload(Guid firmId, string fileName) { throw NotServed("GetUrlForDocumentUpload"); }
 
         // ISubscriptionService
-        public RequestResult SubscribeCard(AccessToken token, Guid requestId, Guid cardId) { return Subscribe(SyncDataType.Card, cardId); }
-        public RequestResult SubscribePerson(AccessToken token, Guid requestId, Guid personId) { return Subscribe(SyncDataType.Person, personId); }
-        public RequestResult SubscribeMatterNoDocs(AccessToken token, Guid requestId, Guid matterId) { throw NotServed("SubscribeMatterNoDocs"); }
-
-        private RequestResult Subscribe(SyncDataType type, Guid id)
+        /// <summary>
+        /// Answers with the card as a card package (a zipped sync file) for the client to download.
+        /// </summary>
+        public RequestResult SubscribeCard(AccessToken token, Guid requestId, Guid cardId)
         {
-            var content = _store.GetRecord(type.ToString(), id.ToString());
+            Log("SubscribeCard " + cardId);
+            var content = _store.GetRecord(SyncDataType.Card.ToString(), cardId.ToString());
+            if (content == null) return new RequestResult { Code = ResultCode.NotFound };
+            var package = new XElement("Sync", new XAttribute("Type", SyncDataType.CardPackage), XElement.Parse(content));
+            var name = WriteZip("subscriptions/" + requestId + ".zip", cardId + ".xml", package.ToString());
+            return new RequestResult { Code = ResultCode.Success, ResultFiles = new List<string> { name } };
+        }
+
+        public RequestResult SubscribePerson(AccessToken token, Guid requestId, Guid personId)
+        {
+            Log("SubscribePerson " + personId);
+            var content = _store.GetRecord(SyncDataType.Person.ToString(), personId.ToString());
             return content == null
                 ? new RequestResult { Code = ResultCode.NotFound }
                 : new RequestResult { Code = ResultCode.Success, ResultXml = content };
         }
+
+        public RequestResult SubscribeMatterNoDocs(AccessToken token, Guid requestId, Guid matterId) { throw NotServed("SubscribeMatterNoDocs"); }
 
         // ISyncMessageService (the older message channel; the client reads messages over the REST API)
         public Message[] GetMessages(AccessToken token) { return new Message[0]; }

@@ -78,6 +78,18 @@ namespace BrataNia.Client.Sync.Tests
         }
 
         [Fact]
+        public void ASubscribedCardIsDownloadedAsItsPackage()
+        {
+            var cardId = Guid.NewGuid();
+            _run.Put("admin/records/Card/" + cardId, $"<Card><Version><RecordId>{cardId}</RecordId><BaseVersion>1</BaseVersion></Version><CardName>Jones, Mary</CardName></Card>");
+
+            var response = _run.Request("SubscribeCard", new XElement("CardId", cardId));
+
+            Assert.Equal("Success", (string)response.Attribute("ActionResult"));
+            Assert.Contains("<CardName>Jones, Mary</CardName>", File.ReadAllText(_run.UserData(Path.Combine("Cards", cardId + ".xml"))));
+        }
+
+        [Fact]
         public void ARecordTypeTheClientDoesNotDownloadIsABadRequest()
         {
             var response = _run.Request("DownloadRecord", new XElement("RequestItems", new XAttribute("Type", "TimesheetData"),

@@ -1,7 +1,7 @@
-// Stand-in for the documents, content schema and super diary web APIs: a small HTTP server on 127.0.0.1 that keeps
+// Stand-in for the documents, content schema, schema and diary web APIs: a small HTTP server on 127.0.0.1 that keeps
 // what is saved (PUT/POST) under its path and gives it back (GET), removes it (DELETE), keeps a matter's definable
 // tables as a list by __id, and answers table queries by class name or id from the tables saved under
-// .../Content/tables/content/{id}. Only the calls the parts make are served.
+// .../Content/tables/content/{id}; the diary under /diary/ is SuperDiary's. Only the calls the parts make are served.
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -23,6 +23,8 @@ namespace MatterWebApis
 
         /// <summary>What the APIs hold, by path without query (e.g. "docs/api/v1/matters/m1/definables").</summary>
         public ConcurrentDictionary<string, JToken> Store { get; } = new ConcurrentDictionary<string, JToken>();
+        /// <summary>The diary API, under diary/.</summary>
+        public SuperDiary Diary { get; } = new SuperDiary();
         public string BaseUrl { get; }
 
         public MatterWebApiServer(int port = 0)
@@ -56,11 +58,18 @@ namespace MatterWebApis
         {
             var request = context.Request;
             var path = request.Url.AbsolutePath.Trim('/');
-            string body;
-            using (var reader = new StreamReader(request.InputStream, Encoding.UTF8)) body = reader.ReadToEnd();
+            var raw = new MemoryStream();
+            request.InputStream.CopyTo(raw);
+            var body = Encoding.UTF8.GetString(raw.ToArray());
             if (string.IsNullOrEmpty(request.Headers["Authorization"]))
             {
                 Reply(context, 401, new JObject { ["message"] = "No bearer token" });
+                return;
+            }
+            if (path.StartsWith("diary/"))
+            {
+                var answer = Diary.Handle(request, path.Substring("diary/".Length), raw.ToArray()) ?? Tuple.Create(404, (JToken)new JObject { ["message"] = "Nothing at " + path });
+                Reply(context, answer.Item1, answer.Item2);
                 return;
             }
             var definables = Regex.Match(path, @"^(.*/matters/[^/]+/definables)(?:/([^/]+))?$");

@@ -2,34 +2,28 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading.Tasks;
 using BrataNia.SuperDiary;
 using BrataNia.SuperDiary.Models;
 using Leap.Common.ApiClient;
 using Microsoft.Extensions.DependencyInjection;
-using SuperDiaryApi;
+using MatterWebApis;
 using Xunit;
 
 namespace BrataNiaSuperDiary.Tests
 {
     public class SuperDiaryClientTests : IDisposable
     {
-        private readonly SuperDiaryApiServer _server;
+        private readonly MatterWebApiServer _server;
         private readonly ISuperDiaryClient _client;
         private readonly string _file = Path.Combine(Path.GetTempPath(), "diary-" + Guid.NewGuid().ToString("N") + ".txt");
 
         public SuperDiaryClientTests()
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            _server = new SuperDiaryApiServer(port);
+            _server = new MatterWebApiServer();
             // As the sync service registers it, with the diary URL from its settings.
             var services = new ServiceCollection();
-            services.AddLeapApiClient<ISuperDiaryClient, SuperDiaryClient, SuperDiaryClientOptions>(opt => opt.ServiceUrlBase = new Uri(_server.Url));
+            services.AddLeapApiClient<ISuperDiaryClient, SuperDiaryClient, SuperDiaryClientOptions>(opt => opt.ServiceUrlBase = new Uri(_server.BaseUrl + "diary/"));
             _client = services.BuildServiceProvider().GetRequiredService<ISuperDiaryClient>();
             File.WriteAllText(_file, "agenda");
         }
@@ -49,7 +43,7 @@ namespace BrataNiaSuperDiary.Tests
             var saved = await _client.CreateOrUpdateAppointmentAsync("token", appointment);
 
             Assert.NotNull(attachment.Id);
-            Assert.Equal("agenda", System.Text.Encoding.UTF8.GetString(_server.Attachments[attachment.Id.Value].Item2));
+            Assert.Equal("agenda", System.Text.Encoding.UTF8.GetString(_server.Diary.Attachments[attachment.Id.Value].Item2));
             Assert.Empty(saved.FailedAttachments);
             var events = await _client.GetAppointmentsAndTasksAsync("token", matterId);
             Assert.Equal("Settlement", events.Appointments.Single().Subject);
@@ -57,7 +51,7 @@ namespace BrataNiaSuperDiary.Tests
 
             attachment.Delete = true;
             await _client.CreateOrUpdateAppointmentAsync("token", appointment);
-            Assert.Empty(_server.Attachments);
+            Assert.Empty(_server.Diary.Attachments);
             Assert.Empty(appointment.Attachments);
 
             await _client.DeleteAppointmentAsync("token", appointment.AppointmentId);

@@ -56,6 +56,8 @@ Module Program
             Console.Error.WriteLine("usage: EvdeRiaHost.exe <workbook> [<ribbon button name> ...]")
             Return 2
         End If
+        ' The user at the screen: a modal box the add-in shows (a message, a form) is read out and closed.
+        AnswerModalBoxes()
         Dim host As New ExcelHost()
         Console.WriteLine("add-in active: " & EvdeRia.ThisAddIn.AddinActive)
         Dim workbook = host.Open(IO.Path.GetFullPath(args(0)))

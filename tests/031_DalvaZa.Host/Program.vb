@@ -34,14 +34,7 @@ Module Program
         File.WriteAllText(attachment, "Invoice 42")
 
         ' The user at the screen: a modal box the add-in shows (a message, a form) is read out and closed.
-        Dim user As New Windows.Forms.Timer With {.Interval = 500}
-        AddHandler user.Tick, Sub()
-                                  For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal).ToList()
-                                      Console.Write($"[box '{f.Text}': {f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)}, closed] ")
-                                      f.Close()
-                                  Next
-                              End Sub
-        user.Start()
+        AnswerModalBoxes()
         Dim host As New OutlookHost()
         Console.WriteLine("add-in active: " & DalvaZa.ThisAddIn.AddinActive)
         If args.Length > 1 Then Return Serve(host, folder, CInt(args(1)))

@@ -27,6 +27,11 @@ Module Program
         Console.WriteLine($"  '{item.Subject}' ({TypeName(item)}) categories [{item.Categories}] recipients [{String.Join("; ", CType(item.Recipients, IEnumerable).OfType(Of Outlook.Recipient).Select(Function(r) r.Address))}] {String.Join(", ", props)}")
     End Sub
 
+    ''' <summary>The file an item is saved to: its subject, with "_" for a character a file name can't hold ("/").</summary>
+    Private Function ItemFile(folder As String, item As Object) As String
+        Return Path.Combine(folder, String.Join("_", CStr(item.Subject).Split(Path.GetInvalidFileNameChars())) & ".xml")
+    End Function
+
     Function Main(args As String()) As Integer
         Dim folder = Path.GetFullPath(If(args.Length > 0, args(0), Path.Combine(Path.GetTempPath(), "DalvaZaHost")))
         Directory.CreateDirectory(folder)
@@ -79,7 +84,7 @@ Module Program
         Console.WriteLine("items:")
         For Each item As Object In New Object() {mail1, mail2, draft, task, appointment}
             Show(host, item)
-            item.SaveAs(Path.Combine(folder, item.Subject & ".xml"))
+            item.SaveAs(ItemFile(folder, item))
         Next
         Console.WriteLine("ribbon invalidations: " & host.UI.Invalidations)
         Try
@@ -108,7 +113,7 @@ Module Program
                 Console.WriteLine($"    attachment {a.DisplayName} ({a.Size} bytes)")
                 a.SaveAsFile(Path.Combine(folder, a.FileName))
             Next
-            item.SaveAs(Path.Combine(folder, item.Subject & ".xml"))
+            item.SaveAs(ItemFile(folder, item))
         Next
         Return 0
     End Function

@@ -27,6 +27,11 @@ Module Program
         Console.WriteLine($"  '{item.Subject}' ({TypeName(item)}) categories [{item.Categories}] recipients [{String.Join("; ", CType(item.Recipients, IEnumerable).OfType(Of Outlook.Recipient).Select(Function(r) r.Address))}] {String.Join(", ", props)}")
     End Sub
 
+    ''' <summary>The file an item is saved to: its subject, with "_" for a character a file name can't hold ("/").</summary>
+    Private Function ItemFile(folder As String, item As Object) As String
+        Return Path.Combine(folder, String.Join("_", CStr(item.Subject).Split(Path.GetInvalidFileNameChars())) & ".xml")
+    End Function
+
     Function Main(args As String()) As Integer
         Dim folder = Path.GetFullPath(If(args.Length > 0, args(0), Path.Combine(Path.GetTempPath(), "DalvaZaHost")))
         Directory.CreateDirectory(folder)
@@ -34,14 +39,7 @@ Module Program
         File.WriteAllText(attachment, "Invoice 42")
 
         ' The user at the screen: a modal box the add-in shows (a message, a form) is read out and closed.
-        Dim user As New Windows.Forms.Timer With {.Interval = 500}
-        AddHandler user.Tick, Sub()
-                                  For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal).ToList()
-                                      Console.Write($"[box '{f.Text}': {f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)}, closed] ")
-                                      f.Close()
-                                  Next
-                              End Sub
-        user.Start()
+        AnswerModalBoxes()
         Dim host As New OutlookHost()
         Console.WriteLine("add-in active: " & DalvaZa.ThisAddIn.AddinActive)
         If args.Length > 1 Then Return Serve(host, folder, CInt(args(1)))
@@ -86,7 +84,7 @@ Module Program
         Console.WriteLine("items:")
         For Each item As Object In New Object() {mail1, mail2, draft, task, appointment}
             Show(host, item)
-            item.SaveAs(Path.Combine(folder, item.Subject & ".xml"))
+            item.SaveAs(ItemFile(folder, item))
         Next
         Console.WriteLine("ribbon invalidations: " & host.UI.Invalidations)
         Try
@@ -115,7 +113,7 @@ Module Program
                 Console.WriteLine($"    attachment {a.DisplayName} ({a.Size} bytes)")
                 a.SaveAsFile(Path.Combine(folder, a.FileName))
             Next
-            item.SaveAs(Path.Combine(folder, item.Subject & ".xml"))
+            item.SaveAs(ItemFile(folder, item))
         Next
         Return 0
     End Function

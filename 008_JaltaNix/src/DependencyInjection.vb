@@ -1,3 +1,4 @@
+Imports MediatR
 Imports Microsoft.Extensions.DependencyInjection
 Imports ElriZa.Services.DI
 
@@ -8,6 +9,8 @@ Imports ElriZa.Services.DI
 Public Class DependencyInjection
     Public Shared Sub Bootstrap()
         Dim collection As New ServiceCollection
+        ' 007's MediatR handlers (UpdateFieldsHandler, ...) answer the document builder's events, as 028 registers them.
+        collection.AddMediatR(Sub(cfg) cfg.RegisterServicesFromAssemblyContaining(GetType(BrilaTro.UpdateFieldsHandler)))
         collection.AddAutomationServices(BrilaTro.My.AutomationSettings.CurrencyCode, BrilaTro.My.AutomationSettings.GetAppOptions)
         ServiceLocator.ServiceProvider = collection.BuildServiceProvider()
     End Sub

@@ -40,6 +40,10 @@ Friend Module mMain
                     ' caller gets a response.
                     ResultInitialiseLOA = BrilaTro.AddinAccessable.Initialise(HostApplicationTypes.UnknownApplication)
                     DependencyInjection.Bootstrap()
+                    ' Free standing, the utility has no action handler of its own, yet the token and
+                    ' one-time-code services wait on the desktop program's answers: this one hears them
+                    ' (its request folder and pipe) while the requests run.
+                    Dim oDesktopAnswers As New LEAPActionHandler(HostApplicationTypes.UnknownApplication)
 
                     For Each oRequest As LOAUtilityRequest In colRequests
                         If ResultInitialiseLOA = LEAPFunctionResult.Success Then

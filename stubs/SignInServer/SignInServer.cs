@@ -1,5 +1,5 @@
 // A stand-in for the sign-in (OAuth) service, with only the token calls the auth client makes:
-// a plain HTTP server on 127.0.0.1 that issues unsigned JWT access tokens and refresh tokens.
+// a plain HTTP server on 127.0.0.1 that issues unsigned JWT access tokens (user, staff member of that user, firm) and refresh tokens.
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -15,6 +15,7 @@ namespace SignInServer
     {
         private readonly HttpListener _listener = new HttpListener();
         private readonly ConcurrentDictionary<string, Guid> _refreshTokens = new ConcurrentDictionary<string, Guid>();
+        private readonly ConcurrentDictionary<Guid, Guid> _staffIds = new ConcurrentDictionary<Guid, Guid>();
         private readonly Guid _firmId;
 
         /// <summary>Form fields of every token request, in order.</summary>
@@ -83,7 +84,7 @@ namespace SignInServer
         {
             var exp = DateTimeOffset.UtcNow.AddHours(1).ToUnixTimeSeconds();
             return Base64Url("{\"alg\":\"none\",\"typ\":\"JWT\"}") + "." +
-                   Base64Url($"{{\"jti\":\"{Guid.NewGuid()}\",\"userId\":\"{userId}\",\"firmId\":\"{_firmId}\",\"exp\":{exp}}}") + ".";
+                   Base64Url($"{{\"jti\":\"{Guid.NewGuid()}\",\"userId\":\"{userId}\",\"staffId\":\"{_staffIds.GetOrAdd(userId, _ => Guid.NewGuid())}\",\"firmId\":\"{_firmId}\",\"exp\":{exp}}}") + ".";
         }
 
         private static string Base64Url(string text)

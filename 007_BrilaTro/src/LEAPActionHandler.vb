@@ -92,7 +92,9 @@ Public Class LEAPActionHandler
         Me.HostApplicationType = oHostApplication
         Me.ActionHandlerType = oActionHandlerType
 
-        GenerateHostInformation()
+        ' The free-standing utility (no host program) keeps the host information it started with; its
+        ' handler only hears the desktop program's answers.
+        If oHostApplication <> HostApplicationTypes.UnknownApplication Then GenerateHostInformation()
         InitializeFileSystemWatcher()
         InitializePipeCommunication()
         CleanUpOldAutomationLogs()

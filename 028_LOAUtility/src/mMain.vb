@@ -40,9 +40,9 @@ Friend Module mMain
                     ' caller gets a response.
                     ResultInitialiseLOA = BrilaTro.AddinAccessable.Initialise(HostApplicationTypes.UnknownApplication)
                     DependencyInjection.Bootstrap()
-                    ' Free standing, the utility has no action handler of its own, yet the token and
-                    ' one-time-code services wait on the desktop program's answers: this one hears them
-                    ' (its request folder and pipe) while the requests run.
+                    ' Initialise gives the free-standing utility no action handler, yet the token and
+                    ' one-time-code services wait on the desktop program's answers (a sign-in code
+                    ' request for this PID, a message on its pipe): this handler hears them.
                     Dim oDesktopAnswers As New LEAPActionHandler(HostApplicationTypes.UnknownApplication)
 
                     For Each oRequest As LOAUtilityRequest In colRequests

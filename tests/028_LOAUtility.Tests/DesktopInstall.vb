@@ -15,6 +15,7 @@ Public NotInheritable Class DesktopInstall
     ''' <summary>The instance the desktop program last signed in to (Last.dat, in the machine-wide folder the other layouts share).</summary>
     Public Const InstanceGuid As String = "3F1D2C4B-5A69-4E7D-8C1B-0A2B3C4D5E6F"
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "leapdesk-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _programs As New List(Of Process)
     Public Shared ReadOnly Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LOAUtility.exe")
 
     Public Sub New()
@@ -73,15 +74,7 @@ Public NotInheritable Class DesktopInstall
 
     ''' <summary>Starts the utility with these arguments and standard input; returns standard output and error.</summary>
     Public Function Run(sArguments As String, Optional sStandardIn As String = "") As String()
-        Dim psi As New ProcessStartInfo("mono", """" & Exe & """ " & sArguments) With {
-            .UseShellExecute = False, .WorkingDirectory = Work, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        psi.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Root, "registry")
-        psi.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(Root, "local")
-        psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "config")
-        psi.EnvironmentVariables("AppData") = Path.Combine(Root, "config")
-        psi.EnvironmentVariables("LocalAppData") = Path.Combine(Root, "local")
-        Using p = Process.Start(psi)
+        Using p = Process.Start(StartInfo(Exe, sArguments))
             p.StandardInput.Write(sStandardIn)
             p.StandardInput.Close()
             Dim err = p.StandardError.ReadToEndAsync()
@@ -91,7 +84,42 @@ Public NotInheritable Class DesktopInstall
         End Using
     End Function
 
+    ''' <summary>
+    ''' Starts the desktop program's stand-ins that the jobs wait on, until Dispose: the desktop program (sign-in code and
+    ''' one-time-code secret; its sign-in service at DNSConfig.xml's LEAP365LoginURL, on a free port) and its calculation
+    ''' engine over the matters (&lt;matter id&gt;.json) in the folder given.
+    ''' </summary>
+    Public Sub StartDesktopProgram(sMatters As String)
+        Dim oPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oPort.Start()
+        Dim sDnsConfig = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "DNSConfig.xml")
+        Dim oDnsConfig = XElement.Load(sDnsConfig)
+        oDnsConfig.<Server>.First(Function(s) s.<ServerType>.Value = "AWS Test").SetElementValue("LEAP365LoginURL", $"http://127.0.0.1:{CType(oPort.LocalEndpoint, Net.IPEndPoint).Port}/")
+        oPort.Stop()
+        oDnsConfig.Save(sDnsConfig)
+        For Each sProgram In {"NordeDor.exe", "LocalCalcEngine.exe --pipe LEAP2CALC --matters """ & sMatters & """"}
+            Dim sExe = sProgram.Split(" "c)(0)
+            Dim p = Process.Start(StartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sExe), sProgram.Substring(sExe.Length)))
+            _programs.Add(p)
+            p.StandardOutput.ReadLine()   ' ready
+        Next
+    End Sub
+
+    ''' <summary>A program run in this install (its registry, user folders and work folder).</summary>
+    Private Function StartInfo(sExe As String, sArguments As String) As ProcessStartInfo
+        Dim psi As New ProcessStartInfo("mono", """" & sExe & """ " & sArguments) With {
+            .UseShellExecute = False, .WorkingDirectory = Work, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Root, "registry")
+        psi.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(Root, "local")
+        psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "config")
+        psi.EnvironmentVariables("AppData") = Path.Combine(Root, "config")
+        psi.EnvironmentVariables("LocalAppData") = Path.Combine(Root, "local")
+        Return psi
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        _programs.ForEach(Sub(p) p.Kill())
         Try
             Directory.Delete(Root, True)
         Catch ex As IOException

@@ -85,13 +85,29 @@ Public Class LOAUtilityTests
         Assert.Contains("/Encrypt", File.ReadAllText(oItem.Value.Replace("\", "/")))
     End Sub
 
-    ''' <summary>Outlook runs (a program of that name, all the code asks of it): the email goes to its request folder.</summary>
+    ''' <summary>
+    ''' Outlook runs (a program of that name, all the code asks of it): the email goes to its request folder, its body the
+    ''' precedent merged, merge fields from the merge file and a content-control field from the matter, which the utility
+    ''' gets from the calculation engine with the sign-in token and one-time code the desktop program answers it with.
+    ''' </summary>
     <Fact>
     Public Sub CreateEmailFromPrecedent_HandsOutlookTheDocumentAsTheEmailBody()
+        Const sMatter As String = "7a1b2c3d-0000-4000-8000-000000000042"
+        DesktopInstall.Save(Path.Combine(_desktop.Root, "local", "NordeDor", "User", DesktopInstall.InstanceGuid.ToLower(), "Data", "Matters", "MatterList.xml"),
+                            <Matters><Matter guid=<%= sMatter %>><FileNumber>2026/0042</FileNumber><DeleteCode>0</DeleteCode></Matter></Matters>)
+        File.WriteAllText(Path.Combine(_desktop.Work, sMatter & ".json"), "{ ""client"": { ""name"": ""Jane Smith"" } }")
+        Dim oLetter = Letter()
+        Dim oField = <contentControl start="53" end="64" type="1" title="Client.Name" xpath="//AlbeRel-57e7bbfc" prefixes="xmlns:ns0='http://TalveRexumentFields.com'" part="{736282A3-D731-45D7-ACA0-BF7265DA537D}"
+                         tag='{"Id":"57e7bbfc","xPath":"//AlbeRel-57e7bbfc","mapping":"matter.client.name","mappingType":"JSPath","type":"AlbeRel"}'/>
+        Dim oPart = <AlbeRels xmlns="http://TalveRexumentFields.com"><AlbeRel-57e7bbfc xmlns="" Id="57e7bbfc" Mapping="matter.client.name" MappingType="LEAPJsPath" Op="None" TableId="1" FieldId="F7" FileOrder="1"
+                        FieldName="Name" Type="string" Format="" RawValue="Client name" IsRichText="false" IsInConditionalField="false">Client name</AlbeRel-57e7bbfc></AlbeRels>
+        File.WriteAllText(oLetter(0).Value, File.ReadAllText(oLetter(0).Value).Replace("Matter Number.&#13;</text>", "Matter Number.&#13;Client: Client name&#13;</text>").Replace("</document>",
+                          oField.ToString() & <customXml id="{736282A3-D731-45D7-ACA0-BF7265DA537D}"><%= oPart.ToString(SaveOptions.DisableFormatting) %></customXml>.ToString() & "</document>"))
+        _desktop.StartDesktopProgram(_desktop.Work)
         Dim sOutlook = Path.Combine(_desktop.Root, "Outlook")
         File.Copy("/bin/sleep", sOutlook)
         Using oOutlook = Process.Start(sOutlook, "120")
-            DesktopInstall.Save(Path.Combine(_desktop.Work, "Email.xml"), <LEAP_Data><Action>Create_Email_From_Precedent</Action><Name>Letter to client</Name><%= Letter() %></LEAP_Data>)
+            DesktopInstall.Save(Path.Combine(_desktop.Work, "Email.xml"), <LEAP_Data><Action>Create_Email_From_Precedent</Action><Name>Letter to client</Name><MatterId><%= sMatter %></MatterId><%= oLetter %></LEAP_Data>)
 
             _desktop.Run("Email.xml")
 
@@ -100,7 +116,10 @@ Public Class LOAUtilityTests
             Dim oEmail = XElement.Load(Assert.Single(Directory.GetFiles(Path.Combine(_desktop.CDEUser, "LEAP2Office", "Request"), oOutlook.Id & "_*.xml")))
             Assert.Equal("Create_Email", oEmail.<Action>.Value)
             Assert.Equal("Letter to client", oEmail.<EmailInformation>.<Subject>.Value)
-            Assert.Contains("<p>Dear Client Name,</p>", File.ReadAllText(oEmail.<EmailInformation>.<PathToHTMLBody>.Value))
+            Dim sBody = File.ReadAllText(oEmail.<EmailInformation>.<PathToHTMLBody>.Value)
+            Assert.Contains("<p>Dear Jane Smith,</p>", sBody)
+            Assert.Contains("<p>Your matter M-42.</p>", sBody)
+            Assert.Contains("<p>Client: Jane Smith</p>", sBody)
         End Using
     End Sub
 

@@ -40,6 +40,10 @@ Friend Module mMain
                     ' caller gets a response.
                     ResultInitialiseLOA = BrilaTro.AddinAccessable.Initialise(HostApplicationTypes.UnknownApplication)
                     DependencyInjection.Bootstrap()
+                    ' Initialise gives the free-standing utility no action handler, yet the token and
+                    ' one-time-code services wait on the desktop program's answers (a sign-in code
+                    ' request for this PID, a message on its pipe): this handler hears them.
+                    Dim oDesktopAnswers As New LEAPActionHandler(HostApplicationTypes.UnknownApplication)
 
                     For Each oRequest As LOAUtilityRequest In colRequests
                         If ResultInitialiseLOA = LEAPFunctionResult.Success Then

@@ -26,13 +26,11 @@ namespace Microsoft.Office.Interop.Outlook
         private bool _sendRaised;
         private Inspector _inspector;
 
-        /// <summary>Open, and the inspector Outlook then shows is kept: sending closes it.</summary>
+        /// <summary>Open (raised once its window is announced, as Outlook does); that window is kept: sending closes it.</summary>
         internal override bool Opening()
         {
             if (!_events.Raise(_events.Open)) return false;
-            InspectorsEvents_NewInspectorEventHandler shown = null;
-            shown = i => { if (i.CurrentItem == this) { _inspector = i; App.Inspectors.NewInspector -= shown; } };
-            App.Inspectors.NewInspector += shown;
+            _inspector = App.Inspectors.For(this, false);
             return true;
         }
 

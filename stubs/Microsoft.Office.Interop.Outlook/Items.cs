@@ -102,9 +102,11 @@ namespace Microsoft.Office.Interop.Outlook
             }
         }
 
+        /// <summary>As in Outlook, the window is announced (NewInspector) before the item's Open; a cancelled Open closes it.</summary>
         public void Display(object Modal = null)
         {
-            if (Opening()) App.Inspectors.For(this, true);
+            App.Inspectors.For(this, true);
+            if (!Opening()) App.Inspectors.Closed(this);
         }
 
         public void Close(OlInspectorClose SaveMode)

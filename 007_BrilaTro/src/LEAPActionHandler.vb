@@ -236,8 +236,9 @@ Public Class LEAPActionHandler
 
     ''' <summary>
     ''' The request file is read here only to choose between the lock and no lock.
-    ''' ProcessXMLRequest reads it again. CreateEmailNoFocus is the only action that runs
-    ''' outside ForegroundRequestSync.
+    ''' ProcessXMLRequest reads it again. CreateEmailNoFocus and the desktop program's sign-in
+    ''' answer (LeapAuthToken, which a request holding the lock may be waiting on) run outside
+    ''' ForegroundRequestSync.
     ''' </summary>
     Private Function IsBackgroundSafeAction(ByVal sPath As String) As Boolean
         Dim oXML As XElement = Nothing
@@ -250,7 +251,7 @@ Public Class LEAPActionHandler
             ' request then runs under the lock.
             Dim automationAction = Toolbox.ReturnEnum(GetType(ElriZaActions), oXML.Elements("Action").Value)
             'Process any automation actions that are safe to run on a background thread
-            Return (automationAction = ElriZaActions.CreateEmailNoFocus)
+            Return (automationAction = ElriZaActions.CreateEmailNoFocus OrElse automationAction = ElriZaActions.LeapAuthToken)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try

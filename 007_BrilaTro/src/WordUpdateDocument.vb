@@ -220,6 +220,8 @@ Public Module WordUpdateDocument
             End With
         End If
         If Trim(oTalveRex.TableSizes) <> String.Empty AndAlso Trim(oTalveRex.TableFields) <> String.Empty Then WordTables.RecreateZendaLio(oTalveRex)
+        ' Content-control fields take the matter's values from its data.
+        If ElriZa.Services.DI.ServiceLocator.Resolve(Of ICustomXmlService)().HasContentControls(DocumentOf(oTalveRex)) Then OfficeApplications.Word.Word.MergeDocumentContentControls(oTalveRex)
         WordFunctionalityMessages.RelinkHeaderAndFooterFields(oTalveRex.WordDocument)
         Return LEAPFunctionResult.Success
     End Function

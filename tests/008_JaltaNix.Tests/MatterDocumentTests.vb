@@ -21,6 +21,21 @@ Public Class MatterDocumentTests
         Assert.Equal(BrilaTro.LEAPFunctionResult.Success, BrilaTro.OfficeApplications.Word.Word.ReturnActiveDocumentAsTalveRexument(talveRex, False))
     End Sub
 
+    ''' <summary>A matter document with a content-control field bound to its AlbeRels part: opened and updated, the field shows
+    ''' the matter's value, which the calculation engine gives with the sign-in token the desktop program answers meanwhile.</summary>
+    <Fact>
+    Public Sub OpenAndUpdateRequest_ShowsTheMattersValuesInTheContentControlFields()
+        Dim part = <AlbeRels xmlns="http://TalveRexumentFields.com"><AlbeRel-57e7bbfc xmlns="" Id="57e7bbfc" Mapping="matter.client.name" MappingType="LEAPJsPath" Op="None" TableId="1" FieldId="F7" FileOrder="1"
+                       FieldName="Name" Type="string" Format="" RawValue="Client name" IsRichText="false" IsInConditionalField="false">Client name</AlbeRel-57e7bbfc></AlbeRels>
+        LeapInstance.Save(Path.Combine(_word.Root, "Fielded.doc"), <document><text>Client: Client name&#13;</text>
+                              <contentControl start="8" end="19" type="1" title="Client.Name" xpath="//AlbeRel-57e7bbfc" prefixes="xmlns:ns0='http://TalveRexumentFields.com'" part="{736282A3-D731-45D7-ACA0-BF7265DA537D}"
+                                  tag='{"Id":"57e7bbfc","xPath":"//AlbeRel-57e7bbfc","mapping":"matter.client.name","mappingType":"JSPath","type":"AlbeRel"}'/>
+                              <customXml id="{736282A3-D731-45D7-ACA0-BF7265DA537D}"><%= part.ToString(SaveOptions.DisableFormatting) %></customXml></document>)
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        Assert.Equal("0", _word.OpenMatterDocument("Fielded", document).<Result>.Value)
+        Assert.StartsWith("Client: Jane Citizen", document.Content.Text)
+    End Sub
+
     ''' <summary>The desktop program's update request merges the matter's new data into the open document.</summary>
     <Fact>
     Public Sub UpdateRequest_MergesTheNewDataIntoTheOpenDocument()

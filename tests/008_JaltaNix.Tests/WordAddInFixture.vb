@@ -5,7 +5,8 @@ Imports Xunit
 ''' <summary>
 ''' Word with the add-in started, once for all tests (VSTO's Globals take one add-in per process), on a desktop
 ''' install made under a temporary folder (LeapInstance, with Word's App Paths entry) and what the add-in reads
-''' beside it: program data, a matter, the firm and the automation settings file.
+''' beside it: program data, a matter (with its data for the calculation engine), the firm and the automation settings
+''' file; the desktop program's stand-ins (tests/Shared/DesktopProgram.vb) answer the sign-in and one-time-code requests.
 ''' </summary>
 Public Class WordAddInFixture
     Implements IDisposable
@@ -24,6 +25,9 @@ Public Class WordAddInFixture
         LeapInstance.Save(Path.Combine(data, "Admin", "Firm.xml"), <Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><ByLawyers>true</ByLawyers></Firm>)
         LeapInstance.Save(Path.Combine(Root, "config", "Northwind Practice Systems", "AutomationSettings.xml"),
               <AutomationSettings><Word><ShadeContentControlFields>false</ShadeContentControlFields></Word></AutomationSettings>)
+        File.WriteAllText(Path.Combine(Root, "7a1b2c3d-0000-4000-8000-000000000042.json"), "{ ""client"": { ""name"": ""Jane Citizen"" } }")
+        _desktopPrograms = DesktopProgram.Start(Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
+                                                    .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         Host = New JaltaNixHost.WordHost()
         ' The desktop program runs (the add-in looks for its process by name).
         File.Copy("/bin/sleep", Path.Combine(Root, "brilalio"))
@@ -31,6 +35,7 @@ Public Class WordAddInFixture
     End Sub
 
     Private ReadOnly _desktop As Process
+    Private ReadOnly _desktopPrograms As List(Of Process)
 
     Public ReadOnly Property LEAP2Office As String
         Get
@@ -72,6 +77,7 @@ Public Class WordAddInFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Shutdown()
         _desktop.Kill()
+        _desktopPrograms.ForEach(Sub(p) p.Kill())
         Try
             Directory.Delete(Root, True)
         Catch ex As IOException

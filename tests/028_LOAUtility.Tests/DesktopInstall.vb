@@ -84,25 +84,9 @@ Public NotInheritable Class DesktopInstall
         End Using
     End Function
 
-    ''' <summary>
-    ''' Starts the desktop program's stand-ins that the jobs wait on, until Dispose: the desktop program (sign-in code and
-    ''' one-time-code secret; its sign-in service at DNSConfig.xml's LEAP365LoginURL, on a free port) and its calculation
-    ''' engine over the matters (&lt;matter id&gt;.json) in the folder given.
-    ''' </summary>
+    ''' <summary>Starts the desktop program's stand-ins (tests/Shared/DesktopProgram.vb) in this install, until Dispose.</summary>
     Public Sub StartDesktopProgram(sMatters As String)
-        Dim oPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oPort.Start()
-        Dim sDnsConfig = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "DNSConfig.xml")
-        Dim oDnsConfig = XElement.Load(sDnsConfig)
-        oDnsConfig.<Server>.First(Function(s) s.<ServerType>.Value = "AWS Test").SetElementValue("LEAP365LoginURL", $"http://127.0.0.1:{CType(oPort.LocalEndpoint, Net.IPEndPoint).Port}/")
-        oPort.Stop()
-        oDnsConfig.Save(sDnsConfig)
-        For Each sProgram In {"NordeDor.exe", "LocalCalcEngine.exe --pipe LEAP2CALC --matters """ & sMatters & """"}
-            Dim sExe = sProgram.Split(" "c)(0)
-            Dim p = Process.Start(StartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sExe), sProgram.Substring(sExe.Length)))
-            _programs.Add(p)
-            p.StandardOutput.ReadLine()   ' ready
-        Next
+        _programs.AddRange(DesktopProgram.Start(sMatters, AddressOf StartInfo))
     End Sub
 
     ''' <summary>A program run in this install (its registry, user folders and work folder).</summary>

@@ -87,7 +87,9 @@ namespace BrataNia.Client.Sync.Tests
                 {
                     try
                     {
-                        return File.ReadAllText(path);
+                        // The service creates the file before it writes it: an empty one is not ready yet.
+                        var text = File.ReadAllText(path);
+                        if (text.Length > 0) return text;
                     }
                     catch (IOException)
                     {

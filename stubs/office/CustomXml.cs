@@ -44,9 +44,9 @@ namespace Microsoft.Office.Core
         {
             if (!_owner) throw new InvalidOperationException("A selection of parts takes no new part.");
             var part = new CustomXMLPart(this);
-            if (!string.IsNullOrEmpty(XML)) part.LoadXML(XML);
+            if (!string.IsNullOrEmpty(XML)) part.Xml.LoadXml(XML);
             Items.Add(part);
-            OnChanged(part); // once it is in the collection, so that mappings can find it
+            OnChanged(part); // once, when it is in the collection, so that mappings can find it
             return part;
         }
 

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Xunit
+Imports DalvaZaHost
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
 ' Outlook with the add-in started, on a desktop install whose desktop program runs. The add-in starts once in a process
@@ -50,18 +51,6 @@ Public Class FiledMailTests
         Return mail
     End Function
 
-    ''' <summary>The user at the screen: each modal box the add-in shows is handed to answer.</summary>
-    Private Function User(answer As Action(Of Form)) As Windows.Forms.Timer
-        Dim timer As New Windows.Forms.Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
-                                       answer(box)
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     ' Remove from Matter acts on the window the user is in (Outlook's active inspector), so with two mails open it
     ' removes the link of the one whose window was activated last, and leaves the other's.
     <Fact>
@@ -71,7 +60,7 @@ Public Class FiledMailTests
 
         ' The user clicks into the first mail's window and answers Yes to "Remove this email from Matter ...?".
         mails(0).GetInspector.Activate()
-        Dim answering = User(Sub(box) box.DialogResult = DialogResult.Yes)
+        Dim answering = AnswerModalBoxes(Sub(box) box.DialogResult = DialogResult.Yes)
         Host.Invoke("Microsoft.Outlook.Mail.Read", "TabReadMessageGrpRenmeNiaMnuReadMessage_btnRemoveFromMatter", "onAction", mails(0).GetInspector)
         answering.Stop()
 
@@ -84,7 +73,7 @@ Public Class FiledMailTests
     <Fact>
     Public Sub AddTimeEntryInAFiledMailsWindowRequestsTheTimeItWasOpenOnItsMatter()
         Dim boxes As New List(Of String)
-        Dim answering = User(Sub(box)
+        Dim answering = AnswerModalBoxes(Sub(box)
                                  boxes.Add(box.Text)
                                  box.Close()
                              End Sub)
@@ -114,7 +103,7 @@ Public Class FiledMailTests
                           </Documents>)
         Dim mail = Filed("Send the lease", "Ann Lee", matter)
         Dim columns As String() = Nothing, rows As String() = Nothing
-        Dim answering = User(Sub(box)
+        Dim answering = AnswerModalBoxes(Sub(box)
                                  Dim list = box.Controls.Find("lvAttachments", True).OfType(Of ListView)().FirstOrDefault()
                                  columns = list?.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text).ToArray()
                                  rows = list?.Items.Cast(Of ListViewItem)().Select(Function(r) r.Text).ToArray()

@@ -1,16 +1,20 @@
-' For the host examples (031, 010): the user at the screen. A modal box the add-in shows (a message, a form) is read
-' out and closed; a WinForms timer, so it ticks in the box's own message loop.
+' For the host examples (031, 010) and 031's tests: the user at the screen. Each modal box the add-in shows (a message, a
+' form) is handed to answer, by default read out and closed; a WinForms timer, so it ticks in the box's own message loop.
 Public Module ModalBoxes
 
-    Public Sub AnswerModalBoxes()
-        Dim user As New Windows.Forms.Timer With {.Interval = 500}
+    Public Function AnswerModalBoxes(Optional answer As Action(Of Windows.Forms.Form) = Nothing) As Windows.Forms.Timer
+        If answer Is Nothing Then answer = Sub(f)
+                                               Console.Write($"[box '{f.Text}': {f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)}, closed] ")
+                                               f.Close()
+                                           End Sub
+        Dim user As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler user.Tick, Sub()
                                   For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Modal).ToList()
-                                      Console.Write($"[box '{f.Text}': {f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)}, closed] ")
-                                      f.Close()
+                                      answer(f)
                                   Next
                               End Sub
         user.Start()
-    End Sub
+        Return user
+    End Function
 
 End Module

@@ -1,7 +1,10 @@
 // Stand-in for the documents, content schema, schema and diary web APIs: a small HTTP server on 127.0.0.1 that keeps
 // what is saved (PUT/POST) under its path and gives it back (GET), removes it (DELETE), keeps a matter's definable
 // tables as a list by __id, and answers table queries by class name or id from the tables saved under
-// .../Content/tables/content/{id}; the diary under /diary/ is SuperDiary's. Only the calls the parts make are served.
+// .../Content/tables/content/{id}; the diary under /diary/ is SuperDiary's. A matter's document list
+// (api/firms/{firm}/matters/{matter}/documents, at DNSConfig's ClientComponentEndPoint) is given in the form of the
+// desktop's <matter>_DocList.xml from the documents saved for the matter at docs/api/v1/matters/{matter}/correspondences.
+// Only the calls the parts make are served.
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -13,6 +16,7 @@ using System.Net.Sockets;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using System.Xml.Linq;
 
 namespace MatterWebApis
 {
@@ -74,6 +78,7 @@ namespace MatterWebApis
             }
             var definables = Regex.Match(path, @"^(.*/matters/[^/]+/definables)(?:/([^/]+))?$");
             var tableQuery = Regex.Match(path, @"^(.*/Content/tables)/query$");
+            var docList = Regex.Match(path, @"^api/firms/[^/]+/matters/([^/]+)/documents$");
             JToken stored;
             if (definables.Success && request.HttpMethod == "PUT")
             {
@@ -104,6 +109,20 @@ namespace MatterWebApis
                     .Where(t => (names == null || names.Count == 0 || names.Contains((string)t["jsName"])) && (ids == null || ids.Count == 0 || ids.Contains((string)t["tableId"])))
                     .Select(t => { var q = (JObject)t.DeepClone(); q["id"] = t["tableId"]; return q; });
                 Reply(context, 200, new JObject { ["data"] = new JArray(tables) });
+            }
+            else if (docList.Success && request.HttpMethod == "GET")
+            {
+                // Each saved document as a Document of the list, its fields named as the list names them.
+                var documents = Store.TryGetValue("docs/api/v1/matters/" + docList.Groups[1].Value + "/correspondences", out stored) ? stored : new JArray();
+                Func<JObject, string, object> field = (d, name) => (d.GetValue(name, StringComparison.OrdinalIgnoreCase) as JValue)?.Value;
+                var list = new XElement("Documents", documents.Children<JObject>().Select(d => new XElement("Document",
+                    new XElement("RecordId", field(d, "documentId")), new XElement("Name", field(d, "docName")),
+                    new XElement("Type", field(d, "ext")), new XElement("DocumentTypeId", field(d, "documentTypeId")),
+                    new XElement("StaffInitials", field(d, "staffInitials")), new XElement("UserId", field(d, "userId")),
+                    new XElement("Created", field(d, "createDate")), new XElement("LastModified", field(d, "lastModified")),
+                    new XElement("DeleteCode", true.Equals(field(d, "deleteCode")) ? 1 : 0), new XElement("BaseVersion", field(d, "latestVersion")),
+                    new XElement("CreatedByAppId", field(d, "createdByAppId")))));
+                Reply(context, 200, Encoding.UTF8.GetBytes(list.ToString()), "application/xml");
             }
             else if (request.HttpMethod == "PUT" || request.HttpMethod == "POST")
             {
@@ -149,7 +168,7 @@ namespace MatterWebApis
 
     public static class Program
     {
-        /// <summary>MatterWebApis [PORT]: serves until Enter is pressed. Base URLs: http://127.0.0.1:PORT/docs/, /content/, /diary/, /schema/.</summary>
+        /// <summary>MatterWebApis [PORT]: serves until Enter is pressed. Base URLs: http://127.0.0.1:PORT/docs/, /content/, /diary/, /schema/; ClientComponentEndPoint http://127.0.0.1:PORT.</summary>
         public static void Main(string[] args)
         {
             using (var server = new MatterWebApiServer(args.Length > 0 ? int.Parse(args[0]) : 0))

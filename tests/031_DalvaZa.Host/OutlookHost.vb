@@ -1,7 +1,8 @@
 ' Host example: does Outlook's part for the Outlook add-in (031_DalvaZa) and no more. It makes the Outlook stand-in
 ' application with its main window, makes ThisAddIn with the VSTO stand-in's factory, asks the add-in's ribbon for its
 ' XML (GetCustomUI for each of Outlook's ribbon ids), raises Startup, makes and opens items, calls the callbacks the XML
-' names for a control (with an IRibbonControl of that id whose Context is the window), then raises Shutdown.
+' names for a control (with an IRibbonControl of that id whose Context is the window), then raises Shutdown. An error in
+' a window's event is reported and the window goes on, as with Continue in Office's error box.
 '   mono DalvaZaHost.exe <folder for the items>
 Imports System.Reflection
 Imports System.Xml.Linq
@@ -46,6 +47,10 @@ Public Class OutlookHost
     Public ReadOnly UI As New RibbonUI
 
     Public Sub New()
+        ' An error in a window's event (painting one) is reported and the window goes on, as Office's error box lets the
+        ' user Continue; Mono's own handling ends every window instead (fAttachments' header painter needs visual styles,
+        ' which Mono lacks here).
+        AddHandler Windows.Forms.Application.ThreadException, Sub(sender, e) Console.Error.WriteLine(e.Exception.Message)
         Explorer = Application.Explorers.Add(Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox))
         AddIn = New DalvaZa.ThisAddIn(New Microsoft.Office.Tools.Outlook.Factory(Application), Nothing)
         Dim entry As IEntryPoint = AddIn

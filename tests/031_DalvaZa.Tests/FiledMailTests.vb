@@ -5,29 +5,41 @@ Imports Xunit
 Imports DalvaZaHost
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' Outlook with the add-in started, on a desktop install whose desktop program runs. The add-in starts once in a process
-' (as in Outlook), so the cases share it.
+' Outlook with the add-in started, on a desktop install whose desktop program runs (with its sign-in answers,
+' tests/Shared/DesktopProgram.vb). The add-in starts once in a process (as in Outlook), so the cases share it.
 Public Class StartedOutlook
     Implements IDisposable
     Public ReadOnly Instance As New LeapInstance("outlook.exe", GetType(Outlook.Application).Assembly.Location)
     Public ReadOnly Host As DalvaZaHost.OutlookHost
+    Private ReadOnly _dnsConfig As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud", "DNSConfig.xml")
+    Private ReadOnly _dnsConfigBefore As String = File.ReadAllText(_dnsConfig)
 
     Public Sub New()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Admin", "Firm.xml"),
                           <Firm Id="0b9d6a52-5c1f-4d3e-8a7b-6c5d4e3f2a1b"><ByLawyers>true</ByLawyers></Firm>)
+        _desktopPrograms = DesktopProgram.Start(Instance.Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
+                                                    .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         Host = New DalvaZaHost.OutlookHost()
-        ' An error painting a window is reported and the window stays, as WinForms' error box lets it go on (Continue); Mono's
-        ' own handling ends every window instead (fAttachments' header painter needs visual styles, which Mono lacks here).
-        AddHandler Application.ThreadException, Sub(sender, e) Console.Error.WriteLine(e.Exception.Message)
         ' The desktop program runs (the add-in looks for its process by name).
         File.Copy("/bin/sleep", Path.Combine(Instance.Root, "brilalio"))
         _desktop = Process.Start(Path.Combine(Instance.Root, "brilalio"), "600")
     End Sub
 
     Private ReadOnly _desktop As Process
+    Private ReadOnly _desktopPrograms As List(Of Process)
+
+    ''' <summary>The server of the online document list: DNSConfig's ClientComponentEndPoint, in the live marker's entry.</summary>
+    Public Sub ListDocumentsAt(url As String)
+        Dim servers = XElement.Load(_dnsConfig)
+        servers.<Server>.First().SetElementValue("MarkerFile", "Galnelia_Acc_RM_L.txt")
+        servers.<Server>.First().SetElementValue("ClientComponentEndPoint", url.TrimEnd("/"c))
+        servers.Save(_dnsConfig)
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _desktop.Kill()
+        _desktopPrograms.ForEach(Sub(p) p.Kill())
+        File.WriteAllText(_dnsConfig, _dnsConfigBefore)
     End Sub
 End Class
 
@@ -37,10 +49,12 @@ Public Class FiledMailTests
 
     Private ReadOnly Instance As LeapInstance
     Private ReadOnly Host As DalvaZaHost.OutlookHost
+    Private ReadOnly _outlook As StartedOutlook
 
     Public Sub New(outlook As StartedOutlook)
         Instance = outlook.Instance
         Host = outlook.Host
+        _outlook = outlook
     End Sub
 
     ''' <summary>A received mail filed to a matter, open in its window.</summary>
@@ -103,18 +117,71 @@ Public Class FiledMailTests
                           </Documents>)
         Dim mail = Filed("Send the lease", "Ann Lee", matter)
         Dim columns As String() = Nothing, rows As String() = Nothing
-        Dim answering = AnswerModalBoxes(Sub(box)
-                                 Dim list = box.Controls.Find("lvAttachments", True).OfType(Of ListView)().FirstOrDefault()
-                                 columns = list?.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text).ToArray()
-                                 rows = list?.Items.Cast(Of ListViewItem)().Select(Function(r) r.Text).ToArray()
-                                 box.DialogResult = DialogResult.Cancel
-                             End Sub)
-        Host.Invoke("Microsoft.Outlook.Mail.Read", "getAttachmentsPDF", "onAction", mail.GetInspector)
-        answering.Stop()
+        AttachmentsAsPdf(mail, columns, rows)
 
         Assert.Equal({"Name", "Created", "Staff"}, columns)
         Assert.Equal({"Lease", "Plan"}, rows)
     End Sub
+
+    ' With the default source (online) the list is the matter's documents online: the add-in asks DNSConfig's
+    ' ClientComponentEndPoint with the user's sign-in, here the matter web APIs, which give those saved for the matter.
+    <Fact>
+    Public Sub AttachmentsAsPdfWithTheDefaultSourceListsTheMattersDocumentsOnline()
+        BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.Server
+        Dim matter = Guid.NewGuid()
+        Dim rows As String() = Nothing, questions As List(Of String)
+        Using apis As New MatterWebApis.MatterWebApiServer()
+            apis.Store($"docs/api/v1/matters/{matter}/correspondences") = Newtonsoft.Json.Linq.JArray.Parse(
+                "[{""documentId"":""d1"",""docName"":""Lease"",""ext"":""docx"",""createDate"":""2026-03-02T10:00:00"",""deleteCode"":false}," &
+                " {""documentId"":""d2"",""docName"":""Old lease"",""ext"":""docx"",""createDate"":""2026-03-01T10:00:00"",""deleteCode"":true}," &
+                " {""documentId"":""d3"",""docName"":""Plan"",""ext"":""pdf"",""createDate"":""2026-03-05T10:00:00"",""deleteCode"":false}]")
+            _outlook.ListDocumentsAt(apis.BaseUrl)
+            questions = AttachmentsAsPdf(Filed("Send the plan", "Ann Lee", matter), Nothing, rows)
+        End Using
+
+        Assert.Empty(questions)
+        Assert.Equal({"Lease", "Plan"}, rows)
+    End Sub
+
+    ' With the online list's server stopped the add-in asks whether to go on without a connection; Yes lists the matter's
+    ' documents from the local list.
+    <Fact>
+    Public Sub AttachmentsAsPdfWithTheServerStoppedFallsBackToTheLocalListOnYes()
+        BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.Server
+        Dim matter = Guid.NewGuid()
+        LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Matters", matter.ToString() & "_DocList.xml"),
+                          <Documents><Document><RecordId>1</RecordId><Name>Local lease</Name><Created>2026-03-02</Created><Type>docx</Type><DeleteCode>0</DeleteCode></Document></Documents>)
+        Using stopped As New MatterWebApis.MatterWebApiServer()
+            _outlook.ListDocumentsAt(stopped.BaseUrl)
+        End Using
+        Dim rows As String() = Nothing
+        Dim questions = AttachmentsAsPdf(Filed("Send the lease offline", "Ann Lee", matter), Nothing, rows)
+
+        Assert.Equal({"You are not connected to the internet."}, questions)
+        Assert.Equal({"Local lease"}, rows)
+    End Sub
+
+    ''' <summary>The user clicks Attachments as PDF in the mail's window, answers Yes to each question (given back) and reads
+    ''' the list's columns and rows once no question is up, then cancels it.</summary>
+    Private Function AttachmentsAsPdf(mail As Outlook.MailItem, ByRef columns As String(), ByRef rows As String()) As List(Of String)
+        Dim questions As New List(Of String), listColumns As String() = Nothing, listRows As String() = Nothing
+        Dim answering = AnswerModalBoxes(Sub(box)
+                                 Dim list = box.Controls.Find("lvAttachments", True).OfType(Of ListView)().FirstOrDefault()
+                                 If list Is Nothing Then
+                                     questions.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(box)))
+                                     box.DialogResult = DialogResult.Yes
+                                 ElseIf Application.OpenForms.Cast(Of Form)().Count(Function(f) f.Modal) = 1 Then
+                                     listColumns = list.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text).ToArray()
+                                     listRows = list.Items.Cast(Of ListViewItem)().Select(Function(r) r.Text).ToArray()
+                                     box.DialogResult = DialogResult.Cancel
+                                 End If
+                             End Sub)
+        Host.Invoke("Microsoft.Outlook.Mail.Read", "getAttachmentsPDF", "onAction", mail.GetInspector)
+        answering.Stop()
+        columns = listColumns
+        rows = listRows
+        Return questions
+    End Function
 
     ' Assign to Matter in a mail's window puts up the status window ("Loading Matters...") until the matter dialog hands it
     ' back (that WPF dialog can't open here, so the window stays up); Assign attachments then shows its own "Loading

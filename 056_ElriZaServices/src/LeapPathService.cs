@@ -63,7 +63,7 @@ namespace ElriZa.Services
         private string _settingsXMLFolderPath;
         private string _shadowXMLFolderPath;
 
-        private const string REGISTRY_PATH_LEAP_LOCAL_MACHINE = @"HKEY_LOCAL_MACHINE\SOFTWARE\Northwind Practice Systems";
+        private const string REGISTRY_PATH_LEAP_LOCAL_MACHINE = @"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software";
         public LeapPathService()
         {
             _logger = LoggerFactory.Create<LeapPathService>();
@@ -73,7 +73,7 @@ namespace ElriZa.Services
             _programDataFolderPath = FileUtils.EnsureDirectoryExists(Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "RenmeNia", "Cloud")).FullName;
             _automationLogsPath = FileUtils.EnsureDirectoryExists(Path.Combine(_programDataFolderPath, "Database", "AutomationEventLogs")).FullName;
             _localAppDataFolderPath = FileUtils.EnsureDirectoryExists(Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData), "NordeDor")).FullName;
-            _settingsXMLFolderPath = FileUtils.EnsureDirectoryExists(Path.Combine(_appDataFolderPath, "Northwind Practice Systems")).FullName;
+            _settingsXMLFolderPath = FileUtils.EnsureDirectoryExists(Path.Combine(_appDataFolderPath, "LEAP Legal Software")).FullName;
             _prefsXMLFolderPath = FileUtils.EnsureDirectoryExists(Path.Combine(_programDataFolderPath, "Prefs")).FullName;
             // Only composed, never created, because this file sits under Program Files and belongs
             // to the desktop install.

@@ -5,8 +5,8 @@ Imports Xunit
 ''' <summary>
 ''' Word with the add-in started, once for all tests (VSTO's Globals take one add-in per process), on a desktop
 ''' install made under a temporary folder (LeapInstance, with Word's App Paths entry) and what the add-in reads
-''' beside it: program data, a matter (with its data for the calculation engine), the firm and the automation settings
-''' file; the desktop program's stand-ins (tests/Shared/DesktopProgram.vb) answer the sign-in and one-time-code requests.
+''' beside it: program data, a matter (with its data for the calculation engine) and the firm; the desktop program's
+''' stand-ins (tests/Shared/DesktopProgram.vb) answer the sign-in and one-time-code requests.
 ''' </summary>
 Public Class WordAddInFixture
     Implements IDisposable
@@ -23,8 +23,6 @@ Public Class WordAddInFixture
         LeapInstance.Save(Path.Combine(data, "Matters", "7a1b2c3d-0000-4000-8000-000000000042.xml"), <Matter><Financial><TimeRecordedMatter>false</TimeRecordedMatter></Financial></Matter>)
         LeapInstance.Save(Path.Combine(data, "Matters", "MatterList.xml"), <Matters><Matter guid="7a1b2c3d-0000-4000-8000-000000000042"><FileNumber>2026/0042</FileNumber><DeleteCode>0</DeleteCode></Matter></Matters>)
         LeapInstance.Save(Path.Combine(data, "Admin", "Firm.xml"), <Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><ByLawyers>true</ByLawyers></Firm>)
-        LeapInstance.Save(Path.Combine(Root, "config", "Northwind Practice Systems", "AutomationSettings.xml"),
-              <AutomationSettings><Word><ShadeContentControlFields>false</ShadeContentControlFields></Word></AutomationSettings>)
         File.WriteAllText(Path.Combine(Root, "7a1b2c3d-0000-4000-8000-000000000042.json"), "{ ""client"": { ""name"": ""Jane Citizen"" } }")
         _desktopPrograms = DesktopProgram.Start(Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
                                                     .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})

@@ -20,12 +20,12 @@ Public NotInheritable Class DesktopInstall
 
     Public Sub New()
         Dim software = Path.Combine(Root, "registry", "LocalMachine", "software")
-        Save(Path.Combine(software, "weltenix", "values.xml"), <values>
+        Save(Path.Combine(software, "leap legal software", "values.xml"), <values>
                                                                    <value name="ElvoBexApp" type="string"><%= Path.Combine(Root, "app") %></value>
                                                                    <value name="OfficeAutomationPath" type="string"><%= Path.Combine(Root, "automation") %></value>
                                                                    <value name="ElvoBexAppType" type="int">0</value>
+                                                                   <value name="NetClient" type="string"><%= Path.Combine(Root, "netclient") %></value>
                                                                </values>)
-        Save(Path.Combine(software, "northwind practice systems", "values.xml"), <values><value name="NetClient" type="string"><%= Path.Combine(Root, "netclient") %></value></values>)
         Save(Path.Combine(software, "microsoft", "windows", "currentversion", "app paths", "winword.exe", "values.xml"),
              <values><value name="" type="string"><%= Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Microsoft.Office.Interop.Word.dll") %></value></values>)
         Save(Path.Combine(Root, "netclient", "Last.dat"), <Last><InstanceGuid><%= InstanceGuid %></InstanceGuid></Last>)

@@ -41,7 +41,7 @@ namespace ElriZa.Robin.Tests
                 .Save(Path.Combine(nordeDor, "Userlist.xml"));
             var netClient = Directory.CreateDirectory(Path.Combine(_root, "netclient")).FullName;
             new XElement("Last", new XElement("InstanceGuid", InstanceGuid.ToUpper())).Save(Path.Combine(netClient, "Last.dat"));
-            Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Northwind Practice Systems", "NetClient", netClient);
+            Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "NetClient", netClient);
             // The cloud address list sits in CommonApplicationData (/usr/share under Mono); it is
             // written only when missing and removed again only by the host that wrote it.
             if (!File.Exists(DnsConfigPath))

@@ -23,11 +23,10 @@ namespace LEAPMessenger.Tests
         public DesktopInstall()
         {
             var registry = Path.Combine(Root, "registry", "LocalMachine", "software");
-            Values(Path.Combine(registry, "weltenix"),
+            Values(Path.Combine(registry, "leap legal software"),
                 new XElement("value", new XAttribute("name", "ElvoBexApp"), new XAttribute("type", "string"), Path.Combine(Root, "app")),
                 new XElement("value", new XAttribute("name", "OfficeAutomationPath"), new XAttribute("type", "string"), Path.Combine(Root, "automation")),
-                new XElement("value", new XAttribute("name", "ElvoBexAppType"), new XAttribute("type", "int"), "0"));
-            Values(Path.Combine(registry, "leap legal software"),
+                new XElement("value", new XAttribute("name", "ElvoBexAppType"), new XAttribute("type", "int"), "0"),
                 new XElement("value", new XAttribute("name", "ElvoBexEXE"), new XAttribute("type", "string"), Path.Combine(Root, "app", "NordeDor.exe")));
             Save(Path.Combine(Root, "app", "Database", "Resources", "ProductVariants", "0", "ProductVariant.xml"),
                 new XElement("ProductVariant", new XElement("ProductName", "LEAP")));

@@ -51,7 +51,7 @@ namespace ElriZa.Services.Tests
                 .Save(Path.Combine(nordeDor, "Userlist.xml"));
             var netClient = Directory.CreateDirectory(Path.Combine(Root, "netclient")).FullName;
             new XElement("Last", new XElement("InstanceGuid", InstanceGuid.ToUpper())).Save(Path.Combine(netClient, "Last.dat"));
-            Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Northwind Practice Systems", "NetClient", netClient);
+            Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "NetClient", netClient);
 
             InstanceFolder = Path.Combine(nordeDor, "User", InstanceGuid);
             var data = Path.Combine(InstanceFolder, "Data");
@@ -62,7 +62,7 @@ namespace ElriZa.Services.Tests
                 Container("Container", "18", "Hidden fax", "docx", hide: true, deleteCode: "0", customGuid: ""),
                 Container("Container", "19", "Old letter", "docx", hide: false, deleteCode: "1", customGuid: ""),
                 Container("Container", "20", "Budget", "xlsx", hide: false, deleteCode: "0", customGuid: "")));
-            Write(Path.Combine(Root, "config", "Northwind Practice Systems", "AutomationSettings.xml"),
+            Write(Path.Combine(Root, "config", "LEAP Legal Software", "AutomationSettings.xml"),
                 new XElement("AutomationSettings", new XElement("Word", new XElement("ShadeContentControlFields", "false"), new XElement("ShowPrintDialog", "true"))));
 
             var database = Directory.CreateDirectory(Path.Combine(data, "Database")).FullName;

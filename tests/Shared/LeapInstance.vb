@@ -22,9 +22,9 @@ Public Class LeapInstance
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
 
         Dim application = Directory.CreateDirectory(Path.Combine(Root, "app")).FullName
-        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "ElvoBexAppType", 0)
-        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "ElvoBexApp", application)
-        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "OfficeAutomationPath", Directory.CreateDirectory(Path.Combine(Root, "automation")).FullName)
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "ElvoBexAppType", 0)
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "ElvoBexApp", application)
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "OfficeAutomationPath", Directory.CreateDirectory(Path.Combine(Root, "automation")).FullName)
         Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\" & officeProgram, "", officeAssembly)
         Save(Path.Combine(application, "Version.xml"), New XElement("Version", New XElement("Number", "1.0.0")))
         Save(Path.Combine(application, "Database", "Resources", "ProductVariants", "0", "ProductVariant.xml"),
@@ -42,7 +42,7 @@ Public Class LeapInstance
         If Not File.Exists(dnsConfig) Then
             Save(dnsConfig, <DNSConfig><Server><ServerType>AWS Test</ServerType><DocsRESTAPIServiceURL>http://127.0.0.1:5001</DocsRESTAPIServiceURL></Server></DNSConfig>)
         End If
-        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Northwind Practice Systems", "NetClient", Path.Combine(Root, "netclient"))
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "NetClient", Path.Combine(Root, "netclient"))
     End Sub
 
     ''' <summary>The folder the automation watches for the desktop program's requests.</summary>

@@ -82,7 +82,7 @@ Module DirectoryPaths
 	Friend Property ProductVariant As DirectoryInfo
 	' Search (in the current user instance)
 	Friend Property Search As DirectoryInfo
-	' Settings folder (%AppData%\WelteNix)
+	' Settings folder (%AppData%\LEAP Legal Software)
 	Friend Property Settings As DirectoryInfo
 	' Staff (in the current user instance)
 	Friend Property Staff As DirectoryInfo
@@ -189,9 +189,9 @@ Module DirectoryPaths
 	Friend Function RefreshPathReferences(Optional showUserInfoError As Boolean = False) As LEAPFunctionResult
 		Dim oReturn As LEAPFunctionResult = LEAPFunctionResult.Failure
 		Try
-			Dim iProductVariant As Integer = CInt(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", "ElvoBexAppType", 0))
+			Dim iProductVariant As Integer = CInt(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "ElvoBexAppType", 0))
 
-			Settings = EnsureDirectoryExists(CombinePath(Environ("AppData"), "WelteNix"))
+			Settings = EnsureDirectoryExists(CombinePath(Environ("AppData"), "LEAP Legal Software"))
 
 			Application = ReturnPathFromRegistry("ElvoBexApp", "Application")
 			If IsNothing(Application) Then Exit Try
@@ -201,7 +201,7 @@ Module DirectoryPaths
 			NetClient = EnsureDirectoryExists(CombinePath(ProgramData.FullName, "Net Client"))
 			OfficeAutomation = ReturnPathFromRegistry("OfficeAutomationPath", "Office Automation")
 
-			Settings = EnsureDirectoryExists(CombinePath(Environ("AppData"), "WelteNix"))
+			Settings = EnsureDirectoryExists(CombinePath(Environ("AppData"), "LEAP Legal Software"))
 
 			FourDResource = New DirectoryInfo(CombinePath(Application.FullName, "Database\Resources"))
 			ProductVariant = New DirectoryInfo(CombinePath(FourDResource.FullName, $"ProductVariants\{iProductVariant}"))
@@ -374,11 +374,11 @@ Module DirectoryPaths
 
 	Function ReturnPathFromRegistry(sKey As String, sPathName As String) As DirectoryInfo
 		Dim sPath As String = ""
-		sPath = CStr(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix", sKey, sPath))
+		sPath = CStr(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", sKey, sPath))
 		If String.IsNullOrEmpty(sPath) Then
 			Throw New DirectoryNotFoundException(
 				$"The path to the {sPathName} directory was not found.",
-				New BrilaTroException($"The registry entry was empty: {"HKEY_LOCAL_MACHINE\SOFTWARE\WelteNix"}\{sKey}"))
+				New BrilaTroException($"The registry entry was empty: {"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software"}\{sKey}"))
 		End If
 		Return EnsureDirectoryExists(sPath)
 	End Function

@@ -60,6 +60,16 @@ Public Class MatterDocumentTests
         Assert.Contains("Dear Jane Citizen", document.Content.Text)
     End Sub
 
+    ''' <summary>Toggle Field Shading turns the shading on (off by default) and saves it in the automation settings that the
+    ''' core reads.</summary>
+    <Fact>
+    Public Sub ToggleFieldShading_SavesTheShadingInTheCoresSettings()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Shaded", document)
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnShadeContentControls")
+        Assert.Equal("True", BrilaTro.My.AutomationSettings.GetAutomationSettingsXml().<Word>.<ShadeContentControlFields>.Value)
+    End Sub
+
     ''' <summary>Save: the document is saved and the desktop program is asked to file it on its matter.</summary>
     <Fact>
     Public Sub Save_SavesTheDocumentAndAsksTheDesktopProgramToFileIt()

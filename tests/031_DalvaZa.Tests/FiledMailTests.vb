@@ -15,6 +15,16 @@ Public Class StartedOutlook
     Public Sub New()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Admin", "Firm.xml"),
                           <Firm Id="0b9d6a52-5c1f-4d3e-8a7b-6c5d4e3f2a1b"><ByLawyers>true</ByLawyers></Firm>)
+        ' The user chose Local as the attachment source in the settings window, which saves it through the services into the
+        ' automation settings file (written with the add-in's defaults at an earlier start).
+        Dim paths As New ElriZa.Services.LeapPathService()
+        paths.RefreshPaths()
+        LeapInstance.Save(paths.AutomationSettingsXMLPath, XElement.Parse(BrilaTro.My.Resources.DefaultAutomationSettings))
+        Dim settings As New ElriZa.Services.AutomationSettingsService(paths)
+        Dim general = settings.GetGeneralSettings()
+        general.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.FileSystem
+        settings.UpdateGeneralSettings(general)
+        settings.SaveAutomationSettings()
         Host = New DalvaZaHost.OutlookHost()
         ' An error painting a window is reported and the window stays, as WinForms' error box lets it go on (Continue); Mono's
         ' own handling ends every window instead (fAttachments' header painter needs visual styles, which Mono lacks here).
@@ -90,11 +100,10 @@ Public Class FiledMailTests
         Assert.InRange(CDbl(request.<Time_Entry>.Value), 1.5, 60)
     End Sub
 
-    ' Attachments as PDF in a filed mail's window lists the matter's documents to attach, under the list's columns (here the
-    ' user takes them from the local list that the desktop program keeps).
+    ' Attachments as PDF in a filed mail's window lists the matter's documents to attach, under the list's columns (from the
+    ' attachment source the user chose in the settings: Local, the list that the desktop program keeps).
     <Fact>
     Public Sub AttachmentsAsPdfListsTheMattersDocuments()
-        BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.FileSystem
         Dim matter = Guid.NewGuid()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Matters", matter.ToString() & "_DocList.xml"),
                           <Documents>

@@ -19,6 +19,16 @@ Public Class StartedOutlook
                           <Firm Id="0b9d6a52-5c1f-4d3e-8a7b-6c5d4e3f2a1b"><ByLawyers>true</ByLawyers></Firm>)
         _desktopPrograms = DesktopProgram.Start(Instance.Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
                                                     .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
+        ' The user chose Local as the attachment source in the settings window, which saves it through the services into the
+        ' automation settings file (written with the add-in's defaults at an earlier start).
+        Dim paths As New ElriZa.Services.LeapPathService()
+        paths.RefreshPaths()
+        LeapInstance.Save(paths.AutomationSettingsXMLPath, XElement.Parse(BrilaTro.My.Resources.DefaultAutomationSettings))
+        Dim settings As New ElriZa.Services.AutomationSettingsService(paths)
+        Dim general = settings.GetGeneralSettings()
+        general.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.FileSystem
+        settings.UpdateGeneralSettings(general)
+        settings.SaveAutomationSettings()
         Host = New DalvaZaHost.OutlookHost()
         ' The desktop program runs (the add-in looks for its process by name).
         File.Copy("/bin/sleep", Path.Combine(Instance.Root, "brilalio"))
@@ -104,11 +114,10 @@ Public Class FiledMailTests
         Assert.InRange(CDbl(request.<Time_Entry>.Value), 1.5, 60)
     End Sub
 
-    ' Attachments as PDF in a filed mail's window lists the matter's documents to attach, under the list's columns (here the
-    ' user takes them from the local list that the desktop program keeps).
+    ' Attachments as PDF in a filed mail's window lists the matter's documents to attach, under the list's columns (from the
+    ' attachment source the user chose in the settings: Local, the list that the desktop program keeps).
     <Fact>
     Public Sub AttachmentsAsPdfListsTheMattersDocuments()
-        BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.FileSystem
         Dim matter = Guid.NewGuid()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Matters", matter.ToString() & "_DocList.xml"),
                           <Documents>
@@ -127,7 +136,6 @@ Public Class FiledMailTests
     ' ClientComponentEndPoint with the user's sign-in, here the matter web APIs, which give those saved for the matter.
     <Fact>
     Public Sub AttachmentsAsPdfWithTheDefaultSourceListsTheMattersDocumentsOnline()
-        BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.Server
         Dim matter = Guid.NewGuid()
         Dim rows As String() = Nothing, questions As List(Of String)
         Using apis As New MatterWebApis.MatterWebApiServer()
@@ -136,7 +144,7 @@ Public Class FiledMailTests
                 " {""documentId"":""d2"",""docName"":""Old lease"",""ext"":""docx"",""createDate"":""2026-03-01T10:00:00"",""deleteCode"":true}," &
                 " {""documentId"":""d3"",""docName"":""Plan"",""ext"":""pdf"",""createDate"":""2026-03-05T10:00:00"",""deleteCode"":false}]")
             _outlook.ListDocumentsAt(apis.BaseUrl)
-            questions = AttachmentsAsPdf(Filed("Send the plan", "Ann Lee", matter), Nothing, rows)
+            questions = AttachmentsAsPdf(Filed("Send the plan", "Ann Lee", matter), Nothing, rows, online:=True)
         End Using
 
         Assert.Empty(questions)
@@ -147,7 +155,6 @@ Public Class FiledMailTests
     ' documents from the local list.
     <Fact>
     Public Sub AttachmentsAsPdfWithTheServerStoppedFallsBackToTheLocalListOnYes()
-        BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.Server
         Dim matter = Guid.NewGuid()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Matters", matter.ToString() & "_DocList.xml"),
                           <Documents><Document><RecordId>1</RecordId><Name>Local lease</Name><Created>2026-03-02</Created><Type>docx</Type><DeleteCode>0</DeleteCode></Document></Documents>)
@@ -155,15 +162,16 @@ Public Class FiledMailTests
             _outlook.ListDocumentsAt(stopped.BaseUrl)
         End Using
         Dim rows As String() = Nothing
-        Dim questions = AttachmentsAsPdf(Filed("Send the lease offline", "Ann Lee", matter), Nothing, rows)
+        Dim questions = AttachmentsAsPdf(Filed("Send the lease offline", "Ann Lee", matter), Nothing, rows, online:=True)
 
         Assert.Equal({"You are not connected to the internet."}, questions)
         Assert.Equal({"Local lease"}, rows)
     End Sub
 
     ''' <summary>The user clicks Attachments as PDF in the mail's window, answers Yes to each question (given back) and reads
-    ''' the list's columns and rows once no question is up, then cancels it.</summary>
-    Private Function AttachmentsAsPdf(mail As Outlook.MailItem, ByRef columns As String(), ByRef rows As String()) As List(Of String)
+    ''' the list's columns and rows once no question is up, then cancels it. Online: with the default source (the user's
+    ''' chosen source, Local, is back afterwards).</summary>
+    Private Function AttachmentsAsPdf(mail As Outlook.MailItem, ByRef columns As String(), ByRef rows As String(), Optional online As Boolean = False) As List(Of String)
         Dim questions As New List(Of String), listColumns As String() = Nothing, listRows As String() = Nothing
         Dim answering = AnswerModalBoxes(Sub(box)
                                  Dim list = box.Controls.Find("lvAttachments", True).OfType(Of ListView)().FirstOrDefault()
@@ -176,8 +184,14 @@ Public Class FiledMailTests
                                      box.DialogResult = DialogResult.Cancel
                                  End If
                              End Sub)
-        Host.Invoke("Microsoft.Outlook.Mail.Read", "getAttachmentsPDF", "onAction", mail.GetInspector)
-        answering.Stop()
+        Dim chosen = BrilaTro.My.AutomationSettings.DocListSource
+        If online Then BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.Server
+        Try
+            Host.Invoke("Microsoft.Outlook.Mail.Read", "getAttachmentsPDF", "onAction", mail.GetInspector)
+        Finally
+            BrilaTro.My.AutomationSettings.DocListSource = chosen
+            answering.Stop()
+        End Try
         columns = listColumns
         rows = listRows
         Return questions

@@ -64,6 +64,7 @@ namespace Microsoft.Office.Interop.Outlook
                 case OlItemType.olMailItem: return new MailItem(this);
                 case OlItemType.olAppointmentItem: return new AppointmentItem(this);
                 case OlItemType.olTaskItem: return new TaskItemClass(this);
+                case OlItemType.olContactItem: return new ContactItem(this);
                 default: throw new COMException("The stand-in makes no item of type " + ItemType);
             }
         }
@@ -107,7 +108,7 @@ namespace Microsoft.Office.Interop.Outlook
                          (OlDefaultFolders.olFolderDrafts, "Drafts"), (OlDefaultFolders.olFolderDeletedItems, "Deleted Items"),
                          (OlDefaultFolders.olFolderOutbox, "Outbox"), (OlDefaultFolders.olFolderCalendar, "Calendar"),
                          (OlDefaultFolders.olFolderContacts, "Contacts"), (OlDefaultFolders.olFolderTasks, "Tasks") })
-                _defaults[f.Item1] = (Folder)store.Folders.Add(f.Item2);
+                _defaults[f.Item1] = (Folder)store.Folders.Add(f.Item2, f.Item1);
             CurrentUser = new Recipient(app, "Current User", "user@localhost");
         }
 

@@ -2,8 +2,8 @@
 // the members the parts name.
 namespace Microsoft.Office.Interop.Outlook
 {
-    public enum OlItemType { olMailItem = 0, olAppointmentItem = 1, olTaskItem = 3 }
-    public enum OlObjectClass { olAppointment = 26, olMail = 43, olTask = 48, olTaskRequest = 49, olExplorer = 34, olInspector = 35 }
+    public enum OlItemType { olMailItem = 0, olAppointmentItem = 1, olContactItem = 2, olTaskItem = 3 }
+    public enum OlObjectClass { olAppointment = 26, olContact = 40, olMail = 43, olTask = 48, olTaskRequest = 49, olExplorer = 34, olInspector = 35 }
     public enum OlBodyFormat { olFormatUnspecified = 0, olFormatPlain = 1, olFormatHTML = 2, olFormatRichText = 3 }
     public enum OlDefaultFolders
     {

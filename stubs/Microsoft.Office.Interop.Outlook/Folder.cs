@@ -36,6 +36,10 @@ namespace Microsoft.Office.Interop.Outlook
         public View CurrentView => Views.Applied;
         public Store Store => new Store("Mailbox");
         public string FolderPath => (Parent is MAPIFolder p ? p.FolderPath : "") + "\\" + Name;
+        /// <summary>Whether Outlook's address book lists the folder (a contacts folder's setting).</summary>
+        public bool ShowAsOutlookAB { get; set; }
+        /// <summary>What Items.Add makes here when no type is given: set by the folder's type (Folders.Add).</summary>
+        internal OlItemType ItemType;
 
         public void Delete()
         {
@@ -67,6 +71,14 @@ namespace Microsoft.Office.Interop.Outlook
         {
             if (Items.Any(f => string.Equals(f.Name, Name, StringComparison.OrdinalIgnoreCase))) throw new COMException("Cannot create the folder.");
             var folder = new Folder(_app, _parent, Name);
+            // As in Outlook: a calendar, contacts or tasks folder holds those items; one of no type given takes its parent's.
+            folder.ItemType = Type == null ? _parent?.ItemType ?? OlItemType.olMailItem : (OlDefaultFolders)Convert.ToInt32(Type) switch
+            {
+                OlDefaultFolders.olFolderCalendar => OlItemType.olAppointmentItem,
+                OlDefaultFolders.olFolderContacts => OlItemType.olContactItem,
+                OlDefaultFolders.olFolderTasks => OlItemType.olTaskItem,
+                _ => OlItemType.olMailItem
+            };
             Items.Add(folder);
             return folder;
         }
@@ -91,7 +103,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public object Add(object Type = null)
         {
-            var type = Type == null ? OlItemType.olMailItem : (OlItemType)Convert.ToInt32(Type);
+            var type = Type == null ? _folder.ItemType : (OlItemType)Convert.ToInt32(Type);
             var item = (OutlookItem)_folder.App.CreateItem(type);
             item.Home = _folder;
             return item;

@@ -60,6 +60,8 @@ namespace Microsoft.Office.Interop.Outlook
         internal virtual bool Closing() => true;
         internal virtual bool Opening() => true;
         internal virtual bool Deleting() => true;
+        /// <summary>What SaveAs writes beyond the subject, body, recipients and attachments (a contact's fields).</summary>
+        internal virtual IEnumerable<XElement> Fields() => Enumerable.Empty<XElement>();
 
         public void Save()
         {
@@ -118,7 +120,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         /// <summary>Writes the item in a plain XML form (the stand-in's .msg).</summary>
         public void SaveAs(string Path, object Type = null) =>
-            new XDocument(new XElement("item", new XAttribute("class", Class), new XElement("subject", Subject), new XElement("body", Body),
+            new XDocument(new XElement("item", new XAttribute("class", Class), new XElement("subject", Subject), new XElement("body", Body), Fields(),
                 Recipients.List.Select(r => new XElement("recipient", new XAttribute("type", r.Type), r.Address)),
                 Attachments.List.Select(a => new XElement("attachment", a.FileName)))).Save(Path);
     }

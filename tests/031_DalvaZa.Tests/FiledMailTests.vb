@@ -5,8 +5,8 @@ Imports Xunit
 Imports DalvaZaHost
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' Outlook with the add-in started, on a desktop install whose desktop program runs. The add-in starts once in a process
-' (as in Outlook), so the cases share it.
+' Outlook with the add-in started, on a desktop install whose desktop program runs (with its stand-ins' answers to the
+' sign-in, tests/Shared/DesktopProgram.vb). The add-in starts once in a process (as in Outlook), so the cases share it.
 Public Class StartedOutlook
     Implements IDisposable
     Public ReadOnly Instance As New LeapInstance("outlook.exe", GetType(Outlook.Application).Assembly.Location)
@@ -15,6 +15,8 @@ Public Class StartedOutlook
     Public Sub New()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Admin", "Firm.xml"),
                           <Firm Id="0b9d6a52-5c1f-4d3e-8a7b-6c5d4e3f2a1b"><ByLawyers>true</ByLawyers></Firm>)
+        _desktopPrograms = DesktopProgram.Start(Instance.Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
+                                                    .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         Host = New DalvaZaHost.OutlookHost()
         ' An error painting a window is reported and the window stays, as WinForms' error box lets it go on (Continue); Mono's
         ' own handling ends every window instead (fAttachments' header painter needs visual styles, which Mono lacks here).
@@ -25,9 +27,11 @@ Public Class StartedOutlook
     End Sub
 
     Private ReadOnly _desktop As Process
+    Private ReadOnly _desktopPrograms As List(Of Process)
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _desktop.Kill()
+        _desktopPrograms.ForEach(Sub(p) p.Kill())
     End Sub
 End Class
 
@@ -139,6 +143,40 @@ Public Class FiledMailTests
         End If
         Assert.Equal("Loading Matters...", StatusShown())
         BrilaTro.Tools.StatusForm.StatusFormHide()
+    End Sub
+
+    ' With Outlook's address book setting on, opening a mail filed to a matter puts the matter's contacts in Outlook's
+    ' address book: the folder "Matter #<file number>" holds one contact for each address of the matter's cards (the
+    ' cards on the matter in the instance's database, each card's own file).
+    <Fact>
+    Public Sub OpeningAFiledMailPutsOneContactPerAddressOfTheMattersCardsInTheAddressBook()
+        Dim matter = Guid.NewGuid()
+        Dim data = Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data")
+        Using db As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Directory.CreateDirectory(Path.Combine(data, "Database")).FullName, "User.db"))
+            db.Open()
+            Call New Data.SQLite.SQLiteCommand("CREATE TABLE IF NOT EXISTS CardList (CardId TEXT); CREATE TABLE IF NOT EXISTS `Table` (RecordId TEXT, JSName TEXT);
+                CREATE TABLE IF NOT EXISTS MatterCards (MatterId TEXT, CardId TEXT, TableId TEXT, SubstitutionTableId TEXT)", db).ExecuteNonQuery()
+            For Each card In {("Ms Ann Lee", {"ann@lee.example", "ann.lee@firm.example"}), ("Bob Ray", {"bob@ray.example"})}
+                Dim id = Guid.NewGuid().ToString()
+                Dim insert As New Data.SQLite.SQLiteCommand("INSERT INTO CardList VALUES (@card); INSERT INTO MatterCards VALUES (@matter, @card, '12', NULL)", db)
+                insert.Parameters.AddWithValue("@card", id)
+                insert.Parameters.AddWithValue("@matter", matter.ToString())
+                insert.ExecuteNonQuery()
+                LeapInstance.Save(Path.Combine(data, "Cards", id & ".xml"), <Card><Description><%= card.Item1 %></Description><WebAddresses>
+                    <%= From a In card.Item2 Select <WebAddress><Type>Email</Type><Value><%= a %></Value></WebAddress> %></WebAddresses></Card>)
+            Next
+        End Using
+        Dim setting = BrilaTro.My.OutlookSettings.UseOutlookAddressBook
+        BrilaTro.My.OutlookSettings.UseOutlookAddressBook = True
+        Try
+            Filed("Lease terms", "Ann Lee", matter)
+        Finally
+            BrilaTro.My.OutlookSettings.UseOutlookAddressBook = setting
+        End Try
+
+        Dim folder = Host.Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts).Folders("Matter #F-Lease terms")
+        Assert.Equal({"ann.lee@firm.example", "ann@lee.example", "bob@ray.example"},
+                     folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.Email1Address).OrderBy(Function(a) a))
     End Sub
 
     ''' <summary>The text of the status window (it runs on a thread of its own), Nothing while none is up.</summary>

@@ -7,7 +7,7 @@ R=$1; O=$(realpath "$(dirname "$0")/bin/Debug/net48/Microsoft.Office.Interop.Out
 mkdir -p $R/app/Database/Resources/ProductVariants/0 $R/automation $R/local/NordeDor $R/netclient $R/config "/usr/share/RenmeNia/Cloud/Net Client"
 echo "<Version><Number>1.0.0</Number></Version>" > $R/app/Version.xml
 echo '<ProductVariant><ProductName>LEAP</ProductName></ProductVariant>' > $R/app/Database/Resources/ProductVariants/0/ProductVariant.xml
-echo "<Users><LastUserId>$U</LastUserId><User><UserId>$U</UserId><InstanceGUID>$I</InstanceGUID><Type>AWS Test</Type><UserName>jsmith</UserName><Country>0</Country><Retire>Never</Retire></User></Users>" > $R/local/NordeDor/Userlist.xml
+echo "<Users><LastInstanceGUID>$I</LastInstanceGUID><LastUserId>$U</LastUserId><User><UserId>$U</UserId><InstanceGUID>$I</InstanceGUID><Type>AWS Test</Type><UserName>jsmith</UserName><Country>0</Country><Retire>Never</Retire></User></Users>" > $R/local/NordeDor/Userlist.xml
 echo "<Last><InstanceGuid>${I^^}</InstanceGuid></Last>" | tee $R/netclient/Last.dat > "/usr/share/RenmeNia/Cloud/Net Client/Last.dat"
 MONO_REGISTRY_PATH=$R/registry csharp -e "var k=@\"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software\"; Microsoft.Win32.Registry.SetValue(k,\"ElvoBexAppType\",0); Microsoft.Win32.Registry.SetValue(k,\"ElvoBexApp\",\"$R/app\"); Microsoft.Win32.Registry.SetValue(k,\"OfficeAutomationPath\",\"$R/automation\"); Microsoft.Win32.Registry.SetValue(k,\"NetClient\",\"$R/netclient\"); Microsoft.Win32.Registry.SetValue(@\"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\outlook.exe\",\"\",\"$O\");"
 D=/usr/share/RenmeNia/Cloud/DNSConfig.xml

@@ -222,6 +222,40 @@ Public Class FiledMailTests
         BrilaTro.Tools.StatusForm.StatusFormHide()
     End Sub
 
+    ' With Outlook's address book setting on, opening a mail filed to a matter puts the matter's contacts in Outlook's
+    ' address book: the folder "Matter #<file number>" holds one contact for each address of the matter's cards (the
+    ' cards on the matter in the instance's database, each card's own file).
+    <Fact>
+    Public Sub OpeningAFiledMailPutsOneContactPerAddressOfTheMattersCardsInTheAddressBook()
+        Dim matter = Guid.NewGuid()
+        Dim data = Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data")
+        Using db As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Directory.CreateDirectory(Path.Combine(data, "Database")).FullName, "User.db"))
+            db.Open()
+            Call New Data.SQLite.SQLiteCommand("CREATE TABLE IF NOT EXISTS CardList (CardId TEXT); CREATE TABLE IF NOT EXISTS `Table` (RecordId TEXT, JSName TEXT);
+                CREATE TABLE IF NOT EXISTS MatterCards (MatterId TEXT, CardId TEXT, TableId TEXT, SubstitutionTableId TEXT)", db).ExecuteNonQuery()
+            For Each card In {("Ms Ann Lee", {"ann@lee.example", "ann.lee@firm.example"}), ("Bob Ray", {"bob@ray.example"})}
+                Dim id = Guid.NewGuid().ToString()
+                Dim insert As New Data.SQLite.SQLiteCommand("INSERT INTO CardList VALUES (@card); INSERT INTO MatterCards VALUES (@matter, @card, '12', NULL)", db)
+                insert.Parameters.AddWithValue("@card", id)
+                insert.Parameters.AddWithValue("@matter", matter.ToString())
+                insert.ExecuteNonQuery()
+                LeapInstance.Save(Path.Combine(data, "Cards", id & ".xml"), <Card><Description><%= card.Item1 %></Description><WebAddresses>
+                    <%= From a In card.Item2 Select <WebAddress><Type>Email</Type><Value><%= a %></Value></WebAddress> %></WebAddresses></Card>)
+            Next
+        End Using
+        Dim setting = BrilaTro.My.OutlookSettings.UseOutlookAddressBook
+        BrilaTro.My.OutlookSettings.UseOutlookAddressBook = True
+        Try
+            Filed("Lease terms", "Ann Lee", matter)
+        Finally
+            BrilaTro.My.OutlookSettings.UseOutlookAddressBook = setting
+        End Try
+
+        Dim folder = Host.Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts).Folders("Matter #F-Lease terms")
+        Assert.Equal({"ann.lee@firm.example", "ann@lee.example", "bob@ray.example"},
+                     folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.Email1Address).OrderBy(Function(a) a))
+    End Sub
+
     ''' <summary>The text of the status window (it runs on a thread of its own), Nothing while none is up.</summary>
     Private Function StatusShown() As String
         Dim window = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Name = "fStatus")

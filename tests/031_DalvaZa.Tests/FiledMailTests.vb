@@ -130,9 +130,7 @@ Public Class FiledMailTests
 
         Dim second As New Thread(Sub() Host.Invoke("Microsoft.Outlook.Mail.Read", "btnAttachments_AssignAttachments", "onAction", mail.GetInspector)) With {.IsBackground = True}
         second.Start()
-        ' Without the mend the step never ends. With it, after the other cases and under load, it was seen to take about
-        ' two minutes at times (a slow path not yet found, see the issue's note), so the bound is well above that.
-        If Not second.Join(180000) Then
+        If Not second.Join(30000) Then
             ' The window's thread waits on the lock that the hung step holds: it is let go, so the other cases can run.
             CType(GetType(BrilaTro.Tools.StatusForm.StatusForm).GetField("_formThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Thread).Interrupt()
             Assert.Fail("Assign attachments hung on the status window")

@@ -24,8 +24,7 @@ Public Class WordAddInFixture
         LeapInstance.Save(Path.Combine(data, "Matters", "MatterList.xml"), <Matters><Matter guid="7a1b2c3d-0000-4000-8000-000000000042"><FileNumber>2026/0042</FileNumber><DeleteCode>0</DeleteCode></Matter></Matters>)
         LeapInstance.Save(Path.Combine(data, "Admin", "Firm.xml"), <Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><ByLawyers>true</ByLawyers></Firm>)
         File.WriteAllText(Path.Combine(Root, "7a1b2c3d-0000-4000-8000-000000000042.json"), "{ ""client"": { ""name"": ""Jane Citizen"" } }")
-        _desktopPrograms = DesktopProgram.Start(Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
-                                                    .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
+        _desktopPrograms = DesktopProgram.Start(Root)
         Host = New JaltaNixHost.WordHost()
         ' The desktop program runs (the add-in looks for its process by name).
         File.Copy("/bin/sleep", Path.Combine(Root, "brilalio"))

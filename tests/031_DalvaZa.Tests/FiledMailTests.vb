@@ -17,8 +17,7 @@ Public Class StartedOutlook
     Public Sub New()
         LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Admin", "Firm.xml"),
                           <Firm Id="0b9d6a52-5c1f-4d3e-8a7b-6c5d4e3f2a1b"><ByLawyers>true</ByLawyers></Firm>)
-        _desktopPrograms = DesktopProgram.Start(Instance.Root, Function(exe, arguments) New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
-                                                    .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
+        _desktopPrograms = DesktopProgram.Start(Instance.Root)
         ' The user chose Local as the attachment source in the settings window, which saves it through the services into the
         ' automation settings file (written with the add-in's defaults at an earlier start).
         Dim paths As New ElriZa.Services.LeapPathService()
@@ -176,7 +175,7 @@ Public Class FiledMailTests
         Dim answering = AnswerModalBoxes(Sub(box)
                                  Dim list = box.Controls.Find("lvAttachments", True).OfType(Of ListView)().FirstOrDefault()
                                  If list Is Nothing Then
-                                     questions.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(box)))
+                                     questions.Add(MessageOf(box))
                                      box.DialogResult = DialogResult.Yes
                                  ElseIf Application.OpenForms.Cast(Of Form)().Count(Function(f) f.Modal) = 1 Then
                                      listColumns = list.Columns.Cast(Of ColumnHeader)().Select(Function(c) c.Text).ToArray()

@@ -4,7 +4,7 @@ Public Module ModalBoxes
 
     Public Function AnswerModalBoxes(Optional answer As Action(Of Windows.Forms.Form) = Nothing) As Windows.Forms.Timer
         If answer Is Nothing Then answer = Sub(f)
-                                               Console.Write($"[box '{f.Text}': {f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)}, closed] ")
+                                               Console.Write($"[box '{f.Text}': {MessageOf(f)}, closed] ")
                                                f.Close()
                                            End Sub
         Dim user As New Windows.Forms.Timer With {.Interval = 200}
@@ -15,6 +15,11 @@ Public Module ModalBoxes
                               End Sub
         user.Start()
         Return user
+    End Function
+
+    ''' <summary>The message a message box shows (Mono's MessageBox form keeps it in a field), Nothing for another form.</summary>
+    Public Function MessageOf(box As Windows.Forms.Form) As String
+        Return CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(box))
     End Function
 
 End Module

@@ -37,6 +37,7 @@ namespace Microsoft.Office.Interop.Word
         Document ActiveDocument { get; }
         Window ActiveWindow { get; }
         Templates Templates { get; }
+        AddIns AddIns { get; }
         Microsoft.Office.Core.LanguageSettings LanguageSettings { get; }
         ProtectedViewWindow ActiveProtectedViewWindow { get; }
         void ScreenRefresh();

@@ -1,6 +1,6 @@
 // Stand-in for Word's file formats: a document is written as plain XML of what the stand-in holds (text, fields, tables,
-// content controls, bookmarks, highlights, revisions, variables, custom XML parts) and read back; any other file opens
-// as plain text. The HTML formats get the text as paragraphs, the PDF format as lines on pages.
+// content controls, bookmarks, highlights, languages and proofing, revisions, variables, custom XML parts) and read
+// back; any other file opens as plain text. The HTML formats get the text as paragraphs, the PDF format as lines on pages.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -28,6 +28,10 @@ namespace Microsoft.Office.Interop.Word
                 doc.BookmarkMap.Select(b => new XElement("bookmark", new XAttribute("name", b.Key), new XAttribute("start", b.Value.Start), new XAttribute("end", b.Value.End))),
                 doc.Highlights.Where(h => h.Range.Story == doc.Main).Select(h => new XElement("highlight",
                     new XAttribute("start", h.Range.Start), new XAttribute("end", h.Range.End), new XAttribute("color", h.Color))),
+                doc.Languages.Where(l => l.Range.Story == doc.Main).Select(l => new XElement("language",
+                    new XAttribute("start", l.Range.Start), new XAttribute("end", l.Range.End), new XAttribute("id", l.Language))),
+                doc.Proofing.Where(p => p.Range.Story == doc.Main).Select(p => new XElement("noProofing",
+                    new XAttribute("start", p.Range.Start), new XAttribute("end", p.Range.End), new XAttribute("value", p.NoProofing))),
                 doc.Revisions.Select(r => new XElement("revision", new XAttribute("start", r.Range.Start), new XAttribute("end", r.Range.End),
                     new XAttribute("type", r.Inserted ? "insert" : "delete"))),
                 doc.VariableMap.Select(v => new XElement("variable", new XAttribute("name", v.Key), v.Value)),
@@ -99,6 +103,10 @@ namespace Microsoft.Office.Interop.Word
                 partIds[(string)p.Attribute("id")] = doc.CustomXMLParts.Add(p.Value);
             foreach (var h in root.Elements("highlight"))
                 doc.Highlights.Add((new Range(doc.Main, (int)h.Attribute("start"), (int)h.Attribute("end")), (WdColorIndex)Enum.Parse(typeof(WdColorIndex), (string)h.Attribute("color"))));
+            foreach (var l in root.Elements("language"))
+                doc.Languages.Add((new Range(doc.Main, (int)l.Attribute("start"), (int)l.Attribute("end")), (WdLanguageID)Enum.Parse(typeof(WdLanguageID), (string)l.Attribute("id"))));
+            foreach (var p in root.Elements("noProofing"))
+                doc.Proofing.Add((new Range(doc.Main, (int)p.Attribute("start"), (int)p.Attribute("end")), (int)p.Attribute("value")));
             foreach (var r in root.Elements("revision"))
                 doc.Revisions.Add((new Range(doc.Main, (int)r.Attribute("start"), (int)r.Attribute("end")), (string)r.Attribute("type") == "insert"));
             foreach (var v in root.Elements("variable")) doc.VariableMap[(string)v.Attribute("name")] = v.Value;

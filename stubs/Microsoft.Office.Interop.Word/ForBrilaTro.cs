@@ -1,7 +1,8 @@
 // Stand-in for Word (Microsoft.Office.Interop.Word), the members the automation core (007) calls beyond the others
 // here: the mail-merge fields of a document as MailMergeField items (its MERGEFIELD fields), the window-state
-// and built-in-property names, and the comparison of two documents (a new document with the revised text, the
-// differences marked as inserted and deleted words).
+// and built-in-property names, the comparison of two documents (a new document with the revised text, the
+// differences marked as inserted and deleted words), the template add-ins (those of Word's Startup folder installed as
+// Word starts) and the language and proofing of a range's text.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -12,6 +13,8 @@ using System.Text.RegularExpressions;
 namespace Microsoft.Office.Interop.Word
 {
     public enum WdWindowState { wdWindowStateNormal = 0, wdWindowStateMaximize = 1, wdWindowStateMinimize = 2 }
+
+    public enum WdLanguageID { wdEnglishUS = 1033, wdEnglishAUS = 3081 }
 
     public enum WdBuiltInProperty { wdPropertyTitle = 1, wdPropertySubject = 2, wdPropertyAuthor = 3, wdPropertyKeywords = 4, wdPropertyComments = 5 }
 
@@ -69,5 +72,75 @@ namespace Microsoft.Office.Interop.Word
     {
         /// <summary>Tracked changes: the range and whether it was inserted (else deleted).</summary>
         internal readonly List<(Range Range, bool Inserted)> Revisions = new List<(Range, bool)>();
+        /// <summary>The language and proofing set on spans of the text, as the highlights are kept.</summary>
+        internal readonly List<(Range Range, WdLanguageID Language)> Languages = new List<(Range, WdLanguageID)>();
+        internal readonly List<(Range Range, int NoProofing)> Proofing = new List<(Range, int)>();
+    }
+
+    public partial class Range
+    {
+        /// <summary>The language of the range's text, kept by the document (so a field's result read again has it); text
+        /// nobody set is in Word's default editing language.</summary>
+        public WdLanguageID LanguageID
+        {
+            get => Mark(Document.Languages, WdLanguageID.wdEnglishUS);
+            set => SetMark(Document.Languages, value);
+        }
+
+        /// <summary>Whether spelling and grammar checks skip the range's text (True -1, False 0), kept as LanguageID is.</summary>
+        public int NoProofing
+        {
+            get => Mark(Document.Proofing, 0);
+            set => SetMark(Document.Proofing, value);
+        }
+
+        private T Mark<T>(List<(Range Range, T Value)> marks, T none)
+        {
+            var hit = marks.LastOrDefault(m => m.Range.Story == Story && m.Range.Start <= Start && m.Range.End >= End);
+            return hit.Range == null ? none : hit.Value;
+        }
+
+        private void SetMark<T>(List<(Range Range, T Value)> marks, T value)
+        {
+            marks.RemoveAll(m => m.Range.InRange(this));
+            marks.Add((Duplicate, value));
+        }
+    }
+
+    public partial class ApplicationClass
+    {
+        /// <summary>Word's template add-ins; as Word starts it installs those in its Startup folder (AppData\Microsoft\Word\STARTUP).</summary>
+        public AddIns AddIns { get; } = new AddIns(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Word", "STARTUP"));
+    }
+
+    public class AddIns : IEnumerable
+    {
+        private readonly List<AddIn> _items = new List<AddIn>();
+
+        internal AddIns(string startup)
+        {
+            if (System.IO.Directory.Exists(startup)) foreach (var file in System.IO.Directory.GetFiles(startup, "*.dot*").OrderBy(f => f)) Add(file);
+        }
+
+        /// <summary>Adds a template to the list of add-ins and installs it unless Install is False; the file must be there.</summary>
+        public AddIn Add(string FileName, object Install = null)
+        {
+            var path = System.IO.Path.GetFullPath(FileName);
+            if (!System.IO.File.Exists(path)) throw new System.Runtime.InteropServices.COMException("Word cannot open the add-in " + path + ".");
+            var addIn = _items.FirstOrDefault(a => a.File == path);
+            if (addIn == null) _items.Add(addIn = new AddIn(path));
+            addIn.Installed = Install == null || Convert.ToBoolean(Install);
+            return addIn;
+        }
+
+        public IEnumerator GetEnumerator() => _items.ToList().GetEnumerator();
+    }
+
+    public class AddIn
+    {
+        internal readonly string File;
+        internal AddIn(string file) { File = file; }
+        public string Name => System.IO.Path.GetFileName(File);
+        public bool Installed { get; set; }
     }
 }

@@ -64,6 +64,9 @@ Module Program
         End If
         Dim host As New WordHost()
         Console.WriteLine("add-in active: " & JaltaNix.ThisAddIn.AddinActive)
+        For Each template As Microsoft.Office.Interop.Word.AddIn In host.Application.AddIns
+            Console.WriteLine("template add-in {0}: {1}", template.Name, If(template.Installed, "installed", "not installed"))
+        Next
         Dim until = DateTime.Now.AddMinutes(1)
         While args(0) = "-" AndAlso host.Application.Documents.Count = 0 AndAlso DateTime.Now < until
             Threading.Thread.Sleep(200)

@@ -22,6 +22,16 @@ Public Class AddInTests
         Assert.Equal("Save the current document and create a new document version on the Matter.", ribbon.RenmeNiaDocumentControl_btnSave.SuperTip)
     End Sub
 
+    ''' <summary>Start-up's add-in check: of the template add-ins installed as Word started, the LEAP03AUTOMATION one is
+    ''' uninstalled and the other left installed, and AutoExec completes.</summary>
+    <Fact>
+    Public Sub Startup_UninstallsTheConflictingTemplateAddInAndCompletesAutoExec()
+        Assert.True(BrilaTro.OfficeApplications.Word.Word.AutoExecHasFired)
+        Dim installed = _word.Host.Application.AddIns.Cast(Of Microsoft.Office.Interop.Word.AddIn).ToDictionary(Function(a) a.Name, Function(a) a.Installed)
+        Assert.False(installed("LEAP03AUTOMATION.dotm"))
+        Assert.True(installed("Letterhead.dotm"))
+    End Sub
+
     ''' <summary>Word's DocumentOpen: the add-in keeps the document (for reactivation) and tracks it as a document of no
     ''' matter.</summary>
     <Fact>

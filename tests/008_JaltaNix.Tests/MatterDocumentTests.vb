@@ -60,6 +60,18 @@ Public Class MatterDocumentTests
         Assert.Contains("Dear Jane Citizen", document.Content.Text)
     End Sub
 
+    ''' <summary>LEAP Spell Checker puts the merge fields' results (marked not to be proofed) in Australian English, proofed.</summary>
+    <Fact>
+    Public Sub LeapSpellChecker_ProofsTheFieldResultsInAustralianEnglish()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Spelled", document)
+        Dim fields = document.Fields.Cast(Of Microsoft.Office.Interop.Word.Field).ToList()
+        fields.ForEach(Sub(f) f.Result.NoProofing = True)
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnLeapSpellChecker")
+        Assert.Equal(2, fields.Count)
+        Assert.All(fields, Sub(f) Assert.Equal((Microsoft.Office.Interop.Word.WdLanguageID.wdEnglishAUS, 0), (f.Result.LanguageID, f.Result.NoProofing)))
+    End Sub
+
     ''' <summary>Toggle Field Shading turns the shading on (off by default) and saves it in the automation settings that the
     ''' core reads.</summary>
     <Fact>

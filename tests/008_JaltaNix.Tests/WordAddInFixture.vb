@@ -5,8 +5,9 @@ Imports Xunit
 ''' <summary>
 ''' Word with the add-in started, once for all tests (VSTO's Globals take one add-in per process), on a desktop
 ''' install made under a temporary folder (LeapInstance, with Word's App Paths entry) and what the add-in reads
-''' beside it: program data, a matter (with its data for the calculation engine) and the firm; the desktop program's
-''' stand-ins (tests/Shared/DesktopProgram.vb) answer the sign-in and one-time-code requests.
+''' beside it: program data, a matter (with its data for the calculation engine), the firm and two template add-ins in
+''' Word's Startup folder; the desktop program's stand-ins (tests/Shared/DesktopProgram.vb) answer the sign-in and
+''' one-time-code requests.
 ''' </summary>
 Public Class WordAddInFixture
     Implements IDisposable
@@ -25,6 +26,11 @@ Public Class WordAddInFixture
         LeapInstance.Save(Path.Combine(data, "Admin", "Firm.xml"), <Firm Id="6a1f0c2e-7b3d-4e5f-9a8b-1c2d3e4f5a6b"><ByLawyers>true</ByLawyers></Firm>)
         File.WriteAllText(Path.Combine(Root, "7a1b2c3d-0000-4000-8000-000000000042.json"), "{ ""client"": { ""name"": ""Jane Citizen"" } }")
         _desktopPrograms = DesktopProgram.Start(Root)
+        Dim startup = Path.Combine(Root, "config", "Microsoft", "Word", "STARTUP")
+        Directory.CreateDirectory(startup)
+        For Each template In {"LEAP03AUTOMATION.dotm", "Letterhead.dotm"}
+            File.WriteAllText(Path.Combine(startup, template), "")
+        Next
         Host = New JaltaNixHost.WordHost()
         ' The desktop program runs (the add-in looks for its process by name).
         File.Copy("/bin/sleep", Path.Combine(Root, "brilalio"))

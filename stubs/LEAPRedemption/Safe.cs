@@ -14,21 +14,19 @@ namespace LEAPRedemption
         public void Cleanup() { }
     }
 
-    /// <summary>An address: the sender of a mail item or the current user.</summary>
-    public partial class LEAPSafeRecipient
+    /// <summary>The sender of a mail item: an Outlook address entry (its Name and Address), as the code takes it.</summary>
+    public partial class LEAPSafeRecipient : AddressEntry
     {
-        internal LEAPSafeRecipient(string name, string address) { Name = name; Address = address; }
-        public string Name { get; }
-        public string Address { get; }
+        internal LEAPSafeRecipient(string name, string address) : base(name, address) { }
         public void Cleanup() { }
     }
 
+    /// <summary>The current user of the Outlook session: an Outlook address entry (its Name and Address).</summary>
     [ProgId("LEAPRedemption.LEAPSafeCurrentUser")]
-    public partial class LEAPSafeCurrentUser
+    public partial class LEAPSafeCurrentUser : AddressEntry
     {
-        private Recipient User => ApplicationClass.Current?.Session.CurrentUser ?? throw new COMException("No Outlook session is open.");
-        public string Name => User.Name;
-        public string Address => User.Address;
+        public LEAPSafeCurrentUser() : this(ApplicationClass.Current?.Session.CurrentUser ?? throw new COMException("No Outlook session is open.")) { }
+        private LEAPSafeCurrentUser(Recipient user) : base(user.Name, user.Address) { }
         public void Cleanup() { }
     }
 

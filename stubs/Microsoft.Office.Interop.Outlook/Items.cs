@@ -1,5 +1,6 @@
 // Stand-in for Outlook's items (Microsoft.Office.Interop.Outlook): mail items, appointments and tasks held in memory
-// with their recipients, attachments and properties; saving files them in a folder, sending moves mail to Sent Items.
+// with their recipients, attachments and properties; saving files them in a folder, sending moves mail to Sent Items,
+// delivery puts a mail from someone else in a folder as received.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -156,6 +157,17 @@ namespace Microsoft.Office.Interop.Outlook
             SentOn = DateTime.Now;
             App.Inspectors.Closed(this);
             Move(SaveSentMessageFolder ?? App.Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail));
+        }
+
+        /// <summary>The host's part, Outlook's delivery (its object model has no such member): the mail arrives in the folder as
+        /// Outlook files a mail received, sent by that sender, with its sent and received times (ItemAdd is raised there).</summary>
+        public void Deliver(MAPIFolder Folder, string FromName, string FromAddress)
+        {
+            SenderName = FromName;
+            SenderEmailAddress = FromAddress;
+            Sent = true;
+            SentOn = ReceivedTime = DateTime.Now;
+            Move(Folder);
         }
 
         public MailItem Reply() => Answer(false);

@@ -85,16 +85,17 @@ Public Class OutlookHost
         Return method.Invoke(Ribbon, {argument})
     End Function
 
-    ''' <summary>A mail from someone else arriving in the Inbox.</summary>
-    Public Function Receive(subject As String, sender As String, Optional attachment As String = Nothing) As Outlook.MailItem
+    ''' <summary>A mail from someone else (address: name.surname@example.com) to the user, delivered to the Inbox as Outlook delivers
+    ''' it (sent, with its sent and received times and its sender).</summary>
+    Public Function Receive(subject As String, sender As String, ParamArray attachments As String()) As Outlook.MailItem
         Dim mail As Outlook.MailItem = Application.CreateItem(Outlook.OlItemType.olMailItem)
         mail.Subject = subject
         mail.Body = "Body of " & subject
-        mail.SenderName = sender
-        mail.SenderEmailAddress = sender.Replace(" ", ".").ToLower() & "@example.com"
         mail.Recipients.Add(Application.Session.CurrentUser.Address)
-        If attachment IsNot Nothing Then mail.Attachments.Add(attachment)
-        mail.Move(Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox))
+        For Each attachment In attachments
+            mail.Attachments.Add(attachment)
+        Next
+        mail.Deliver(Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox), sender, sender.Replace(" ", ".").ToLower() & "@example.com")
         Return mail
     End Function
 

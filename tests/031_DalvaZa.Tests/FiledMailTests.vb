@@ -253,6 +253,75 @@ Public Class FiledMailTests
                      folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.Email1Address).OrderBy(Function(a) a))
     End Sub
 
+    ' Assign to Matter on a received mail with an attachment (what the matter dialog hands back) files it for the desktop
+    ' program: a Save_Email request with the mail's sender, recipients and matter, beside the mail and its attachment.
+    <Fact>
+    Public Sub AssigningAReceivedMailFilesItWithItsSenderAndAttachment()
+        Dim attachment = Path.Combine(Instance.Root, "Invoice.txt")
+        File.WriteAllText(attachment, "Invoice 42")
+        Dim mail = Host.Receive("Invoice for the lease", "Ann Lee", attachment)
+        Dim matter = Guid.NewGuid()
+        Host.Explorer.ClearSelection()
+        Host.Explorer.AddToSelection(mail)
+        Dim boxes = Answering()
+        BrilaTro.OfficeApplications.Outlook.Emails.OutlookEmail.AssignEmailToMatter(Host.Explorer, matter, "F-201", "", Nothing, False)
+        boxes.User.Stop()
+        Assert.Empty(boxes.Texts)
+
+        Dim filed = SavedEmail("Invoice for the lease")
+        Assert.Equal({"Received", "Received", "ann.lee@example.com", "Ann Lee", "user@localhost", matter.ToString(), "F-201"},
+                     {filed.<Status>.Value, filed.<Sent_or_Received>.Value, filed.<E_Mail_Address_Sender>.Value, filed.<E_Mail_Address_Sender_Name>.Value,
+                      filed.<E_Mail_Address_To>.Value, filed.<MatterId>.Value, filed.<Matter_File_Number>.Value})
+        Dim folder = Path.GetDirectoryName(filed.@file)
+        Assert.True(File.Exists(Path.Combine(folder, "MSG.MSG")))
+        Assert.Equal("Invoice 42", File.ReadAllText(Path.Combine(folder, filed...<Attachment>.Single().@File_Name)))
+    End Sub
+
+    ' A new mail to one To and one CC address, assigned to a matter of the user's matter list in its window and then sent,
+    ' is filed once sent: Save_Email with its recipients and the current user as its sender.
+    <Fact>
+    Public Sub SendingAMailOnAMatterFilesItWithItsRecipients()
+        Dim matter = Guid.NewGuid()
+        LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Matters", "MatterList.xml"),
+                          <Matters><Matter guid=<%= matter %>><FileNumber>F-202</FileNumber><DeleteCode>0</DeleteCode></Matter></Matters>)
+        Dim mail As Outlook.MailItem = Host.Application.CreateItem(Outlook.OlItemType.olMailItem)
+        mail.Subject = "Offer to settle"
+        mail.To = "bob@ray.example"
+        mail.CC = "cy@lee.example"
+        mail.Display()
+        Dim boxes = Answering()
+        BrilaTro.OfficeApplications.Outlook.Emails.OutlookEmail.AssignToMatter(mail, BrilaTro.OfficeApplications.Outlook.Emails.EmailEvents.LaunchInspectorEmailAssignment,
+                                                                               matter, "F-202", "", False, False, "")
+        mail.Send()
+        boxes.User.Stop()
+        Assert.Empty(boxes.Texts)
+
+        Dim filed = SavedEmail("Offer to settle")
+        Assert.Equal({"Sent Successfully", "bob@ray.example", "cy@lee.example", "user@localhost"},
+                     {filed.<Status>.Value, filed.<E_Mail_Address_To>.Value, filed.<E_Mail_Address_CC>.Value, filed.<E_Mail_Address_Sender>.Value})
+    End Sub
+
+    ''' <summary>The user at the screen: each modal box is read (its message, or a form's title) and closed.</summary>
+    Private Function Answering() As (User As Windows.Forms.Timer, Texts As List(Of String))
+        Dim texts As New List(Of String)
+        Dim user = AnswerModalBoxes(Sub(box)
+                                        texts.Add(If(MessageOf(box), box.Text))
+                                        box.Close()
+                                    End Sub)
+        Return (user, texts)
+    End Function
+
+    ''' <summary>The one Save_Email request written for the mail of that subject (its file in the attribute "file").</summary>
+    Private Function SavedEmail(subject As String) As XElement
+        Return Directory.GetFiles(Instance.Root, "XML.xml", SearchOption.AllDirectories).
+            Select(Function(f)
+                       Dim x = XElement.Load(f)
+                       x.SetAttributeValue("file", f)
+                       Return x
+                   End Function).
+            Single(Function(x) x.<Action>.Value = "Save_Email" AndAlso x.<Subject>.Value = subject)
+    End Function
+
     ''' <summary>The text of the status window (it runs on a thread of its own), Nothing while none is up.</summary>
     Private Function StatusShown() As String
         Dim window = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Name = "fStatus")

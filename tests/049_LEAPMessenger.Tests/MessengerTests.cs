@@ -28,8 +28,6 @@ namespace LEAPMessenger.Tests
                 requests[0].ToString(SaveOptions.DisableFormatting));
             Assert.Equal("<LEAP_Data><Action>Call</Action><MatterId>M-17</MatterId><PhoneNumber>+61 2 5550 1234</PhoneNumber></LEAP_Data>",
                 requests[1].ToString(SaveOptions.DisableFormatting));
-            // The shell starts the desktop program on its own: the messenger may end before the shell has written its line.
-            for (var i = 0; i < 100 && !(File.Exists(_desktop.LaunchedFile) && File.ReadAllLines(_desktop.LaunchedFile).Length == 2); i++) System.Threading.Thread.Sleep(100);
             Assert.Equal(2, File.ReadAllLines(_desktop.LaunchedFile).Count(l => l.EndsWith("NordeDor.exe")));
         }
 

@@ -79,6 +79,15 @@ namespace Microsoft.Office.Interop.Outlook
                 OlDefaultFolders.olFolderTasks => OlItemType.olTaskItem,
                 _ => OlItemType.olMailItem
             };
+            // As in Outlook, a folder shows a view from the start: the standard one of its type (view type 2 calendar, 7 people).
+            var (view, viewType) = folder.ItemType switch
+            {
+                OlItemType.olAppointmentItem => ("Calendar", 2),
+                OlItemType.olContactItem => ("People", 7),
+                OlItemType.olTaskItem => ("Simple List", 0),
+                _ => ("Compact", 0)
+            };
+            folder.Views.Add(view, viewType).Apply();
             Items.Add(folder);
             return folder;
         }

@@ -63,10 +63,18 @@ namespace Microsoft.Office.Interop.Outlook
         /// <summary>What SaveAs writes beyond the subject, body, recipients and attachments (a contact's fields).</summary>
         internal virtual IEnumerable<XElement> Fields() => Enumerable.Empty<XElement>();
 
+        private bool _writing;
+
+        /// <summary>Raises Write (a save from inside the item's own Write handler raises none, as in Outlook), then files the item.</summary>
         public void Save()
         {
             App.Inspectors.Items.FirstOrDefault(i => i.Item == this)?.TakeBody();
-            if (!Writing()) return;
+            if (!_writing)
+            {
+                _writing = true;
+                try { if (!Writing()) return; }
+                finally { _writing = false; }
+            }
             if (EntryID == null) EntryID = Guid.NewGuid().ToString("N").ToUpperInvariant() + Guid.NewGuid().ToString("N").ToUpperInvariant();
             if (Home == null) Home = App.Session.GetDefaultFolder(DefaultFolder);
             LastModificationTime = DateTime.Now;

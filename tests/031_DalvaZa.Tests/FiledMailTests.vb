@@ -254,7 +254,8 @@ Public Class FiledMailTests
     End Sub
 
     ' Assign to Matter on a received mail with an attachment (what the matter dialog hands back) files it for the desktop
-    ' program: a Save_Email request with the mail's sender, recipients and matter, beside the mail and its attachment.
+    ' program: a Save_Email request with the mail's sender, recipients and matter, beside the mail and its attachment; the
+    ' mail moves to the inbound LEAP folder (MoveAssignedEmail, on by default).
     <Fact>
     Public Sub AssigningAReceivedMailFilesItWithItsSenderAndAttachment()
         Dim attachment = Path.Combine(Instance.Root, "Invoice.txt")
@@ -275,15 +276,14 @@ Public Class FiledMailTests
         Dim folder = Path.GetDirectoryName(filed.@file)
         Assert.True(File.Exists(Path.Combine(folder, "MSG.MSG")))
         Assert.Equal("Invoice 42", File.ReadAllText(Path.Combine(folder, filed...<Attachment>.Single().@File_Name)))
+        Assert.Equal("Inbound LEAP Matter Based Emails", Host.Application.Session.GetItemFromID(mail.EntryID).Parent.Name)
     End Sub
 
     ' A new mail to one To and one CC address, assigned to a matter of the user's matter list in its window and then sent,
     ' is filed once sent: Save_Email with its recipients and the current user as its sender.
     <Fact>
     Public Sub SendingAMailOnAMatterFilesItWithItsRecipients()
-        Dim matter = Guid.NewGuid()
-        LeapInstance.Save(Path.Combine(Instance.Root, "local", "NordeDor", "User", LeapInstance.InstanceGuid, "Data", "Matters", "MatterList.xml"),
-                          <Matters><Matter guid=<%= matter %>><FileNumber>F-202</FileNumber><DeleteCode>0</DeleteCode></Matter></Matters>)
+        Dim matter = ListedMatter("F-202")
         Dim mail As Outlook.MailItem = Host.Application.CreateItem(Outlook.OlItemType.olMailItem)
         mail.Subject = "Offer to settle"
         mail.To = "bob@ray.example"

@@ -428,10 +428,10 @@ Public Module OutlookAppointment
             End If
             If bisZoomAppointmentExisting Then
                 'update & re-create
-                AppointmentAction(oAppointmentItem, AppointmentActions.UpdateVideoAppointment)
+                AppointmentAction(oAppointmentItem.AppointmentItem, AppointmentActions.UpdateVideoAppointment)
             Else
                 'delete
-                AppointmentAction(oAppointmentItem, AppointmentActions.DeleteVideoAppointment)
+                AppointmentAction(oAppointmentItem.AppointmentItem, AppointmentActions.DeleteVideoAppointment)
             End If
         End If
     End Sub

@@ -4,6 +4,7 @@
 // .../Content/tables/content/{id}; the diary under /diary/ is SuperDiary's. A matter's document list
 // (api/firms/{firm}/matters/{matter}/documents, at DNSConfig's ClientComponentEndPoint) is given in the form of the
 // desktop's <matter>_DocList.xml from the documents saved for the matter at docs/api/v1/matters/{matter}/correspondences.
+// The online meetings under api/Meetings (DNSConfig's ObvoLioIntegratorURL) are Meetings'.
 // Only the calls the parts make are served.
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -29,6 +30,8 @@ namespace MatterWebApis
         public ConcurrentDictionary<string, JToken> Store { get; } = new ConcurrentDictionary<string, JToken>();
         /// <summary>The diary API, under diary/.</summary>
         public SuperDiary Diary { get; } = new SuperDiary();
+        /// <summary>The online meetings API, under api/Meetings.</summary>
+        public Meetings Meetings { get; } = new Meetings();
         public string BaseUrl { get; }
 
         public MatterWebApiServer(int port = 0)
@@ -73,6 +76,12 @@ namespace MatterWebApis
             if (path.StartsWith("diary/"))
             {
                 var answer = Diary.Handle(request, path.Substring("diary/".Length), raw.ToArray()) ?? Tuple.Create(404, (JToken)new JObject { ["message"] = "Nothing at " + path });
+                Reply(context, answer.Item1, answer.Item2);
+                return;
+            }
+            if (path.StartsWith("api/Meetings"))
+            {
+                var answer = Meetings.Handle(request.HttpMethod, path, raw.ToArray()) ?? Tuple.Create(404, (JToken)new JObject { ["message"] = "Nothing at " + path });
                 Reply(context, answer.Item1, answer.Item2);
                 return;
             }
@@ -168,7 +177,7 @@ namespace MatterWebApis
 
     public static class Program
     {
-        /// <summary>MatterWebApis [PORT]: serves until Enter is pressed. Base URLs: http://127.0.0.1:PORT/docs/, /content/, /diary/, /schema/; ClientComponentEndPoint http://127.0.0.1:PORT.</summary>
+        /// <summary>MatterWebApis [PORT]: serves until Enter is pressed. Base URLs: http://127.0.0.1:PORT/docs/, /content/, /diary/, /schema/; ClientComponentEndPoint and ObvoLioIntegratorURL http://127.0.0.1:PORT.</summary>
         public static void Main(string[] args)
         {
             using (var server = new MatterWebApiServer(args.Length > 0 ? int.Parse(args[0]) : 0))

@@ -11,6 +11,6 @@ echo "<Users><LastInstanceGUID>$I</LastInstanceGUID><LastUserId>$U</LastUserId><
 echo "<Last><InstanceGuid>${I^^}</InstanceGuid></Last>" | tee $R/netclient/Last.dat > "/usr/share/RenmeNia/Cloud/Net Client/Last.dat"
 MONO_REGISTRY_PATH=$R/registry csharp -e "var k=@\"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software\"; Microsoft.Win32.Registry.SetValue(k,\"ElvoBexAppType\",0); Microsoft.Win32.Registry.SetValue(k,\"ElvoBexApp\",\"$R/app\"); Microsoft.Win32.Registry.SetValue(k,\"OfficeAutomationPath\",\"$R/automation\"); Microsoft.Win32.Registry.SetValue(k,\"NetClient\",\"$R/netclient\"); Microsoft.Win32.Registry.SetValue(@\"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\outlook.exe\",\"\",\"$O\");"
 D=/usr/share/RenmeNia/Cloud/DNSConfig.xml
-[ -e $D ] || echo '<DNSConfig><Server><ServerType>AWS Test</ServerType><LEAP365LoginURL>http://127.0.0.1:9/</LEAP365LoginURL><MarkerFile>Galnelia_Acc_RM_L.txt</MarkerFile><ClientComponentEndPoint>http://127.0.0.1:5001</ClientComponentEndPoint></Server></DNSConfig>' > $D
+[ -e $D ] || echo '<DNSConfig><Server><ServerType>AWS Test</ServerType><LEAP365LoginURL>http://127.0.0.1:9/</LEAP365LoginURL><MarkerFile>Galnelia_Acc_RM_L.txt</MarkerFile><ClientComponentEndPoint>http://127.0.0.1:5001</ClientComponentEndPoint><ObvoLioIntegratorURL>http://127.0.0.1:5001</ObvoLioIntegratorURL></Server></DNSConfig>' > $D
 mkdir -p $R/local/NordeDor/User/$I/Data/Admin
 echo '<Firm Id="0b9d6a52-5c1f-4d3e-8a7b-6c5d4e3f2a1b"><ByLawyers>true</ByLawyers></Firm>' > $R/local/NordeDor/User/$I/Data/Admin/Firm.xml

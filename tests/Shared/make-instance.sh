@@ -19,5 +19,5 @@ mkdir -p "$ROOT/local/NordeDor/User/$INSTANCE/Data/Matters" && echo '<Matter><Fi
 LAST="<Last><InstanceGuid>$(echo $INSTANCE | tr a-f A-F)</InstanceGuid></Last>"
 echo "$LAST" > "$ROOT/netclient/Last.dat"
 mkdir -p "/usr/share/RenmeNia/Cloud/Net Client" && echo "$LAST" > "/usr/share/RenmeNia/Cloud/Net Client/Last.dat"
-[ -f /usr/share/RenmeNia/Cloud/DNSConfig.xml ] || echo '<DNSConfig><Server><ServerType>AWS Test</ServerType><DocsRESTAPIServiceURL>http://127.0.0.1:5001</DocsRESTAPIServiceURL><MarkerFile>Galnelia_Acc_RM_L.txt</MarkerFile><ClientComponentEndPoint>http://127.0.0.1:5001</ClientComponentEndPoint></Server></DNSConfig>' > /usr/share/RenmeNia/Cloud/DNSConfig.xml
+[ -f /usr/share/RenmeNia/Cloud/DNSConfig.xml ] || echo '<DNSConfig><Server><ServerType>AWS Test</ServerType><DocsRESTAPIServiceURL>http://127.0.0.1:5001</DocsRESTAPIServiceURL><MarkerFile>Galnelia_Acc_RM_L.txt</MarkerFile><ClientComponentEndPoint>http://127.0.0.1:5001</ClientComponentEndPoint><ObvoLioIntegratorURL>http://127.0.0.1:5001</ObvoLioIntegratorURL></Server></DNSConfig>' > /usr/share/RenmeNia/Cloud/DNSConfig.xml
 echo "export MONO_REGISTRY_PATH='$ROOT/registry' XDG_DATA_HOME='$ROOT/local' XDG_CONFIG_HOME='$ROOT/config' AppData='$ROOT/config' LocalAppData='$ROOT/local' ProgramData='$ROOT/programdata'"

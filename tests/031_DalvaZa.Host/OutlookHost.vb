@@ -98,6 +98,19 @@ Public Class OutlookHost
         Return mail
     End Function
 
+    ''' <summary>
+    ''' Outlook started by the user has a main window, so the add-in records its process in the connection file as the host
+    ''' application, which the sign-in token is given to (a preview pane's gets none); Mono gives no process a main window
+    ''' handle, so the add-in records a preview pane here. This records the origin given for this process (the add-in reads
+    ''' the file at each sign-in).
+    ''' </summary>
+    Public Sub RecordOrigin(Optional origin As String = "HostApplication")
+        Dim connection = BrilaTro.My.AutomationSettings.HostApplication.ConnectionFileNamePath.FullName
+        Dim instances = XElement.Load(connection)
+        instances.<Instance>.Where(Function(i) i.<PID>.Value = CStr(Diagnostics.Process.GetCurrentProcess().Id)).Elements("Origin").ToList().ForEach(Sub(o) o.Value = origin)
+        instances.Save(connection)
+    End Sub
+
     Public Sub Shutdown()
         Dim entry As IEntryPoint = AddIn
         entry.OnShutdown()

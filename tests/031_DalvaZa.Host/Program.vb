@@ -1,9 +1,9 @@
 Imports System.IO
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' The run of the host example: two received mails, a draft, a task and an appointment; the user works on them through
-' the add-in's ribbon; afterwards the items are written to the folder given (as the stand-in saves them) and what the
-' add-in keeps on each is printed.
+' The run of the host example: two received mails, a draft, a task, an appointment and two appointments on a matter; the
+' user works on them through the add-in's ribbon; afterwards the items are written to the folder given (as the stand-in
+' saves them) and what the add-in keeps on each is printed.
 '   mono DalvaZaHost.exe <folder> <seconds>: no user steps; Outlook stays up that long for the requests of the desktop
 '   program and of the Word add-in (e.g. Email as PDF), then the items it holds (open, drafts, sent) and their
 '   attachments are written out.
@@ -81,8 +81,29 @@ Module Program
         task.Display()
         Step_(host, "assign a task", "Microsoft.Outlook.Task", "btnTask_MatterAdd", task.GetInspector)
 
+        ' Two appointments the desktop program makes on a matter (its Create_Appointment request, as 007's request handler
+        ' hands it on), each open in its window: the user adds a video conference to each, then moves the first on an hour
+        ' and saves it. The meetings are the meetings API's at DNSConfig's ObvoLioIntegratorURL (which prints them), made with
+        ' the sign-in token that the desktop program gives Outlook's main process.
+        host.RecordOrigin()
+        Dim conferences As New List(Of Outlook.AppointmentItem)
+        For Each subject In {"Settlement conference", "Mediation"}
+            BrilaTro.OfficeApplications.Outlook.Appointments.OutlookAppointment.CreateAppointment(
+                <Create_Appointment><MatterId>7a1b2c3d-0000-4000-8000-000000000042</MatterId><AppointmentInformation>
+                    <Subject><%= subject %></Subject><Location>Room 4</Location>
+                    <Start_DateTime><%= Today.AddDays(1).AddHours(10).ToString("s") %></Start_DateTime>
+                    <End_DateTime><%= Today.AddDays(1).AddHours(11).ToString("s") %></End_DateTime></AppointmentInformation></Create_Appointment>)
+            conferences.Add(host.Application.ActiveInspector().CurrentItem)
+            Step_(host, $"video conference on '{subject}'", "Microsoft.Outlook.Appointment", "TabMeetingGrpRenmeNia_btnVideoConference", conferences.Last().GetInspector)
+            Console.WriteLine("  location: " & conferences.Last().Location)
+        Next
+        conferences(0).Start = conferences(0).Start.AddHours(1)
+        conferences(0).End = conferences(0).End.AddHours(1)
+        conferences(0).Save()
+        Console.WriteLine($"moved '{conferences(0).Subject}' to {conferences(0).Start:s} and saved")
+
         Console.WriteLine("items:")
-        For Each item As Object In New Object() {mail1, mail2, draft, task, appointment}
+        For Each item As Object In New Object() {mail1, mail2, draft, task, appointment}.Concat(conferences)
             Show(host, item)
             item.SaveAs(ItemFile(folder, item))
         Next

@@ -82,7 +82,7 @@ Module Program
         Step_(host, "assign a task", "Microsoft.Outlook.Task", "btnTask_MatterAdd", task.GetInspector)
 
         ' Two appointments the desktop program makes on a matter (its Create_Appointment request, as 007's request handler
-        ' hands it on), each open in its window: the user adds a video conference to each, then moves the first on an hour
+        ' hands it on), each open in its window: the user adds a video conference to each, then moves the second on an hour
         ' and saves it. The meetings are the meetings API's at DNSConfig's ObvoLioIntegratorURL (which prints them), made with
         ' the sign-in token that the desktop program gives Outlook's main process.
         host.RecordOrigin()
@@ -97,10 +97,11 @@ Module Program
             Step_(host, $"video conference on '{subject}'", "Microsoft.Outlook.Appointment", "TabMeetingGrpRenmeNia_btnVideoConference", conferences.Last().GetInspector)
             Console.WriteLine("  location: " & conferences.Last().Location)
         Next
-        conferences(0).Start = conferences(0).Start.AddHours(1)
-        conferences(0).End = conferences(0).End.AddHours(1)
-        conferences(0).Save()
-        Console.WriteLine($"moved '{conferences(0).Subject}' to {conferences(0).Start:s} and saved")
+        Dim moved = conferences.Last()
+        moved.Start = moved.Start.AddHours(1)
+        moved.End = moved.End.AddHours(1)
+        moved.Save()
+        Console.WriteLine($"moved '{moved.Subject}' to {moved.Start:s} and saved")
 
         Console.WriteLine("items:")
         For Each item As Object In New Object() {mail1, mail2, draft, task, appointment}.Concat(conferences)

@@ -95,18 +95,14 @@ Public Class FiledMailTests
     ' the mail has been open.
     <Fact>
     Public Sub AddTimeEntryInAFiledMailsWindowRequestsTheTimeItWasOpenOnItsMatter()
-        Dim boxes As New List(Of String)
-        Dim answering = AnswerModalBoxes(Sub(box)
-                                 boxes.Add(box.Text)
-                                 box.Close()
-                             End Sub)
+        Dim boxes = Answering()
         Dim matter = Guid.NewGuid()
         Dim mail = Filed("Time spent", "Ann Lee", matter)
         Thread.Sleep(1500)
         Host.Invoke("Microsoft.Outlook.Mail.Read", "TabReadMessageGrpRenmeNia_btnAddTimeEntry", "onAction", mail.GetInspector)
-        answering.Stop()
+        boxes.User.Stop()
 
-        Assert.Empty(boxes)
+        Assert.Empty(boxes.Texts)
         Dim request = Directory.GetFiles(Instance.RequestsToDesktop, "DocToLeap_*.xml").Select(Function(f) XElement.Load(f)).
             Single(Function(x) x.<Action>.Value = "Save_New_Time_Entry")
         Assert.Equal(matter.ToString(), request.<MatterId>.Value)

@@ -2,6 +2,10 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Xunit
 
+' The classes run one after another: Mono, loading the add-in's assemblies for several test classes started side by side,
+' crashed the test process (SIGSEGV) or failed every test with "Method has zero rva".
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The status window (on a thread of its own) as the actions show it: a message shown right after the window was hidden
 ''' comes up in a new window.

@@ -93,18 +93,6 @@ namespace Microsoft.Office.Interop.Word
             get => Mark(Document.Proofing, 0);
             set => SetMark(Document.Proofing, value);
         }
-
-        private T Mark<T>(List<(Range Range, T Value)> marks, T none)
-        {
-            var hit = marks.LastOrDefault(m => m.Range.Story == Story && m.Range.Start <= Start && m.Range.End >= End);
-            return hit.Range == null ? none : hit.Value;
-        }
-
-        private void SetMark<T>(List<(Range Range, T Value)> marks, T value)
-        {
-            marks.RemoveAll(m => m.Range.InRange(this));
-            marks.Add((Duplicate, value));
-        }
     }
 
     public partial class ApplicationClass

@@ -1,6 +1,7 @@
 // Stand-in for Word's Range (Microsoft.Office.Interop.Word): a span of one story's text held in memory, with only
 // the members the parts call.
 using System;
+using System.Collections.Generic;
 using System.Linq;
 
 namespace Microsoft.Office.Interop.Word
@@ -104,12 +105,22 @@ namespace Microsoft.Office.Interop.Word
         /// <summary>The highlight over the whole range (kept by the document, so other ranges over the text see it).</summary>
         public WdColorIndex HighlightColorIndex
         {
-            get => Document.Highlights.LastOrDefault(h => h.Range.Story == Story && h.Range.Start <= Start && h.Range.End >= End).Color;
-            set
-            {
-                Document.Highlights.RemoveAll(h => h.Range.InRange(this));
-                Document.Highlights.Add((Duplicate, value));
-            }
+            get => Mark(Document.Highlights, default(WdColorIndex));
+            set => SetMark(Document.Highlights, value);
+        }
+
+        /// <summary>The value of the document's last mark that covers the whole range, or none.</summary>
+        private T Mark<T>(List<(Range Range, T Value)> marks, T none)
+        {
+            var hit = marks.LastOrDefault(m => m.Range.Story == Story && m.Range.Start <= Start && m.Range.End >= End);
+            return hit.Range == null ? none : hit.Value;
+        }
+
+        /// <summary>Marks the range with the value, in place of the marks within it.</summary>
+        private void SetMark<T>(List<(Range Range, T Value)> marks, T value)
+        {
+            marks.RemoveAll(m => m.Range.InRange(this));
+            marks.Add((Duplicate, value));
         }
         public Font Font { get; set; } = new Font();
         public ParagraphFormat ParagraphFormat { get; set; } = new ParagraphFormat();

@@ -33,5 +33,13 @@ namespace BrataNia.Client.Sync.Requests
         {
             return itemXml.Element(name);
         }
+
+        /// <summary>
+        /// A copy of the item's element, with its attributes and payload.
+        /// </summary>
+        public XElement ToXml()
+        {
+            return new XElement(itemXml);
+        }
     }
 }

@@ -27,9 +27,7 @@ namespace BrataNia.Client.Sync.Requests
 
             foreach (RequestItem item in ItemKeyList)
             {
-                // The item object, not its XML, is passed as content, so it is written as its
-                // string form.
-                requestItemListXml.Add(new XElement("RequestItem", item));
+                requestItemListXml.Add(item.ToXml());
             }
 
             return requestItemListXml;

@@ -147,6 +147,29 @@ namespace ElriZa.Services.Tests
         }
 
         [Fact]
+        public async System.Threading.Tasks.Task Renaming_a_column_of_a_table_field_rebinds_its_section_once()
+        {
+            var document = NewDocument("Rows: ");
+            new ElriZa.Content.Repository.EntityRepository<ElriZa.Content.Models.LeapAsk, ElriZa.Content.Repository.WordDocumentDataStore>(
+                ElriZa.Content.Repository.XmlConverterFactory.GetXmlConverter<ElriZa.Content.Models.LeapAsk>(), new ElriZa.Content.Repository.WordDocumentDataStore(document))
+                .AddOrUpdate(new ElriZa.Content.Models.LeapAsk { Id = "A1", Name = "Items" }, "A1");
+            var info = new TalveRexumentInfo { WordDocument = document };
+            var table = document.Tables.Add(document.Range(6, 6), 1, 2);
+            var service = ServiceLocator.Resolve<ILeapTableFieldContentControlService>();
+            var columns = new[] { "Qty", "Cost" };
+            for (var i = 0; i < columns.Length; i++)
+            {
+                table.Cell(1, i + 1).Range.Select();
+                service.InsertTableField(info, new TableFieldInfo { MappingType = ElriZa.Content.Contracts.Models.MappingType.Question, Mapping = "A1", TableId = "T1", PropertyName = columns[i], RepeatTableRow = true, Title = "Items" });
+            }
+
+            var changed = await new ElriZa.Services.FixFieldBindings.LeapTableFieldsBindingsFixer().UpdateBinding(
+                info, "au", "aud", "A1", "Qty", "Count", System.Threading.CancellationToken.None);
+
+            Assert.Equal(new[] { "LEAPask/A1" }, changed.ToArray());
+        }
+
+        [Fact]
         public void A_plain_text_field_is_refused_around_other_content_controls()
         {
             var document = NewDocument("Client: ");

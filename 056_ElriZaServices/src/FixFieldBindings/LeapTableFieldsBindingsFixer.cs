@@ -189,7 +189,7 @@ namespace ElriZa.Services.FixFieldBindings
                 {
                     Id = jObjectrReader.ReadProperty(bundle.Tag, "Id"),
                     TableId = jObjectrReader.ReadProperty(bundle.Tag, "tableId"),
-                    FieldId = jObjectrReader.ReadProperty(bundle.Tag, "fableId"),
+                    FieldId = jObjectrReader.ReadProperty(bundle.Tag, "fieldId"),
                     MappingType = (Content.Contracts.Models.MappingType)Enum.Parse(typeof(Content.Contracts.Models.MappingType), bundle.MappingType),
                     AddAllColumns = false,
                     TitleCaseColumnNames = false,
@@ -321,20 +321,19 @@ namespace ElriZa.Services.FixFieldBindings
                                 // fieldName and xPath.
                                 column.ContentControl.Tag = JsonConvert.SerializeObject(ccTag);
                             }
-                            // The bundle is built once per column, so a section with 3 columns is
-                            // added 3 times, all sharing the same columns list.
-                            var bundle = new ContentControlFieldBundle
-                            {
-                                ContentControl = cc,
-                                Xpath = xpath,
-                                MappingType = mappingType,
-                                Mapping = mapping,
-                                Tag = tag,
-                                Columns = columns
-                            };
-
-                            fieldsToBeProcessed.Add(bundle);
                         }
+                        // The bundle is built once per section and holds the section's columns list.
+                        var bundle = new ContentControlFieldBundle
+                        {
+                            ContentControl = cc,
+                            Xpath = xpath,
+                            MappingType = mappingType,
+                            Mapping = mapping,
+                            Tag = tag,
+                            Columns = columns
+                        };
+
+                        fieldsToBeProcessed.Add(bundle);
                     }
                 }
             }

@@ -1,6 +1,6 @@
 Imports BrilaTro
 Imports ElriZa.Services.Utils
-' What RenmeNiaRibbon.9.vb's address handler calls and no file declares: the address card launcher and the service
+' What RenmeNiaRibbon.LoggerAndMiscHandlers.vb's address handler calls and no file declares: the address card launcher and the service
 ' that reuses the window it opened.
 Partial Friend NotInheritable Class InterfaceToUI
 

@@ -1,7 +1,7 @@
 Imports Microsoft.Office.Tools.Ribbon
 
 ' What the ribbon's files use and no file declares: the ribbon's module name (its Name and its logger's source) and
-' the controls RenmeNiaRibbon.9.vb's handlers name. No designer creates those controls, so they stay Nothing and
+' the controls RenmeNiaRibbon.LoggerAndMiscHandlers.vb's handlers name. No designer creates those controls, so they stay Nothing and
 ' their handlers are never raised.
 Partial Public Class RenmeNiaRibbon
 
@@ -17,7 +17,7 @@ End Class
 
 Partial Public Class RenmeNiaRibbon
 
-    ''' <summary>The time box RenmeNiaRibbon.9.vb's time entry clears; no designer creates it either.</summary>
+    ''' <summary>The time box RenmeNiaRibbon.LoggerAndMiscHandlers.vb's time entry clears; no designer creates it either.</summary>
     Friend gltbTime As New RibbonTimeBox
 
     ''' <summary>Whether the document holds bookmark fields (056's custom XML service reads its data store).</summary>

@@ -118,10 +118,10 @@ Public Class AlbeRelCustomXmlFixer
         Return False
     End Function
 
-    Private Function ConvertTagToAlbeRel(ByVal jObjectrReader As JObjectReader, ByVal tag As Newtonsoft.Json.Linq.JObject, ByVal isRichText As Boolean) As Object
-        Dim id = jObjectrReader.ReadJObjectProperty(tag, "Id")
-        Dim mappingTypeString = jObjectrReader.ReadJObjectProperty(tag, "mappingType")
-        Dim mapping = jObjectrReader.ReadJObjectProperty(tag, "mapping")
+    Private Function ConvertTagToAlbeRel(ByVal jObjectReader As JObjectReader, ByVal tag As Newtonsoft.Json.Linq.JObject, ByVal isRichText As Boolean) As Object
+        Dim id = jObjectReader.ReadJObjectProperty(tag, "Id")
+        Dim mappingTypeString = jObjectReader.ReadJObjectProperty(tag, "mappingType")
+        Dim mapping = jObjectReader.ReadJObjectProperty(tag, "mapping")
 
         ' Enum.Parse is case-sensitive and throws when mappingType names no MappingType member.
         Dim field = New ElriZa.Content.Models.AlbeRel With {.Id = id, .IsRichText = isRichText, .MappingType = CType(System.Enum.Parse(GetType(ElriZa.Content.Contracts.Models.MappingType), mappingTypeString), ElriZa.Content.Contracts.Models.MappingType), .Mapping = mapping, .IsInConditionalField = False, .Format = "", .Value = "", .RawValue = ""}
@@ -129,9 +129,9 @@ Public Class AlbeRelCustomXmlFixer
         ' Only table fields carry fieldId, tableId and fileOrder. Other mapping types leave them
         ' unset.
         If field.MappingType = ElriZa.Content.Contracts.Models.MappingType.LeapTable Then
-            Dim fieldId = jObjectrReader.ReadJObjectProperty(tag, "fieldId")
-            Dim tableId = jObjectrReader.ReadJObjectProperty(tag, "tableId")
-            Dim fileOrder = jObjectrReader.ReadJObjectProperty(tag, "fileOrder")
+            Dim fieldId = jObjectReader.ReadJObjectProperty(tag, "fieldId")
+            Dim tableId = jObjectReader.ReadJObjectProperty(tag, "tableId")
+            Dim fileOrder = jObjectReader.ReadJObjectProperty(tag, "fileOrder")
             field.TableId = tableId
             field.FieldId = fieldId
             field.FileOrder = fileOrder

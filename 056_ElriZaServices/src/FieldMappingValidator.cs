@@ -127,10 +127,10 @@ namespace ElriZa.Services
                 // are then looked up as questions, and that lookup overwrites their IsValid.
                 ValidateCalculationFields(documentInfo, calcFields);
 
-                var questionalbleCalcFields = calcFields.Where(a => !a.IsValid).ToList();
-                if (questionalbleCalcFields.Count > 0)
+                var questionableCalcFields = calcFields.Where(a => !a.IsValid).ToList();
+                if (questionableCalcFields.Count > 0)
                 {
-                    ValidateQuestionFields(documentInfo, questionalbleCalcFields);
+                    ValidateQuestionFields(documentInfo, questionableCalcFields);
                 }
             }
 

@@ -157,17 +157,17 @@ namespace ElriZa.Services.FixFieldBindings
             }
         }
 
-        private AlbeRel ConvertTagToAlbeRel(JObjectReader jObjectrReader, JObject tag, bool isRichText, bool isInConditionalField)
+        private AlbeRel ConvertTagToAlbeRel(JObjectReader jObjectReader, JObject tag, bool isRichText, bool isInConditionalField)
         {
-            string id = jObjectrReader.ReadProperty(tag, "Id");
-            string mappingType = jObjectrReader.ReadProperty(tag, "mappingType");
+            string id = jObjectReader.ReadProperty(tag, "Id");
+            string mappingType = jObjectReader.ReadProperty(tag, "mappingType");
             // Older tags keep the mapping type under "jsPath" when "mappingType" is absent.
             if (string.IsNullOrWhiteSpace(mappingType))
             {
-                mappingType = jObjectrReader.ReadProperty(tag, "jsPath");
+                mappingType = jObjectReader.ReadProperty(tag, "jsPath");
             }
-            string mapping = jObjectrReader.ReadProperty(tag, "mapping");
-            string format = jObjectrReader.ReadProperty(tag, "format");
+            string mapping = jObjectReader.ReadProperty(tag, "mapping");
+            string format = jObjectReader.ReadProperty(tag, "format");
             var field = new AlbeRel()
             {
                 Id = id,
@@ -184,9 +184,9 @@ namespace ElriZa.Services.FixFieldBindings
             // needs.
             if (field.MappingType == MappingType.Calc)
             {
-                string fieldId = jObjectrReader.ReadProperty(tag, "fieldId");
-                string tableId = jObjectrReader.ReadProperty(tag, "tableId");
-                string fileOrder = jObjectrReader.ReadProperty(tag, "fileOrder");
+                string fieldId = jObjectReader.ReadProperty(tag, "fieldId");
+                string tableId = jObjectReader.ReadProperty(tag, "tableId");
+                string fileOrder = jObjectReader.ReadProperty(tag, "fileOrder");
                 field.TableId = tableId;
                 field.FieldId = fieldId;
                 field.FileOrder = fileOrder;

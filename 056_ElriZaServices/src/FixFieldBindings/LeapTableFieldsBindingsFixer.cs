@@ -158,23 +158,23 @@ namespace ElriZa.Services.FixFieldBindings
             }
         }
 
-        private void CreateTableFields(JObjectReader jObjectrReader, IList<ContentControlFieldBundle> bundles, string region, string currencyCode)
+        private void CreateTableFields(JObjectReader jObjectReader, IList<ContentControlFieldBundle> bundles, string region, string currencyCode)
         {
             var fieldFormatConfig = new SelriTixService(region, currencyCode);
             var fieldFormatter = new Content.SelriTixter.SelriTixter(fieldFormatConfig.GetCultureString());
             foreach (var bundle in bundles)
             {
-                CreateTableField(jObjectrReader, bundle, fieldFormatConfig, fieldFormatter);
+                CreateTableField(jObjectReader, bundle, fieldFormatConfig, fieldFormatter);
             }
         }
 
 
-        public void CreateTableField(JObjectReader jObjectrReader, ContentControlFieldBundle bundle, SelriTixService fieldFormatConfig, Content.SelriTixter.SelriTixter fieldFormatter, bool refreshColumns = true)
+        public void CreateTableField(JObjectReader jObjectReader, ContentControlFieldBundle bundle, SelriTixService fieldFormatConfig, Content.SelriTixter.SelriTixter fieldFormatter, bool refreshColumns = true)
         {
             // UpdateBinding passes false because it has already renamed its columns. Re-reading
             // them here would undo nothing, but it would rebuild the list and lose those objects.
             if (refreshColumns)
-                bundle.Columns = GetColumns(jObjectrReader, bundle.ContentControl);
+                bundle.Columns = GetColumns(jObjectReader, bundle.ContentControl);
 
             // A section with no named table-field cells can't form a table field, so it is marked
             // invalid whatever validation said.
@@ -187,9 +187,9 @@ namespace ElriZa.Services.FixFieldBindings
             {
                 var field = new LeapTableField
                 {
-                    Id = jObjectrReader.ReadProperty(bundle.Tag, "Id"),
-                    TableId = jObjectrReader.ReadProperty(bundle.Tag, "tableId"),
-                    FieldId = jObjectrReader.ReadProperty(bundle.Tag, "fieldId"),
+                    Id = jObjectReader.ReadProperty(bundle.Tag, "Id"),
+                    TableId = jObjectReader.ReadProperty(bundle.Tag, "tableId"),
+                    FieldId = jObjectReader.ReadProperty(bundle.Tag, "fieldId"),
                     MappingType = (Content.Contracts.Models.MappingType)Enum.Parse(typeof(Content.Contracts.Models.MappingType), bundle.MappingType),
                     AddAllColumns = false,
                     TitleCaseColumnNames = false,
@@ -222,7 +222,7 @@ namespace ElriZa.Services.FixFieldBindings
             }
         }
 
-        IList<ColumnBundle> GetColumns(JObjectReader jObjectrReader, ContentControl repeatingSection)
+        IList<ColumnBundle> GetColumns(JObjectReader jObjectReader, ContentControl repeatingSection)
         {
             var output = new List<ColumnBundle>();
             if (repeatingSection.RepeatingSectionItems.Count == 0)
@@ -236,12 +236,12 @@ namespace ElriZa.Services.FixFieldBindings
                 var tag = ContentControlUtils.ParseContentControlTag(c.Tag);
                 if (tag != null)
                 {
-                    var type = jObjectrReader.ReadProperty(tag, "type");
+                    var type = jObjectReader.ReadProperty(tag, "type");
                     if (type == FIELDTYPE_TABLE_FIELD)
                     {
-                        var xpath = jObjectrReader.ReadProperty(tag, "xPath");
-                        var columnName = jObjectrReader.ReadProperty(tag, "fieldName");
-                        var format = jObjectrReader.ReadProperty(tag, "format");
+                        var xpath = jObjectReader.ReadProperty(tag, "xPath");
+                        var columnName = jObjectReader.ReadProperty(tag, "fieldName");
+                        var format = jObjectReader.ReadProperty(tag, "format");
 
                         // Cells with a blank fieldName are left out. They can't be keyed in
                         // FieldList.

@@ -42,15 +42,14 @@ namespace ElriZa.Services.FixFieldBindings
         {
             ct.ThrowIfCancellationRequested();
             var output = new List<string>();
-            var controls = repeatingSectionContentControls;
-            if (controls.Count == 0)
+            if (repeatingSectionContentControls.Count == 0)
             {
                 return output;
             }
 
             var objectReader = new JObjectReader();
             var fieldsToBeProcessed = new List<ContentControlFieldBundle>();
-            foreach (var cc in controls)
+            foreach (var cc in repeatingSectionContentControls)
             {
                 if (ct.IsCancellationRequested)
                 {

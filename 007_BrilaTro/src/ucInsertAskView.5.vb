@@ -21,7 +21,7 @@ Partial Friend Class ucInsertAskView
         End If
     End Sub
 
-    'Issue 19206: Create LEAP Field From an Ask
+    'Create LEAP Field From an Ask
     Private Sub CreateAlbeRelFromAsk(ask As LeapAsk, insertAsCheckbox As Boolean, op As LeapValueOps)
         Try
             'INFRA-36 Disabled context menu items on locked document/Field
@@ -117,7 +117,7 @@ Partial Friend Class ucInsertAskView
             Dim pt = New Point(e.X, e.Y)
             Dim node As TreeNode = tvAsks.GetNodeAt(pt)
 
-            'Disable context menus for mapped questions Issue 20427
+            'Disable context menus for mapped questions
             If Not node Is Nothing AndAlso CType(node.Tag, NodeTag).Type = QuestionNodeTypes.Question Then
                 menuDelete.Visible = True
                 menuDuplicate.Visible = True

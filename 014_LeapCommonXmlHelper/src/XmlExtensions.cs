@@ -657,11 +657,11 @@ namespace Leap.Common.XmlHelper
 
             foreach (var item in splits)
             {
-                // For the input "a/b" the probes are "/a" and then "/a/b", i.e. absolute paths
-                // from the document root, not relative to xml.
+                // For the input "a/b" the probes are "./a" and then "./a/b", i.e. paths
+                // relative to xml.
                 xpathSoFar += "/" + item;
 
-                element = xml.Find(xpathSoFar); //看之前的路径是否已存在
+                element = xml.Find("." + xpathSoFar); //看之前的路径是否已存在
                 if (element != null)
                 {
                     currentNode = element;

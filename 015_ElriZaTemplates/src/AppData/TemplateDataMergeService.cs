@@ -37,7 +37,11 @@ namespace ElriZa.Templates.AppData
                 var newTable = newEnotesList.ENoteTables.First(a => a.Name == oldTable.Name);
 
                 // Cell changes are worked out from the first row only and then applied to every
-                // row, so an old table with no rows throws here.
+                // row, so a table is left as it is when either side has no rows.
+                if (!oldTable.Rows.Values.Any() || !newTable.Rows.Values.Any())
+                {
+                    continue;
+                }
                 var oldCells = oldTable.Rows.Values.First().Cells;
                 var newCells = newTable.Rows.Values.First().Cells;
 

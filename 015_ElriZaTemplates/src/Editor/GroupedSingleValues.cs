@@ -45,12 +45,13 @@ namespace ElriZa.Templates.Editor
 
         /// <summary>
         /// Duplicates are found by XPath, which is built from the group and the field name. The
-        /// incoming value's Group is set only when it is added, so its XPath is checked while it
-        /// still carries its old group.
+        /// incoming value's Group is set only when it is added, so a probe carrying this group
+        /// and the value's name is checked instead.
         /// </summary>
         public void AddField(SingleValue singleValue)
         {
-            if (!Fields.Contains(singleValue))
+            var probe = new SingleValue(this.Name, singleValue.Name, string.Empty, "String");
+            if (!Fields.Contains(probe))
             {
                 singleValue.Group = this.Name;
                 Fields.Add(singleValue);

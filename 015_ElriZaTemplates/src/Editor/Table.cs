@@ -149,6 +149,8 @@ namespace ElriZa.Templates.Editor
             this.ValidateColumnName(columnName);
             this._ColumnNames.Add(columnName);
             this._TemplateFieldDataTypes.Add(dataType);
+            foreach (var row in this.Rows)
+                row.Cells.Add(string.Empty);
         }
 
         /// <summary>

@@ -26,11 +26,14 @@ namespace ElriZa.Templates.Editor
             {
                 var tblElement = new XElement(ns + tbl.Name);
 
-                // An empty table still writes one empty item. The parser then sees a table element
-                // with no columns and drops it.
+                // An empty table still writes one empty item. It carries the column names with
+                // empty values so the parser keeps the table and its columns.
                 if (tbl.Rows.Count == 0)
                 {
-                    tblElement.Add(new XElement(ns + "item")); // Create empty item element
+                    var emptyItem = new XElement(ns + "item"); // Create empty item element
+                    foreach (var col in tbl.ColumnNames)
+                        emptyItem.Add(new XAttribute(col, string.Empty));
+                    tblElement.Add(emptyItem);
                 }
                 else
                 {

@@ -132,7 +132,7 @@ namespace NorvoRa.Application
             {
                 // If the registry value is missing, the empty default makes the Processing folder
                 // relative to the working directory.
-                var LEAPHome = Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "ElvoBexData", "").ToString();
+                var LEAPHome = (Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\LEAP Legal Software", "ElvoBexData", "") ?? "").ToString();
 
                 var directory = Path.Combine(LEAPHome, @"SolvoRo\Processing\");
                 System.IO.Directory.CreateDirectory(directory);

@@ -69,8 +69,11 @@ namespace NorvoRa.Application
             }
             catch (Exception ex)
             {
-                // Errors here only reach debug output; they are not written to the log file.
+                // Errors here are written to debug output and the log file, and the process exits with a failure code.
                 Debug.WriteLine(ex.Message + Environment.NewLine + ex.StackTrace);
+                Log.LogEvent(ex.Message + Environment.NewLine + ex.StackTrace);
+                Log.WriteLogToFile();
+                Environment.ExitCode = 1;
             }
         }
 

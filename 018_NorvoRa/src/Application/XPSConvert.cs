@@ -38,6 +38,7 @@ namespace NorvoRa.Application
                 // The fallback reads the same stream that Aspose may have already partly consumed.
                 Log.LogEvent("Could not load file with Aspose, trying PDF sharp");
 
+                XpsStream.Seek(0, SeekOrigin.Begin);
                 pdfSharpDocument = XpsDocument.Open(XpsStream);
                 DocumentType = DocumentTypes.PDFSharp;
             }

@@ -50,7 +50,10 @@ namespace ElriZa.Content.Interop
 			oContentControl.Title = GetContentControlTitle(docTableName, docFieldName, fileOrder, jsPath);
 			oContentControl.LockContentControl = false;
 			oContentControl.LockContents = false;
-			oContentControl.MultiLine = true;
+			if (oContentControl.Type == WdContentControlType.wdContentControlText)
+			{
+				oContentControl.MultiLine = true;
+			}
 			oContentControl.Tag = createTagData(tableId, fieldId, fileOrder, id, oContentControl.XMLMapping.XPath, "AlbeRel", jsPath);
 			// Add placeholder text
 			oContentControl.SetPlaceholderText(null, null, " ");

@@ -653,13 +653,18 @@ namespace ElriZa.Content.Interop
                     var fileOrderAttr = fieldNode.SelectSingleNode("@FileOrder");
                     var fieldNameAttr = fieldNode.SelectSingleNode("@FieldName");
                     // Only nodes that match both the old table id and the old file order are
-                    // rewritten. A missing FileOrder attribute makes Text throw here, and the
-                    // catch skips that node.
-                    if (tableIdAttr.Text == oldTableId && fileOrderAttr.Text == oldFileOrder)
+                    // rewritten. A missing FileOrder attribute is treated as file order "1",
+                    // as in GetFieldsToReplace.
+                    string fileOrder = fileOrderAttr?.Text;
+                    if (string.IsNullOrEmpty(fileOrder)) fileOrder = "1";
+                    if (tableIdAttr.Text == oldTableId && fileOrder == oldFileOrder)
                     {
 
                         tableIdAttr.Text = newTableId;
-                        fileOrderAttr.Text = newFileOrder;
+                        if (fileOrderAttr != null)
+                            fileOrderAttr.Text = newFileOrder;
+                        else
+                            customPart.AddNode(fieldNode, FILE_ORDER_NODE, "", null, MsoCustomXMLNodeType.msoCustomXMLNodeAttribute, newFileOrder);
 
                         string fieldId = fieldNode.SelectSingleNode("@FieldId").Text;
                         // The new mapping is looked up by field id. If the id is absent, the
@@ -758,7 +763,7 @@ namespace ElriZa.Content.Interop
         public void DeleteAllCustomXmlPart(Microsoft.Office.Interop.Word.Document wordDocument)
         {
             // Only non-built-in parts are deleted. Word's own document property parts remain.
-            foreach (CustomXMLPart xmlPart in wordDocument.CustomXMLParts)
+            foreach (CustomXMLPart xmlPart in wordDocument.CustomXMLParts.Cast<CustomXMLPart>().ToList())
                 if (!xmlPart.BuiltIn) xmlPart.Delete();
         }
 
@@ -848,7 +853,7 @@ namespace ElriZa.Content.Interop
 
             if (root == null) return;
 
-            foreach (CustomXMLNode child in root.ChildNodes)
+            foreach (CustomXMLNode child in root.ChildNodes.Cast<CustomXMLNode>().ToList())
             {
                 // Only element children are deleted. Text and other non-element nodes under the
                 // root are kept.

@@ -71,6 +71,10 @@ namespace RenteFen.Client.FrontView.Util
                     if (LogSettings.GetInstance().Mode == LogMode.Verbose)
                         _log.Info(@"MMF Global\ElvoBexIPC does not exist");
                 }
+                catch (Exception ex)
+                {
+                    _log.Error(ex);
+                }
             }
         }
 

@@ -190,23 +190,19 @@ namespace ElriZa.LocalCalc
 			try
 			{
 				//Read the input from the Named Pipe using the UTF-8 encoding.
-				var sr = new StreamReader(pipeClient, Encoding.UTF8);
-
 				var responseBytes = new List<byte>();
 
 				var done = false;
 				while (!done)
 				{
-					// Each char is stored as one byte, so any non-ASCII character in the reply is
-					// garbled or makes Convert.ToByte throw. A read at end of stream (-1) also
-					// throws, which becomes a read_response_error.
-					int b = sr.Read();
-					responseBytes.Add(Convert.ToByte(b));
+					// Raw bytes are collected and decoded as UTF-8 once the reply is complete.
+					// Reading stops at the ETX byte or at end of stream.
+					int b = pipeClient.ReadByte();
 
-					var nextByte = sr.Peek();
-					// Reading stops before the ETX byte, so the terminator is never part of the
-					// response.
-					done = nextByte == END_OF_TEXT_CHAR || nextByte == -1;
+					// The ETX terminator is never part of the response.
+					done = b == END_OF_TEXT_CHAR || b == -1;
+					if (!done)
+						responseBytes.Add((byte)b);
 				}
 
 				var response = responseBytes.ToArray();

@@ -22,9 +22,9 @@ namespace ElriZa.JS
             func = func.Replace("\r\n", "\n");
             var result = await _engine.EvaluateDocumentCalculations<JToken>(context, func, paramValues, token, totp);
 
-            // A null result is checked before the status, so a null result returns the type's
-            // default even when the status is "error".
-            if (result.Result == null)
+            // A null result returns the type's default unless the status is "error",
+            // which is raised below.
+            if (result.Result == null && result.Status != "error")
             {
                 switch (returnDataType)
                 {

@@ -12,6 +12,7 @@ public class ConnectionManager : IConnectionManager
 
     public void AddConnection(string sessionId, string connectionId)
     {
+        lock (_connections)
         if (_connections.Where(c => c.ConnectionId == connectionId).Select(c => c.ConnectionId).Count() <= 0)
         {
             _connections.Add(new ConnectionInfo()
@@ -24,15 +25,21 @@ public class ConnectionManager : IConnectionManager
 
     public void RemoveConnection(string connectionId)
     {
-        var item = _connections.Where(c => c.ConnectionId == connectionId).FirstOrDefault();
-        if (item != null)
+        lock (_connections)
         {
-            _connections.Remove(item);
+            var item = _connections.Where(c => c.ConnectionId == connectionId).FirstOrDefault();
+            if (item != null)
+            {
+                _connections.Remove(item);
+            }
         }
     }
 
     public List<string> GetConnections(string connectionName)
     {
-        return _connections.Where(c => c.ConnectionName == connectionName).Select(c => c.ConnectionId).ToList();
+        lock (_connections)
+        {
+            return _connections.Where(c => c.ConnectionName == connectionName).Select(c => c.ConnectionId).ToList();
+        }
     }
 }

@@ -7,28 +7,39 @@ namespace AutomationCore.Infrastructure.Services
     {
         public void AddMessage(string sessionId, AutomationCorePayload payload)
         {
-            _messages.Add(new MessageInfo()
+            lock (_lock)
             {
-                Payload = payload,
-                MessageId = Guid.NewGuid(),
-                SessionId = sessionId,
-            });
+                _messages.Add(new MessageInfo()
+                {
+                    Payload = payload,
+                    MessageId = Guid.NewGuid(),
+                    SessionId = sessionId,
+                });
+            }
         }
 
         public List<MessageInfo> GetMessages(string sessionId)
         {
-            return _messages.Where(c => c.SessionId == sessionId).ToList();
+            lock (_lock)
+            {
+                return _messages.Where(c => c.SessionId == sessionId).ToList();
+            }
         }
 
         public void RemoveMessage(Guid MessageId)
         {
-            var message = _messages.Where(c => c.MessageId == MessageId).FirstOrDefault();
-            if (message != null)
+            lock (_lock)
             {
-                _messages.Remove(message);
+                var message = _messages.Where(c => c.MessageId == MessageId).FirstOrDefault();
+                if (message != null)
+                {
+                    _messages.Remove(message);
+                }
             }
         }
 
         private List<MessageInfo> _messages = new List<MessageInfo>();
+
+        private readonly object _lock = new object();
     }
 }

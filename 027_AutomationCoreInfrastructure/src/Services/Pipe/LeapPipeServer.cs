@@ -75,7 +75,17 @@ public class LeapPipeServer : IAsyncDisposable, IDisposable
 
         // The async lambda returns at its first await, so the thread ends early while monitoring
         // continues on the thread pool; IsAlive does not track the loop.
-        _pipeStreamThread = new(async () => await MonitorPipeStreamAsync(_pipeCancelToken.Token));
+        _pipeStreamThread = new(async () =>
+        {
+            try
+            {
+                await MonitorPipeStreamAsync(_pipeCancelToken.Token);
+            }
+            catch (Exception)
+            {
+                IsRunning = false;
+            }
+        });
         _pipeStreamThread.Start();
     }
 

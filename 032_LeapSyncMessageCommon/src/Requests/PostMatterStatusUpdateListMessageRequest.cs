@@ -40,7 +40,7 @@ namespace Leap.SyncMessage.Common.Requests
                 // /></MatterStatusUpdates>. A null Status leaves out that attribute.
                 messageXml.Add(new XElement("Matter",
                     new XAttribute("id", matterStatus.MatterId),                    
-                    new XAttribute("status", matterStatus.Status)));
+                    matterStatus.Status == null ? null : new XAttribute("status", matterStatus.Status)));
             }
 
             return messageXml.ToString();

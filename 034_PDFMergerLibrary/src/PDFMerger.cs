@@ -74,7 +74,14 @@ namespace PDFMergerLibrary
                     }
                 }
 
-                source.Save();
+                if (sourcePDFPath == destination)
+                {
+                    source.Save();
+                }
+                else
+                {
+                    source.Save(destination);
+                }
             }
         }
 

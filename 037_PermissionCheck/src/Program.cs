@@ -111,7 +111,8 @@ namespace PermissionCheck
             List<string> list = CustomSearcher.GetDirectories(dirPath, "*", SearchOption.AllDirectories);
 
             //Ignore C:\Program Files (x86) on Windows 10, can never get write access by design
-            if (dirPath == @"C:\Program Files (x86)\Fabrikam Suite" & IsDirectoryWritable(dirPath) > 0)
+            continue_count = IsDirectoryWritable(dirPath);
+            if (dirPath == @"C:\Program Files (x86)\Fabrikam Suite" & continue_count > 0)
             {
                 Console.WriteLine("---- This is normal for C: Drive on Windows 10 - exiting check for C: ProgramFiles");
                 return 1;

@@ -23,6 +23,14 @@ namespace NorvoRa.PrinterInstall
 
             var sc = new ServiceController(serviceName);
             sc.Start();
+            sc.Refresh();
+            while (sc.Status == ServiceControllerStatus.StartPending)
+            {
+                System.Threading.Thread.Sleep(250);
+                sc.Refresh();
+            }
+            if (sc.Status != ServiceControllerStatus.Running)
+                throw new InvalidOperationException("The watcher service did not start.");
             sc.WaitForStatus(ServiceControllerStatus.Running);
 
         }

@@ -17,6 +17,7 @@ namespace NorvoRa.PrinterInstall
         const int PRINTER_SERVER_ACCESS = 1;
         const int PRINTER_ALL_ACCESS = 983052;
         const int ERROR_INSUFFICIENT_BUFFER = 122;
+        const int ERROR_ALREADY_EXISTS = 183;
         const int PRINTER_ATTRIBUTE_QUEUED = 0x00000001;
 
         #region Winspool COM
@@ -233,6 +234,11 @@ namespace NorvoRa.PrinterInstall
             {
                 throw new Win32Exception(Marshal.GetLastWin32Error());
             }
+            // A port that already exists is the port the printer needs, so that status counts as success.
+            if (b != 0 && b != ERROR_ALREADY_EXISTS)
+            {
+                throw new Win32Exception((int)b);
+            }
         }
 
         internal static void DeleteLocalPort(string portName)
@@ -257,6 +263,10 @@ namespace NorvoRa.PrinterInstall
             if (!ok)
             {
                 throw new Win32Exception(Marshal.GetLastWin32Error());
+            }
+            if (b != 0)
+            {
+                throw new Win32Exception((int)b);
             }
         }
 
@@ -360,7 +370,7 @@ namespace NorvoRa.PrinterInstall
             // connections.
             if (EnumPrinters(PrinterEnumFlags.PRINTER_ENUM_LOCAL, null, 2, IntPtr.Zero, 0, ref pcbNeeded, ref pcReturned))
             {
-                throw new Exception("EnumPrinters should fail!");
+                return new PRINTER_INFO_2[0];
             }
             int hr = Marshal.GetLastWin32Error();
 
@@ -478,8 +488,12 @@ namespace NorvoRa.PrinterInstall
 
         internal static void InstallWindowsPrinterDriver(string DriverName)
         {
-            InstallPrinterDriverFromPackage(null, null, DriverName, null, 0);
+            int result = InstallPrinterDriverFromPackage(null, null, DriverName, null, 0);
             int hr = Marshal.GetLastWin32Error();
+            if (result != 0)
+            {
+                throw new Win32Exception(result);
+            }
             // ERROR_INSUFFICIENT_BUFFER is treated like success here, as is a zero last error.
             if (!(hr == ERROR_INSUFFICIENT_BUFFER) && hr != 0)
             {
@@ -494,9 +508,17 @@ namespace NorvoRa.PrinterInstall
             var outPath = new StringBuilder(buffSz);
             // The upload writes the driver store path of the package into outPath, which the
             // install call then uses in place of the original INF path.
-            UploadPrinterDriverPackage(null, InfPath, null, 0, hwnd, outPath, ref buffSz);
-            InstallPrinterDriverFromPackage(null, outPath.ToString(), DriverName, null,0);
+            int result = UploadPrinterDriverPackage(null, InfPath, null, 0, hwnd, outPath, ref buffSz);
+            if (result != 0)
+            {
+                throw new Win32Exception(result);
+            }
+            result = InstallPrinterDriverFromPackage(null, outPath.ToString(), DriverName, null,0);
             int hr = Marshal.GetLastWin32Error();
+            if (result != 0)
+            {
+                throw new Win32Exception(result);
+            }
             if (!(hr == ERROR_INSUFFICIENT_BUFFER) && hr != 0)
             {
                 throw new Win32Exception(hr);

@@ -143,25 +143,30 @@ namespace DocumentBuilder.Services
                  // after the affected set is known.
                  string templateDataXml = isBase64Encoded ? request.LeapTemplateDataXml.Base64Decode() : request.LeapTemplateDataXml;
                 
-                var matterValues = await GetMatterValues(userInfo, allValueSources, affectedItems, dc, templateDataXml);
-                var templateDataValues = GetTemplateDataPaths(customXmlFields, templateDataXml);
-                var contentValues = new ContentValues
+                try
                 {
-                    ValueSources = allValueSourcesDictionary,
-                    MatterValues = matterValues,
-                    TemplateDataValues = templateDataValues
-                };
+                    var matterValues = await GetMatterValues(userInfo, allValueSources, affectedItems, dc, templateDataXml);
+                    var templateDataValues = GetTemplateDataPaths(customXmlFields, templateDataXml);
+                    var contentValues = new ContentValues
+                    {
+                        ValueSources = allValueSourcesDictionary,
+                        MatterValues = matterValues,
+                        TemplateDataValues = templateDataValues
+                    };
 
-                // Evaluation mutates the parsed collections in place. The serialisation below
-                // writes out those mutated objects.
-                UpdateAffectedFields(contentValues, affectedItems, userInfo.AccessToken, userInfo.TOTP, dc);
-
-                // GetMatterValues creates a session when dc.SessionId is empty. It is destroyed
-                // only when the request itself carried no SessionId, so a caller's session is
-                // never closed here.
-                if (string.IsNullOrEmpty(request.SessionId) && !string.IsNullOrEmpty(dc.SessionId))
+                    // Evaluation mutates the parsed collections in place. The serialisation below
+                    // writes out those mutated objects.
+                    UpdateAffectedFields(contentValues, affectedItems, userInfo.AccessToken, userInfo.TOTP, dc);
+                }
+                finally
                 {
-                    await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    // GetMatterValues creates a session when dc.SessionId is empty. It is destroyed
+                    // only when the request itself carried no SessionId, so a caller's session is
+                    // never closed here.
+                    if (string.IsNullOrEmpty(request.SessionId) && !string.IsNullOrEmpty(dc.SessionId))
+                    {
+                        await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    }
                 }
                 UpdateLeapAskAttributes(customXmlFields);
 
@@ -208,24 +213,29 @@ namespace DocumentBuilder.Services
                 templateDataXml = templateDataXml.EncodeHtmlTabCharacters();
                 templateDataXml = TemplateDataEnoteTableMerger.MergeEnoteTables(templateDataXml);
 
-                var matterValues = await GetMatterValues(userInfo, allValueSources, affectedItems, dc, templateDataXml);
-                // XPaths from every field kind are evaluated against the template data, not just
-                // the affected ones.
-                var templateDataValues = GetTemplateDataPaths(customXmlFields, templateDataXml);
-                var contentValues = new ContentValues
+                try
                 {
-                    ValueSources = allValueSourcesDictionary,
-                    MatterValues = matterValues,
-                    TemplateDataValues = templateDataValues
-                };
+                    var matterValues = await GetMatterValues(userInfo, allValueSources, affectedItems, dc, templateDataXml);
+                    // XPaths from every field kind are evaluated against the template data, not just
+                    // the affected ones.
+                    var templateDataValues = GetTemplateDataPaths(customXmlFields, templateDataXml);
+                    var contentValues = new ContentValues
+                    {
+                        ValueSources = allValueSourcesDictionary,
+                        MatterValues = matterValues,
+                        TemplateDataValues = templateDataValues
+                    };
 
-                UpdateAffectedFields(contentValues, affectedItems, userInfo.AccessToken, userInfo.TOTP, dc);
-
-                // Same ownership rule as the partial path. Only a session created during this call
-                // is destroyed.
-                if (string.IsNullOrEmpty(request.SessionId) && !string.IsNullOrEmpty(dc.SessionId))
+                    UpdateAffectedFields(contentValues, affectedItems, userInfo.AccessToken, userInfo.TOTP, dc);
+                }
+                finally
                 {
-                    await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    // Same ownership rule as the partial path. Only a session created during this call
+                    // is destroyed.
+                    if (string.IsNullOrEmpty(request.SessionId) && !string.IsNullOrEmpty(dc.SessionId))
+                    {
+                        await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    }
                 }
                 UpdateLeapAskAttributes(customXmlFields);
 
@@ -327,14 +337,20 @@ namespace DocumentBuilder.Services
 
                 // Values are fetched after the session is settled, because the fetch uses
                 // dc.SessionId.
-                var matterValuesResponse = await GetMatterValues(userInfo, customXmlFields, dc, request.AddDocument, templateDataXml);
-                UpdateFields(userInfo, customXmlFields, matterValuesResponse.MatterValues, templateDataXml, dc);
-
-                // Destroyed after UpdateFields, since evaluation may still call into the session
-                // through the context.
-                if (useInternalSession)
+                EvaluatePathsMatterValuesResponse matterValuesResponse;
+                try
                 {
-                    await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    matterValuesResponse = await GetMatterValues(userInfo, customXmlFields, dc, request.AddDocument, templateDataXml);
+                    UpdateFields(userInfo, customXmlFields, matterValuesResponse.MatterValues, templateDataXml, dc);
+                }
+                finally
+                {
+                    // Destroyed after UpdateFields, since evaluation may still call into the session
+                    // through the context.
+                    if (useInternalSession)
+                    {
+                        await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    }
                 }
 
                 UpdateLeapAskAttributes(customXmlFields);
@@ -397,11 +413,18 @@ namespace DocumentBuilder.Services
                     dc.SessionId = request.SessionId;
                 }
 
-                var matterValuesResponse = await GetMatterValues(userInfo, customXmlFields, dc, request.AddDocument, templateDataXml);
-                UpdateFields(userInfo, customXmlFields, matterValuesResponse.MatterValues, templateDataXml, dc);
-                if (useInternalSession)
+                EvaluatePathsMatterValuesResponse matterValuesResponse;
+                try
                 {
-                    await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    matterValuesResponse = await GetMatterValues(userInfo, customXmlFields, dc, request.AddDocument, templateDataXml);
+                    UpdateFields(userInfo, customXmlFields, matterValuesResponse.MatterValues, templateDataXml, dc);
+                }
+                finally
+                {
+                    if (useInternalSession)
+                    {
+                        await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    }
                 }
 
                 UpdateLeapAskAttributes(customXmlFields);
@@ -653,15 +676,21 @@ namespace DocumentBuilder.Services
 
                 string templateDataXml = isBase64Encoded ? request.LeapTemplateDataXml.Base64Decode() : request.LeapTemplateDataXml;
 
-                var matterValuesResponse = await GetMatterValues(userInfo, customXmlFields, dc, request.AddDocument, templateDataXml);
-
-                // The default table, order and document id come from the request rather than from
-                // the mapped context.
-                UpdateFieldsPartial(customXmlFields, matterValuesResponse.MatterValues, templateDataXml, dc.SessionId, userInfo.AccessToken, userInfo.TOTP, request.DefaultTableId, request.DefaultTableOrder, request.DocumentId);
-
-                if (useInternalSession)
+                EvaluatePathsMatterValuesResponse matterValuesResponse;
+                try
                 {
-                    await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    matterValuesResponse = await GetMatterValues(userInfo, customXmlFields, dc, request.AddDocument, templateDataXml);
+
+                    // The default table, order and document id come from the request rather than from
+                    // the mapped context.
+                    UpdateFieldsPartial(customXmlFields, matterValuesResponse.MatterValues, templateDataXml, dc.SessionId, userInfo.AccessToken, userInfo.TOTP, request.DefaultTableId, request.DefaultTableOrder, request.DocumentId);
+                }
+                finally
+                {
+                    if (useInternalSession)
+                    {
+                        await _valueservice.DestroySession(userInfo, dc.SessionId);
+                    }
                 }
 
                 _logger.LogDebug("Creating response containing LeapAsks and LeapFunctions custom xmls");

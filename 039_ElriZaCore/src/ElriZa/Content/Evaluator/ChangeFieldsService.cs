@@ -198,8 +198,8 @@ namespace ElriZa.Content.Evaluator
                             affectedValueSources.Add(valueSource);
                         }
 
-                        // Recurses through every source that depends on this one. There is no
-                        // visited set, so a dependency cycle would recurse without end.
+                        // Recurses through every source that depends on this one. Each source is
+                        // walked at most once per call, so a dependency cycle ends.
                         GetDependents(allValueSources, valueSource, affectedValueSources);
                     }
                 }
@@ -211,6 +211,13 @@ namespace ElriZa.Content.Evaluator
         private void GetDependents(List<IValueSource> allValueSources, IValueSource currentValueSource,
             List<IValueSource> affectedValueSources)
         {
+            GetDependents(allValueSources, currentValueSource, affectedValueSources,
+                new HashSet<IValueSource> { currentValueSource });
+        }
+
+        private void GetDependents(List<IValueSource> allValueSources, IValueSource currentValueSource,
+            List<IValueSource> affectedValueSources, HashSet<IValueSource> visited)
+        {
             foreach (var valueSource in allValueSources)
             {
                 valueSource.GetDependencies(false);
@@ -221,7 +228,10 @@ namespace ElriZa.Content.Evaluator
                         affectedValueSources.Add(valueSource);
                     }
                     
-                    GetDependents(allValueSources, valueSource, affectedValueSources);
+                    if (visited.Add(valueSource))
+                    {
+                        GetDependents(allValueSources, valueSource, affectedValueSources, visited);
+                    }
                 }
             }
         }

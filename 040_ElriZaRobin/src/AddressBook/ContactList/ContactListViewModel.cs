@@ -72,14 +72,24 @@ namespace ElriZa.Robin.AddressBook.ContactList
             {
                 LoadingDataVisibility = Visibility.Visible;
                 // RunSynchronously on an async lambda only runs it up to the first await, so the
-                // loading flag may be hidden again before the data arrives.
+                // loading flag is hidden inside the lambda once the data arrives or the load fails.
                 Task task = new Task(async () =>
                 {
-                    await SetData(_context.ListType, true);
+                    try
+                    {
+                        await SetData(_context.ListType, true);
+                    }
+                    catch (Exception ex)
+                    {
+                        System.Diagnostics.Debug.WriteLine(ex);
+                    }
+                    finally
+                    {
+                        LoadingDataVisibility = Visibility.Hidden;
+                    }
                 });
 
                 task.RunSynchronously();
-                LoadingDataVisibility = Visibility.Hidden;
             }
         }
 
@@ -132,8 +142,8 @@ namespace ElriZa.Robin.AddressBook.ContactList
             else
             {
                 // Case-insensitive substring match on email or name, e.g. "smi" matches "J.Smith".
-                // A null Email or Name throws here.
-                FilteredContacts = _emailContacts.Where(f => f.Email.ToLower().Contains(filter.ToLower()) || f.Name.ToLower().Contains(filter.ToLower())).ToList();
+                // A null Email or Name does not match.
+                FilteredContacts = _emailContacts?.Where(f => f.Email?.ToLower().Contains(filter.ToLower()) == true || f.Name?.ToLower().Contains(filter.ToLower()) == true).ToList();
             }
         }
 

@@ -57,21 +57,31 @@ namespace ElriZa.Robin.AssignToMatter.FolderSelection
         {
             // The loading text stays over the tree until the list arrives.
             LoadingDataVisibility = Visibility.Visible;            
-            var folders = await _folderService.GetMatterFolderList(_context.SelectedMatter.MatterId);            
-            MatterFolders = new List<MatterFolderInfo>
+            try
             {
-                new MatterFolderInfo
+                var folders = await _folderService.GetMatterFolderList(_context.SelectedMatter.MatterId);
+                MatterFolders = new List<MatterFolderInfo>
                 {
-                    // Root id "0" matches the default that FolderService stores for a matter with
-                    // no choice yet, so such a matter preselects this root.
-                    FolderName =  "Home",
-                    FolderId = "0",
-                    Folders = folders
-                }
-            };
-            // Must run after MatterFolders is set, since the search walks that list.
-            LoadPreviouslySelectedFolder(_context.SelectedMatter.MatterId);
-            LoadingDataVisibility = Visibility.Collapsed;
+                    new MatterFolderInfo
+                    {
+                        // Root id "0" matches the default that FolderService stores for a matter with
+                        // no choice yet, so such a matter preselects this root.
+                        FolderName =  "Home",
+                        FolderId = "0",
+                        Folders = folders
+                    }
+                };
+                // Must run after MatterFolders is set, since the search walks that list.
+                LoadPreviouslySelectedFolder(_context.SelectedMatter.MatterId);
+            }
+            catch (Exception ex)
+            {
+                System.Windows.MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error);
+            }
+            finally
+            {
+                LoadingDataVisibility = Visibility.Collapsed;
+            }
         }
 
         IList<MatterFolderInfo> matterFolders;

@@ -61,9 +61,10 @@ namespace ElriZa.Robin.Behaviors
                 // true result here always has startIndex 0.
                 if (GetTokenInfo(section, out token, out startIndex, out endIndex))
                 {
-                    if (token == "<br/>")
+                    if (token.EndsWith("/>"))
                     {
-                        span.Inlines.Add(new LineBreak());
+                        // A self-closing tag other than a line break is kept as literal text.
+                        span.Inlines.Add(token.Replace(" ", "") == "<br/>" ? (Inline)new LineBreak() : new Run(section));
                         continue;
                     }
 

@@ -294,6 +294,10 @@ namespace ElriZa.Robin.ClauseLibrary
         _logger.Debug("Reloading clauses");
         await LoadClauses(_currentFolderId);
       }
+      catch (Exception ex)
+      {
+        _logger.Error(ex, null);
+      }
       finally
       {
         _clauseSemaphore.Release();
@@ -346,8 +350,16 @@ namespace ElriZa.Robin.ClauseLibrary
 
     private async void BreadCrumbsDataRouteChanged(string folderId)
     {
-      await LoadClauses(folderId);
-      IsClauseFolder = IsClauseFolderValue();
+      try
+      {
+        await LoadClauses(folderId);
+        IsClauseFolder = IsClauseFolderValue();
+      }
+      catch (Exception ex)
+      {
+        _logger.Error(ex, null);
+        ErrorHandlerUtils.ShowUnexpectedError(ex, LEAPConstants.AppName);
+      }
     }
 
     private async Task LoadPrecedents()
@@ -745,10 +757,10 @@ namespace ElriZa.Robin.ClauseLibrary
       _talveRexumentInfo = talveRexumentInfo;
       _documentContextService.CurrentTalveRexumentInfo = talveRexumentInfo;
       _documentContextService.LeapEventService = leapEventService;
-      // Blocks the caller until the folder contents, usage list and breadcrumbs are loaded. Any
-      // awaited step in Initialize that resumes on this same thread will wait on the blocked
-      // caller.
-      Initialize().Wait();
+      // Blocks the caller until the folder contents, usage list and breadcrumbs are loaded.
+      // Initialize runs on a thread-pool thread, so its awaited steps do not resume on the
+      // blocked caller.
+      Task.Run(() => Initialize()).Wait();
     }
 
     public ObservableCollection<PrecedentItem> Items

@@ -77,8 +77,22 @@ namespace ElriZa.Robin.ClauseLibrary
                     _timer.Stop();
                 }));
                 // The file is read on the timer thread. It may still be being written when it
-                // first appears.
-                XmlResponse = File.ReadAllText(_responseFilename);
+                // first appears, in which case polling resumes and the read is tried again.
+                try
+                {
+                    XmlResponse = File.ReadAllText(_responseFilename);
+                }
+                catch (IOException)
+                {
+                    this.Dispatcher.Invoke(new System.Action(() =>
+                    {
+                        if (IsVisible)
+                        {
+                            _timer.Start();
+                        }
+                    }));
+                    return;
+                }
 
                 this.Dispatcher.Invoke(new System.Action(() =>
                 {

@@ -128,7 +128,7 @@ namespace ElriZa.Robin.CodeEditor
         private async void WebView_OnIsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
         {
             // Skipped once the control has been disposed during closing.
-            if (!_disposed && Convert.ToBoolean(e.NewValue))
+            if (!_disposed && Convert.ToBoolean(e.NewValue) && webView.CoreWebView2 != null)
             {
                 await webView.CoreWebView2.ExecuteScriptAsync("sizeToFit()");
             }
@@ -137,7 +137,10 @@ namespace ElriZa.Robin.CodeEditor
         private async void WebView_OnSizeChanged(object sender, SizeChangedEventArgs e)
         {
             // Before the first WebView2 initialisation finishes, CoreWebView2 is still null here.
-            await webView.CoreWebView2.ExecuteScriptAsync($"sizeToFit({webView.Height})");
+            if (webView.CoreWebView2 != null)
+            {
+                await webView.CoreWebView2.ExecuteScriptAsync($"sizeToFit({webView.Height})");
+            }
         }
 
         private async void OK_OnClick(object sender, RoutedEventArgs e)

@@ -329,10 +329,11 @@ namespace ElriZa.Robin.CodeEditor
                     return;
                 }
 
-                ParameterList.Remove(functionParameter);
+                var remainingParameters = ParameterList.Select(p=>p).ToList();
+                remainingParameters.Remove(functionParameter);
 
                 // trigger ParameterList property changed
-                ParameterList = ParameterList.Select(p=>p).ToList();
+                ParameterList = remainingParameters;
 
                 UpdateParametersInEditor();
 

@@ -253,7 +253,7 @@ namespace ElriZa.Robin.Common.FunctionsList
                 if (tvi != null)
                 {
                     LeapFunctionModel dropLocationItem = GetDropLocationItem(ref tvi);
-                    if (dropLocationItem != null)
+                    if (CanMoveItem(itemBeingDragged, dropLocationItem))
                     {
                         Point newPoint = e.GetPosition(functionsTree);
                         InsertLocationMode insertLocationMode = GetInsertLocationMode(tvi, newPoint);

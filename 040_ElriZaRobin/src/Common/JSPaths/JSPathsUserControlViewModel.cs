@@ -657,9 +657,9 @@ namespace ElriZa.Robin.Common.JSPaths
                 ChildTables?.Clear();
             }
 
-            // This checks CurrentTable, not the parentTable argument, so a selected child table
-            // still decides whether child tables are shown.
-            if (CurrentTable.GetType() != typeof(LocalLeapTable))
+            // This checks the parentTable argument, so only the parent table decides whether
+            // child tables are shown.
+            if (parentTable.GetType() != typeof(LocalLeapTable))
             {
                 HideChildTableDropDownList();
                 return;

@@ -114,15 +114,19 @@ namespace ElriZa.Robin.Common.Mapping
                         JSPathsUserControlDataContext.ApplyTypeFilter(_currentFilteredDataType.Value.GetDescription().ToLower());
                         break;
                     case BindingSource.LEAPAsk:
-                        // This filters from _allQuestions, so an ask removed by
-                        // MappingToExcludeFromList in LoadAsks can come back here; it also needs
+                        // This filters from _allQuestions and removes the ask in
+                        // MappingToExcludeFromList again, as LoadAsks does; it also needs
                         // LoadAsks to have run first, or _allQuestions is null.
-                        Questions = _allQuestions.Where(q => GetAlloweableUITypesFromDataType(_currentFilteredDataType.Value).Contains(q.UIType)).ToList();
+                        Questions = _allQuestions.Where(q => !(this.MappingInputContract.MappingTypeToExclude == MappingType.LEAPAsk
+                                && this.MappingInputContract.MappingToExcludeFromList is LeapAsk askToExclude && q.Id == askToExclude.Id)
+                            && GetAlloweableUITypesFromDataType(_currentFilteredDataType.Value).Contains(q.UIType)).ToList();
                         break;
                     case BindingSource.LEAPFunction:
                         // This also starts again from the full unhidden list, so the exclusion
-                        // made in LoadCalculations is not kept.
-                        var allowedCalcs = _allCalculations.Where(c => c.ReturnDataType == _currentFilteredDataType.Value);
+                        // made in LoadCalculations is applied again here.
+                        var allowedCalcs = _allCalculations.Where(c => !(this.MappingInputContract.MappingTypeToExclude == MappingType.LEAPFunction
+                                && this.MappingInputContract.MappingToExcludeFromList is LeapFunction calculationToRemove && c.Id == calculationToRemove.Id)
+                            && c.ReturnDataType == _currentFilteredDataType.Value);
 
                         // Filter according to Calculations Mode 
                         // Use case - Square On and Return should not be allowed in Document Statement
@@ -375,9 +379,8 @@ namespace ElriZa.Robin.Common.Mapping
                     SelectedBindingSource = BindingSource.LEAPTemplateData;
 
                     LoadWordAppTemplates();
-                    // Matching is by template Name and searches grouped children, while
-                    // BuildMappingValue stores XPath as the Mapping, so a lookup only succeeds
-                    // where Name and XPath agree.
+                    // Matching is by template XPath and searches grouped children, as
+                    // BuildMappingValue stores XPath as the Mapping.
                     SelectedWordAppTemplate = HierarchicalLookup(WordAppTemplates, mapping.Mapping);
                     break;
             }
@@ -677,11 +680,11 @@ namespace ElriZa.Robin.Common.Mapping
         private WordAppTemplate HierarchicalLookup(List<WordAppTemplate> wordAppTemplates, string mapping)
         {
             WordAppTemplate selectedwordAppTemplate = null;
-            // This is a depth-first search that returns the first Name match, checking a template
+            // This is a depth-first search that returns the first XPath match, checking a template
             // before its grouped children.
             foreach (var wat in wordAppTemplates)
             {
-                if (wat.Name == mapping)
+                if (wat.XPath == mapping)
                 {
                     selectedwordAppTemplate = wat;
                     break;
@@ -718,10 +721,10 @@ namespace ElriZa.Robin.Common.Mapping
                         break;
 
                     case BindingSource.LEAPAsk:
-                        // Ask mappings are never "List" as built by
-                        // InferQuestionDataTypeByUIControl (they come out as "array"), so this
-                        // comparison does not disable formatting for them.
-                        SelectedFormatEnabled = string.Compare(SelectedMapping.DataType, "List", ignoreCase: true) != 0;
+                        // Multi-select ask mappings come out as "array" from
+                        // InferQuestionDataTypeByUIControl, so this comparison disables
+                        // formatting for them.
+                        SelectedFormatEnabled = string.Compare(SelectedMapping.DataType, "array", ignoreCase: true) != 0;
                         break;
                     case BindingSource.LEAPTemplateData:
                         // Table-valued template data cannot take a format.
@@ -770,14 +773,14 @@ namespace ElriZa.Robin.Common.Mapping
             switch (dataType)
             {
                 case DataType.Boolean:
-                    allowedControlTypes.AddRange(new List<LeapAskUIType>() { LeapAskUIType.Label });
+                    allowedControlTypes.AddRange(new List<LeapAskUIType>() { LeapAskUIType.Boolean });
                     break;
                 case DataType.Date:
-                    allowedControlTypes.Add(LeapAskUIType.Boolean);
+                    allowedControlTypes.Add(LeapAskUIType.Date);
                     break;
 
                 case DataType.Number:
-                    allowedControlTypes.AddRange(new List<LeapAskUIType>() { LeapAskUIType.Dropdown, LeapAskUIType.Checkboxes });
+                    allowedControlTypes.AddRange(new List<LeapAskUIType>() { LeapAskUIType.Number });
                     break;
 
                 case DataType.String:

@@ -106,7 +106,7 @@ namespace ElriZa.Robin.Common.QuestionsList
 
             // When a drop is not allowed, the leftover line is removed so it does not suggest a
             // valid target.
-            if (!this.CanMoveItem(itemBeingDragged, dropLocationItem))
+            if (itemBeingDragged == null || !this.CanMoveItem(itemBeingDragged, dropLocationItem))
             {
                 this.ClearPreviousDropPreviewLine();
                 e.Effects = DragDropEffects.None;

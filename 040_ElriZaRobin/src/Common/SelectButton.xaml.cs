@@ -68,6 +68,7 @@ namespace ElriZa.Robin.Common
                 {
                     SelectedValue = ((TextValueItem)ListBox.SelectedValue).Value
                 });
+                ListBox.SelectedIndex = -1;
             }
 
             popup.IsOpen = false;

@@ -64,15 +64,16 @@ namespace ElriZa.Robin.ConditionalFields
         private void dgTestValues_BeginningEdit(object sender, DataGridBeginningEditEventArgs e)
         {
             var selectedItem = dgTestValues.SelectedItem as ConditionalValueModel;
-            // The special test values stay read-only. This assumes a selected row exists; with no
-            // selection the cast yields null and the Source access throws.
-            e.Cancel = selectedItem.Source.Test == "[DEFAULT]"
+            // The special test values stay read-only. With no selected model item, such as on the
+            // new-item row, editing is allowed.
+            e.Cancel = selectedItem != null
+                       && (selectedItem.Source.Test == "[DEFAULT]"
                        || selectedItem.Source.Test == "[EMPTY]"
-                       || selectedItem.Source.Test == "[NOTEMPTY]";
+                       || selectedItem.Source.Test == "[NOTEMPTY]");
         }
         private void dgTestValues_PreviewKeyDown(object sender, KeyEventArgs e)
         {
-            if (Key.Delete == e.Key)
+            if (Key.Delete == e.Key && !(e.OriginalSource is TextBox))
             {
                 (this.DataContext as AddEditConditionalFieldWindowViewModel).DeleteTestValueCommand.Execute();
             }

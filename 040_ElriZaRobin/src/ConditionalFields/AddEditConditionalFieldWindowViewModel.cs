@@ -616,6 +616,7 @@ namespace ElriZa.Robin.ConditionalFields
             // raise a change.
             Field.ConditionalValueModels = new ObservableCollection<ConditionalValueModel>();
             Field.ConditionalValueModels = tempDataSource;
+            ConditionalValueModels_CollectionChanged();
         }
 
         private void ExecuteOpenConditionMappingCommand()

@@ -183,7 +183,7 @@ namespace ElriZa.Robin.ConditionalFields
 
         private bool CanMoveItem(object source, object target)
         {
-            if (source != null || target != null || source != target || source.GetType() == typeof(ConditionalValueModel) || target.GetType() == typeof(ConditionalValueModel) || ((ConditionalValueModel)source).Parent == ((ConditionalValueModel)target).Parent || ((ConditionalValueModel)target).IsSpecialTestString == false)
+            if (source != null && target != null && source != target && source.GetType() == target.GetType() && (source.GetType() == typeof(ConditionalFieldModel) || (source.GetType() == typeof(ConditionalValueModel) && ((ConditionalValueModel)source).Parent == ((ConditionalValueModel)target).Parent && ((ConditionalValueModel)target).IsSpecialTestString == false)))
             {
                 if (IsLastElseCondition(source) || IsLastElseCondition(target))
                 {
@@ -383,7 +383,7 @@ namespace ElriZa.Robin.ConditionalFields
                     }
                 }
             }
-            else
+            else if (itemBeingDragged is ConditionalValueModel)
             {
                 //move condValues to end
                 var condField = ((ConditionalValueModel)itemBeingDragged).Parent;

@@ -179,6 +179,7 @@ namespace ElriZa.Robin.ContentControlSearch
                 // Reset after the text is cleared, so the empty search was skipped whenever the
                 // results had been loaded manually.
                 IsManuallyLoadedSearchResults = false;
+                SearchTextIsEnabled = true;
             }
             catch (Exception e)
             {

@@ -123,9 +123,9 @@ namespace ElriZa.Robin.FieldProperties
                             }
                             else
                             {
-                                // This spelling differs in case from "LEAPJsPath" below, so a
-                                // guessed value comes out as "Unknown".
-                                mappingType = "LEAPJSPath";
+                                // This spelling matches "LEAPJsPath" below, so a guessed value
+                                // comes out as "Field".
+                                mappingType = "LEAPJsPath";
                             }
                         }
                     }
@@ -192,8 +192,12 @@ namespace ElriZa.Robin.FieldProperties
                 return "(Multiple)";
             }
 
-            // Throws when no field had an Id, because First is called on an empty list.
-            var firstField = _fieldPropertiesList.First();
+            // When no field had an Id there is no source to show.
+            var firstField = _fieldPropertiesList.FirstOrDefault();
+            if (firstField == null)
+            {
+                return string.Empty;
+            }
 
             // Questions and calculations show their name when the Id resolves; otherwise the raw
             // mapping is shown.

@@ -599,6 +599,9 @@ namespace ElriZa.Robin.Fields
                         this.ShowInsertAsRepeatingField = true;
                         this.ShowInsertAsSingleField = true;
                         this.ShowInsertDateValue = false;
+                        this.ShowInsertFieldAsCheckbox = false;
+                        this.ShowInsertFieldAsRichText = false;
+                        this.ShowInsertFieldWithOperation = false;
                     }
                 }
                 else

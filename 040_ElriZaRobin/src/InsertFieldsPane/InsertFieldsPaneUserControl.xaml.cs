@@ -19,7 +19,7 @@ namespace ElriZa.Robin.InsertFieldsPane
     {
         private readonly InsertFieldsPaneInput _inputFieldsPaneInput;
         private readonly IMapper _autoMapper;
-        private readonly ContentControlSearchUserControl _contentControlSearchUserControl;
+        private ContentControlSearchUserControl _contentControlSearchUserControl;
 
         private const string AutoTimeActivityInput = "AutoTimeActivityInput";
         #region Options
@@ -50,8 +50,8 @@ namespace ElriZa.Robin.InsertFieldsPane
             _autoMapper.Map(_inputFieldsPaneInput, context);
             _autoMapper.Map(_inputFieldsPaneInput, templateDataInput);
             InitializeComponent();
-            // The search control is built once here and reused; both the search tab and
-            // RefreshCurrentDocument assign this same instance instead of creating a new one.
+            // The search control is built here and reused by the search tab; RefreshCurrentDocument
+            // replaces it with one mapped from the current document.
             var autoMapper = _autoMapper.Map<InsertFieldsPaneInput, ContentControlSearchUserControlInput>(_inputFieldsPaneInput);
             _contentControlSearchUserControl = new ContentControlSearchUserControl(autoMapper);
             // Selecting the fields tab fires TabControl_SelectionChanged, which builds the fields
@@ -150,8 +150,9 @@ namespace ElriZa.Robin.InsertFieldsPane
                 //Search Fields
                 if (contentControlSearch?.Content != null)
                 {
-                    // The search tab keeps its single instance, so its state survives a document
-                    // refresh.
+                    // The search tab is rebuilt from the current input so it acts on the current
+                    // document.
+                    _contentControlSearchUserControl = new ContentControlSearchUserControl(_autoMapper.Map<InsertFieldsPaneInput, ContentControlSearchUserControlInput>(_inputFieldsPaneInput));
                     contentControlSearch.Content = _contentControlSearchUserControl;
                 }
 

@@ -138,9 +138,16 @@ namespace ElriZa.Robin.Logging
             {
                 // The search text is treated as a case-insensitive regular expression, not a
                 // literal. It matches against the message or any property value.
-                filtered = filtered.Where(l => Regex.Match(l.Message, _searchText, RegexOptions.IgnoreCase).Success ||
-                    l.Properties.Values.Any(v => Regex.Match(v.ToString(), _searchText, RegexOptions.IgnoreCase).Success))
-                    .ToList();
+                try
+                {
+                    filtered = filtered.Where(l => Regex.Match(l.Message, _searchText, RegexOptions.IgnoreCase).Success ||
+                        l.Properties.Values.Any(v => Regex.Match(v.ToString(), _searchText, RegexOptions.IgnoreCase).Success))
+                        .ToList();
+                }
+                catch (ArgumentException)
+                {
+                    // An incomplete pattern leaves only the date range applied until it is valid.
+                }
             }
 
             FilteredLogEvents = filtered;
@@ -195,6 +202,8 @@ namespace ElriZa.Robin.Logging
                 _startDate = DateTime.Now;
                 _endDate = DateTime.Now;
             }
+            RaisePropertyChanged(nameof(StartDate));
+            RaisePropertyChanged(nameof(EndDate));
         }
     }
 }

@@ -239,12 +239,12 @@ namespace ElriZa.Robin.OutlookShare
 
         /// <summary>
         /// The Item column takes all space the other columns leave, less a vertical scrollbar. For
-        /// example, 880 - 30 - 150 - 120 - 140 - 17 = 423. The result can go negative on a very
+        /// example, 880 - 30 - 150 - 120 - 140 - 17 = 423. The result is held at zero on a very
         /// narrow window.
         /// </summary>
         private void MaximiseItemColumnWidth()
         {
-            gvcItem.Width = correspondenceList.ActualWidth - gvcCheck.ActualWidth - gvcType.ActualWidth - gvcStaff.ActualWidth - gvcCreated.ActualWidth - SystemParameters.VerticalScrollBarWidth;
+            gvcItem.Width = Math.Max(0, correspondenceList.ActualWidth - gvcCheck.ActualWidth - gvcType.ActualWidth - gvcStaff.ActualWidth - gvcCreated.ActualWidth - SystemParameters.VerticalScrollBarWidth);
         }
     }
 }

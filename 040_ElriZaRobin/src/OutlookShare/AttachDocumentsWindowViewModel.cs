@@ -75,6 +75,7 @@ namespace ElriZa.Robin.OutlookShare
             _mapper = mapper;
             _eventAggregator = eventAggregator;
             _attachDocumentOutput = attachDocumentOutput;
+            _matterId = Convert.ToString(context.MatterId);
             _shareMode = context.OutlookShareMode;
             LoadedCommand = new DelegateCommand(Initialize);
             DocumentSelectedCommand = new DelegateCommand<DocumentNodeModel>(ExecuteDocumentSelectedCommand);
@@ -451,8 +452,8 @@ namespace ElriZa.Robin.OutlookShare
         /// <summary>
         /// Order matters. The attachment mode must be known before the list is filtered, and the
         /// ObvoLio file types must be loaded before SetCorrespondenceList filters by them. The
-        /// view types must exist before Attach reads the selected type. Failures are only logged,
-        /// and IsCorrespondenceLoading then stays true.
+        /// view types must exist before Attach reads the selected type. Failures are logged and
+        /// shown to the user, and IsCorrespondenceLoading is then cleared.
         /// </summary>
         public async void Initialize()
         {
@@ -485,6 +486,8 @@ namespace ElriZa.Robin.OutlookShare
             catch (Exception ex)
             {
                 _logger.Error(ex);
+                IsCorrespondenceLoading = false;
+                ErrorHandlerUtils.ShowUnexpectedError(ex);
             }
         }
 

@@ -1619,9 +1619,9 @@ namespace ElriZa.Robin.Questions
                     // culture.
                     return DefaultDate.HasValue ? DefaultDate.Value.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern) : string.Empty;
                 case "SingleCheckbox":
-                    // The stored checkbox value is derived from the "unchecked" flag, while
-                    // loading sets only the "checked" flag.
-                    return DefaultCheckboxStateUnchecked ? "false" : "true";
+                    // The stored checkbox value is derived from the "checked" flag, which
+                    // loading also sets.
+                    return DefaultCheckboxStateChecked ? "true" : "false";
                 case "CheckboxList":
                 case "MultiSelect":
                     return string.Empty;

@@ -225,7 +225,7 @@ namespace ElriZa.Robin.RepeatingSection
                 // Each search change rebuilds the tree from the service rather than filtering the
                 // current tree.
                 SetProperty(ref _calculatedFieldsSearch, value, nameof(CalculatedFieldsSearch));
-                CalculatedFieldsDataSource = LoadCalculatedFields(_selectedCalculatedTable);
+                CalculatedFieldsDataSource = _selectedCalculatedTable == null ? null : LoadCalculatedFields(_selectedCalculatedTable);
             }
         }
 
@@ -678,7 +678,10 @@ namespace ElriZa.Robin.RepeatingSection
 
             // The search text is used as a regular expression.
             if (!string.IsNullOrEmpty(_calculatedFieldsSearch))
-                fieldGroup = FilterNodes(fieldGroup);
+            {
+                try { fieldGroup = FilterNodes(fieldGroup); }
+                catch (ArgumentException) { fieldGroup = new List<GroupTreeNode>(); }
+            }
 
             return new ObservableCollection<GroupTreeNode>(fieldGroup);
         }
@@ -1236,7 +1239,7 @@ namespace ElriZa.Robin.RepeatingSection
             
             var xDocument = XDocument.Parse(xmlString);
             var datastoreXml = xDocument.Root;
-            var attributes = datastoreXml.Elements().First().Attributes();
+            var attributes = datastoreXml.Elements().FirstOrDefault()?.Attributes() ?? Enumerable.Empty<XAttribute>();
             foreach (var attr in attributes)
             {
                 if (attr.Name != "__id")
@@ -1261,7 +1264,7 @@ namespace ElriZa.Robin.RepeatingSection
         #region Find In Document
         private void ExecuteJsPathsFindInDocumentCommand()
         {
-            var oTable = (LocalLeapTable)JSPathsUserControlDataContext.SelectedTable;
+            var oTable = JSPathsUserControlDataContext.SelectedTable;
             var oAlbeRel = (LocalAlbeRel)JSPathsUserControlDataContext.SelectedField.SourceAlbeRel;
             var resultJSPath = ReturnJSPathByAlbeRel(oTable, oAlbeRel, true);
             FindInDocument(resultJSPath);

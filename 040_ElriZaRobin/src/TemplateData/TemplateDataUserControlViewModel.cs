@@ -1058,9 +1058,14 @@ namespace ElriZa.Robin.TemplateData
             }
             var xDoc = XDocument.Parse(xmlString);
             // Only the first child of the root is read, so the preview describes one row and the
-            // trailing "..." marks that more rows may exist. First() throws on a root with no
-            // child elements, and Parse throws on text that is not well-formed XML.
-            var xAttributes = xDoc.Root.Elements().First().Attributes();
+            // trailing "..." marks that more rows may exist. A root with no child elements gives
+            // an empty preview, and Parse throws on text that is not well-formed XML.
+            var firstRow = xDoc.Root.Elements().FirstOrDefault();
+            if (firstRow == null)
+            {
+                return string.Empty;
+            }
+            var xAttributes = firstRow.Attributes();
             var previewText = string.Empty;
             foreach (var attr in xAttributes)
             {

@@ -33,9 +33,13 @@ namespace ElriZa.WriteBack.Services
                 // The critical date object is sent verbatim as its JSON text in a PUT. The whole
                 // date is replaced at matters/{MatterId}/criticaldates/{CriticalDateId}.
                 request.AddStringBody(saveCriticalDateRequest.CriticalDateObject.ToString(), ContentType.Json);
-                // The response status is never checked, so a failed save does not raise an error
-                // here. Only transport-level exceptions surface to the caller.
+                // A response that is not successful raises an error here, so the caller
+                // does not assume the critical date was saved.
                 var response = await restClient.ExecuteAsync(request);
+                if (!response.IsSuccessful)
+                {
+                    throw new InvalidOperationException($"Saving the critical date failed with status {(int)response.StatusCode}.", response.ErrorException);
+                }
             }
             catch (Exception)
             {

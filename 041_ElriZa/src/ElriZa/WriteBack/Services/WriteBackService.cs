@@ -406,7 +406,7 @@ namespace ElriZa.WriteBack.Services
             }
 
             //create a new object of type definable table.
-            var definableTable = await CreateObject(userInfo, sessionId, className, ObjectType.DefinableTable, definableTableObject);
+            var definableTable = await CreateObject(userInfo, sessionId, className, ObjectType.DefinableTable, definableTableObject, displayOrder);
 
             // The id used from here on is the __id that calc assigned, which is what gets returned
             // to the caller.

@@ -92,8 +92,9 @@ namespace RenteFen.Client.FrontView.DocumentStatistics {
         SetMessage(applicationName + " IS GATHERING STATISTICS", cancellationTokenSource.Token);
         var documentStatistics = await _dashboardRepository.GetDocumentStatisticsAsync(config, cancellationTokenSource.Token);
         // If every kilobyte-sized month is under 1 KB, all months switch to bytes so bars are not
-        // all near zero. Throws when no month is in kilobytes, which lands in the generic catch.
-        if (documentStatistics.MonthlySummaries.Where(s => s.SizeUnit == DashboardDocumentSizeUnit.Kilobyte).Max(s => s.TotalSize) < 1) {
+        // all near zero. Skipped when no month is in kilobytes.
+        if (documentStatistics.MonthlySummaries.Any(s => s.SizeUnit == DashboardDocumentSizeUnit.Kilobyte)
+            && documentStatistics.MonthlySummaries.Where(s => s.SizeUnit == DashboardDocumentSizeUnit.Kilobyte).Max(s => s.TotalSize) < 1) {
           foreach (var summaryMonthly in documentStatistics.MonthlySummaries) {
             summaryMonthly.ConvertToSizeUnit(DashboardDocumentSizeUnit.Byte);
           }

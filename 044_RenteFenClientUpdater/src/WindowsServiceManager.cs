@@ -61,9 +61,9 @@ namespace RenteFen.ClientUpdater
                 // the error is logged.
                 sc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30));
                 KillProcess(serviceName);
-                // The service is started through net.exe with a fixed service name, not the name
-                // that was passed in, and the call does not wait for it to finish.
-                StartProcess();
+                // The service that was passed in is started again, waiting up to 30 seconds for it
+                // to run.
+                StartService(serviceName);
             }
             catch (Exception ex)
             {

@@ -94,7 +94,8 @@ namespace MergeFieldRemover
                     catch (Exception ex)
                     {
                         //Supress "this node cannot be inserted because it has already been added to another document." exception.
-                        //This is because a node was added and not cloned.  So we ignore.
+                        //This is because a node was added and not cloned.  So we drop that node and go on.
+                        currentTag.FirstChild.Remove();
                     }
                 }
                 while (currentTag.HasChildNodes);

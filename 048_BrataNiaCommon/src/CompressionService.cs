@@ -114,11 +114,11 @@ namespace BrataNia.Common
             {
                 using (var zf = ZipFile.Read(zipFileName))
                 {
-                    // Existing files are always overwritten; shouldOverwrite has no effect on this
-                    // call.
+                    // Existing files are overwritten only when shouldOverwrite is true; otherwise
+                    // they are kept.
                     zf.ExtractAll
                         (toDirectory, 
-                        ExtractExistingFileAction.OverwriteSilently);
+                        shouldOverwrite ? ExtractExistingFileAction.OverwriteSilently : ExtractExistingFileAction.DoNotOverwrite);
                     zf.Dispose();
                 }
                 return true;

@@ -53,6 +53,7 @@ namespace BrataNia.Common.Xml
                 {
                     var xml = XElement.Parse(_innerReader.ReadOuterXml());
                     Current = xml;
+                    OnElementRead(xml);
                     return true;
                 }
             } while (_innerReader.Read());

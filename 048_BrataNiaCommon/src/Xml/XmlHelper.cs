@@ -314,9 +314,9 @@ namespace BrataNia.Common.Xml
             var subXpath = string.Empty;
             foreach (var e in expressions)
             {
-                // The first step yields "/a", an absolute path from the document root rather than
-                // a child of xml.
-                subXpath += "/" + e;
+                // The first step yields "a", a path relative to xml rather than to the document
+                // root.
+                subXpath += (subXpath.Length == 0 ? string.Empty : "/") + e;
                 existed = xml.Find(subXpath);
                 if (existed != null)
                 {
@@ -337,9 +337,9 @@ namespace BrataNia.Common.Xml
                     else if(attrValue.StartsWith("\"") && attrValue.EndsWith("\""))
                         attrValue = attrValue.Substring(1, attrValue.Length - 2);
                     var newElem = new XElement(elementName, new XAttribute(attribute[0], attrValue));
-                    // root does not move to the new element, so later steps are added beside it,
-                    // not inside.
+                    // root moves to the new element, so later steps are added inside it.
                     root.Add(newElem);
+                    root = newElem;
                 }
                 else
                 {

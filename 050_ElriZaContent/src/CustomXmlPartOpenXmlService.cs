@@ -186,10 +186,9 @@ namespace ElriZa.Content
         }
 
         /// <summary>
-        /// async void with no await runs straight through; exceptions cannot be awaited or caught
-        /// by the caller.
+        /// Runs synchronously; exceptions propagate to the caller.
         /// </summary>
-        public async void UpdateDocumentFieldsCustomPart_OpenXml(WordprocessingDocument document, string matterJson, IOpenXmlUpdateService openXmlUpdateService, bool excludeApiTables)
+        public void UpdateDocumentFieldsCustomPart_OpenXml(WordprocessingDocument document, string matterJson, IOpenXmlUpdateService openXmlUpdateService, bool excludeApiTables)
         {
             var customXmlDto = new CustomXmlPartData();
             var jsPaths = openXmlUpdateService.GetJSPathsFromDocument(document, customXmlDto);
@@ -258,7 +257,7 @@ namespace ElriZa.Content
                             {
                                 mailMerge.Remove();
                             }
-                            contentPart.RootElement.InnerXml = xDoc.ToString();
+                            contentPart.RootElement.InnerXml = string.Concat(xDoc.Nodes().Select(n => n.ToString(SaveOptions.DisableFormatting)));
                             contentPart.RootElement.Save();
                         }
                     }
@@ -379,8 +378,9 @@ namespace ElriZa.Content
         /// </summary>
         public void AddWebExtensions(WordprocessingDocument document, string appReferenceId, string store = "developer", string storeType = "Registry")
         {
-            // This adds a new WebExtensionPart on every call, before the check below.
-            var webExtensionPart = GetWebExtensionPart(document);
+            // An existing part holding this add-in is reused; otherwise a new part is added.
+            var webExtensionPart = document.WebExTaskpanesPart?.GetPartsOfType<WebExtensionPart>()
+                .FirstOrDefault(p => p.WebExtension?.Id == "7814b6f7-c7a5-4ca1-8479-5820756264e4") ?? GetWebExtensionPart(document);
 
             // Add WebExtesion to WebExtensionPart, if not already created
             if (webExtensionPart.WebExtension != null && webExtensionPart.WebExtension.Id == "7814b6f7-c7a5-4ca1-8479-5820756264e4") return;

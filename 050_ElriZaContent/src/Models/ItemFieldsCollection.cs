@@ -64,14 +64,15 @@ namespace ElriZa.Content.Models
         }
 
         /// <summary>
-        /// Only this instance's keys are checked, so extra keys in other are ignored. A key missing
-        /// from other makes the indexer throw KeyNotFoundException.
+        /// Collections are equal when they hold the same keys with equal values.
         /// </summary>
         public bool ValueEquals(ItemFieldsCollection other)
         {
+            if (FieldList.Count != other.FieldList.Count) return false;
+            string otherValue;
             foreach (var key in FieldList.Keys)
             {
-                if (FieldList[key] != other.FieldList[key]) return false;
+                if (!other.FieldList.TryGetValue(key, out otherValue) || FieldList[key] != otherValue) return false;
             }
             return true;
         }

@@ -323,10 +323,10 @@ namespace ElriZa.Content.Models
                 else if (param.DataType == DataType.Table)
                 {
                     JArray tableData;
-                    // Template-data tables are expected as XML and are converted to JSON. All
-                    // other mappings must hold a JSON array, and anything unparsable becomes an
+                    // Non-empty template-data tables are expected as XML and are converted to JSON.
+                    // All other values must hold a JSON array, and anything unparsable becomes an
                     // empty array.
-                    if (param.DefaultValue.MappingType == MappingType.TemplateData)
+                    if (param.DefaultValue.MappingType == MappingType.TemplateData && param.DefaultValue.Value != "[]")
                     {
                         // Note: this check is a fallback incase the mapping is to table template data
                         tableData = ConvertTableValueXmlToJson(param.DefaultValue.Value);

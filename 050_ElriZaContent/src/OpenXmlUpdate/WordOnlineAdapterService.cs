@@ -294,7 +294,7 @@ namespace ElriZa.Content.OpenXmlUpdate
                 List<OpenXmlElement> adds = new List<OpenXmlElement>();
                 // Everything after the cell properties is the cell's content; it is moved into the
                 // control so the properties stay on the cell that now becomes the outer element.
-                foreach (var item in repeatTableCell.TableCellProperties.ElementsAfter())
+                foreach (var item in repeatTableCell.TableCellProperties.ElementsAfter().ToList())
                 {
                     item.Remove();
                     adds.Add(item);
@@ -326,7 +326,7 @@ namespace ElriZa.Content.OpenXmlUpdate
                 var sdtElement = cell.Descendants<SdtElement>().First();
                 List<OpenXmlElement> adds = new List<OpenXmlElement>();
                 var sdtContentcell = sdtElement.Elements<SdtContentCell>().First();
-                foreach (var item in sdtContentcell.Elements())
+                foreach (var item in sdtContentcell.Elements().ToList())
                 {
                     item.Remove();
                     adds.Add(item);

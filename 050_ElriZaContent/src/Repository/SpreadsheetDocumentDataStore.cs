@@ -265,7 +265,7 @@ namespace ElriZa.Content.Repository
             {
                 // A new part starts as an empty root element in the configured namespace, so the
                 // namespace lookup can find it later.
-                XElement root = new XElement(config.XmlNameSpace + config.RootElemenName);
+                XElement root = new XElement((XNamespace)config.XmlNameSpace + config.RootElemenName);
                 string customXml = root.ToString(SaveOptions.DisableFormatting);
                 return CreateNewCustomXmlPart(customXml, config.XmlNameSpace);
             }

@@ -1,5 +1,6 @@
 using ElriZa.Content.Models;
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.IO;
 using System.Text;
@@ -16,6 +17,9 @@ namespace ElriZa.Content.Repository
     public class XmlConverter<T> : IXmlConverter<T>
     {
         public XmlConfig Config { get; set; }
+
+        private static readonly ConcurrentDictionary<Tuple<Type, string, string>, XmlSerializer> serializerCache =
+            new ConcurrentDictionary<Tuple<Type, string, string>, XmlSerializer>();
 
         public string xmlNamespace()
         {
@@ -42,7 +46,7 @@ namespace ElriZa.Content.Repository
             xRoot.DataType = null;
             xRoot.IsNullable = true;
 
-            XmlSerializer serializer = new XmlSerializer(type, xRoot);
+            XmlSerializer serializer = serializerCache.GetOrAdd(Tuple.Create(type, rootElementName, rootNamespace), k => new XmlSerializer(type, xRoot));
 
             return serializer;
         }

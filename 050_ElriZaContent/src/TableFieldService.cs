@@ -240,7 +240,7 @@ namespace ElriZa.Content
             // This tag object is later passed to CreateRepeatingRow, which adds column-specific
             // keys to it. It is serialized here first, so the section tag only holds the
             // table-level keys.
-            var tag = CreateTagData("", "", "", leapTableFieldId, tableXpath, "LEAPTableField", "", tableJsPath);
+            var tag = CreateTagData("", "", "", leapTableFieldId, tableXpath, "LEAPTableField", "", "", tableJsPath);
             var tagObj = new SdtAlias() { Val = tableJsPath };
             var tagObj2 = new Tag() { Val = JsonConvert.SerializeObject(tag, formatting: Formatting.None) };
             // Repeating sections and their binding use the Word 2013 schema namespace, so the

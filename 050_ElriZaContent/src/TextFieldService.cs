@@ -50,9 +50,8 @@ namespace ElriZa.Content
         public SdtRun CreateRunContentControl(string title, string tag, string text, bool IsPlainText = true)
 		{
 			var sdtProperties = CreateContentControlProperties(title, tag, IsPlainText);
-			// Unlike the block overloads, this uses the Run string constructor, which is parsed as
-			// outer XML rather than wrapped in a Text element.
-			var sdtContentRun = new SdtContentRun(new Run(text));
+			// Like the block overloads, the text is wrapped in a Text element inside the run.
+			var sdtContentRun = new SdtContentRun(new Run(new Text(text)));
 			var sdtRun = new SdtRun(sdtProperties, sdtContentRun);
 
 			return sdtRun;

@@ -12,8 +12,8 @@ namespace BrataNia.Client.Sync.Events
     public static class DomainEvents
     {
         /// <summary>
-        /// Plain List with no lock; subscribing or unsubscribing while an async raise runs on
-        /// another thread can race.
+        /// Plain List guarded by a lock on itself; handlers run outside the lock on a copy taken
+        /// under it.
         /// </summary>
         private static readonly List<Delegate> actions = new List<Delegate>();
         private static readonly ILog log = LogManager.GetLogger("DomainEvents");
@@ -55,7 +55,9 @@ namespace BrataNia.Client.Sync.Events
         private static void RaiseEventForAction<TEvent>(TEvent e) where TEvent: IDomainEvent
         {
             //loop over a copy of the list to get round the actions list being updated by unsubscribe (e.g. of single-shot actions) while we enumerate
-            foreach (var action in actions.ToArray())
+            Delegate[] snapshot;
+            lock (actions) snapshot = actions.ToArray();
+            foreach (var action in snapshot)
             {
                 // Matches the exact delegate type only, so a handler subscribed for a base type or
                 // an interface is not called.
@@ -76,27 +78,30 @@ namespace BrataNia.Client.Sync.Events
         public static void Subscribe<T>(Action<T> action) where T : IDomainEvent
         {
             // Duplicates are allowed; the same handler added twice runs twice per event.
-            actions.Add(action);
+            lock (actions) actions.Add(action);
         }
 
         public static void Unsubscribe<T>(Action<T> action) where T : IDomainEvent
         {
             // Matches on method and target, so an equal but newly created delegate, such as a
             // re-created lambda, can be removed.
-            Delegate actionToRemove = null;
-            foreach (var a in actions)
-                if (a.Method == action.Method && a.Target == action.Target)
-                {
-                    actionToRemove = a;
-                }
-            // Removes only one entry; with duplicates, the match found last in the scan is found
-            // first by Remove, so one copy stays.
-            if (actionToRemove != null) actions.Remove(actionToRemove);
+            lock (actions)
+            {
+                Delegate actionToRemove = null;
+                foreach (var a in actions)
+                    if (a.Method == action.Method && a.Target == action.Target)
+                    {
+                        actionToRemove = a;
+                    }
+                // Removes only one entry; with duplicates, the match found last in the scan is found
+                // first by Remove, so one copy stays.
+                if (actionToRemove != null) actions.Remove(actionToRemove);
+            }
         }
 
         public static int NumberOfRegisteredActions()
         {
-            return actions.Count;
+            lock (actions) return actions.Count;
         }
     }
 }

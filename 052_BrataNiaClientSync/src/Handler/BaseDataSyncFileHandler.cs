@@ -174,7 +174,13 @@ namespace BrataNia.Client.Sync.Handler
 
 		private void HandleLayoutInfo(XmlReader reader)
 		{
-			while (reader.Read())
+			if (reader.IsEmptyElement)
+			{
+				return;
+			}
+
+			reader.Read();
+			while (!reader.EOF)
 			{
 				// Stops at the closing Layouts tag so the outer loop resumes at the next sibling.
 				if ((reader.Name == "Layouts") && (reader.NodeType == XmlNodeType.EndElement))
@@ -184,13 +190,16 @@ namespace BrataNia.Client.Sync.Handler
 
 				if ((reader.Name == "Layout") && (reader.NodeType == XmlNodeType.Element))
 				{
-					// ReadOuterXml moves past this Layout; the next Read then steps to the
+					// ReadOuterXml moves past this Layout and leaves the reader on the
 					// following node.
 					var layoutElement = System.Xml.Linq.XElement.Parse(reader.ReadOuterXml());
 
 					var layout = new Layout(layoutElement);
 					_layoutRepository.Save(layout);
+					continue;
 				}
+
+				reader.Read();
 			}
 		}
 

@@ -22,9 +22,8 @@ namespace BrataNia.Client.Sync.Handler
 
 		protected override void HandleSyncFile(SyncFile file)
 		{
-			// Containers are read from elements named CustomPrecedent, the same name the custom
-			// precedent handler uses.
-			using (XElementReader reader = new XElementReader(file.SyncFileName, "CustomPrecedent"))
+			// Containers are read from elements named Container.
+			using (XElementReader reader = new XElementReader(file.SyncFileName, "Container"))
 			{
 				while (reader.Read())
 				{

@@ -277,7 +277,9 @@ namespace BrataNia.Client.Sync.Helper
             catch (Exception ex)
             {
                 Log.Error("Failed to upload " + file, ex);
-                _ipcChannel.Send(
+                // Null when UploadFileCompleted has already sent the failure notice.
+                if (_uploadFile != null)
+                    _ipcChannel.Send(
                         new IpcMessage.IpcMessage(7, new DocumentBinary(_uploadFile.Name, false, _uploadFile.Length)));
                 // The error is rethrown after the failure notice so the caller's retry logic still
                 // sees it.

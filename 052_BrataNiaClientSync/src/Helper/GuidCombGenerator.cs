@@ -44,9 +44,9 @@ namespace BrataNia.Client.Sync.Helper
 			var days = new TimeSpan(now.Ticks - baseDate.Ticks);
 			var timeOfDay = now.TimeOfDay;
 			var daysArray = BitConverter.GetBytes(days.Days);
-			// Dividing by 3.333333 matches SQL Server's 1/300 s time steps. Only the millisecond
-			// component (0-999) is used.
-			var msecsArray = BitConverter.GetBytes((timeOfDay.Milliseconds / 3.333333));
+			// Dividing by 3.333333 matches SQL Server's 1/300 s time steps. The whole time of day
+			// in milliseconds is used.
+			var msecsArray = BitConverter.GetBytes((long)(timeOfDay.TotalMilliseconds / 3.333333));
 
 			// Reverse the bytes to match SQL Servers ordering
 			Array.Reverse(daysArray);

@@ -34,9 +34,20 @@ namespace BrataNia.Client.Sync.Helper
 			_folder = folder;
 			_log = LogManager.GetLogger("ImageAndDocumentSkipList");
 
-			// The list starts empty. An existing skiplist.xml is not read here, and the next save
-			// overwrites it.
+			// The list is filled from an existing skiplist.xml, if one can be read.
 			_skipList = new List<string>();
+			try
+			{
+				var fileName = SkipListFileName();
+				if (File.Exists(fileName))
+				{
+					_skipList.AddRange(XElement.Load(fileName).Elements("File").Select(e => e.Value));
+				}
+			}
+			catch (Exception ex)
+			{
+				_log.Error(ex);
+			}
 		}
 
 		public void Put(string documentName)

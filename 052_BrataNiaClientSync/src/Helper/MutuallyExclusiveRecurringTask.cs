@@ -70,9 +70,9 @@ namespace BrataNia.Client.Sync.Helper
 
         public MutuallyExclusiveRecurringTask Stop()
         {
-            // A due time of 0 fires Execute once more immediately. Stop throws if Start was never
+            // An infinite due time halts the timer without firing Execute again. Stop throws if Start was never
             // called.
-            _timer.Change(0, Timeout.Infinite);
+            _timer.Change(Timeout.Infinite, Timeout.Infinite);
             return this;
         }
 

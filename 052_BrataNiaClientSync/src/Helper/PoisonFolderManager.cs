@@ -67,10 +67,16 @@ namespace BrataNia.Client.Sync.Helper
                         {
                             string newFullFile = Path.Combine(Directory.GetParent(folder.Folder).FullName, unUploadedFile.FileName);
                             _log.Info(string.Format("moving {0} back to send folder ", fullFile));
-                            // File.Move throws if the target already exists. The catch below then
-                            // ends the whole scan, and the rest of the folders wait for the next
-                            // tick.
-                            File.Move(fullFile, newFullFile);
+                            // File.Move throws if the target already exists. The error is logged
+                            // and the scan goes on with the next file.
+                            try
+                            {
+                                File.Move(fullFile, newFullFile);
+                            }
+                            catch (Exception ex)
+                            {
+                                _log.Error(ex);
+                            }
                         }
                     }
                 }

@@ -40,8 +40,14 @@ namespace BrataNia.Client.Sync.Messaging
         {
             lock (_itemLock)
             {
-                // A missing or locked file throws here, outside the try, so only parse failures
-                // return 0.
+                // No count written yet reads as 0.
+                if (!File.Exists(FileLocation))
+                {
+                    return 0;
+                }
+
+                // A locked file throws here, outside the try, so only parse failures and a
+                // missing file return 0.
                 using (StreamReader sr = new StreamReader(FileLocation))
                 {
                     try

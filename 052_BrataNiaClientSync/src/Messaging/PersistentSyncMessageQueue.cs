@@ -76,6 +76,9 @@ namespace BrataNia.Client.Sync.Messaging
                     catch (IOException e)
                     {
                         _log.Error(e);
+                        file.Dispose();
+                        FileHelper.TryDelete(fid + MessageFileExtension);
+                        throw;
                     }
                 }
                 _log.Info("putting message onto queue : " + fid + MessageFileExtension);
@@ -229,8 +232,8 @@ namespace BrataNia.Client.Sync.Messaging
 
                 var seq = 0;
                 // After 100 taken suffixes the last path is returned even if it exists. The check
-                // is for a path with no extension, while Put adds ".mf".
-                while (File.Exists(path) && seq < 100)
+                // is for the path with the ".mf" extension that Put adds.
+                while (File.Exists(path + ".mf") && seq < 100)
                 {
                     seq++;
                     path = Path.Combine(MessageFolder, "{0}_{1}".FormatWith(ticks, seq));

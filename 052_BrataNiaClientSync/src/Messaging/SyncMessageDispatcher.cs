@@ -106,6 +106,10 @@ namespace BrataNia.Client.Sync.Messaging
                         success = true;
                     }, context, tokenSource.Token);
                 }
+                catch (OperationCanceledException)
+                {
+                    _log.Error($"Giving up on message: {m.Message.MessageId}");
+                }
                 finally
                 {
                     // Sent on success and on a final failure alike, so the UI is never left
@@ -114,8 +118,8 @@ namespace BrataNia.Client.Sync.Messaging
                     SendSyncNotificationMessage(m.Message.MessageId.ToString(), ActionStatus.Over);
                 }
 
-                // Only reached if Execute returned. When the policy gives up, its exception leaves
-                // this method first, so the dead-queue branch is not reached then.
+                // Reached when Execute returns or when the policy gives up by cancellation; in the
+                // latter case success stays false and the message goes to the dead queue.
                 if (success)
                 {
                     _queue.Remove(m);

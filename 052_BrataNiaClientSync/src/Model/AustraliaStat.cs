@@ -11,6 +11,7 @@ namespace BrataNia.Client.Sync.Model
         QLD,
         TAS,
         WA,
-        SA
+        SA,
+        VIC
     }
 }

@@ -29,8 +29,8 @@ namespace BrataNia.Client.Sync.Model
 
         public void AddOrReplaceEntry(PrecedentListEntry entry)
         {
-            // The id is inserted without quotes, so the query only works as a number comparison.
-            var e = XmlHelper.Find(Data, "Precedent[PrecedentId=" + entry.GetKey() + "]");
+            // The id is inserted in quotes, so the query compares it as a string.
+            var e = XmlHelper.Find(Data, "Precedent[PrecedentId='" + entry.GetKey() + "']");
             if (e != null)
                 e.Remove();
             Data.Add(entry.Data);

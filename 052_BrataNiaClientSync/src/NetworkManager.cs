@@ -31,9 +31,13 @@ namespace BrataNia.Client.Sync
 				return null;
 			}
 
-			GetBestInterface(BitConverter.ToUInt32(IPAddress.Parse(host.AddressList[0].ToString()).GetAddressBytes(), 0), out i);
+			IPAddress v4Address = host.AddressList.FirstOrDefault(a => a.AddressFamily == AddressFamily.InterNetwork);
+			if (v4Address == null)
+				return null;
+			GetBestInterface(BitConverter.ToUInt32(IPAddress.Parse(v4Address.ToString()).GetAddressBytes(), 0), out i);
 
 			return NetworkInterface.GetAllNetworkInterfaces()
+				.Where(item => item.Supports(NetworkInterfaceComponent.IPv4))
 				.Select(item => new { i = item, prop = item.GetIPProperties() })
 				.Select(e => new { e.i, e.prop, v4Prop = e.prop.GetIPv4Properties() })
 				.Where(e => e.v4Prop.Index == i)

@@ -120,11 +120,11 @@ namespace BrataNia.Client.Sync.Repositories
         }
 
         /// <summary>
-        /// This returns a recurring matter repository, not a mailing repository.
+        /// This returns a new mailing repository.
         /// </summary>
         public IRepository New()
         {
-            return new FileRecurringMatterRepository();
+            return new FileMailingRepository(_mailingFolder, _nordeDorCommunicator);
         }
 
         /// <summary>

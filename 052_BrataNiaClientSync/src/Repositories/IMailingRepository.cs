@@ -3,7 +3,7 @@ namespace BrataNia.Client.Sync.Repositories
     /// <summary>
     /// Mailings follow the change and poison queue pattern.
     /// </summary>
-    interface IMailingRepository
+    interface IMailingRepository : IRepository
     {
         void Save(Model.Mailing mailing, bool notifyNordeDor = true);
         Model.Mailing GetFromChangeQueue();

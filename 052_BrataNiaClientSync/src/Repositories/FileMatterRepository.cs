@@ -186,7 +186,7 @@ namespace BrataNia.Client.Sync.Repositories
             var filePath = Path.Combine(SendFolder, fileName);
             var fileInfo = new FileInfo(filePath);
             // A read-only file would make the delete fail, so the flag is cleared first.
-            if (fileInfo.IsReadOnly)
+            if (fileInfo.Exists && fileInfo.IsReadOnly)
             {
                 fileInfo.IsReadOnly = false;
             }
@@ -311,14 +311,14 @@ namespace BrataNia.Client.Sync.Repositories
 
         public MatterWithCards FindMatterWithCards(Guid matterGuid)
         {
-            // Both the matter file and the card list file are read without an existence check.
+            // The matter file is read without an existence check; a missing card list gives an empty one.
             var matterFilePath = Path.Combine(MatterFolder, matterGuid + ".xml");
             var matter = new MatterWithCards
             {
                 Matter = new Matter(XmlFile.ExclusiveRead(matterFilePath))
             };
             var cardsFilePath = Path.Combine(MatterFolder, matterGuid + "_CardList.xml");
-            matter.Cards = new MatterCardList(XmlFile.ExclusiveRead(cardsFilePath));
+            matter.Cards = new MatterCardList(File.Exists(cardsFilePath) ? XmlFile.ExclusiveRead(cardsFilePath) : new XElement("Cards"));
             return matter;
         }
 

@@ -136,6 +136,10 @@ namespace BrataNia.Client.Sync.Repositories
             {
                 _logger.Error(exception);
             }
+            catch (UnauthorizedAccessException unauthorize)
+            {
+                _logger.Error(unauthorize);
+            }
         }
 
         /// <summary>

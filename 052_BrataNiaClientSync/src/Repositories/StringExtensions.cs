@@ -24,9 +24,9 @@ namespace BrataNia.Client.Sync.Repositories
                 }
             }
 
-            // Aggregate throws InvalidOperationException when every part is blank, for example for
-            // an empty description.
-            return parts.Aggregate((prev,next)=>prev.TrimStart() + ", " + next.TrimStart());
+            // When every part is blank, for example for an empty description, the result is an
+            // empty string.
+            return string.Join(", ", parts.Select(s => s.TrimStart()));
         }
     }
 }

@@ -9,6 +9,7 @@ namespace BrataNia.Client.Sync.Requests
 
         public GetCustomPrecedentChangeHistoryRequestHandler()
         {
+            _responseManager = new FileResponseManager();
         }
 
         public GetCustomPrecedentChangeHistoryRequestHandler(IResponseManager responseManager)

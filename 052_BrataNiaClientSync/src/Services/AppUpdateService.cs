@@ -21,7 +21,12 @@ namespace BrataNia.Client.Sync.Services
                 comm = service as ICommunicationObject;
                 // Invalid XML in the reply throws here and, like any failure, aborts the channel
                 // before rethrowing.
-                return new AppUpgradeInfo(XElement.Parse(service.CheckAppVersion(currentVersion)));
+                var info = new AppUpgradeInfo(XElement.Parse(service.CheckAppVersion(currentVersion)));
+                if (comm != null)
+                {
+                    comm.Close();
+                }
+                return info;
             }
             catch (CommunicationException)
             {

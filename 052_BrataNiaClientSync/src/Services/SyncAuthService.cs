@@ -29,14 +29,45 @@ namespace BrataNia.Client.Sync.Services
             }
         }
 
+        private static void Release(object proxy)
+        {
+            var comm = proxy as ICommunicationObject;
+            if (comm == null)
+            {
+                return;
+            }
+            try
+            {
+                if (comm.State == CommunicationState.Opened)
+                {
+                    comm.Close();
+                    return;
+                }
+            }
+            catch (CommunicationException)
+            {
+            }
+            catch (TimeoutException)
+            {
+            }
+            comm.Abort();
+        }
+
         public bool LogOn(AccessToken token)
         {
             var proxyFactory = new ProxyFactory();
 
-            // The proxy is not stored in _comm, so Dispose does not close it.
+            // The proxy is released as soon as the call completes.
             var serivce = proxyFactory.CreateAuthServiceProxy();
 
-            return serivce.LogOn(token);
+            try
+            {
+                return serivce.LogOn(token);
+            }
+            finally
+            {
+                Release(serivce);
+            }
         }
 
         public UserMetaData GetUserMetaData(AccessToken token)
@@ -45,7 +76,14 @@ namespace BrataNia.Client.Sync.Services
 
             var serivce = proxyFactory.CreateAuthServiceProxy();
 
-            return serivce.GetUserMetaData(token);
+            try
+            {
+                return serivce.GetUserMetaData(token);
+            }
+            finally
+            {
+                Release(serivce);
+            }
         }
     }
 

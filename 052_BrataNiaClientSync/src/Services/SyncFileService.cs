@@ -344,6 +344,12 @@ namespace BrataNia.Client.Sync.Services
       catch (ProtocolViolationException)
       {
         _log.Info("Your current ISP dose not support HTTP 1.1");
+        if (File.Exists(localFile))
+        {
+          FileHelper.TryDelete(localFile);
+        }
+
+        throw;
       }
       catch
       {

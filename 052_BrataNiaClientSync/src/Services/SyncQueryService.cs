@@ -83,7 +83,7 @@ namespace BrataNia.Client.Sync.Services
     }
 
     /// <summary>
-    /// Opened is reused and Closed is opened again. Any other state, such as Faulted or Created,
+    /// Opened is reused and Closed gets a fresh proxy. Any other state, such as Faulted or Created,
     /// gets a fresh proxy, which is returned unopened.
     /// </summary>
     private IQueryService GetOpenedService()
@@ -93,7 +93,9 @@ namespace BrataNia.Client.Sync.Services
 
       if (_comm.State == CommunicationState.Closed)
       {
-        _comm.Open();
+        _service = new ProxyFactory().CreateQueryServiceProxy();
+        _comm = (ICommunicationObject)_service;
+        _comm.Faulted += OnFaulted;
         return _service;
       }
 

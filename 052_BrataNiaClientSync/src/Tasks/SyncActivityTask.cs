@@ -52,8 +52,8 @@ namespace BrataNia.Client.Sync.Tasks
 
         protected override void OnFailure(BaseData<System.Collections.Generic.List<string>> data)
         {
-            // After all tries fail, the whole batch moves to the poison queue, including files
-            // that were already uploaded.
+            // After all tries fail, the files of the batch not yet uploaded move to the poison
+            // queue.
             _activityRepository.MoveToPoisonQueue(data.Data);
         }
 
@@ -64,7 +64,7 @@ namespace BrataNia.Client.Sync.Tasks
             // The token is read again on every try, so a token refreshed between retries is used.
             client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", ContextManager.CurrentContext.Token.Token);
 
-            foreach (string filePath in data.Data)
+            foreach (string filePath in data.Data.ToList())
             {
                 using (var stream = File.OpenRead(filePath))
                 using (var fileContent = new StreamContent(stream))
@@ -74,11 +74,13 @@ namespace BrataNia.Client.Sync.Tasks
                     form.Add(fileContent, "file", filePath);
                     var response = client.PostAsync("api/v1/activities", form).GetAwaiter().GetResult();
                     // A failed status throws with the response body as the message. RetrySync
-                    // treats that as an ordinary error and tries the whole batch again from the
-                    // first file.
+                    // treats that as an ordinary error and tries the batch again from the first
+                    // file not yet accepted.
                     if (!response.IsSuccessStatusCode)
                         throw new HttpRequestException(response.Content.ReadAsStringAsync().GetAwaiter().GetResult());
                 }
+                _activityRepository.RemoveFromChangeQueue(new System.Collections.Generic.List<string> { filePath });
+                data.Data.Remove(filePath);
             }
         }
     }

@@ -74,9 +74,9 @@ namespace BrataNia.Client.Sync.Tasks
             if (filename == null)
                 return;
             var poisonFileName = Path.Combine(poisonFolder, filename);
-            // File.Copy without overwrite throws if a poison file of that name already exists, and
-            // the source is then not deleted.
-            File.Copy(docFolder.GetFileName(), poisonFileName);
+            // File.Copy with overwrite replaces a poison file of that name if one already exists,
+            // and the source is then deleted.
+            File.Copy(docFolder.GetFileName(), poisonFileName, true);
             FileHelper.TryDeleteOnce(docFolder.GetFileName());
         }
 

@@ -130,6 +130,7 @@ namespace RenteFen.Client.Common.Session
         public void FlagSessionForAuth(DateTimeOffset? when)
         {
             var session = GetSession();
+            if (session == null) return;
             if (session.NeedAuth == null || when == null)
                 session.NeedAuth = when;
             SaveSession(session);

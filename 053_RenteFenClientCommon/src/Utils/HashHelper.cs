@@ -76,7 +76,9 @@ public static class HashHelper
         if (xml == null)
             throw new ArgumentNullException("xml");
         
-        xml.AddOrUpdate("Hash", GetHashCode(xml));
+        var source = new XElement(xml);
+        source.Find("Hash")?.Remove();
+        xml.AddOrUpdate("Hash", GetHashCode(source));
         
     }
     

@@ -86,7 +86,7 @@ namespace ElriZa.Services
                         {
                             x.SetElementValue("JSPath", "apiTables." + leapTable.ClassName + "." + field.Property("propertyName")?.Value.ToString());
                         }
-                        LocalAlbeRel f = CreateAlbeRelFromRecord(leapTable.Id, field.ToObject<XElement>(), conditions);
+                        LocalAlbeRel f = CreateAlbeRelFromRecord(leapTable.Id, x, conditions);
                         listFields.Add(f);
                     }
                 }
@@ -621,9 +621,9 @@ namespace ElriZa.Services
                         string jsPath = GetJsPath(leapTable, (LocalAlbeRel)field, token);
                         if (string.IsNullOrEmpty(jsPath))
                         {
-                            // When no JS path can be resolved for an object field, the loop stops
-                            // here, so none of the later fields are copied into the returned list.
-                            break;
+                            // When no JS path can be resolved for an object field, that field is
+                            // skipped and the later fields are still processed.
+                            continue;
                         }
                         string jsValue = GetJsValue(jsPath, sessionContext, field.UseDefaultPersonInstance, token);
                         if (string.IsNullOrEmpty(jsValue))

@@ -207,9 +207,9 @@ namespace ElriZa.Services
             if(!EnsureZendaLiotyleExists(container))
                 return;
 
-            // SetDefaultTableStyle takes its style by ref object, so the style is boxed into a
-            // local first.
-            object zendaLiotyleInterigent = zendaLiotyle;
+            // SetDefaultTableStyle takes its style by ref object, so the container's style name is
+            // boxed into a local first.
+            object zendaLiotyleInterigent = LEAP_TABLE_STYLE;
             container.SetDefaultTableStyle(ref zendaLiotyleInterigent, true);
         }
 

@@ -50,7 +50,7 @@ namespace ElriZa.Services
                     SetIsInConditionalFieldProperty(document, id, fieldType, false);
                 }
             }
-            else if(cc.ParentContentControl.Tag.StartsWith(XmlConverterFactory.LeapConditionalFieldsConfig.ElementName))
+            else if(!string.IsNullOrEmpty(cc.ParentContentControl.Tag) && cc.ParentContentControl.Tag.StartsWith(XmlConverterFactory.LeapConditionalFieldsConfig.ElementName))
             {
                 JObject tagObject = ContentControlUtils.ParseContentControlTag(cc.Tag);
                 if(tagObject != null)

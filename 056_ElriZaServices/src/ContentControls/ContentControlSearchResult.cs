@@ -143,7 +143,7 @@ namespace ElriZa.Services.ContentControls
                 return null;
             }
             // Conditional fields are matched by substring before any JSON parsing.
-            if (contentControl.Tag.Contains("LEAPConditionalField"))
+            if (contentControl.Tag != null && contentControl.Tag.Contains("LEAPConditionalField"))
             {
                 return new Tag
                 {
@@ -151,11 +151,19 @@ namespace ElriZa.Services.ContentControls
                     TagColor = "#87cd79"
                 };
             }
-            // Assumes the tag is JSON from here on. A non-JSON tag will throw out of the
-            // constructor.
-            dynamic val = JsonConvert.DeserializeObject<object>(contentControl.Tag);
+            // Reads the tag as JSON from here on. An empty or non-JSON tag gives a null tag.
             MappingType result;
-            if (Enum.TryParse(Convert.ToString(val.mappingType), true, out result))
+            bool parsed;
+            try
+            {
+                dynamic val = JsonConvert.DeserializeObject<object>(contentControl.Tag);
+                parsed = Enum.TryParse(Convert.ToString(val.mappingType), true, out result);
+            }
+            catch (Exception)
+            {
+                return null;
+            }
+            if (parsed)
             {
                 Tag tag;
                 switch (result)

@@ -60,7 +60,7 @@ namespace ElriZa.Services.ContentControls
                     {
                         // A JS path mapping is compared together with its field name, e.g.
                         // "matter.list[0]" plus "name" gives "matter.list[0].name".
-                        xPath = xPath + "." + fieldName;
+                        xPath = xPath + "." + fieldName.ToLower();
                     }
 
                     if (xPath == targetMapping)
@@ -71,7 +71,7 @@ namespace ElriZa.Services.ContentControls
                     {
                         // The array element prefix is removed so a keyword of the form
                         // ".fieldname" still matches a field inside an array of objects.
-                        xPath = xPath.Replace("list[0].", ".");
+                        xPath = xPath.Substring(xPath.IndexOf("list[0].") + "list[0]".Length);
 
                         if (xPath == targetMapping) // if lookup and match for array of objects. example: .fieldname
                         {

@@ -118,14 +118,14 @@ namespace ElriZa.Services.ContentControls
 
             var controlType = tableFieldInfo.IsCheckbox ? WdContentControlType.wdContentControlCheckBox : WdContentControlType.wdContentControlRichText;
             CustomXMLPart customPart = (CustomXMLPart)wordDocumentDataStore.GetCustomXmlPart(XmlConverterFactory.LeapTableFieldsConfig.XmlNameSpace);
-            // Both the cell and its repeating section map to the first Item, so the new field
-            // binds to the first row of data. The property name is escaped because square brackets
+            // The cell maps to the first Item and its repeating section maps to all Item nodes, so
+            // the section repeats once for each data row. The property name is escaped because square brackets
             // would otherwise be read as an XPath predicate.
             string rowMapping = $"/Value[1]/Item[1]/{this.EscapeBracketsInPropertyName(tableFieldInfo.PropertyName)}[1]";
             ContentControl contentControl = AddContentControlTableField(documentProvider.WordDocument, customPart, controlType, tableField.Id, rowMapping, tableFieldInfo);
 
             // add repeating section block if not presetn
-            var sectionMapping = "/Value[1]/Item[1]";
+            var sectionMapping = "/Value[1]/Item";
             ContentControl topLevelControl = findResult.RepeatingSection;
             if (findResult.IsFound)
             {

@@ -212,9 +212,14 @@ namespace ElriZa.Services {
         }
 
         private void GetMissingFunctionDepencencies(LeapFunction leapFunctionParam) {
-            // Unlike the hierarchy walk, this assumes Parameters and each DefaultValue are
-            // non-null.
+            // Like the hierarchy walk, a missing Parameters list or DefaultValue is skipped.
+            if (leapFunctionParam.Parameters == null) {
+                return;
+            }
             foreach (var parameterFunction in leapFunctionParam.Parameters) {
+                if (parameterFunction?.DefaultValue == null) {
+                    continue;
+                }
                 IdentifyMissingDependency(parameterFunction.DefaultValue.MappingType,
                                           parameterFunction.DefaultValue.Mapping,
                                           parameterFunction.Name,
@@ -223,18 +228,21 @@ namespace ElriZa.Services {
         }
 
         private void GetMissingQuestionDepencencies(LeapAsk leapAskParam) {
-            // Condition and PromptParameters are dereferenced without a null check here, while the
-            // hierarchy walk tolerates both being null.
-            IdentifyMissingDependency(leapAskParam.Condition.MappingType,
-                                      leapAskParam.Condition.Mapping,
-                                      leapAskParam.Condition.DisplayName,
-                                      leapAskParam.Name);
-
-            foreach (var parameterAsk in leapAskParam.PromptParameters) {
-                IdentifyMissingDependency(parameterAsk.MappingType,
-                                          parameterAsk.Mapping,
-                                          parameterAsk.ParameterName,
+            // Condition and PromptParameters may be null here, as in the hierarchy walk.
+            if (leapAskParam.Condition != null) {
+                IdentifyMissingDependency(leapAskParam.Condition.MappingType,
+                                          leapAskParam.Condition.Mapping,
+                                          leapAskParam.Condition.DisplayName,
                                           leapAskParam.Name);
+            }
+
+            if (leapAskParam.PromptParameters != null) {
+                foreach (var parameterAsk in leapAskParam.PromptParameters) {
+                    IdentifyMissingDependency(parameterAsk.MappingType,
+                                              parameterAsk.Mapping,
+                                              parameterAsk.ParameterName,
+                                              leapAskParam.Name);
+                }
             }
 
             if (leapAskParam.DefaultTextAnswer != null) {
@@ -256,11 +264,12 @@ namespace ElriZa.Services {
                                                string mapping,
                                                string dependencyName,
                                                string parentName) {
+            mapping = mapping ?? string.Empty;
             switch (mappingType) {
                 case ElriZa.Content.Contracts.Models.MappingType.DependentLeapAsk:
                     // Missing means no loaded ask has this Id. A null or empty mapping is looked
                     // up the same way and, if absent, is reported under that key; a null mapping
-                    // would make the dictionary calls below throw.
+                    // is treated as empty.
                     if (_asks.Where(a => a.Id == mapping).FirstOrDefault() == null) {
                         if (_missingQuestionsUsedIn.ContainsKey(mapping)) {
                             // A parent that references the same missing Id several times, such as

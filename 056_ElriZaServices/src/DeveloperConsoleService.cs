@@ -46,20 +46,20 @@ namespace ElriZa.Services
 
         public async Task<List<string>> GetWhitelistedOfficeAppIds()
         {
-            return (await GetAppIds()).Select(x => x.Value).ToList();
+            return (await GetAppIds())?.Select(x => x.Value).ToList() ?? new List<string>();
         }
 
         public async Task<string> GetCortoMatterAIAppId(bool isLive)
         {
             var matterAIAppName = isLive ? CORTO_OFFICE_MATTERAI_APP_NAME : CORTO_OFFICE_MATTERAI_TEST_APP_NAME;
-            var appIds = await GetAppIds();
+            var appIds = await GetAppIds() ?? new Dictionary<string, string>();
             return appIds.TryGetValue(matterAIAppName, out var matterAIAppId) ? matterAIAppId : null;
         }
 
         public async Task<string> GetNightwingAppId(bool isLive)
         {
             var matterAIAppName = isLive ? NIGHTWING_APP_NAME : NIGHTWING_TEST_APP_NAME;
-            var appIds = await GetAppIds();
+            var appIds = await GetAppIds() ?? new Dictionary<string, string>();
             // With no entry, the test lookup falls back to a fixed ID while the live lookup
             // returns null.
             return appIds.TryGetValue(matterAIAppName, out var nightwingAppId) ? nightwingAppId :

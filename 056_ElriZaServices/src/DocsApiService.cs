@@ -27,11 +27,11 @@ namespace ElriZa.Services
         private readonly ITokenService _tokenService;
 
         /// <summary>
-        /// Placeholders are matter id, last write time, project id and test flag. A new
+        /// Placeholders are matter id, last write time, project id, test flag and access token. A new
         /// lastWriteTime gives a new key, so a changed matter is fetched again instead of served
         /// stale.
         /// </summary>
-        private const string MatterCardsAndTablesCacheKey = "DocsApiMatterCardsAndDefinableTables_{0}_{1}_{2}_{3}";
+        private const string MatterCardsAndTablesCacheKey = "DocsApiMatterCardsAndDefinableTables_{0}_{1}_{2}_{3}_{4}";
 
         public DocsApiService(IDnsConfigService dnsConfigService, IMemoryCache memoryCache, Contracts.ITokenService tokenService)
         {
@@ -157,9 +157,9 @@ namespace ElriZa.Services
             try
             {
                 var userAgent = "Example Office Automation";
-                // searchQuery is inserted without escaping. A query containing "&" or "#" would
+                // searchQuery is URL-escaped, so a query containing "&" or "#" cannot
                 // change the query string.
-                var apiUrl = $"{_dnsConfigService.DocsApi}/api/v1/search/matters?query={searchQuery}&archivedonly=true";
+                var apiUrl = $"{_dnsConfigService.DocsApi}/api/v1/search/matters?query={Uri.EscapeDataString(searchQuery ?? "")}&archivedonly=true";
 
                 var httpRequestMessage = new HttpRequestMessage
                 {
@@ -328,10 +328,10 @@ namespace ElriZa.Services
             try
             {
                 // The id is HTML-decoded first, because the caller may supply it entity-encoded,
-                // for example "&lt;" for "<". The decoded value goes into the query string without
-                // URL escaping.
+                // for example "&lt;" for "<". The decoded value is URL-escaped before it goes into
+                // the query string.
                 internetMessageId = HttpUtility.HtmlDecode(internetMessageId);
-                var apiUrl = $"{_dnsConfigService.DocsApi}/api/v1/documents/email?internetMessageId={internetMessageId}&includeDeleted=false";
+                var apiUrl = $"{_dnsConfigService.DocsApi}/api/v1/documents/email?internetMessageId={Uri.EscapeDataString(internetMessageId ?? "")}&includeDeleted=false";
 
                 var httpRequestMessage = new HttpRequestMessage
                 {
@@ -363,11 +363,11 @@ namespace ElriZa.Services
         }
         /// <summary>
         /// Results are cached for 30 in CacheUtils' unit, keyed on all four inputs. The access
-        /// token is not part of the key, so a cached entry is served to any token.
+        /// token is part of the key, so a cached entry is served only to the same token.
         /// </summary>
         public async Task<MatterCardsAndDefinableTablesDto> GetMatterCardsAndDefinableTables(string accessToken, string matterId, string lastWriteTime, string projectId = null, bool? testProject = false)
         {
-            var cacheKey = string.Format(MatterCardsAndTablesCacheKey, matterId, lastWriteTime, projectId, testProject);
+            var cacheKey = string.Format(MatterCardsAndTablesCacheKey, matterId, lastWriteTime, projectId, testProject, accessToken);
             // A failed fetch yields null from the factory. Whether that null is cached depends on
             // CacheUtils.GetOrSetInMemoryCache.
             return await CacheUtils.GetOrSetInMemoryCache(_memoryCache, cacheKey, async () =>

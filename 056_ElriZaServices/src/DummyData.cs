@@ -137,7 +137,7 @@ namespace ElriZa.Services
             // type-based values.
             if (prop.Value.ExtensionData.ContainsKey(SAMPLEDATA_ARRAY_FIELDNAME))
             {
-                JArray jArray = new JArray(prop.Value.ExtensionData[SAMPLEDATA_ARRAY_FIELDNAME]);
+                JArray jArray = prop.Value.ExtensionData[SAMPLEDATA_ARRAY_FIELDNAME] as JArray ?? new JArray(prop.Value.ExtensionData[SAMPLEDATA_ARRAY_FIELDNAME]);
                 if (jArray != null && jArray.Count > 0)
                 {
                     if (rowIndex < jArray.Count)

@@ -76,16 +76,28 @@ namespace ElriZa.Services
         }
 
         /// <summary>
-        /// GetProperty is called on every attachment and its result is cast to int, so an
-        /// attachment lacking the property throws and ends the whole list.
+        /// GetProperty is called on every attachment and its result is cast to int; an
+        /// attachment lacking the property is kept.
         /// </summary>
         private List<EmailAttachmentDetails> GetNonEmbeddedAttachments(MailItem currentEmail, string propertyNameToCheck, int valueToExclude)
         {
             return currentEmail.Attachments
                                      .Cast<object>()
                 .Select(a => a as Attachment)
-                .Where(thisAttachment => (int)thisAttachment.PropertyAccessor.GetProperty(propertyNameToCheck) != valueToExclude)
+                .Where(thisAttachment => !HasPropertyValue(thisAttachment, propertyNameToCheck, valueToExclude))
                                        .Select(a => CreateEmailAttachmentInfo(a)).ToList();
+        }
+
+        private static bool HasPropertyValue(Attachment attachment, string propertyName, int value)
+        {
+            try
+            {
+                return (int)attachment.PropertyAccessor.GetProperty(propertyName) == value;
+            }
+            catch (System.Runtime.InteropServices.COMException)
+            {
+                return false;
+            }
         }
 
         /// <summary>

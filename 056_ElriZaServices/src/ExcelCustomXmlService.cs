@@ -248,7 +248,7 @@ namespace ElriZa.Services
                 // Application.Range resolves the sheet-qualified reference, so each field's cell
                 // is found on its own worksheet whichever sheet is active.
                 cell = workbook.Application.get_Range(albeRel.CellRef);
-                cell.Value = refersToExpression;
+                cell.Value = "'" + refersToExpression;
             }
         }
 

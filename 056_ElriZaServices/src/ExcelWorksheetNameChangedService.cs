@@ -38,7 +38,8 @@ namespace ElriZa.Services
         {
             // The index is stored before detection runs because the deactivate branch reads it to
             // find the sheet that lost focus.
-            m_DeactivatedSheetIndex = ((Excel.Worksheet)Sh).Index;
+            if (!(Sh is Excel.Worksheet sheet)) return;
+            m_DeactivatedSheetIndex = sheet.Index;
             DetectSheetNameChange(DetectSheetNameChangeCaller.SheetDeactivate);
         }
 
@@ -59,7 +60,8 @@ namespace ElriZa.Services
         {
             // Every branch compares against the sheet that is active now, so this is read fresh on
             // each event rather than cached.
-            Excel.Worksheet activeSheet = (Excel.Worksheet)_workbook.ActiveSheet;
+            Excel.Worksheet activeSheet = _workbook.ActiveSheet as Excel.Worksheet;
+            if (activeSheet == null) return;
             switch (caller)
             {
                 case DetectSheetNameChangeCaller.SheetDeactivate:

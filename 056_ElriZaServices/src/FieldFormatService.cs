@@ -276,18 +276,17 @@ namespace ElriZa.Services
             Word.ContentControl parentContentControl = cc.ParentContentControl;
             if (parentContentControl != null && parentContentControl.Type == Word.WdContentControlType.wdContentControlRepeatingSection)
             {
-                // Every row's control for this column is matched by a title containing this
+                // Every row's control for this column is matched by a title equal to this
                 // control's title, inside the repeating section.
-                IEnumerable<Word.ContentControl> allContentControlsInTableField = parentContentControl.Range.ContentControls.Cast<Word.ContentControl>().Where(c1 => !string.IsNullOrWhiteSpace(c1.Title) && c1.Title.Contains(currentControlTitle));
+                IEnumerable<Word.ContentControl> allContentControlsInTableField = parentContentControl.Range.ContentControls.Cast<Word.ContentControl>().Where(c1 => !string.IsNullOrWhiteSpace(c1.Title) && c1.Title == currentControlTitle);
                 foreach (Word.ContentControl tableFieldCC in allContentControlsInTableField)
                 {
                     // Each row's displayed Value path is redirected to its RawValue sibling so
                     // formatting uses the unformatted data.
                     var control = cc.XMLMapping.CustomXMLPart.SelectSingleNode(tableFieldCC.XMLMapping.XPath.ToString().Replace("/Value[1]/", "/RawValue[1]/"));
-                    // Stops at the first row lacking a raw value, which also skips saving the
-                    // column format below.
+                    // Rows lacking a raw value are skipped; the remaining rows are still formatted.
                     if (control == null)
-                        return;
+                        continue;
                     var newTadFieldValue = _fieldFormatter.GetFormattedValue(control.Text, formatString);
                     tableFieldCC.Range.Text = newTadFieldValue;
                     UpdateTagFormat(tableFieldCC, formatString);

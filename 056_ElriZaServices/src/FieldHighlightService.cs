@@ -490,10 +490,12 @@ namespace ElriZa.Services
             {
                 SetHighlightColorIndex(cc, highLight);
 
-                // Only the filler-applying direction exists here; the ZWSP cells in RawValue are
-                // themselves overwritten with FILLER.
+                // Only the filler-applying direction exists here; the Value cells matching ZWSP cells
+                // in RawValue are overwritten with FILLER, matched by row position.
+                int rowIndex = 0;
                 foreach (var rawValueRows in tablefield.RawValue)
                 {
+                    var valueRow = tablefield.Value.ElementAt(rowIndex++);
                     // Need to remove keys one by one because using foreach and modifying the collection raises an exception
                     var keys = new System.Collections.Generic.List<string>();
                     foreach (var item in rawValueRows.FieldList)
@@ -506,7 +508,7 @@ namespace ElriZa.Services
 
                     foreach (var key in keys)
                     {
-                        rawValueRows.FieldList[key] = FILLER;
+                        valueRow.FieldList[key] = FILLER;
                     }
                 }
                 // Saved whenever the control qualifies, even if no cell changed.

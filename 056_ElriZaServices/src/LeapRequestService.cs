@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Threading;
+using System.Xml;
 using System.Xml.Linq;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.Contracts.Models;
@@ -14,6 +15,8 @@ namespace ElriZa.Services
         private const string FILE_FOLDER_DATE_STAMP_FORMAT = "yyyyMMddHHmmssfffffff";
         private const string RequestDirectory = "Request";
         private const string ResponseDirectory = "Response";
+        private static readonly object _fileNameLock = new object();
+        private static long _lastFileNameTicks;
 
         private readonly ILeapPathService _leapPathService;
         private readonly ILogger _logger;
@@ -203,6 +206,11 @@ namespace ElriZa.Services
                         _logger.Error(iOException);
                         continue;
                     }
+                    catch (XmlException xmlException)
+                    {
+                        _logger.Error(xmlException);
+                        continue;
+                    }
                     // Stops polling after the first successful parse.
                     break;
                 }
@@ -247,9 +255,19 @@ namespace ElriZa.Services
         private string SaveXML(XElement xml)
         {
             // The request name is a timestamp down to ten-millionths of a second; the reply file
-            // is expected under the same name in the Response folder. Two saves within one clock
-            // tick would share a name and overwrite each other.
-            var filename = $"{"DocToLeap"}_{DateTime.Now.ToString(FILE_FOLDER_DATE_STAMP_FORMAT)}";
+            // is expected under the same name in the Response folder. A save within the same tick
+            // as the previous one takes the next tick, so names stay distinct.
+            string filename;
+            lock (_fileNameLock)
+            {
+                var now = DateTime.Now;
+                if (now.Ticks <= _lastFileNameTicks)
+                {
+                    now = new DateTime(_lastFileNameTicks + 1, now.Kind);
+                }
+                _lastFileNameTicks = now.Ticks;
+                filename = $"{"DocToLeap"}_{now.ToString(FILE_FOLDER_DATE_STAMP_FORMAT)}";
+            }
             var requestPath = Path.Combine(_leapPathService.Office2LEAPFolderPath, RequestDirectory, $"{filename}.xml");
             xml.Save(requestPath);
             return filename;

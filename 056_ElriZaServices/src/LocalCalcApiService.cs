@@ -100,7 +100,7 @@ namespace ElriZa.Services
                 value = "";
             }
             // It it starts with a ", it must be an unmatched " in the middle of the string, no tailing "
-            if (value.StartsWith("\""))
+            if (value.StartsWith("\"") && !(value.Length > 1 && value.EndsWith("\"")))
             {
                 // A leading quote that is kept is turned into an escaped quote here. The unescape
                 // step below then turns it back into a literal quote.

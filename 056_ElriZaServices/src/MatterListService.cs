@@ -229,13 +229,12 @@ namespace ElriZa.Services
         }
 
         /// <summary>
-        /// At least one role must have access enabled and the staff member must hold at least one
-        /// role, but the two need not be the same role.
+        /// The staff member must hold at least one role whose access flag is enabled.
         /// </summary>
         private bool IsStaffAllowedOnMatterDTO(string staffId, MatterListDTO matter)
         {
-            return (matter.ActingAccess || matter.AssistingAccess || matter.CreditAccess || matter.ResponsibleAccess) &&
-                (matter.Acting == staffId || matter.Assisting == staffId || matter.Credit == staffId || matter.Responsible == staffId);
+            return (matter.ActingAccess && matter.Acting == staffId) || (matter.AssistingAccess && matter.Assisting == staffId) ||
+                (matter.CreditAccess && matter.Credit == staffId) || (matter.ResponsibleAccess && matter.Responsible == staffId);
 
         }
         /// <summary>

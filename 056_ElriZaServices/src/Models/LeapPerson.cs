@@ -21,10 +21,10 @@ public class LeapPerson
     /// Every part is joined with a space even when missing, so absent parts leave extra spaces.
     /// </summary>
     public string Description => 
-        PersonXML.Element("Salutation")?.Value + " " + 
-        PersonXML.Element("FirstName")?.Value + " " + 
-        PersonXML.Element("LastName")?.Value + " " + 
-        PersonXML.Element("NameSuffix")?.Value;
+        PersonXML?.Element("Salutation")?.Value + " " + 
+        PersonXML?.Element("FirstName")?.Value + " " + 
+        PersonXML?.Element("LastName")?.Value + " " + 
+        PersonXML?.Element("NameSuffix")?.Value;
 
     public string PersonId => _personId;
 
@@ -32,7 +32,7 @@ public class LeapPerson
     /// Null-conditional here, unlike the card, because PersonXML stays null when the file does not
     /// exist.
     /// </summary>
-    public List<string> EmailAddresses => CardUtil.ExtractEmailAddressFromCardsPersons(this.PersonXML.Element("WebAddresses")?.Elements());
+    public List<string> EmailAddresses => CardUtil.ExtractEmailAddressFromCardsPersons(this.PersonXML?.Element("WebAddresses")?.Elements());
 
     public LeapPerson(string recordId)
     {

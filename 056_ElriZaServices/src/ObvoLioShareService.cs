@@ -129,14 +129,14 @@ namespace ElriZa.Services
 
                 if (obvoLioLinks != null && obvoLioLinks.Count > 0)
                 {
-                    replaceExistingTable = true;
+                    replaceExistingTable = htmlDoc.GetElementbyId(PLACEHOLDER_CONTAINER_ID) != null;
                 }
             }
 
             if (replaceExistingTable)
             {
-                // Assumes the existing table with the container id is present whenever placeholder
-                // links were parsed from the body.
+                // The existing table with the container id was found above when placeholder links
+                // were parsed from the body.
                 HtmlNode obvoLioTableNode = htmlDoc.GetElementbyId(PLACEHOLDER_CONTAINER_ID);
                 obvoLioTableNode.RemoveAllChildren();
 

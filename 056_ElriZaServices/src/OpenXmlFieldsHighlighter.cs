@@ -154,7 +154,7 @@ namespace ElriZa.Services
             if (highlight == null)
             {
                 highlight = new Highlight();
-                rPr.Append(highlight);
+                rPr.Highlight = highlight;
             }
             highlight.Val = highlightColor;
         }

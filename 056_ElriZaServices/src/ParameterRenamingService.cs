@@ -86,9 +86,9 @@ namespace ElriZa.Services
                         // a digit on both sides, so a name at the very start or end of the decoded
                         // code is not replaced, and longer identifiers that contain the name are
                         // left alone. The name goes into the pattern unescaped.
-                        string functionCode = Regex.Replace(sourceCode, @"(?<=[^\w\d])(" + functionParameter.Name + @")(?=[^\w\d])", valueSource.Name);
+                        string functionCode = Regex.Replace(sourceCode, @"(?<=[^\w\d])(" + functionParameter.Name + @")(?=[^\w\d])", ParameterNaming.Generate(valueSource.Name));
                         leapFunction.Code = functionCode.Base64Encode();
-                        functionParameter.Name = valueSource.Name;
+                        functionParameter.Name = ParameterNaming.Generate(valueSource.Name);
                     }
                     functionParameter.DefaultValue.DisplayName = valueSource.Name;
 

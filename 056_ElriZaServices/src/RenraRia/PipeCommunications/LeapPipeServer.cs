@@ -222,8 +222,18 @@ namespace ElriZa.Services.RenraRia.PipeCommunications
             {
                 // The flush comes before Disconnect so the reply bytes reach the client before the
                 // pipe is dropped.
-                await pipe.FlushAsync(ct);
-                pipe.Disconnect();
+                try
+                {
+                    await pipe.FlushAsync(ct);
+                    pipe.Disconnect();
+                }
+                catch (IOException ioe)
+                {
+                    _logger.Error(ioe);
+                    // A broken pipe is replaced with a fresh instance so the next cycle can accept
+                    // again.
+                    RenraRiaPipe = CreateServer(ServerName);
+                }
             }
         }
 

@@ -90,9 +90,9 @@ namespace ElriZa.Services
                     // 5) Load criticalDates Table
                     result.Add(new LocalCriticalDatesTable(matterId));
 
-                    // Filtering runs without card or definable ids, so the BookMarkFieldsOnly
-                    // filter drops every table here.
-                    result = FilterAndSortTables(result, filter);
+                    // Filtering uses the matter's card and definable ids, as for the basic tables.
+                    var matterContext = _matterContextService.MatterContext;
+                    result = FilterAndSortTables(result, filter, matterContext?.MatterCards.Select(t => t.Id).ToList(), matterContext?.DefinableTables.Select(t => t.Id).ToList());
                 }
                 catch (Exception e)
                 {

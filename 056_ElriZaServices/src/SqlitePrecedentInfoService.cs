@@ -269,7 +269,7 @@ namespace ElriZa.Services
                     precedentInfo.LatestDocVersion = "";
                     // The cast needs a non-null SortOrder. A NULL in this column throws here.
                     precedentInfo.SortOrder = (int)queryResult.SortOrder;
-                    precedentInfo.IsShortcut = queryResult.ShortcutId == null ? false : true;
+                    precedentInfo.IsShortcut = string.IsNullOrWhiteSpace(queryResult.ShortcutId) ? false : true;
                     precedentInfo.Class = queryResult.Class;
                 }
             }

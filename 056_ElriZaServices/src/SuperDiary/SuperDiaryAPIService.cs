@@ -167,7 +167,9 @@ namespace ElriZa.Services.SuperDiary
 
             ApiRequestHelper.ApplyDefaultRequestHeaders(request, _tokenService, accessToken);
 
-            // No body is attached. The request carries only the path and the default headers.
+            // The body carries the new matter id and number alongside the path and the default headers.
+            var body = new { MatterId = matterId, MatterNo = matterNumber };
+            request.AddJsonBody(body);
             var response = client.ExecutePatch(request);
 
             if (!response.IsSuccessful)

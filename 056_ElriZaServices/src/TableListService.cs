@@ -69,9 +69,9 @@ namespace ElriZa.Services
                         // "Client" gives "Client 2"; sequence 1 keeps the bare name.
                         var seqText = int.Parse(displaySequence) > 1 ? " " + displaySequence : "";
                         var tableName = tableDb.Name + seqText;
-                        // Only the name is escaped; Id and DocName go into the attribute text as
-                        // they are, so a quote or ampersand in them breaks the parse.
-                        var tableString = $"<Table ID=\"{tableDb.Id}\" Name=\"{SecurityElement.Escape(tableName)}\" DocTableName=\"{tableDb.DocName}\" DisplaySequence=\"{displaySequence}\"></Table>";
+                        // The name and DocName are escaped; Id goes into the attribute text as
+                        // it is, so a quote or ampersand in it breaks the parse.
+                        var tableString = $"<Table ID=\"{tableDb.Id}\" Name=\"{SecurityElement.Escape(tableName)}\" DocTableName=\"{SecurityElement.Escape(tableDb.DocName)}\" DisplaySequence=\"{displaySequence}\"></Table>";
                         tableXML.Add(XElement.Parse(tableString));
                     }
                     AddGenericTableType(tableXML, tablesDTOs);
@@ -115,7 +115,7 @@ namespace ElriZa.Services
                     var tableInDatabase = tables.FirstOrDefault(t => t.TableId == idToAdd);
                     if (tableInDatabase != null)
                     {
-                        var tableString = $"<Table ID=\"{tableInDatabase.TableId}\" Name=\"{SecurityElement.Escape(tableInDatabase.Name)}\" DocTableName=\"{tableInDatabase.DocName}\"  DisplaySequence=\"1\"></Table>";
+                        var tableString = $"<Table ID=\"{tableInDatabase.TableId}\" Name=\"{SecurityElement.Escape(tableInDatabase.Name)}\" DocTableName=\"{SecurityElement.Escape(tableInDatabase.DocName)}\"  DisplaySequence=\"1\"></Table>";
                         tablesXML.Add(XElement.Parse(tableString));
                     }
                 }

@@ -5,6 +5,7 @@ using ElriZa.Services.Utils;
 using System;
 using System.IO;
 using System.Linq;
+using System.Security;
 using System.Xml.Linq;
 
 namespace ElriZa.Services
@@ -82,24 +83,24 @@ namespace ElriZa.Services
                             var listTableElement = _listXML.Elements().Where(l => l.Element("TableId").Value == tableId).FirstOrDefault();
                             if (listTableElement != null)
                             {
-                                // Values are inserted as raw text, so markup characters in them
-                                // make the parse fail for this file.
-                                var shadowTableElementNew = XElement.Parse($@"<Table Version=""{shadowTableElement.Attribute("Version")?.Value}"" ClassName=""{shadowTableElement.Attribute("ClassName")?.Value}"" JsFile=""{shadowTableElement.Attribute("JsFile")?.Value}"">
-                                                   <TableId>{tableId}</TableId>
-                                                   <Name>{shadowTableElement.Element("Name")?.Value}</Name>
-                                                   <DocName>{shadowTableElement.Element("DocName")?.Value}</DocName>
-                                                   <JSName>{shadowTableElement.Element("JSName")?.Value}</JSName>
-                                                   <BasedOnCard>{shadowTableElement.Element("BasedOnCard")?.Value}</BasedOnCard>
-                                                   <LegalRates>{shadowTableElement.Element("LegalRates")?.Value}</LegalRates>
-                                                   <Singleton>{shadowTableElement.Element("Singleton")?.Value}</Singleton>
-                                                   <ContentApp>{shadowTableElement.Element("ContentApp")?.Value}</ContentApp>
-                                                   <DeleteCode>{shadowTableElement.Element("DeleteCode")?.Value}</DeleteCode>
-                                                   <DeleteDescription>{shadowTableElement.Element("DeleteDescription")?.Value}</DeleteDescription>
-                                                   <JSCalc>{shadowTableElement.Element("JSCalc")?.Value}</JSCalc>
-                                                   <Version>{shadowTableElement.Element("Version")?.Value}</Version>
-                                                   <APITable>{shadowTableElement.Element("APITable")?.Value}</APITable>
-                                                   <TableType>{shadowTableElement.Element("TableType")?.Value}</TableType>
-                                                   <ApiSchema>{shadowTableElement.Element("ApiSchema")?.Value}</ApiSchema>
+                                // Values are escaped before insertion, so markup characters in
+                                // them are kept as text.
+                                var shadowTableElementNew = XElement.Parse($@"<Table Version=""{SecurityElement.Escape(shadowTableElement.Attribute("Version")?.Value)}"" ClassName=""{SecurityElement.Escape(shadowTableElement.Attribute("ClassName")?.Value)}"" JsFile=""{SecurityElement.Escape(shadowTableElement.Attribute("JsFile")?.Value)}"">
+                                                   <TableId>{SecurityElement.Escape(tableId)}</TableId>
+                                                   <Name>{SecurityElement.Escape(shadowTableElement.Element("Name")?.Value)}</Name>
+                                                   <DocName>{SecurityElement.Escape(shadowTableElement.Element("DocName")?.Value)}</DocName>
+                                                   <JSName>{SecurityElement.Escape(shadowTableElement.Element("JSName")?.Value)}</JSName>
+                                                   <BasedOnCard>{SecurityElement.Escape(shadowTableElement.Element("BasedOnCard")?.Value)}</BasedOnCard>
+                                                   <LegalRates>{SecurityElement.Escape(shadowTableElement.Element("LegalRates")?.Value)}</LegalRates>
+                                                   <Singleton>{SecurityElement.Escape(shadowTableElement.Element("Singleton")?.Value)}</Singleton>
+                                                   <ContentApp>{SecurityElement.Escape(shadowTableElement.Element("ContentApp")?.Value)}</ContentApp>
+                                                   <DeleteCode>{SecurityElement.Escape(shadowTableElement.Element("DeleteCode")?.Value)}</DeleteCode>
+                                                   <DeleteDescription>{SecurityElement.Escape(shadowTableElement.Element("DeleteDescription")?.Value)}</DeleteDescription>
+                                                   <JSCalc>{SecurityElement.Escape(shadowTableElement.Element("JSCalc")?.Value)}</JSCalc>
+                                                   <Version>{SecurityElement.Escape(shadowTableElement.Element("Version")?.Value)}</Version>
+                                                   <APITable>{SecurityElement.Escape(shadowTableElement.Element("APITable")?.Value)}</APITable>
+                                                   <TableType>{SecurityElement.Escape(shadowTableElement.Element("TableType")?.Value)}</TableType>
+                                                   <ApiSchema>{SecurityElement.Escape(shadowTableElement.Element("ApiSchema")?.Value)}</ApiSchema>
                                                   </Table>");
 
                                 // Swapped only when both versions are numeric and, with the

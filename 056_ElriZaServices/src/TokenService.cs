@@ -428,6 +428,10 @@ namespace ElriZa.Services
             {
                 _logger.Error("Timed out requesting a new token from NordeDor.");
             }
+            catch (AggregateException)
+            {
+                _logger.Debug("Token request from NordeDor ended without a token.");
+            }
 
             lock (_tokenSync)
             {

@@ -21,19 +21,19 @@ namespace ElriZa.Services
                 AccessToken = accessToken;
 
                 var firmId = TokenUtils.GetTokenFirmId(accessToken);
-                if (firmId != null)
+                if (!string.IsNullOrEmpty(firmId))
                 {
                     FirmId = new Guid(firmId);
                 }
 
                 var userId = TokenUtils.GetTokenUserId(accessToken);
-                if (userId != null)
+                if (!string.IsNullOrEmpty(userId))
                 {
                     UserId = new Guid(userId);
                 }
 
                 var staffId = TokenUtils.GetTokenStaffId(accessToken);
-                if (staffId != null)
+                if (!string.IsNullOrEmpty(staffId))
                 {
                     StaffId = new Guid(staffId);
                 }

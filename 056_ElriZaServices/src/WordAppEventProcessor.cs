@@ -136,8 +136,8 @@ namespace ElriZa.Services
                     var talveRex = documentInfo as TalveRexumentInfo;
                     _leapRequestService.CreateDocument(Process.GetCurrentProcess().Id, talveRex.MatterId, request);
 
-                    // CloseExisting is nullable; reading Value throws when the payload omits it.
-                    if (request.CloseExisting.Value)
+                    // CloseExisting is nullable; an omitted flag is treated as false.
+                    if (request.CloseExisting == true)
                     {
                         // Save-as-and-close runs only after the create request has been sent.
                         talveRex.AutomationActionHandler(AutomationActions.SaveASAndClose);

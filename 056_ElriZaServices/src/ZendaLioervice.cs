@@ -258,14 +258,25 @@ namespace ElriZa.Services
             }
 
             // The duplicate check and the later Add are separated by an await, and callers run
-            // many of these at once through Task.WhenAll, so the same Id and FileOrder pair can
-            // still end up twice in the list.
-            if (zendaLio.FirstOrDefault(l => l.Id == id && l.FileOrder == fileOrder) == null)
+            // many of these at once through Task.WhenAll, so the list is accessed under a lock
+            // and the check is repeated before the Add.
+            bool exists;
+            lock (zendaLio)
+            {
+                exists = zendaLio.FirstOrDefault(l => l.Id == id && l.FileOrder == fileOrder) != null;
+            }
+            if (!exists)
             {
                 var table = await CreateLocalLeapTable(id, fileOrder, matterCardId, cardId, contentDevelopmentEnabled);
                 if (table != null)
                 {
-                    zendaLio.Add(table);
+                    lock (zendaLio)
+                    {
+                        if (zendaLio.FirstOrDefault(l => l.Id == id && l.FileOrder == fileOrder) == null)
+                        {
+                            zendaLio.Add(table);
+                        }
+                    }
                 }
             }
         }

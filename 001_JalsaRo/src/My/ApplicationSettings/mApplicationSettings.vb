@@ -100,9 +100,9 @@ Module mApplicationSettings
 				End Try
 
 				Call My.DirectoryPaths.mDirectoryPaths.Initialise()
-				Call PopulateResourceInfo()
-
-				result = FunctionResult.Success
+				If PopulateResourceInfo() = FunctionResult.Success Then
+					result = FunctionResult.Success
+				End If
 
 			End If
 

@@ -81,6 +81,13 @@ Public Class fDownloader
         Close()
     End Sub
 
+    Private Sub fDownloader_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        If m_oFSW IsNot Nothing Then
+            m_oFSW.EnableRaisingEvents = False
+            m_oFSW.Dispose()
+        End If
+    End Sub
+
     Private Sub DownloadComplete(ByVal bCancel As Boolean)
         lblStatus.Text = IIf(bCancel, "Cancelled", "Complete")
         pbProgress.Value = 0
@@ -140,6 +147,7 @@ Public Class fDownloader
         lBytesTotal = oResponse.ContentLength
         Invoke(cts, lBytesTotal, 0, 0)
 
+        Try
         Using writeStream As FileStream = New FileStream(SaveFile.FullName, FileMode.Create)
 
             ' calculate speed
@@ -193,6 +201,13 @@ Public Class fDownloader
             oResponse.GetResponseStream.Close()
             writeStream.Close()
         End Using
+        Catch ex As Exception
+            MsgBox(ex.Message, vbCritical + vbSystemModal, My.Application.Info.Title)
+            Invoke(dcs, True)
+            Exit Sub
+        Finally
+            oResponse.Close()
+        End Try
 
         If oWorker.CancellationPending And Not SomeoneElseDownloadedTheFile Then
 
@@ -219,11 +234,11 @@ Public Class fDownloader
             Using FS As New IO.FileStream(My.FilePaths.mFilePaths.UpdateInstallationPackageLocal.FullName, IO.FileMode.Open, IO.FileAccess.ReadWrite)
                 Dim bLock As Boolean = False
                 Try
-                    FS.Lock(0, FS.Length - 1)
+                    FS.Lock(0, FS.Length)
                     bLock = True
-                    FS.Unlock(0, FS.Length - 1)
+                    FS.Unlock(0, FS.Length)
                 Catch ex As Exception
-                    Stop
+                    WriteDebugInfo(ex.Message)
                 End Try
                 If Not bLock Then
                     WriteDebugInfo("We are unable to lock the file, lets keep downloading")

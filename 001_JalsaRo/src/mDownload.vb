@@ -49,6 +49,14 @@ Friend Module mDownload
 
             Call ErrorHandler(ex)
 
+        Finally
+
+            'Remove the temporary file if it was not moved into place
+            Try
+                If System.IO.File.Exists(oPackageSave.FullName) Then System.IO.File.Delete(oPackageSave.FullName)
+            Catch
+            End Try
+
         End Try
 
         WriteDebugInfo(String.Format("DownloadInstallationPackage: {0}",

@@ -129,8 +129,10 @@ Module mErrorHandling
 
                 RecreateEventSource(sApplicationName)
 
-                WriteEventLogMessage(sMessage,
-                                     oType)
+                Using elRetry As New EventLog(LEAP_LOG_NAME)
+                    elRetry.Source = sApplicationName
+                    elRetry.WriteEntry(sMessage, oType)
+                End Using
 
             Catch exInner As Exception
 

@@ -56,11 +56,15 @@ Friend Module mRegistry
 
         Try
 
-            iResult = My.Computer.Registry.GetValue(LOCAL_MACHINE_KEY,
+            Dim oValue As Object = My.Computer.Registry.GetValue(LOCAL_MACHINE_KEY,
                                                 "ElvoBexAppType",
                                                 iDefault)
 
-            If IsNothing(iResult) Then : iResult = iDefault : End If
+            If IsNothing(oValue) Then
+                iResult = iDefault
+            Else
+                iResult = CInt(oValue)
+            End If
 
         Catch ex As Exception
 

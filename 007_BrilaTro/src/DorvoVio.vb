@@ -186,6 +186,8 @@ Public Class DorvoVio
             For i As Integer = 0 To RecordCount
                 aContent.Add("")
             Next
+            Dim aTabs(RecordCount) As Integer
+            Dim iColumn As Integer = 0
             For Each oField In Fields
                 Dim sFieldName As String = oField.FieldName.EncloseInQuotes
                 ' The tab is added only between columns, never before the first one.
@@ -196,8 +198,10 @@ Public Class DorvoVio
                     ' names are only enclosed, not doubled.
                     sFieldValue = sFieldValue.Replace(ControlChars.Quote, ControlChars.Quote & ControlChars.Quote)
                     sFieldValue = sFieldValue.EncloseInQuotes
-                    aContent.Item(i + 1) &= IIf(aContent(i + 1) <> "", ControlChars.Tab, "") & sFieldValue
+                    aContent.Item(i + 1) &= New String(ControlChars.Tab, iColumn - aTabs(i + 1)) & sFieldValue
+                    aTabs(i + 1) = iColumn
                 Next
+                iColumn += 1
             Next
 
             'write the contents of sContent into a file
@@ -281,6 +285,7 @@ ExitSub:
                     If sCell.EndsWith(ControlChars.Quote & vbCrLf) Then
                         sCell = sCell.Substring(0, Len(sCell) - Len(ControlChars.Quote & vbCrLf))
                     End If
+                    sCell = sCell.Replace(ControlChars.Quote & ControlChars.Quote, ControlChars.Quote)
                     aDataColumn.Add(sCell)
                 Next
                 oFileIn.Close()

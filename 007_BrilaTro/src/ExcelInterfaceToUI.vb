@@ -28,10 +28,11 @@ Friend NotInheritable Class ExcelInterfaceToUI
         LaunchRenameWorkbook = LEAPFunctionResult.Failure
         Dim sSaveFileName As String
 
+        ' Another automation action is already running, so the rename is refused and the
+        ' result stays Failure.
+        If Excel.ActionInProgress(True) <> ExcelAutomationAction.None Then Exit Function
+
         Try
-            ' Another automation action is already running, so the rename is refused and the
-            ' result stays Failure.
-            If Excel.ActionInProgress(True) <> ExcelAutomationAction.None Then Exit Function
 
             'Do the default Document properties conform to the properties for the intended action?
             If leapWorkbook Is Nothing Or ExcelSheetAutomation.CheckWorkbookProperties(leapWorkbook) = False Then
@@ -61,16 +62,23 @@ Friend NotInheritable Class ExcelInterfaceToUI
                 If String.IsNullOrEmpty(sFileExtension) Then
                     sFileExtension = ".xlsx"
                 End If
-                ' The name changes before SaveAs runs. If SaveAs throws, leapWorkbook.Name holds
-                ' the new name while the file stays under the old one.
+                ' The name changes before SaveAs runs. If SaveAs throws, leapWorkbook.Name gets
+                ' its previous name back.
+                Dim sPreviousName As String = leapWorkbook.Name
                 leapWorkbook.Name = oRenameDocumentOutput.NewDocumentName
                 sSaveFileName = Tools.FileSystem.FileSystem.ConstructFileName(leapWorkbook.ExcelWorkbook.Path, leapWorkbook.Name, sFileExtension, Tools.FileSystem.FileSystem.FileNameSuffix.Number)
 
                 ' With Excel events off, SaveAs does not raise the workbook events that this
                 ' add-in handles.
                 Excel.ExcelApplication.EnableEvents = False
-                leapWorkbook.ExcelWorkbook.SaveAs(sSaveFileName)
-                Excel.ExcelApplication.EnableEvents = True
+                Try
+                    leapWorkbook.ExcelWorkbook.SaveAs(sSaveFileName)
+                Catch
+                    leapWorkbook.Name = sPreviousName
+                    Throw
+                Finally
+                    Excel.ExcelApplication.EnableEvents = True
+                End Try
                 LaunchRenameWorkbook = LEAPFunctionResult.Success
             End If
         Catch ex As Exception
@@ -118,18 +126,19 @@ Friend NotInheritable Class ExcelInterfaceToUI
             leapWorkbook.CloseInProgress = True
 
             Excel.ExcelApplication.EnableEvents = False
+            Try
+                ' Unsaved changes are discarded. With DoNotCloseWorkBook set, the workbook stays open
+                ' but is still dropped from WorkbookCollection.
+                If leapWorkbook.DoNotCloseWorkBook = False Then leapWorkbook.ExcelWorkbook.Close(False, , False)
 
-            ' Unsaved changes are discarded. With DoNotCloseWorkBook set, the workbook stays open
-            ' but is still dropped from WorkbookCollection.
-            If leapWorkbook.DoNotCloseWorkBook = False Then leapWorkbook.ExcelWorkbook.Close(False, , False)
+                Dim WorkbookToRemove = Excel.WorkbookCollection.FirstOrDefault(Function(x) x.WorkbookGUID = leapWorkbook.WorkbookGUID)
+                Excel.WorkbookCollection.Remove(WorkbookToRemove)
 
-            Dim WorkbookToRemove = Excel.WorkbookCollection.FirstOrDefault(Function(x) x.WorkbookGUID = leapWorkbook.WorkbookGUID)
-            Excel.WorkbookCollection.Remove(WorkbookToRemove)
-
-            ' The deletion record is written only after the workbook has left the collection.
-            Tools.XML.XML.SaveXML(My.FilePaths.FilePaths.AutomationOutputFileNamePath.FullName, oLEAPXML)
-
-            Excel.ExcelApplication.EnableEvents = True
+                ' The deletion record is written only after the workbook has left the collection.
+                Tools.XML.XML.SaveXML(My.FilePaths.FilePaths.AutomationOutputFileNamePath.FullName, oLEAPXML)
+            Finally
+                Excel.ExcelApplication.EnableEvents = True
+            End Try
 
             Excel.RaiseEventRefreshLEAPToolbar()
 

@@ -8,7 +8,7 @@ Public Module ObjectExtensions
         Dim properties = propertyName.Split("."c)
         Dim propertyValue = obj.[GetType]().GetProperty(properties(0))?.GetValue(obj)
         If IsNothing(propertyValue) Then Return Nothing
-        Return IIf(properties.Length = 1, propertyValue, propertyValue.GetPropertyValue(String.Join(".", properties.Skip(1))))
+        Return If(properties.Length = 1, propertyValue, GetPropertyValue(propertyValue, String.Join(".", properties.Skip(1))))
     End Function
 End Module
 End Namespace

@@ -98,7 +98,14 @@ namespace ElriZa.Robin.AddressBook.ContactList
             // Same pattern as InitData: the fetch may complete after this method returns.
             Task task = new Task(async () =>
             {
-                await SetData(filterListType.ContactListType);
+                try
+                {
+                    await SetData(filterListType.ContactListType);
+                }
+                catch (Exception ex)
+                {
+                    System.Diagnostics.Debug.WriteLine(ex);
+                }
             });
 
             task.RunSynchronously();

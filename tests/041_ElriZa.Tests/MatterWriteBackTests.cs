@@ -38,7 +38,12 @@ namespace ElriZa.WriteBack.Tests
             _apis.Store["content/au/test/Content/tables/content/T9"] = JObject.Parse(
                 "{ 'tableId': 'T9', 'jsName': 'Vehicle', 'layouts': [ { 'matterTypeId': 'MT1', 'state': 'NSW', 'descriptionFieldId': null } ] }");
             _apis.Store["content/au/test/Content/tables/content/Party"] = JObject.Parse("{ 'tableId': 'Party', 'jsName': 'Party', 'layouts': [] }");
-            // Joined as 056 joins them: the engine client, IValueService and the write-back with its API addresses.
+            _provider = Provider(_apis.BaseUrl + "diary/");
+        }
+
+        // Joined as 056 joins them: the engine client, IValueService and the write-back with its API addresses.
+        private ServiceProvider Provider(string superDiaryApi)
+        {
             var services = new ServiceCollection();
             services.AddSingleton(typeof(ILogger<>), typeof(NullLogger<>));
             services.AddNamedPipeJsEngineService(o => { o.Pipe = _pipe; o.ApplicationVersion = "1.0"; });
@@ -50,10 +55,10 @@ namespace ElriZa.WriteBack.Tests
                 o.Culture = "en-AU";
                 o.DocsApi = _apis.BaseUrl + "docs/";
                 o.SchemaApi = _apis.BaseUrl + "schema/";
-                o.SuperDiaryApi = _apis.BaseUrl + "diary/";
+                o.SuperDiaryApi = superDiaryApi;
                 o.RenraRiaApi = _apis.BaseUrl + "content/";
             });
-            _provider = services.BuildServiceProvider();
+            return services.BuildServiceProvider();
         }
 
         public void Dispose()
@@ -94,6 +99,32 @@ namespace ElriZa.WriteBack.Tests
             Assert.Equal(new[] { "Volvo", "Bob" }, saved.Select(t => (string)(t["make"] ?? t["name"])));
             Assert.Equal(created.RootObjectId, (string)saved[1]["__id"]);
             Assert.Equal(1001000, (int)saved[1]["__displayOrder"]);
+        }
+
+        [Fact]
+        public async Task ANewObjectTakesTheDisplayOrderGiven()
+        {
+            var sessionId = await Session();
+            await _provider.GetRequiredService<IMatterValueService>().SetValueByRootObject(User, new UpdateMatterValueRequest { MatterId = "m1",
+                SessionId = sessionId, MatterValuePath = "name", Value = "Bob", DefinableTablePath = "matter.partyList[0]", DefinableTableClassName = "Party",
+                DisplayOrder = 7000 });
+
+            var saved = (JArray)_apis.Store["docs/api/v1/matters/m1/definables"];
+            Assert.Equal(7000, (int)saved.Single()["__displayOrder"]);
+        }
+
+        [Fact]
+        public async Task ACriticalDateTheDiaryCannotTakeIsReported()
+        {
+            const string Dated = @"{ 'id': 'm1', 'matterTypeId': 'MT1', 'state': 'NSW', 'criticalDates': { 'cd1': { 'id': 'cd1', 'date': '2024-01-02' } } }";
+            string closed;
+            using (var gone = new MatterWebApiServer()) closed = gone.BaseUrl;
+            var provider = Provider(closed + "diary/");
+            var sessionId = await provider.GetRequiredService<IValueService>()
+                .CreateSession(User, new ElriZa.Core.DTOs.DocumentBuilderContext { MatterJson = Dated }, false);
+
+            await Assert.ThrowsAsync<InvalidOperationException>(() => provider.GetRequiredService<IMatterValueService>().SetValue(User, new UpdateMatterValueRequest
+                { MatterId = "m1", SessionId = sessionId, MatterValuePath = "matter.criticalDates.cd1.date", Value = "3/04/2024" }));
         }
 
         [Fact]

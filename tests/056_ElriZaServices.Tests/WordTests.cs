@@ -102,6 +102,25 @@ namespace ElriZa.Services.Tests
         }
 
         [Fact]
+        public void Search_finds_a_column_by_its_field_name_and_lists_controls_added_by_hand()
+        {
+            var document = NewDocument("Name: , note: ");
+            var column = document.ContentControls.Add(WdContentControlType.wdContentControlRichText, document.Range(6, 6));
+            column.Tag = "{\"mappingType\":\"LEAPJsPath\",\"mapping\":\"matter.list[0]\",\"fieldName\":\"firstName\"}";
+            var note = document.ContentControls.Add(WdContentControlType.wdContentControlRichText, document.Range(14, 14));
+            note.Title = "Note";
+            note.Tag = "kept by hand";
+            document.ContentControls.Add(WdContentControlType.wdContentControlRichText, document.Range(0, 0)).Title = "Note 2";
+            var info = new TalveRexumentInfo { WordDocument = document };
+            var service = new ContentControlSearchService();
+
+            Assert.Single(service.Search(info, "matter.list[0].firstName", true));
+            // A field inside an array of objects is also found by ".fieldname" alone.
+            Assert.Single(service.Search(info, ".firstName", true));
+            Assert.Equal(2, service.Search(info, "note", false).Count);
+        }
+
+        [Fact]
         public async System.Threading.Tasks.Task Check_fields_reports_the_questions_of_conditional_fields_still_in_the_document()
         {
             var document = NewDocument("If sold: ");

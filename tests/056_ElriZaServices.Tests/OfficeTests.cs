@@ -65,6 +65,20 @@ namespace ElriZa.Services.Tests
         }
 
         [Fact]
+        public async Task An_attachment_of_an_HTML_mail_without_attach_flags_is_listed()
+        {
+            var mail = (Outlook.MailItem)new Outlook.Application().CreateItem(Outlook.OlItemType.olMailItem);
+            var file = Path.Combine(Directory.CreateDirectory(Path.Combine(_host.Root, "mail-flags")).FullName, "deed.pdf");
+            File.WriteAllText(file, "pdf");
+            mail.Attachments.Add(file);
+
+            var list = await ServiceLocator.Resolve<IEmailAttachmentService>().GetEmailAttachmentList(
+                new EmailAttachmentRequest { MailtItems = new[] { mail } });
+
+            Assert.Equal(new[] { "deed.pdf" }, list.Single().EmailAttachmentDetails.Select(a => a.AttachmentName).ToArray());
+        }
+
+        [Fact]
         public void Merging_documents_stops_at_the_licence_check()
         {
             Assert.Throws<FileNotFoundException>(() => new AsposeCombineDocumentsService());

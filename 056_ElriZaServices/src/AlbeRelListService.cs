@@ -412,7 +412,7 @@ namespace ElriZa.Services
                                 if (oFound.Value.ExtensionData.ContainsKey(examplesProperty))
                                 {
                                     // Schema "examples" become the field's sample data.
-                                    field.SampleData = new JArray(oFound.Value.ExtensionData[examplesProperty]);
+                                    field.SampleData = oFound.Value.ExtensionData[examplesProperty] as JArray ?? new JArray(oFound.Value.ExtensionData[examplesProperty]);
                                 }
                                 listFields.Add(field);
                             }

@@ -112,9 +112,8 @@ namespace BrataNia.Client.Sync.Channel
 
         public void Stop()
         {
-            // Due time 0 with an infinite period fires one more callback, but it exits because
-            // stopped is set.
-            _timer.Change(0, Timeout.Infinite);
+            // An infinite due time halts the timer without firing another callback.
+            _timer.Change(Timeout.Infinite, Timeout.Infinite);
             _stopped = true;
             _log.Info("regular polling stopped.");
         }

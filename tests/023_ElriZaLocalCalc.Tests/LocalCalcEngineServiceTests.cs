@@ -70,6 +70,18 @@ namespace ElriZa.LocalCalc.Tests
         }
 
         [Fact]
+        public async Task ReadsNonAsciiRepliesWhole()
+        {
+            string pipe = "LEAP2CALC" + Guid.NewGuid().ToString("N");
+            var service = Engines(pipe, "AUTO2DESIGN" + Guid.NewGuid().ToString("N"))[0];
+            using (new PipeServer(new CalcEngine(), pipe, true))
+            {
+                var noSession = await Assert.ThrowsAsync<CalcEngineException>(() => service.DestroySession("Zoë€", "t", ""));
+                Assert.Equal("No session Zoë€", noSession.Message);
+            }
+        }
+
+        [Fact]
         public async Task WithoutAPipeUsesTheRequestAndResponseFolders()
         {
             var requests = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName;

@@ -37,4 +37,18 @@ Public Class MergeFileTests
         Assert.Throws(Of BrilaTroException)(Function() New DorvoVio(sPath))
     End Sub
 
+    <Fact>
+    Public Sub SavedFileReloadsWithValuesInTheirColumns()
+        Dim sPath = WriteMergeFile("Name" & vbTab & "Matter_No" & vbCrLf)
+        Using oMerge As New DorvoVio(sPath)
+            oMerge.Fields(0).FieldValues.Add("Smith")
+            oMerge.Fields(1).FieldValues.AddRange({"M-1", "M-2"})
+            Assert.Equal(LEAPFunctionResult.Success, oMerge.Save())
+        End Using
+        Using oMerge As New DorvoVio(sPath)
+            Assert.Equal({"Smith", ""}, oMerge.Fields(0).FieldValues.ToArray())
+            Assert.Equal({"M-1", "M-2"}, oMerge.Fields(1).FieldValues.ToArray())
+        End Using
+    End Sub
+
 End Class

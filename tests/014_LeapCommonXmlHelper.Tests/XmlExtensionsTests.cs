@@ -117,6 +117,17 @@ namespace Leap.Common.XmlHelper.Tests
         }
 
         [Fact]
+        public void WritesByXPath_UnderExistingStepsOfANestedElement()
+        {
+            var task = XElement.Parse("<Matter><Task><People><Person id='7'><Name>Ann</Name></Person></People></Task></Matter>").Element("Task");
+
+            task.AddOrUpdateByXPath("People/Person[@id='7']/Phone", "555");
+
+            Assert.Single(task.FindMany("People/Person"));
+            Assert.Equal("555", task.Get<string>("People/Person[@id='7']/Phone"));
+        }
+
+        [Fact]
         public void Conversions_CopyToObjectAndToXmlElement()
         {
             var xml = XElement.Parse("<Flat><Id>5</Id><Due>2024-01-02T00:00:00</Due><Other>x</Other></Flat>");

@@ -505,7 +505,7 @@ namespace ElriZa.Services.ContentControls
             contentControl.XMLMapping.SetMapping(xmlMapPath, $"xmlns:ns0='{xmlConfig.XmlNameSpace}'", customPart);
             contentControl.Range.ParagraphFormat = originalParagraphFormat;
             // Repeating sections take the caller's title and have no fieldName in their tag. Field
-            // controls are titled "RPT " plus the property name and are made multi-line.
+            // controls are titled "RPT " plus the property name and, except check boxes, made multi-line.
             var isRepeatingSection = contentControl.Type == WdContentControlType.wdContentControlRepeatingSection;
             var title = isRepeatingSection ? tableFieldInfo.Title : $"RPT {tableFieldInfo.PropertyName}";
             contentControl.Title = title;
@@ -528,7 +528,7 @@ namespace ElriZa.Services.ContentControls
 
             contentControl.Tag = JsonConvert.SerializeObject(tag);
 
-            if (!isRepeatingSection)
+            if (!isRepeatingSection && contentControl.Type != WdContentControlType.wdContentControlCheckBox)
             {
                 contentControl.MultiLine = true;
             }

@@ -104,5 +104,21 @@ namespace ElriZa.Content.Tests
             Assert.Null(service.GetConditionalContentControl(document, "7"));
             Assert.Empty(new WordDocumentDataStore(document).Get(XmlConverterFactory.LeapConditionalFieldsConfig.XmlNameSpace).Elements());
         }
+
+        // A table field written before FileOrder existed counts as file order 1, as GetFieldsToReplace lists it.
+        [Fact]
+        public void ReplacesTheReferencesOfAnOlderTableField()
+        {
+            var store = new WordDocumentDataStore(new Word.Application().Documents.Add());
+            store.Save(XmlConverterFactory.AlbeRelsConfig, "<ns0:AlbeRels xmlns:ns0='http://TalveRexumentFields.com'><ns0:AlbeRel-1 Id='1' MappingType='LEAPJsPath' TableId='t1' FieldId='f1' FieldName='Fees.amount' Mapping='fees[0].amount' /></ns0:AlbeRels>");
+            var service = new CustomXmlPartService();
+
+            Assert.Equal(new[] { "f1" }, service.GetFieldsToReplace(store, "t1", "1"));
+            service.ReplaceReferences(store, "t1", "1", "t2", "2", new Dictionary<string, string> { ["f1"] = "costs[0].amount" }, "Costs");
+
+            var field = store.Get(XmlConverterFactory.AlbeRelsConfig.XmlNameSpace).Elements().Single();
+            Assert.Equal(("t2", "2", "costs[0].amount", "Costs.amount"),
+                ((string)field.Attribute("TableId"), (string)field.Attribute("FileOrder"), (string)field.Attribute("Mapping"), (string)field.Attribute("FieldName")));
+        }
     }
 }

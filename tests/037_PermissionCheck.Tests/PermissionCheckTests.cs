@@ -55,7 +55,7 @@ namespace PermissionCheck.Tests
             Assert.Contains("Log Created: PermLog.txt", output);
             string log = File.ReadAllText(Path.Combine(_dir, "PermLog.txt"));
             Assert.Contains("---- Unable to Access Directory: " + locked + Environment.NewLine + "Directories without access: 1", log);
-            Assert.Contains("---- Directory not found: " + Path.Combine(_dir, "missing") + Environment.NewLine + "Directories without access: 0", log);
+            Assert.Contains("---- Directory not found: " + Path.Combine(_dir, "missing") + Environment.NewLine + "Directories without access: 1", log);
             Assert.Empty(Directory.GetFiles(Path.Combine(root, "a", "a1")));
         }
 

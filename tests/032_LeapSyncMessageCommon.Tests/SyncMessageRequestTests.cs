@@ -96,6 +96,16 @@ namespace LeapSyncMessageCommon.Tests
         }
 
         [Fact]
+        public void MatterStatusWithoutStatus_LeavesOutTheAttribute()
+        {
+            var matter = Guid.NewGuid();
+            var request = new PostMatterStatusUpdateListMessageRequest { FirmId = _firm };
+            request.MatterStatusList.Add(new MatterStatus { MatterId = matter });
+
+            Assert.Equal($"<MatterStatusUpdates>\n  <Matter id=\"{matter}\" />\n</MatterStatusUpdates>", request.ToMessage().MessageXml.Replace("\r\n", "\n"));
+        }
+
+        [Fact]
         public void BadInput_IsRefusedWithBadDataException()
         {
             Assert.Throws<BadDataException>(() => new PostMatterMessageRequest { MatterId = Guid.NewGuid() }.Validate());

@@ -120,6 +120,25 @@ namespace ElriZa.Core.Tests
         }
 
         [Fact]
+        public async Task AFailedUpdateStillDestroysTheSessionItCreated()
+        {
+            var functions = new List<LeapFunction> { new LeapFunction { Id = "fn1", Name = "Broken", Code = "return matter.nosuch.name;".Base64Encode() } };
+            var request = new UpdateCustomXmlPartsPartialRequest
+            {
+                MatterId = "m1",
+                LeapAsksXml = Part(new List<LeapAsk>()),
+                LeapFunctionsXml = Part(functions),
+                LeapTemplateDataXml = "<TemplateData/>".Base64Encode(),
+                ChangedFields = new List<string> { "fn1" }
+            };
+
+            await Assert.ThrowsAnyAsync<Exception>(() => _provider.GetRequiredService<ICustomXmlPartService>().UpdateCustomXmlPartsPartialWithChangedFieldsAsync(User, request));
+
+            var sessions = (System.Collections.ICollection)typeof(CalcEngine).GetField("_sessions", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(_engine);
+            Assert.Empty(sessions);
+        }
+
+        [Fact]
         public void ReadsTheCountryFromTheTokenAndFallsBackWithoutIt()
         {
             var resolver = new SchemaApiUriResolver(Options.Create(new SchemaOptions

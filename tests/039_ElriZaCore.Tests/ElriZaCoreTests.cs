@@ -100,18 +100,19 @@ namespace ElriZa.Core.Tests
             Assert.Equal(new[] { "Ada Smith", "2024-17" }, updated.Select(f => f.Value));
         }
 
+        private static UpdateCustomXmlPartsPartialRequest FunctionChangedRequest(string name, string code) => new UpdateCustomXmlPartsPartialRequest
+        {
+            MatterId = "m1",
+            LeapAsksXml = Part(new List<LeapAsk>()),
+            LeapFunctionsXml = Part(new List<LeapFunction> { new LeapFunction { Id = "fn1", Name = name, Code = code.Base64Encode() } }),
+            LeapTemplateDataXml = "<TemplateData/>".Base64Encode(),
+            ChangedFields = new List<string> { "fn1" }
+        };
+
         [Fact]
         public async Task UpdatesTheFunctionsAChangedFieldAffects()
         {
-            var functions = new List<LeapFunction> { new LeapFunction { Id = "fn1", Name = "Shout", Code = "return matter.client.name.toUpperCase();".Base64Encode() } };
-            var request = new UpdateCustomXmlPartsPartialRequest
-            {
-                MatterId = "m1",
-                LeapAsksXml = Part(new List<LeapAsk>()),
-                LeapFunctionsXml = Part(functions),
-                LeapTemplateDataXml = "<TemplateData/>".Base64Encode(),
-                ChangedFields = new List<string> { "fn1" }
-            };
+            var request = FunctionChangedRequest("Shout", "return matter.client.name.toUpperCase();");
 
             var response = await _provider.GetRequiredService<ICustomXmlPartService>().UpdateCustomXmlPartsPartialWithChangedFieldsAsync(User, request);
 
@@ -122,15 +123,7 @@ namespace ElriZa.Core.Tests
         [Fact]
         public async Task AFailedUpdateStillDestroysTheSessionItCreated()
         {
-            var functions = new List<LeapFunction> { new LeapFunction { Id = "fn1", Name = "Broken", Code = "return matter.nosuch.name;".Base64Encode() } };
-            var request = new UpdateCustomXmlPartsPartialRequest
-            {
-                MatterId = "m1",
-                LeapAsksXml = Part(new List<LeapAsk>()),
-                LeapFunctionsXml = Part(functions),
-                LeapTemplateDataXml = "<TemplateData/>".Base64Encode(),
-                ChangedFields = new List<string> { "fn1" }
-            };
+            var request = FunctionChangedRequest("Broken", "return matter.nosuch.name;");
 
             await Assert.ThrowsAnyAsync<Exception>(() => _provider.GetRequiredService<ICustomXmlPartService>().UpdateCustomXmlPartsPartialWithChangedFieldsAsync(User, request));
 

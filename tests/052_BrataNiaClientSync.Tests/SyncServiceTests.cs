@@ -97,5 +97,18 @@ namespace BrataNia.Client.Sync.Tests
 
             Assert.Equal("BadRequest", (string)response.Attribute("ActionResult"));
         }
+
+        // The desktop program's add-to-list request for a matter that the server sent without cards.
+        [Fact]
+        public void AMatterWithoutCardsIsAddedToTheMatterList()
+        {
+            Assert.NotNull(_run.WaitForFile(_run.UserData(Path.Combine("Matters", SyncServiceRun.MatterId + ".xml"))));
+
+            var response = _run.Request("AddToList", new XElement("RequestItems", new XAttribute("Type", "Matter"),
+                new XElement("RequestItem", new XAttribute("Id", SyncServiceRun.MatterId))));
+
+            Assert.Equal("Success", (string)response.Attribute("ActionResult"));
+            Assert.Contains(SyncServiceRun.MatterId.ToString(), File.ReadAllText(_run.UserData(Path.Combine("Matters", "MatterList.xml"))));
+        }
     }
 }

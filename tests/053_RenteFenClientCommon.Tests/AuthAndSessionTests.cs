@@ -150,6 +150,19 @@ namespace RenteFenClientCommon.Tests
             Assert.Null(tracker.GetSession());
         }
 
+        // A token refresh error flags the saved session for sign-in, as 052's state manager does.
+        [Fact]
+        public void FlaggingWithoutASavedSession_DoesNothing_AndASavedOneIsFlagged()
+        {
+            var tracker = new SessionTracker(_folder);
+            tracker.FlagSessionForAuth(DateTimeOffset.Now);
+            Assert.Null(tracker.GetSession());
+
+            tracker.SaveSession(new LogOnSession { FirmId = Guid.NewGuid(), InstanceId = Guid.NewGuid(), UserId = Guid.NewGuid(), UserDataPath = _folder });
+            tracker.FlagSessionForAuth(DateTimeOffset.Now);
+            Assert.NotNull(tracker.GetSession().NeedAuth);
+        }
+
         public void Dispose()
         {
             _server.Dispose();

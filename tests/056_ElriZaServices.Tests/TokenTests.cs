@@ -20,5 +20,19 @@ namespace ElriZa.Services.Tests
             Assert.Equal("au", Jwt("{\"region\":\"au\"}").GetTokenRegion());
             Assert.Equal(string.Empty, TokenUtils.GetTokenFieldValue("missing", Jwt("{\"region\":\"au\"}")));
         }
+
+        [Fact]
+        public void A_token_without_a_staff_id_still_gives_the_firm_user_and_country()
+        {
+            var firmId = Guid.NewGuid();
+            var userId = Guid.NewGuid();
+
+            var info = new UserInfoFromToken(Jwt($"{{\"firmId\":\"{firmId}\",\"userId\":\"{userId}\",\"countryCode\":\"5\"}}"));
+
+            Assert.Equal(firmId, info.FirmId);
+            Assert.Equal(userId, info.UserId);
+            Assert.Equal(Guid.Empty, info.StaffId);
+            Assert.Equal("5", info.CountryCode);
+        }
     }
 }

@@ -14,19 +14,7 @@ namespace BrataNia.Client.Sync.Services
 
         public void Dispose()
         {
-            if (_comm == null)
-            {
-                return;
-            }
-            // Close is only valid on an opened channel; any other state is aborted.
-            if (_comm.State == CommunicationState.Opened)
-            {
-                _comm.Close();
-            }
-            else
-            {
-                _comm.Abort();
-            }
+            Release(_comm);
         }
 
         private static void Release(object proxy)
@@ -36,6 +24,7 @@ namespace BrataNia.Client.Sync.Services
             {
                 return;
             }
+            // Close is only valid on an opened channel; any other state is aborted.
             try
             {
                 if (comm.State == CommunicationState.Opened)

@@ -213,7 +213,7 @@ Public Module StringExtensions
     
     <Extension()>
     Public Function [StartsWith](self As String, values() As String) As Boolean
-        Return values.Any(Function(x) x.StartsWith(self))
+        Return values.Any(Function(x) self.StartsWith(x))
     End Function
 
     <Extension()>

@@ -65,7 +65,7 @@ Public Class FieldUtils
 
     Public Shared Function IsSignatureDataField(oField As AlbeRel) As Boolean
 
-        Return oField.propertyName.EndsWith(SignaturePlaceHolderRegex)
+        Return Regex.IsMatch(oField.propertyName, SignaturePlaceHolderRegex & "$")
 
     End Function
 

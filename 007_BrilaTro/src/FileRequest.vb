@@ -194,7 +194,6 @@ Public Class FileRequest
 
             ' Any format other than Original asks the document for PDF output.
             oFileInfo = oDocument.CreateFile(m_oOutputDirectory, IIf(OutputFormat <> FileRequestFormat.Original, FileRequestFormat.PDF, FileRequestFormat.Original))
-            If IsNothing(oFileInfo) Then Exit Try
             ' Once true this stays true, so GetFiles closes Word if any document in the request
             ' opened it.
             If Not DidWeOpenWord Then DidWeOpenWord = oDocument.DidWeOpenWord

@@ -58,8 +58,8 @@ Module DataFix
                 Exit Try
             End If
 
-            For Each oItem As Object In oFixFolder.Items
-                oItem.Move(oLEAPDraftFolder)
+            For j As Integer = oFixFolder.Items.Count To 1 Step -1
+                oFixFolder.Items(j).Move(oLEAPDraftFolder)
             Next
 
             ' The folder is deleted only once it is empty. Leftover items keep it and report

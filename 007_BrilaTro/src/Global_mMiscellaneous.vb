@@ -183,7 +183,7 @@ Public Module Global_mMiscellaneous
             Case 57                                     ' = "This function is only available to an email Document Type"
                 MsgBox("This function is only available to an email Document Type", MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
             Case 58
-                MsgBox("This name is reserved by Windows.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                MsgBox("This name is reserved by Windows.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
         End Select
 
 
@@ -323,8 +323,8 @@ Public Module Global_mMiscellaneous
 
             'Set the returned Application Object to Global Variable
             WordApplication = oTemp
-            ' Success is set once the capture steps have run.
-            iResult = LEAPFunctionResult.Success
+            ' Success is set once the capture steps have produced a Word session.
+            If Not IsNothing(oTemp) Then iResult = LEAPFunctionResult.Success
 
         Catch ex As Exception
             _logger.Error(ex, Nothing)

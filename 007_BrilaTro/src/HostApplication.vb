@@ -98,8 +98,11 @@ Public Class HostApplication
         Get
             Dim oVersion As MicrosoftOfficeVersions = MicrosoftOfficeVersions.Unknown
 
-            ' The enum's values must equal the executable's major version numbers. This needs the
-            ' version info found by CaptureFileVersion. Unlisted majors give Unknown.
+            ' The enum's values must equal the executable's major version numbers. This reads the
+            ' version info found by CaptureFileVersion, and gives Unknown when there is none.
+            ' Unlisted majors give Unknown.
+            If m_oFileVersionInfo Is Nothing Then Return oVersion
+
             Select Case m_oFileVersionInfo.FileMajorPart
                 Case MicrosoftOfficeVersions.Office2007
                     oVersion = MicrosoftOfficeVersions.Office2007
@@ -213,8 +216,8 @@ Public Class HostApplication
 
             With oConnectionInfoElement
                 .Add(New XElement(<TimeStamp></TimeStamp>.Name, Now))
-                ' This needs the version info found by CaptureFileVersion.
-                .Add(New XElement(<Version></Version>.Name, m_oFileVersionInfo.FileVersion))
+                ' This reads the version info found by CaptureFileVersion, and stays empty when there is none.
+                .Add(New XElement(<Version></Version>.Name, m_oFileVersionInfo?.FileVersion))
                 .Add(New XElement(<PID></PID>.Name, Process.GetCurrentProcess().Id))
                 .Add(New XElement(<Origin></Origin>.Name, oType))
             End With

@@ -92,7 +92,7 @@ Public Module InsertAttachment
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "Unable to save attachments")
         Finally
             'Activate the inspector window so that parent set foreground fails if the window is not active.
-            outlookItem.Application.ActiveInspector().Activate()
+            outlookItem.Application.ActiveInspector()?.Activate()
         End Try
         deletor.Start()
 
@@ -174,7 +174,7 @@ Public Module InsertAttachment
         Finally
             Tools.StatusForm.StatusFormRemoveLastMessage()
             'Activate the inspector window so that parent set foreground fails if the window is not active.
-            outlookItem.Application.ActiveInspector().Activate()
+            outlookItem.Application.ActiveInspector()?.Activate()
         End Try
         deletor.Start()
 
@@ -465,10 +465,9 @@ Public Module InsertAttachment
 
     Private Function HasEntryId(outlookItem As Object) As Boolean
         Try
-            ' Any failure reading EntryID or converting it to Boolean is logged at debug level,
-            ' and False is returned.
-            Dim id As Boolean = outlookItem.EntryID
-            Return id
+            ' Any failure reading EntryID is logged at debug level, and False is returned.
+            Dim id As String = CStr(outlookItem.EntryID)
+            Return Not String.IsNullOrEmpty(id)
         Catch ex As Exception
             _logger.Debug(ex, "outlookItem has no EntryId")
         End Try
@@ -487,13 +486,16 @@ Public Module InsertAttachment
         Dim oAttachment As Microsoft.Office.Interop.Outlook.Attachment = Nothing
         Try
             ' The attachment is added a second time with a position and display name. The
-            ' source-only copy is deleted only after this add succeeds.
+            ' source-only copy is deleted whether or not this add succeeds.
             oAttachment = oAttachments.Add(source, Microsoft.Office.Interop.Outlook.OlAttachmentType.olByValue, position, displayName)
             If att IsNot Nothing Then
                 att.Delete()
             End If
         Catch ex As Exception
             _logger.AddMethodName("AddAttachments").Error(ex, "Failed to add attachment with all parameters")
+            If att IsNot Nothing AndAlso oAttachment Is Nothing Then
+                att.Delete()
+            End If
         End Try
 
         ' Only the full-parameter add decides success. A source-only copy from the first add is

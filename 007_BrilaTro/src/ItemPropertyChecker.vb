@@ -117,9 +117,10 @@ Public Class ItemPropertyChecker
     ''' </summary>
     Private Function IsPropertyExisting(leapNameSpace As String, item As Object, propertyName As String) As Boolean
         If item IsNot Nothing Then
-            Dim propertyAccessor As New LEAPMAPIPropertyAccessor(leapNameSpace, item.PropertyAccessor)
-            If propertyAccessor Is Nothing Then Return False
-            Return propertyAccessor.PropertyExists(propertyName)
+            Using propertyAccessor As New LEAPMAPIPropertyAccessor(leapNameSpace, item.PropertyAccessor)
+                If propertyAccessor Is Nothing Then Return False
+                Return propertyAccessor.PropertyExists(propertyName)
+            End Using
         Else
             Return False
         End If

@@ -183,7 +183,6 @@ Public Class LEAPActionHandler
                     result = LEAPFunctionResult.Success
                     Exit Do
                 Else
-                    attempt += 1
                     Thread.Sleep(1000)
                 End If
                 attempt += 1
@@ -322,6 +321,9 @@ Public Class LEAPActionHandler
         Catch ex As Exception
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName, "")
+            If Not IsNumeric(result) Then
+                result = CType(LEAPFunctionResult.Failure, String)
+            End If
         Finally
             ' Runs on every outcome, so a request that failed to load or failed in its action
             ' is not left in the watched folder.
@@ -415,7 +417,7 @@ Public Class LEAPActionHandler
         'Check that that file name contains the relevant process Id. If the file doesn't contain 
         'the current process ID check if it was sent from a PreviewPane instance of Word that
         'is no longer running.
-        If Not Path.GetFileNameWithoutExtension(sPath).Contains(AutomationSettings.HostApplication.Process.Id) Then
+        If Path.GetFileNameWithoutExtension(sPath).Split("_"c)(0) <> AutomationSettings.HostApplication.Process.Id.ToString() Then
 
             _logger.Debug("The file name does not contain the appropriate process id.")
 
@@ -582,8 +584,8 @@ Public Class LEAPActionHandler
 
     ''' <summary>
     ''' Async Sub: the raiser of MessageReceived does not wait for the action, and the method
-    ''' returns to it at the first Await. These requests do not take ForegroundRequestSync, skip
-    ''' ValidateEnvironment, and write no received or response files.
+    ''' returns to it at the first Await. These requests take ForegroundRequestSync only around
+    ''' the host action, skip ValidateEnvironment, and write no received or response files.
     ''' </summary>
     Private Async Sub MessageReceivedFromDesign(sender As Object, e As String)
 
@@ -638,14 +640,16 @@ Public Class LEAPActionHandler
 
                 ' Any other host type drops the request. The result of the action is discarded
                 ' here.
-                Select Case AutomationSettings.HostApplication.Type
-                    Case HostApplicationTypes.MicrosoftWord
-                        PerformActionWord(oAutomationAction, xmlElement)
-                    Case HostApplicationTypes.MicrosoftExcel
-                        PerformActionExcel(oAutomationAction, xmlElement)
-                    Case HostApplicationTypes.MicrosoftOutlook
-                        PerformActionOutlook(oAutomationAction, xmlElement)
-                End Select
+                SyncLock ForegroundRequestSync
+                    Select Case AutomationSettings.HostApplication.Type
+                        Case HostApplicationTypes.MicrosoftWord
+                            PerformActionWord(oAutomationAction, xmlElement)
+                        Case HostApplicationTypes.MicrosoftExcel
+                            PerformActionExcel(oAutomationAction, xmlElement)
+                        Case HostApplicationTypes.MicrosoftOutlook
+                            PerformActionOutlook(oAutomationAction, xmlElement)
+                    End Select
+                End SyncLock
             End If
 
         Catch ex As Exception

@@ -9,11 +9,11 @@ Public Class LEAPAddressBook
     Private m_oMatterContacts As List(Of OutlookEmailContactDetails)
     Private m_oMatterJSON As Newtonsoft.Json.Linq.JObject = Nothing
     ''' <summary>
-    ''' Each title ends in an optional letter and a space, so "Mrs? " matches "Mr " or "Mrs ". The
-    ''' match is case-sensitive and unanchored. "Dr Ann Lee" becomes "Ann Lee", and so does "Ann M
-    ''' Lee".
+    ''' Each title is matched whole and followed by a space, only at the start of the text. The
+    ''' match is case-sensitive. "Dr Ann Lee" becomes "Ann Lee", while "Ann M Lee" is kept as it
+    ''' is.
     ''' </summary>
-    Private salutationPattern = "(Mr? |Miss? |Mrs? |Ms? |Dr? |Master? |Professor? |Reverend? |Sir? |Lady? |Justice? |Judge? |Registrar? |Magistrate? )"
+    Private salutationPattern = "^(Mr |Miss |Mrs |Ms |Dr |Master |Professor |Reverend |Sir |Lady |Justice |Judge |Registrar |Magistrate )"
     ReadOnly _logger As ILogger
 
     ''' <summary>

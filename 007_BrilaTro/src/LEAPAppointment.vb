@@ -93,7 +93,7 @@ Public Class LEAPAppointment
 
     Public Property CallBack As XElement
         Get
-            If Not IsNothing(m_oLEAPProperty) And (String.IsNullOrEmpty(m_oLEAPProperty.GetCustomPropertyValue("LEAP CallBack"))) Then
+            If IsNothing(m_oLEAPProperty) OrElse (String.IsNullOrEmpty(m_oLEAPProperty.GetCustomPropertyValue("LEAP CallBack"))) Then
                 Return Nothing
             Else
                 ' Any non-empty stored callback must be well-formed XML, because it is parsed
@@ -396,7 +396,7 @@ Public Class LEAPAppointment
             SaveAppointment
             ' The message is sent only if the item ended up saved; SaveAppointment does not
             ' save unlinked items.
-            If m_oAppointmentItem.Saved Then
+            If IsMatterBased AndAlso m_oAppointmentItem.Saved Then
                 Dim oClient = ServiceLocator.Resolve(Of LeapCommunicationServiceFactory)().Resolve(CommunicationServiceType.Pipe)
                 Dim oTeamsRequest As New TeamsSendDocumentRequest(AppointmentGUID, MatterGUID)
                 oClient.SendMessage(oTeamsRequest.ToString)

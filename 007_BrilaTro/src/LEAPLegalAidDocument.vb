@@ -26,8 +26,8 @@ Friend Module LEAPLegalAidDocument
 #Region " Properties"
 
     ''' <summary>
-    ''' Kept between calls. When a conversion yields no text, this keeps its previous value, and
-    ''' that value is what gets written to the document.
+    ''' Replaced on each call. When a conversion yields no text, this holds the empty result, and
+    ''' an empty part is what gets written to the document.
     ''' </summary>
     Public Property CustomLegalAidAccountingXml() As XElement = Nothing
 
@@ -60,12 +60,8 @@ Friend Module LEAPLegalAidDocument
             'Recursively split the given XML into the correct format.
             CreateCustomXMLStructure(oAccountingData, oResultAccountingDataXElement)
 
-            ' The element converts to the joined text of all its descendants, so this passes only
-            ' when some converted value has non-whitespace text.
-            If Not String.IsNullOrWhiteSpace(oResultAccountingDataXElement) Then
-                'Re-set the correctly formatted XElement
-                CustomLegalAidAccountingXml = oResultAccountingDataXElement
-            End If
+            'Re-set the correctly formatted XElement
+            CustomLegalAidAccountingXml = oResultAccountingDataXElement
 
             'Create the custom XML part that holds the accounting data in the document.
             CreateTalveRexumentFieldsCustomXMLPart(oParentTalveRexument)

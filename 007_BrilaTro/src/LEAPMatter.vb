@@ -62,7 +62,8 @@ Friend Class LEAPMatter : Implements IDisposable
 #Region " Synchronise with Outlook "
 
     ''' <summary>
-    ''' Records in the sync XML are matched on the RecordId attribute against GlobalId.ToString.
+    ''' Records in the sync XML are matched on the RecordId attribute against the matter's RecordId
+    ''' text (as written) or GlobalId.ToString.
     ''' Errors are logged and shown to the user, never rethrown.
     ''' </summary>
     Public Sub SynchroniseCriticalDates(Optional oSyncXML As XElement = Nothing)
@@ -75,7 +76,7 @@ Friend Class LEAPMatter : Implements IDisposable
                 If IsNothing(oSyncXML) Then Throw New BrilaTroInvalidArgumentException("Unable to load the Critical Date Synchronise XML")
             End If
             'Now lets find this Matters record in the sync xml
-            Dim xMatter As XElement = oSyncXML.Elements.Where(Function(oRecord) oRecord.@RecordId = GlobalId.ToString).FirstOrDefault
+            Dim xMatter As XElement = oSyncXML.Elements.Where(Function(oRecord) oRecord.@RecordId = GlobalId.ToString OrElse oRecord.@RecordId = MatterXML.Elements("Version").Elements("RecordId").Value).FirstOrDefault
             If Not IsNothing(xMatter) Then
                 'Found the record, so get rid of it - don't forget we'll add it on the way out
                 xMatter.Remove()
@@ -89,7 +90,10 @@ Friend Class LEAPMatter : Implements IDisposable
                     _logger.Debug(String.Format("Last Sync: {0}; Last Update: {1}", dLastSync, dLastUpdate))
                     ' Equal to the second means the matter file has not changed since the last
                     ' sync.
-                    If DateDiff(DateInterval.Second, dLastSync, dLastUpdate) = 0 Then Exit Sub
+                    If DateDiff(DateInterval.Second, dLastSync, dLastUpdate) = 0 Then
+                        oSyncXML.Add(xMatter)
+                        Exit Sub
+                    End If
                 End If
             End If
 

@@ -278,7 +278,7 @@ Friend Class LEAPMatterTable
 
                 'Check DeleteCode for Deleted Tables i.e. WorkItem
                 If (Not IsNothing(TableXML.<DeleteCode>.FirstOrDefault)) Then
-                    If (TableXML.<DeleteCode>.Value = "0") AndAlso (TableXML.<DeleteCode>.Value = String.Empty) Then
+                    If (TableXML.<DeleteCode>.Value <> "0") AndAlso (TableXML.<DeleteCode>.Value <> String.Empty) Then
                         IsDeletedTable = True
                     End If
                 End If

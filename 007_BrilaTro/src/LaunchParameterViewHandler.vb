@@ -32,10 +32,15 @@ Public Class LaunchParameterViewHandler
         Dim result As String = Nothing
         ' ShowDialog blocks until the form closes. Any result but OK returns Nothing, not an empty
         ' string.
-        If f.ShowDialog() = DialogResult.OK Then
+        Try
+            If f.ShowDialog() = DialogResult.OK Then
 
-            result = InternalCommunicator.WriteResponse(f.Value, request.UserGUID.ToString())
-        End If
+                result = InternalCommunicator.WriteResponse(f.Value, request.UserGUID.ToString())
+            End If
+        Finally
+            f.Dispose()
+            oUcInsertPane.Dispose()
+        End Try
 
         Return Task.FromResult(result)
     End Function

@@ -4,8 +4,10 @@ Imports System.Drawing.Drawing2D
 Public Class LeapMatterDefaultColumnRenderer
     Inherits BaseRenderer
 
+    Private Shared ReadOnly cellFont As New Font("Segoe UI Semibold", 9)
+
     Public Overrides Sub ConfigureSubItem(ByVal e As System.Windows.Forms.DrawListViewSubItemEventArgs, ByVal cellBounds As Rectangle, ByVal model As Object)
-        e.SubItem.Font = New Font("Segue UI Semibold", 9)
+        e.SubItem.Font = cellFont
         MyBase.ConfigureSubItem(e, cellBounds, model)
     End Sub
 
@@ -19,7 +21,9 @@ Public Class LeapMatterDefaultColumnRenderer
 
         ' Drawn after the base fill so the fill cannot cover it; the 2-pixel pen straddles the
         ' cell's bottom edge.
-        g.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        Using linePen As New Pen(Color.FromArgb(221, 221, 221), 2)
+            g.DrawLine(linePen, New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        End Using
     End Sub
 
 #End Region

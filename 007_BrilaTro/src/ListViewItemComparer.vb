@@ -31,9 +31,8 @@ Friend Class ListViewItemComparer
         Dim sY As String = CType(y, ListViewItem).SubItems(m_iColumn).Text
         Dim iResult As Integer
 
-        ' When x reads "Not Found" it always sorts first, whatever the sort order; y is not
-        ' checked for it.
-        If sX <> "Not Found" Then
+        ' A value reading "Not Found" always sorts first, whatever the sort order.
+        If sX <> "Not Found" AndAlso sY <> "Not Found" Then
             If m_sColumnText.ToUpper = "DATE" OrElse m_sColumnText.ToUpper = "CREATED" Then
 
                 If String.IsNullOrEmpty(Me.m_sDateFormat) Then
@@ -44,15 +43,15 @@ Friend Class ListViewItemComparer
 
                 Dim dX As DateTime
 
-                ' If either value fails to parse, -1 is returned, so x sorts first.
+                ' A value that fails to parse sorts first; two such values compare equal.
                 If DateTime.TryParseExact(sX, Me.m_sDateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, dX) = False Then
-                    Return -1
+                    Return If(DateTime.TryParseExact(sY, Me.m_sDateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, dX), -1, 0)
                 End If
 
                 Dim dY As DateTime
 
                 If DateTime.TryParseExact(sY, Me.m_sDateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, dY) = False Then
-                    Return -1
+                    Return 1
                 End If
 
                 If m_oSortOrder = SortOrder.Descending Then
@@ -72,7 +71,7 @@ Friend Class ListViewItemComparer
                 End If
             End If
         Else
-            iResult = -1
+            iResult = If(sX = sY, 0, If(sX = "Not Found", -1, 1))
         End If
 
         Return iResult

@@ -420,7 +420,7 @@ Public Class LocalLeapTable
             ' The root object and property tokens add nothing themselves; value tokens are named
             ' by their parent property path. Example: parentPath "matter.client" and {"name":"A"}
             ' give "matter.client.name".
-            If jToken.Type <> JTokenType.Property AndAlso jToken.Type <> JTokenType.Object Then
+            If jToken.Type <> JTokenType.Property AndAlso jToken.Type <> JTokenType.Object AndAlso jToken.Parent.Type <> JTokenType.Array Then
                 Dim path As String = parentPath & "." & jToken.Parent.Path
                 contentAppFields.Add(CreateContentAppField(path))
             End If

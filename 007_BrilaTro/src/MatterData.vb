@@ -27,10 +27,11 @@ Public Class MatterData
             If (Not IsNothing(m_oMatterJSON) And Not bReload) Then
                 Return m_oMatterJSON
             End If 
-            ' The file is cached whole, without the "matter" token selection that
+            ' The file is cached with the same "matter" token selection that
             ' GetMatterJSONFromFrontEnd applies.
             If (FilePaths.MatterJSON(m_oParent.MatterGUID).Exists And Not bReload) Then
                 m_oMatterJSON = JsonConvert.DeserializeObject(IO.File.ReadAllText(FilePaths.MatterJSON(m_oParent.MatterGUID).FullName))
+                m_oMatterJSON = m_oMatterJSON.SelectToken("matter")
             Else
                 m_oMatterJSON = GetMatterJSONFromFrontEnd()
             End If 

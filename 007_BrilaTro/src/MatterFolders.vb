@@ -50,7 +50,7 @@ Friend Module MatterFolders
 
             Dim uri = String.Format("/api/v1/matters/{0}/folders", matterId)
             Dim ServerUrl As String = ApiTools.GetDocsApiFromDesktopConfig()
-            If String.IsNullOrEmpty(ServerUrl) AndAlso String.IsNullOrEmpty(matterId) Then
+            If String.IsNullOrEmpty(ServerUrl) OrElse String.IsNullOrEmpty(matterId) Then
                 Return Nothing
             End If
             ' No separator is added, so a server "S" and matter "42" give

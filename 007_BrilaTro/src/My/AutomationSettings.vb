@@ -31,6 +31,7 @@ Public Module AutomationSettings
     ''' Gates the full start-up in Initialise. The user-list handler clears it to force a re-run.
     ''' </summary>
     Private m_bInitialiseHasBeenRun As Boolean
+    Private ReadOnly m_oInitialiseLock As New Object
     ''' <summary>
     ''' Write time of the last user-list change that was acted on.
     ''' </summary>
@@ -432,7 +433,7 @@ Public Module AutomationSettings
             ' The country code from the path service is converted to the CountryCode enum and
             ' appears in the query as that enum's text.
             Dim region As ElriZa.Services.Contracts.Enums.CountryCode = CType(ServiceLocator.Resolve(Of ElriZa.Services.Contracts.ILeapPathService)().CountryCode, ElriZa.Services.Contracts.Enums.CountryCode)
-            Dim url As String = $"{feedbackUrl}?firmName={firmName}&name={clientName}&email={email}&existingContent=true&itemName={itemName}&precedentCode={precedentCode}&region={region}"
+            Dim url As String = $"{feedbackUrl}?firmName={Uri.EscapeDataString(If(firmName, ""))}&name={Uri.EscapeDataString(If(clientName, ""))}&email={Uri.EscapeDataString(If(email, ""))}&existingContent=true&itemName={Uri.EscapeDataString(If(itemName, ""))}&precedentCode={Uri.EscapeDataString(If(precedentCode, ""))}&region={region}"
 
             Return url
 
@@ -490,7 +491,7 @@ Public Module AutomationSettings
 
             If XML.XML.LoadXMLFile(oFirmInfoXML, FilePaths.FilePaths.FirmInfoXML.FullName, False, 5, True) = LEAPFunctionResult.Success Then
 
-                sValue = oFirmInfoXML.@Id.ToString
+                sValue = If(oFirmInfoXML.@Id, String.Empty)
                 If sValue.IsGUID Then firmGuidValue = New Guid(sValue)
 
             End If
@@ -596,7 +597,9 @@ Public Module AutomationSettings
         Dim eOSArchitectureType As OperatingSystemArchitectureTypes = OperatingSystemArchitectureTypes.Unknown
 
         Try
-            For Each oOS As ManagementObject In mcWMI.GetInstances
+            Using oInstances As ManagementObjectCollection = mcWMI.GetInstances
+            For Each oOS As ManagementObject In oInstances
+                Using oOS
                 sOSArchitecture = oOS.Properties("OSArchitecture").Value.ToString.ToUpper
                 If sOSArchitecture = "32-Bit".ToUpper Then
                     eOSArchitectureType = OperatingSystemArchitectureTypes.x86
@@ -605,12 +608,14 @@ Public Module AutomationSettings
                     eOSArchitectureType = OperatingSystemArchitectureTypes.x64
                     Exit For
                 End If
+                End Using
             Next
+            End Using
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
 
-        mcWMI = Nothing
+        mcWMI.Dispose()
 
         Return eOSArchitectureType
     End Function
@@ -1015,6 +1020,7 @@ Public Module AutomationSettings
         ' This is set before the Try, so the early-return path for repeat calls still assigns it.
         ElriZa.Services.Utils.ApiRequestHelper.ProductVersion = GetProductVersion()
 
+        SyncLock m_oInitialiseLock
         Try
 
             m_oHostApplication = oHostApplication
@@ -1058,6 +1064,7 @@ Public Module AutomationSettings
             If PopulateResourceInfo() = LEAPFunctionResult.Failure Then Return eResult
 
             If FilePaths.FilePaths.UserListXML.Exists Then
+                If m_oFSWUserList IsNot Nothing Then m_oFSWUserList.Dispose()
                 m_oFSWUserList = New FileSystemWatcher(DirectoryPaths.DirectoryPaths.NetClient.FullName, FilePaths.FilePaths.Last.Name) With {.EnableRaisingEvents = True}
             End If
 
@@ -1096,6 +1103,7 @@ Public Module AutomationSettings
             _logger.Error(ex, Nothing)
             ElriZa.Services.Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, ApplicationName, String.Empty)
         End Try
+        End SyncLock
 
         _logger.Debug($"Automation Initialise: {eResult}")
 

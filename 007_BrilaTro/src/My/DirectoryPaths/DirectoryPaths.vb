@@ -11,8 +11,8 @@ Module DirectoryPaths
 	Private m_oTemp As DirectoryInfo
 
 	Sub New()
-		RefreshAutomationEventLogsPath()
 		_logger = LoggerFactory.Create(NameOf(DirectoryPaths))
+		RefreshAutomationEventLogsPath()
 	End Sub
 
 #Region "Directories"

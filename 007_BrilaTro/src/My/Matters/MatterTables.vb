@@ -115,7 +115,9 @@ Namespace My.Matters
             Dim bResult = False
 
             Dim oXML As XElement = Nothing
-            XML.LoadXMLFile(oXML, FilePaths.MatterXML(oMatterGUID).FullName, False, 5, True)
+            If Not XML.LoadXMLFile(oXML, FilePaths.MatterXML(oMatterGUID).FullName, False, 5, True) = LEAPFunctionResult.Success AndAlso isSignatureMode = False Then
+                Return bResult
+            End If
 
             Dim oCard As XElement = Nothing
 

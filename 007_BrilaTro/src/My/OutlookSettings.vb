@@ -48,10 +48,10 @@ Namespace My
 				UseOutlookAddressBook = oOutlookSettings.<UseOutlookAddressBook>.Value.ToBoolean
 			End If
 
-			If String.IsNullOrEmpty(oOutlookSettings.<EnableAutotimeForAttachments>.Value) Then
+			If String.IsNullOrEmpty(oOutlookSettings.<EnableAutoTimeForAttachments>.Value) Then
 				EnableAutotimeForAttachments = True
 			Else
-				EnableAutotimeForAttachments = oOutlookSettings.<EnableAutotimeForAttachments>.Value.ToBoolean
+				EnableAutotimeForAttachments = oOutlookSettings.<EnableAutoTimeForAttachments>.Value.ToBoolean
 			End If
 			CloseAssignedEmail = oOutlookSettings.<CloseAssignedEmail>.Value.ToBoolean
 			CreateDocumentCompletesTask = oOutlookSettings.<GenerateDocCompletesTask>.Value.ToBoolean
@@ -67,6 +67,15 @@ Namespace My
 
 			If Not IsNothing(oOutlookSettings.<AssignLeapCategoryToEmails>.FirstOrDefault) Then
 				AssignLeapCategoryToEmails = oOutlookSettings.<AssignLeapCategoryToEmails>.Value.ToBoolean
+			End If
+
+			Dim iValue As Integer
+			If Integer.TryParse(oOutlookSettings.<MaxActivityPropertyTime>.Value, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, iValue) Then
+				MaxActivityPropertyTime = iValue
+			End If
+
+			If Integer.TryParse(oOutlookSettings.<PreviewMailAutotimeEntryMinSeconds>.Value, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, iValue) Then
+				PreviewMailAutotimeEntryMinSeconds = iValue
 			End If
 
 			oOutlookSettings = Nothing

@@ -7,7 +7,7 @@ Namespace My.Staff
                 ' Guid.Empty means not yet loaded. A failed lookup leaves it empty, so every read
                 ' repeats the lookup and blocks until it finishes.
                 If m_oStaffGUID = Guid.Empty Then
-                    PopulateStaffInfo().Wait()
+                    Task.Run(Function() PopulateStaffInfo()).Wait()
                 End If
 
                 Return m_oStaffGUID

@@ -18,8 +18,10 @@ Namespace My.SystemInformation
 			Get
 				Dim oManagement = New Management.ManagementClass(WMI_CLASS_WIN32_OPERATINGSYSTEM)
 				Dim iSystem As OSArchitectureTypes = OSArchitectureTypes.Unknown
+				Dim oInstances As Management.ManagementObjectCollection = Nothing
 				Try
-					For Each oManagementObject As Management.ManagementObject In oManagement.GetInstances()
+					oInstances = oManagement.GetInstances()
+					For Each oManagementObject As Management.ManagementObject In oInstances
 						' Both sides are upper-cased, so the match ignores case.
 						Select Case oManagementObject.Properties("OSArchitecture").Value.ToString.ToUpper
 							Case "32-Bit".ToUpper
@@ -32,6 +34,9 @@ Namespace My.SystemInformation
 					Next
 				Catch ex As Exception
 					_logger.Error(ex, Nothing)
+				Finally
+					If oInstances IsNot Nothing Then oInstances.Dispose()
+					oManagement.Dispose()
 				End Try
 				oManagement = Nothing
 				Return iSystem

@@ -38,12 +38,12 @@ Namespace My.UserInformation
 			Dim sServer As String = String.Empty
 			If CountryCode = CountryCode.CA Then
 				If UserServer = LeapServer.AWSTest Then
-					sServer = CStr(CountryCode.CAAlpha)
+					sServer = CountryCode.CAAlpha.ToString()
 				Else
-					sServer = CStr(CountryCode.CAServer)
+					sServer = CountryCode.CAServer.ToString()
 				End If
 			Else
-				sServer = UserServer
+				sServer = UserServer.ToString()
 			End If
 			sServer = sServer.ToLower
 			Return sServer

@@ -25,10 +25,9 @@ Class NameChange
             HasFormatSwitch = NewFieldName.Contains("\")
             If HasFormatSwitch Then
                 Dim loc = NewFieldName.IndexOf("\")
-                ' This also drops the character before the backslash. For example, "Total \# 0"
-                ' gives "Total" and the switch "# 0". A leading backslash throws here, and the
-                ' error is reported below.
-                NewFieldNameNoSwitch = NewFieldName.Substring(0, loc - 1)
+                ' This also drops any spaces before the backslash. For example, "Total \# 0"
+                ' gives "Total" and the switch "# 0". A leading backslash gives an empty name.
+                NewFieldNameNoSwitch = NewFieldName.Substring(0, loc).TrimEnd()
                 FormatSwitch = NewFieldName.Substring(loc + 1)
             End If
         Catch ex As Exception

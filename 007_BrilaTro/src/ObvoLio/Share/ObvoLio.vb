@@ -217,7 +217,7 @@ Public Module ObvoLio
                 End If
             Next
 
-            StatusForm.StatusFormShow($"Creating ObvoLio Link{CStr(IIf(shareData.DocumentRecords.Count > 1, "s", String.Empty))}...")
+            StatusForm.StatusFormShow($"Creating ObvoLio Link{CStr(IIf(shareData.DocumentRecords IsNot Nothing AndAlso shareData.DocumentRecords.Count > 1, "s", String.Empty))}...")
 
             Dim strHTMLBody = InsertAttachment.GetHTMLBody(outlookAppointment)
 
@@ -250,7 +250,7 @@ Public Module ObvoLio
 
     Public Function UpdateShareRecipients(ByRef pelvaVik As PelvaVik, newRecipients As List(Of Outlook.Recipient)) As LEAPFunctionResult
 
-        Dim functionReturnValue As LEAPFunctionResult
+        Dim functionReturnValue As LEAPFunctionResult = LEAPFunctionResult.Failure
 
         Try
             ' With no item, no ids or no recipient list, nothing is posted.
@@ -271,6 +271,7 @@ Public Module ObvoLio
             ' Recipients are added to the tracked list only after the service returned a response,
             ' so a failed post leaves the list as it was.
             pelvaVik.ObvoLioShareRecipients.AddRange(newRecipients)
+            functionReturnValue = LEAPFunctionResult.Success
 
             StatusForm.StatusFormHide()
             Try
@@ -421,15 +422,19 @@ Public Module ObvoLio
             _logger.Debug($"POST Request: {requestUrl}")
             _logger.Debug($"ObvoLio Share Request Data: {requestData}")
 
-            Dim requestWriter As StreamWriter = New StreamWriter(shareRequest.GetRequestStream())
+            Using requestWriter As StreamWriter = New StreamWriter(shareRequest.GetRequestStream())
 
-            requestWriter.Write(requestData)
-            requestWriter.Close()
+                requestWriter.Write(requestData)
+                requestWriter.Close()
+            End Using
 
             ' GetResponse throws on a non-success HTTP status. That lands in the Catch, so the
             ' caller gets Nothing for any failed share.
-            Dim reader As StreamReader = New StreamReader(shareRequest.GetResponse.GetResponseStream())
-            response = JsonConvert.DeserializeAnonymousType(reader.ReadToEnd(), response)
+            Using shareResponse As WebResponse = shareRequest.GetResponse()
+                Using reader As StreamReader = New StreamReader(shareResponse.GetResponseStream())
+                    response = JsonConvert.DeserializeAnonymousType(reader.ReadToEnd(), response)
+                End Using
+            End Using
             result = LEAPFunctionResult.Success
 
         Catch ex As Exception
@@ -559,6 +564,7 @@ Public Module ObvoLio
     Private Function UpdateAppointmentHtml(ByRef appointmentItem As Outlook.AppointmentItem, ByVal htmlString As String, Optional ByVal appendNewLine As Boolean = True) As LEAPFunctionResult
 
         Dim functionReturnValue As LEAPFunctionResult = LEAPFunctionResult.Failure
+        Dim mailItem As Outlook.MailItem = Nothing
         Dim mailDoc As Microsoft.Office.Interop.Word.Document = Nothing
         Dim mailSelection As Microsoft.Office.Interop.Word.Selection = Nothing
 
@@ -569,7 +575,7 @@ Public Module ObvoLio
             ' AppointmentItem has no HTMLBody property. A temporary mail item renders the HTML,
             ' and its formatted text is copied into the appointment through the clipboard. That
             ' replaces whatever the user had on the clipboard.
-            Dim mailItem As Outlook.MailItem = OfficeApplications.Outlook.Outlook.OutlookApplication.CreateItem(Outlook.OlItemType.olMailItem)
+            mailItem = OfficeApplications.Outlook.Outlook.OutlookApplication.CreateItem(Outlook.OlItemType.olMailItem)
             mailItem.BodyFormat = Outlook.OlBodyFormat.olFormatHTML
 
             If (Not String.IsNullOrWhiteSpace(signature)) Then
@@ -606,6 +612,11 @@ Public Module ObvoLio
         Catch ex As Exception
             Throw New BrilaTroException(ex.Message, ex)
         Finally
+            If IsNothing(mailItem) = False Then
+                mailItem.Close(Outlook.OlInspectorClose.olDiscard)
+                ElriZa.Services.Utils.ComObjects.Release(mailItem)
+                mailItem = Nothing
+            End If
             If IsNothing(mailDoc) = False Then
                 ElriZa.Services.Utils.ComObjects.Release(mailDoc)
                 mailDoc = Nothing
@@ -819,6 +830,7 @@ Public Module ObvoLio
         Dim response As DocsApiUploadResponse = Nothing
 
         Try
+            watch.Start()
             docInfo.FirmId = firmGUID
             docInfo.MatterId = matterGUID
             ' Only a lowercase ".pdf" suffix is stripped. "Bundle.pdf" becomes "Bundle", while

@@ -43,7 +43,7 @@ Namespace OfficeApplications.Excel
                 If Not Tools.FileSystem.FileSystem.WaitForFileToBeWrittenToDisk(oXML.Elements("Document_Path").Value) Then Throw New IO.FileNotFoundException($"The workbook does not exist ({oXML.Elements("Document_Path").Value})")
                 oWorkbook = ExcelMailings.CreateLeapWorkbook(oXML.Elements("Document_Path").Value, oXML.Elements("Merge_File_Path").Value, oXML.Elements("MatterGUID").Value)
 
-                oWorkbook.ExcelWorkbook.Names.Add("LEAP_CONVERSION_GUID", New Guid().ToString, False)
+                oWorkbook.ExcelWorkbook.Names.Add("LEAP_CONVERSION_GUID", Guid.NewGuid().ToString, False)
 
                 Dim oToFile As IO.FileInfo
                 ' The copy keeps the request file's base name and the workbook's extension. For

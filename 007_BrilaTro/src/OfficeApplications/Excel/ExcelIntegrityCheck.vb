@@ -106,9 +106,9 @@ Namespace OfficeApplications.Excel
         ''' <param name="oName">Excel defined Name to be evaluated.</param>
         Private Function RefersToRangeIsValid(oName As Microsoft.Office.Interop.Excel.Name)
             Try
-                Return IsNothing(oName.RefersToRange)
+                Return Not IsNothing(oName.RefersToRange)
             Catch ex As Exception
-                Return True
+                Return False
             End Try
         End Function
 

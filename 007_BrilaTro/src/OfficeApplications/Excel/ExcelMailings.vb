@@ -40,11 +40,17 @@ Namespace OfficeApplications.Excel
                 '-------------------------------------------------
                 Call WriteIntaliseMailingInstanceXML(oXML)
 
+                Dim oPreviousSession As Object = Excel.ExcelApplication
+
                 Call CreateExcelSession()
 
                 ' On failure the response is not saved, but it is still returned with Result set
-                ' to Failure.
+                ' to Failure. A session started by this call is quit so that it does not linger.
                 If InitaliseMailingWorkbook(oXML, oReturnXML) = LEAPFunctionResult.Failure Then
+                    If Not IsNothing(Excel.ExcelApplication) AndAlso Not Excel.ExcelApplication Is oPreviousSession Then
+                        Excel.ExcelApplication.DisplayAlerts = False
+                        Excel.ExcelApplication.Quit()
+                    End If
                     Exit Try
                 End If
 
@@ -263,11 +269,16 @@ Namespace OfficeApplications.Excel
                         '   This will only occur on Excel objects that are Workbooks
                         '   However Ranges will contain just the equals sign
                         '----------------------------------------------------------------------------------------------------------
+                        If strCustomDataName.Length < 3 Then
+                            Continue For
+                        End If
+
                         strCustomDataName = strCustomDataName.Substring(2, strCustomDataName.Length - 3)
 
-                        ' A workbook matches when the mailing GUID text contains its trimmed name
-                        ' value. The first workbook with any such name wins.
-                        If (CStr(oXML.<Mailing_GUID>.Value).ToString.Contains(strCustomDataName)) Then
+                        ' A workbook matches when its trimmed name value is a GUID that the mailing
+                        ' GUID text contains. The first workbook with any such name wins.
+                        Dim oNameGuid As Guid
+                        If Guid.TryParse(strCustomDataName, oNameGuid) AndAlso (CStr(oXML.<Mailing_GUID>.Value).ToString.Contains(strCustomDataName)) Then
                             blnExitLoop = True
                             Exit For
                         End If
@@ -383,17 +394,19 @@ Namespace OfficeApplications.Excel
                 '   Note that we are not closing the workbook here doing a
                 '   save as close itself will initiate the Close_Event
                 '------------------------------------------------------------
-                m_oLEAPWorkbook.ExcelWorkbook.Save()
-                ' Save writes the merged data to the original path first. SaveAs then writes the
-                ' copy, and Excel repoints this workbook at that copy. So the Close below closes
-                ' the copy, and the Open further down loads the original again.
-                m_oLEAPWorkbook.ExcelWorkbook.SaveAs(originalFile.FullName)
-
-                '------------------------------------------------------------
-                '   Re-Enable events as a closure of the Workbook will be
-                '   required
-                '------------------------------------------------------------
-                Excel.ExcelApplication.EnableEvents = True
+                Try
+                    m_oLEAPWorkbook.ExcelWorkbook.Save()
+                    ' Save writes the merged data to the original path first. SaveAs then writes the
+                    ' copy, and Excel repoints this workbook at that copy. So the Close below closes
+                    ' the copy, and the Open further down loads the original again.
+                    m_oLEAPWorkbook.ExcelWorkbook.SaveAs(originalFile.FullName)
+                Finally
+                    '------------------------------------------------------------
+                    '   Re-Enable events as a closure of the Workbook will be
+                    '   required
+                    '------------------------------------------------------------
+                    Excel.ExcelApplication.EnableEvents = True
+                End Try
 
                 ' CloseInProgress stays True across the close and is reset only after the original
                 ' has been reopened.

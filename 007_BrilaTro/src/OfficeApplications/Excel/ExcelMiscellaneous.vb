@@ -66,7 +66,9 @@ Namespace OfficeApplications.Excel
             Dim returnVal As LEAPFunctionResult = LEAPFunctionResult.Failure
             Try
                 'Get Workbook's ID into a guid for searching the collection
-                returnVal = GetExcelWorkbookFromCollection(GetWorkbookGUID(workbook, True), oReturnedWorkbook)
+                Dim oWorkbookGUID As Guid = GetWorkbookGUID(workbook, True)
+                If oWorkbookGUID = Guid.Empty Then Return returnVal
+                returnVal = GetExcelWorkbookFromCollection(oWorkbookGUID, oReturnedWorkbook)
             Catch ex As Exception
                 _logger.Error(ex)
                 ' Due to an API failure, getting the Workbook's unique name is not possible while a modal dialog is open.

@@ -21,10 +21,10 @@ Namespace OfficeApplications.Excel
                 For Each oField As DorvoVio.LEAPMergeField In oMergeFile.Fields
                     For Each sValue As String In oField.FieldValues
                         If UCase(sValue).Contains(UCase(sNameToBeChanged)) Then
-                            ' Substring(19) drops the 19 characters of the marker, which only
-                            ' gives the field name when the marker starts the value. For example
+                            ' The field name is the text that follows the marker, wherever the
+                            ' marker sits in the value. For example
                             ' "XNAMETOBECHANGEDTOXClientName" gives "ClientName".
-                            oNameChangeList.Add(New NameChange(sValue.Substring(19), oField.FieldName))
+                            oNameChangeList.Add(New NameChange(sValue.Substring(UCase(sValue).IndexOf(UCase(sNameToBeChanged)) + sNameToBeChanged.Length), oField.FieldName))
                         End If
                     Next
                 Next

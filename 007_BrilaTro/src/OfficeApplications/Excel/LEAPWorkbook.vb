@@ -261,8 +261,8 @@ Namespace OfficeApplications.Excel
 
             Finally
                 Excel.ActionInProgress(True) = ExcelAutomationAction.None
-                ' The save-spacing stopwatch is released whichever branch ran.
-                TimeBetweenSaveWithoutClose = Nothing
+                ' The save-spacing stopwatch is reset whichever branch ran.
+                TimeBetweenSaveWithoutClose.Reset()
             End Try
 
             Return oReturnValue
@@ -1181,6 +1181,7 @@ Namespace OfficeApplications.Excel
             Finally
                 oXML = Nothing
 
+                Excel.ExcelApplication.EnableEvents = True
                 Excel.ExcelApplication.ScreenUpdating = True
                 Excel.ActionInProgress(True) = ExcelAutomationAction.None
             End Try
@@ -1336,7 +1337,7 @@ Namespace OfficeApplications.Excel
             Try
                 ' New or changed documents must be saved first. Declining, or a failed save, stops
                 ' the send.
-                If Origin.Equals("New") OrElse WorkSheetChanged Then
+                If Origin = "New" OrElse WorkSheetChanged Then
                     Dim saveChanges = PromptUserToSaveChanges(MsgBoxStyle.YesNo)
                     If saveChanges <> MsgBoxResult.Yes OrElse (SaveWorkbookWithoutClosing() <> LEAPFunctionResult.Success) Then
                         Return

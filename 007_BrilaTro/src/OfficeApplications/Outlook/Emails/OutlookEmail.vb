@@ -129,6 +129,7 @@ Namespace OfficeApplications.Outlook.Emails
             _logger.Debug(sStatusTextMessage)
 
             'Start the Timeout event to check if the Adaptor has returned the request
+            ResetTimeout()
             RequestTimeout = New TimeOut(New TimeSpan(0, 0, 30))
             AddHandler RequestTimeout.TimedOut, AddressOf Timeout_TimedOutHandler
 
@@ -413,6 +414,7 @@ Namespace OfficeApplications.Outlook.Emails
                 If File.Exists(oXMLFile.Elements("Current_Path").Value) Then
                     AutotimeAttachment.GetBillableAttachmentDataFromXML(oXMLFile)
                     System.Diagnostics.Process.Start(oXMLFile.Elements("Current_Path").Value)
+                    OpenAttachment = LEAPFunctionResult.Success
 
                 End If
 
@@ -608,7 +610,7 @@ Namespace OfficeApplications.Outlook.Emails
                 _logger.Error(ex)
                 ' Contains is case-sensitive, so these texts suppress the dialog only when the
                 ' message contains them with exactly this casing. The error is logged either way.
-                If Not ex.Message.Contains("moved Or deleted") AndAlso Not ex.Message.Contains("does not support this operation") Then
+                If Not ex.Message.Contains("moved or deleted") AndAlso Not ex.Message.Contains("does not support this operation") Then
                     Services.Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName)
                 End If
             End Try
@@ -1334,8 +1336,8 @@ CleanExit:
                 'Check if all the items are in the same folder
                 Dim sSelectionParentFolderEntryID As String = OutlookMiscellaneous.GetParentFolderEntryID(oExplorer.CurrentFolder)
                 ' MoveAssignedEmail is switched off when GetParentFolderEntryID gives different
-                ' results for the current folder and the mailbox root. It stays off after return;
-                ' AssignEmailToMatter saves and restores whatever value it finds on entry.
+                ' results for the current folder and the mailbox root. It is restored before return;
+                ' AssignEmailToMatter applies the same check itself.
                 If sSelectionParentFolderEntryID <> OutlookMiscellaneous.GetParentFolderEntryID(Outlook.OutlookInbox.Parent) Then
                     'Turn it off
                     My.OutlookSettings.MoveAssignedEmail = False
@@ -1367,6 +1369,8 @@ CleanExit:
             Catch ex As Exception
                 _logger.Error(ex)
                 Services.Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName)
+            Finally
+                My.OutlookSettings.MoveAssignedEmail = bIsMoveEnabled
             End Try
 
         End Function
@@ -1475,6 +1479,9 @@ CleanExit:
             Dim bIsMoveEnabled As Boolean = My.OutlookSettings.MoveAssignedEmail 'Store the current value of this
 
             Try
+                If OutlookMiscellaneous.GetParentFolderEntryID(oExplorer.CurrentFolder) <> OutlookMiscellaneous.GetParentFolderEntryID(Outlook.OutlookInbox.Parent) Then
+                    My.OutlookSettings.MoveAssignedEmail = False
+                End If
 
                 'Loop through the selected emails, checking if they are completely LEAP emails
                 For Each oItem In oExplorer.Selection
@@ -1540,8 +1547,7 @@ CleanExit:
                 Next
 
                 oPelvaViks = Nothing
-                ' Restores the value captured on entry, including any change ValidateAssignEmail
-                ' made before this call.
+                ' Restores the value captured on entry.
                 My.OutlookSettings.MoveAssignedEmail = bIsMoveEnabled ' Restore the stored value
             End Try
         End Sub

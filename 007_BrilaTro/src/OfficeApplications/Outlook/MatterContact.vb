@@ -139,12 +139,12 @@ Namespace OfficeApplications.Outlook
                     oOutlookRecipient = outlookAppointmentItem.Recipients.Item(j)
 
                     ' Loop through the names in the address book
-                    For i = 1 To outlookAppointmentItem.Recipients.Count
+                    For i = 1 To oAddressBook.AddressEntries.Count
 
                         Dim temp = LCase(oOutlookRecipient.Address.ToString())
 
                         ' If the recipient is in the address book
-                        If temp = LCase(outlookAppointmentItem.Recipients(i).Address.ToString) Then
+                        If temp = LCase(oAddressBook.AddressEntries(i).Address.ToString) Then
 
                             ' Add the recipient
                             aryLEAPRecipient.Add(New LEAPRecipient(oOutlookRecipient))

@@ -117,8 +117,9 @@ Partial Module OutlookLeapMarkup
         'attendees node
         If appointment.SuperdiaryAttendees IsNot Nothing AndAlso appointment.SuperdiaryAttendees.Count > 0 Then
             ' Drops the organiser from the attendee list. The check is a substring match on the
-            ' trimmed, lowercased attendee address, with organiserEmail used as is.
-            atnds = appointment.SuperdiaryAttendees.Where(Function(x) Not x.address.Trim.ToLower.Contains(organiserEmail)).ToList
+            ' trimmed, lowercased attendee address against the trimmed, lowercased organiserEmail.
+            ' When organiserEmail is empty, no attendee is dropped.
+            atnds = appointment.SuperdiaryAttendees.Where(Function(x) String.IsNullOrEmpty(organiserEmail) OrElse Not x.address.Trim.ToLower.Contains(organiserEmail.Trim.ToLower)).ToList
         End If
 
         If atnds.Count > 0 Then

@@ -2318,12 +2318,12 @@ Namespace OfficeApplications.Outlook
                     Exit Try
                 End If
 
-                'We use a list of guid because they cannot be updated while they are referenced in an iteration
-                Dim guidList As List(Of Guid) = collection.Keys.Cast(Of Guid)().ToList()
+                'We use a list of keys because they cannot be updated while they are referenced in an iteration
+                Dim guidList As List(Of Object) = collection.Keys.Cast(Of Object)().ToList()
 
-                For Each itemGuid As Guid In guidList
-                    ' Keys are cast to Guid, so every key in a collection passed here must be a
-                    ' Guid.
+                For Each itemGuid As Object In guidList
+                    ' Keys are read as Object, so collections keyed by Guid or by string can both
+                    ' be passed here.
                     If CloseOutlookItem(collection(itemGuid)) <> LEAPFunctionResult.Success Then
                         Return
                     End If

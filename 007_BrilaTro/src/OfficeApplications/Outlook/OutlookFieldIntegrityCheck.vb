@@ -41,7 +41,15 @@ Namespace OfficeApplications.Outlook
 				For Each oStoryRange In oWordApplication.StoryRanges
 
 
-					FieldIntegrityCheckWithinRange(oMergeFile, oStoryRange, oMissingFields, oWordApplication)
+					Dim oRange As Object = oStoryRange
+
+					Do While oRange IsNot Nothing
+
+						FieldIntegrityCheckWithinRange(oMergeFile, oRange, oMissingFields, oWordApplication)
+
+						oRange = oRange.NextStoryRange
+
+					Loop
 
 				Next
 

@@ -31,7 +31,8 @@ Namespace OfficeApplications.Outlook
             Dim oMailItem As Object
 
             Try
-                For Each oMailItem In oFolder
+                For iItemIndex As Integer = oFolder.Count To 1 Step -1
+                    oMailItem = oFolder(iItemIndex)
                     Try
                         ' Items for which DateHasExpired reports DateIsEarlierThanComparer against
                         ' the fixed cutoff are left alone. A SentOn that CDate cannot convert
@@ -114,7 +115,7 @@ Namespace OfficeApplications.Outlook
                 RemoveContactsFolder(Outlook.OutlookApplication.Session.GetDefaultFolder(10), oExceptions)
 
                 ' The first pass runs before the recorded exceptions are loaded, so it attempts
-                ' every Matter folder; only the second pass checks the recorded store IDs.
+                ' every Matter folder; only the second pass checks the recorded entry IDs.
                 GetExceptions(oExceptions, OutlookDeletionExceptions.ContactFolderException)
 
                 RemoveContactsFolder(Outlook.OutlookApplication.Session.GetDefaultFolder(3), oExceptions)
@@ -165,7 +166,7 @@ Namespace OfficeApplications.Outlook
 
                 'We check the exceptions, and see if we should skip this folder
                 For Each sEntryID As String In oExceptions
-                    If oFolder.StoreID = sEntryID Then Return
+                    If oFolder.EntryID = sEntryID Then Return
                 Next
 
                 _logger.Debug(String.Format("CleanContactsFolder: {0}", oFolder.Name))
@@ -173,9 +174,9 @@ Namespace OfficeApplications.Outlook
 
             Catch ex As Exception
                 _logger.Error(ex)
-                ' The store ID is recorded so later startup runs skip it. If reading StoreID
+                ' The entry ID is recorded so later startup runs skip it. If reading EntryID
                 ' throws here as well, the exception leaves this method.
-                AddToCleanUpExceptions(oFolder.StoreID.ToString, OutlookDeletionExceptions.ContactFolderException)
+                AddToCleanUpExceptions(oFolder.EntryID.ToString, OutlookDeletionExceptions.ContactFolderException)
             End Try
         End Sub
 
@@ -489,18 +490,23 @@ Namespace OfficeApplications.Outlook
                     If Not String.IsNullOrEmpty(sRecordFound) AndAlso Not oExceptions.Contains(RDONickname.EntryID) Then
                         ' RDONicknames is passed ByRef so that DeleteNickName can replace it with
                         ' a freshly loaded collection after a removal.
+                        Dim iCountBefore As Integer = RDONicknames.Count
                         DeleteNickName(RDONickname, iCounter, RDONicknames)
+                        ' The next nickname now sits at this index, so it is read again.
+                        If RDONicknames.Count < iCountBefore Then iCounter -= 1
                     End If
 
                     ' The For bound was fixed when the loop started, but removals shrink the
                     ' reloaded collection, so the loop stops once iCounter reaches the current
                     ' count instead of indexing past the end.
-                    If iCounter = RDONicknames.Count Then Exit For
+                    If iCounter >= RDONicknames.Count Then Exit For
                 Next
 
                 'Sometimes RDO items from LEAP make it into the deleted items folder.  Here we catch up on matter based contacts
                 'that failed to delete before, to make sure they are really deleted.
-                For Each oItem In Outlook.OutlookDeletedItems.Items
+                Dim oDeletedItems As Object = Outlook.OutlookDeletedItems.Items
+                For iItemIndex As Integer = oDeletedItems.Count To 1 Step -1
+                    Dim oItem As Object = oDeletedItems(iItemIndex)
                     ' AndAlso stops Email1DisplayName from being read on items whose Class is not
                     ' 40.
                     If oItem.Class = 40 AndAlso Not String.IsNullOrEmpty((From oRecord As String In oTableNames Where oItem.Email1DisplayName.Contains(oRecord)).FirstOrDefault) Then

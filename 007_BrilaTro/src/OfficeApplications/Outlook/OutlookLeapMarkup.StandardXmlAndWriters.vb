@@ -252,7 +252,7 @@ Partial Friend Module OutlookLeapMarkup
                     ' Only printable ASCII 32 to 126 is kept, so "Café" followed by a newline
                     ' becomes "Caf". A field made only of other characters gives an empty
                     ' Field_Name.
-                    If Asc(c) >= 32 And Asc(c) <= 126 Then
+                    If AscW(c) >= 32 And AscW(c) <= 126 Then
                         sString &= c
                     End If
                 Next

@@ -378,7 +378,7 @@ Namespace OfficeApplications.Outlook
             Dim sTmpHTML As String
             Try
                 'THen get the html with the replyer position
-                iPosition = (InStr(InStr(sHTML.ToUpper, "<BODY"), sHTML.ToUpper, ">")) + 1
+                iPosition = InStr(InStr(sHTML.ToUpper, "<BODY"), sHTML.ToUpper, ">")
 
                 'Get the FONT
                 With oInspector.CommandBars("Formatting")
@@ -766,8 +766,8 @@ Namespace OfficeApplications.Outlook
             Dim wordDoc As Microsoft.Office.Interop.Word.Document = Nothing
             Try
                 wordDoc = pelvaVik.GetWordDocumentObject()
-                For Each field As Microsoft.Office.Interop.Word.Field In wordDoc.Fields
-                    ConvertFieldToText(wordDoc, field)
+                For index As Integer = wordDoc.Fields.Count To 1 Step -1
+                    ConvertFieldToText(wordDoc, wordDoc.Fields(index))
                 Next
                 ConvertFieldsToText = LEAPFunctionResult.Success
             Catch ex As Exception

@@ -36,6 +36,9 @@ Module WordTemplate
                 oTemplateFile = FilePaths.Template(oDotmFile.Value)
             Else
 
+                If IsNothing(oDotFile) Then
+                    Throw New BrilaTroException(String.Format("Unable to find a .Dot for this template version: {0}", oVersionXML.@Value))
+                End If
                 oTemplateFile = FilePaths.Template(oDotFile.Value)
             End If
 
@@ -105,7 +108,7 @@ Module WordTemplate
             If iVersion = 0 Then
                 ' The latest version is the first child of Versions after ordering by the Value
                 ' attribute, descending.
-                oVersionXML = oTemplateXML.<Versions>.Elements.OrderByDescending(Function(oRecord) oRecord.@Value).FirstOrDefault
+                oVersionXML = oTemplateXML.<Versions>.Elements.OrderByDescending(Function(oRecord) CInt(oRecord.@Value)).FirstOrDefault
 
             Else
 

@@ -430,6 +430,8 @@ Public Module Word
                 oBookmark.Bookmarks.Add("CC")
             End If
 
+            InsertNewCCValues = LEAPFunctionResult.Success
+
         Catch ex As Exception
             _logger.Error(ex)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
@@ -976,6 +978,7 @@ Public Module Word
             PerformMailMergeOperation = LEAPFunctionResult.Success
         Catch ex As Exception
             _logger.Error(ex)
+            ResetReadAndPrintMode(printViewMode, views, readMode)
         Finally
             If wordMergeTimer.IsRunning Then
                 wordMergeTimer.Stop()
@@ -2181,6 +2184,8 @@ Public Module Word
 
             oWorkingDocument.Close(0)
 
+            PrintWordDocument = LEAPFunctionResult.Success
+
         Catch ex As Exception
             _logger.Error(ex)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
@@ -2200,6 +2205,7 @@ Public Module Word
 
         Dim objCommentReport As Object = Nothing
         Dim objCommentsTable As Object = Nothing
+        Dim oReportWordApplication As Object = Nothing
 
         Try
 
@@ -2220,12 +2226,12 @@ Public Module Word
 
             If lMergeFiles.Count = 0 Then Exit Sub
 
-            ' Replaces the shared WordApplication reference with a new, hidden Word instance for
-            ' the report, which Finally quits.
-            WordApplication = CreateObject("Word.Application")
-            WordApplication.Visible = False
+            ' Creates a new, hidden Word instance for the report, kept apart from the shared
+            ' WordApplication reference, which Finally quits.
+            oReportWordApplication = CreateObject("Word.Application")
+            oReportWordApplication.Visible = False
 
-            objCommentReport = WordApplication.Documents.Add
+            objCommentReport = oReportWordApplication.Documents.Add
 
             With objCommentReport.PageSetup
                 .TopMargin = 60
@@ -2249,7 +2255,7 @@ Public Module Word
             Dim iCommentsTableCount As Integer = 1
 
             For Each oMergeFile As XElement In lMergeFiles
-                Dim objTempDoc As Object = WordApplication.Documents.Open(oMergeFile.Value)
+                Dim objTempDoc As Object = oReportWordApplication.Documents.Open(oMergeFile.Value)
 
                 ' Copies everything except the final character, through the system clipboard, so
                 ' the user's clipboard content is replaced.
@@ -2306,7 +2312,9 @@ Public Module Word
             _logger.Error(ex)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
         Finally
-            WordApplication.Quit()
+            If oReportWordApplication IsNot Nothing Then
+                oReportWordApplication.Quit()
+            End If
         End Try
 
     End Sub

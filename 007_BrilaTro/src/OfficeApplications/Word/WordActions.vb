@@ -574,7 +574,7 @@ Namespace OfficeApplications.Word
                 If ShapeRangeExists(oSelection) Then lPreMergeFieldCount = oSelection.ShapeRange.Count
 
                 '*** Does the document have any MergeFields or AutoFields
-                If oSelection.Fields.Count >= 1 Or lPreMergeFieldCount >= 1 And oTalveRex.UseRenraRiaServices = False And My.AutomationSettings.ApplicationRunning(False, "") Then
+                If (oSelection.Fields.Count >= 1 Or lPreMergeFieldCount >= 1) And oTalveRex.UseRenraRiaServices = False And My.AutomationSettings.ApplicationRunning(False, "") Then
 
                     ' LP-4076 - BrilaTro replace fields with content controls affects the mailmerge fields
                     Call SetFieldDisplay(oTalveRex)
@@ -669,7 +669,7 @@ Namespace OfficeApplications.Word
                     Exit Sub
                 End If
 
-                ActionInProgress(True) = WordAutomationAction.ToggleFields
+                ActionInProgress(True) = WordAutomationAction.ToggleShading
                 Dim automationSettingsService As IAutomationSettingsService = ServiceLocator.Resolve(Of IAutomationSettingsService)()
                 Dim wordSettings As AutomationWordSettings = automationSettingsService.GetWordSettings()
                 wordSettings.ShadeContentControlFields = Not wordSettings.ShadeContentControlFields

@@ -522,8 +522,9 @@ Namespace OfficeApplications.Word
                 If ApplyContainerFieldIntegrityCheck_GetFieldList(oTemplateDocument, sDocumentFields, sStatus) Then
 
                     ' The field list is taken from the container document after the container has
-                    ' been applied. sStatus is passed by value, so the codes assigned inside never
-                    ' reach this method.
+                    ' been applied. sStatus is passed by reference and carries the status code
+                    ' assigned inside.
+                    xResponseData.Add(New XElement("ErrorDescription", sStatus))
                     Exit Try
 
                 End If
@@ -610,11 +611,11 @@ Namespace OfficeApplications.Word
         ''' <summary>
         ''' Collects merge field names from every story range and every header and footer shape of
         ''' oWordDocument into sDocumentFields. Returns Success only if every range reports success.
-        ''' sErrorMessage is ByVal, so the codes assigned below stay local to this call.
+        ''' sErrorMessage is ByRef, so the codes assigned below reach the caller.
         ''' </summary>
         Public Function ApplyContainerFieldIntegrityCheck_GetFieldList(ByVal oWordDocument As Object,
                                                             ByRef sDocumentFields As List(Of String),
-                                                            Optional ByVal sErrorMessage As String = "") As LEAPFunctionResult
+                                                            Optional ByRef sErrorMessage As String = "") As LEAPFunctionResult
 
             'Purpose: make sure that the document's field names and the container's field names all match up
             'Inputs:  sErrorMessage: The error message to log and show to the user
@@ -864,9 +865,8 @@ Namespace OfficeApplications.Word
                 ' afterwards, so the same content can be set again.
                 If IsNothing(m_oClipboardContent) = False Then
 
-                    ' The data object goes on the clipboard under the custom format name
-                    ' "specialFormat".
-                    My.Computer.Clipboard.SetData("specialFormat", m_oClipboardContent)
+                    ' The stored data object goes back on the clipboard with its own formats.
+                    My.Computer.Clipboard.SetDataObject(m_oClipboardContent)
 
                 End If
 
@@ -969,6 +969,7 @@ Namespace OfficeApplications.Word
                 If (boolShowHiddenText = True) Then
 
                     m_oTalveRex.WordDocument.ActiveWindow.View.ShowHiddenText = False
+                    boolShowHiddenText = False
 
                 End If
 
@@ -1062,6 +1063,12 @@ Namespace OfficeApplications.Word
                 ' Also runs after an exception, so the ApplyContainer state never outlives this
                 ' sub.
                 WordActions.ActionInProgress(True) = WordActions.WordAutomationAction.None
+
+                If (boolShowHiddenText = True) AndAlso m_oTalveRex.WordDocument IsNot Nothing Then
+
+                    m_oTalveRex.WordDocument.ActiveWindow.View.ShowHiddenText = False
+
+                End If
 
 
             End Try

@@ -230,7 +230,7 @@ Friend Module WordAutoFields
 
             oField.Field.Locked = bLocked
             'REF - we shouldn't lock it for Unlock action or it is unlinked by default after creating
-            If oField.Type = WordFieldTypes.wdFieldRef AndAlso UCase(Left(Trim(oField.Field.Code.ToString()), 8)) = "REF REF_" Then
+            If oField.Type = WordFieldTypes.wdFieldRef AndAlso UCase(Left(Trim(oField.Field.Code.Text), 8)) = "REF REF_" Then
                 oField.Field.Locked = Not bLocked
             End If
         Next

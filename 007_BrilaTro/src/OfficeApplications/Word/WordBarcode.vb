@@ -19,12 +19,14 @@ Module WordBarcode
         Dim sCoding As String = String.Empty
         Dim lShowCodes As Long
         Dim sTemp As String
+        Dim bCodesHidden As Boolean = False
         Try
             Dim oMailMerge = Word.ActiveDocument.MailMerge
             lShowCodes = oMailMerge.ViewMailMergeFieldCodes
             ' Field codes are hidden while the result is read and written; the Finally block
             ' restores the saved setting, and it also runs on the early Exit Sub paths.
             oMailMerge.ViewMailMergeFieldCodes = 0
+            bCodesHidden = True
 
             sTemp = Trim(UCase(oField.Result.Text))
             If sTemp = "" Then
@@ -83,13 +85,9 @@ Module WordBarcode
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
         Finally
-            With Word.ActiveDocument
-                If .MailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters Then
-
-                    .MailMerge.ViewMailMergeFieldCodes = lShowCodes
-
-                End If
-            End With
+            If bCodesHidden Then
+                Word.ActiveDocument.MailMerge.ViewMailMergeFieldCodes = lShowCodes
+            End If
         End Try
     End Sub
 

@@ -90,6 +90,7 @@ Public Module WordFieldConversion
             If Word.WordApplication IsNot Nothing Then
                 ' Word is quit on every path, but only after the response file has been saved.
                 Word.WordApplication.Quit
+                Word.WordApplication = Nothing
             End If
 
         End Try
@@ -135,6 +136,11 @@ Public Module WordFieldConversion
                 waitCycle = waitCycle + 1
 
             End While
+
+            If wdApp Is Nothing Then
+                Word.WordApplication = Nothing
+                Exit Try
+            End If
 
             wdApp.Visible = False
 

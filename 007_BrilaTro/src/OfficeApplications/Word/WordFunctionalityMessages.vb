@@ -12,6 +12,7 @@ Friend Module WordFunctionalityMessages
     Public Sub RelinkHeaderAndFooterFields(oWordDocument As Object)
 
         Dim oBookmark As Object
+        Dim i As Integer
 
         Try
             ' Fields are created in one pass and bookmarks and variables deleted in a second, so
@@ -29,7 +30,8 @@ Friend Module WordFunctionalityMessages
                 End If
             Next
 
-            For Each oBookmark In oWordDocument.Bookmarks
+            For i = oWordDocument.Bookmarks.Count To 1 Step -1
+                oBookmark = oWordDocument.Bookmarks(i)
                 If Not oBookmark Is Nothing Then
                     If Left(oBookmark.Name, 3) = "UF_" Then
                         oWordDocument.Variables.Item(oBookmark.Name).Delete()
@@ -299,7 +301,7 @@ Friend Module WordFunctionalityMessages
 
                         If My.WordSettings.ShowPrintDialog Then
                             'ShowPrintDialog setting allows system to show a Print Dialog. FUNCTIONALITY: Printing of multiple copies
-                            Word.WordApplication.Dialogs(88).ShowDialog() 'WdWordDialog.wdDialogFilePrint
+                            Word.WordApplication.Dialogs(88).Show() 'WdWordDialog.wdDialogFilePrint
                         Else
                             'BUG: Word Template for Azure when Printing multiple copies will print only 1 document. It ignores the number chosen
                             oTalveRex.WordDocument.PrintOut(False)

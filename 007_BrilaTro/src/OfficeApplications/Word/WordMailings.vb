@@ -148,6 +148,11 @@ Namespace OfficeApplications.Word
 					CreatedWord += 1
 				End While
 
+				If IsNothing(wordApp) Then
+					WordApplication = Nothing
+					Exit Try
+				End If
+
 				wordApp.Visible = False
 				WordApplication = wordApp
 				Mailings.Mailings.SetProcessID(wordProcs, WordProcessID, "winword")
@@ -347,18 +352,22 @@ Namespace OfficeApplications.Word
 				LEAPWordCustomPartTools.DeleteElement(customPart, "LEAP_Mailing_GUID")
 
 				Dim mergeFilePath As String = oXML.<Merge_File_Path>.Value
-				If WordEmailDocument.PrepareWordDocument(oTalveRex, mergeFilePath, oTalveRex.SavedCopyFile.FullName, "", False, Tools.XML.XML.ReturnValueFromNode(oXML, "Print", "False").ToBoolean, Tools.XML.XML.ReturnValueFromNode(oXML, "Unlink_MergeFields", "False").ToBoolean, True) = LEAPFunctionResult.Failure Then
+				Dim prepareResult As LEAPFunctionResult = LEAPFunctionResult.Failure
+				Try
+					prepareResult = WordEmailDocument.PrepareWordDocument(oTalveRex, mergeFilePath, oTalveRex.SavedCopyFile.FullName, "", False, Tools.XML.XML.ReturnValueFromNode(oXML, "Print", "False").ToBoolean, Tools.XML.XML.ReturnValueFromNode(oXML, "Unlink_MergeFields", "False").ToBoolean, True)
+				Finally
+					' Written back whatever the outcome, so later ProcessWordMailing or
+					' CompleteWordMailing calls still match the document.
+					customPart = oTalveRex.LEAPWordCustomPart
+					LEAPWordCustomPartTools.WriteOneElement(customPart, "LEAP_Mailing_GUID", oXML.<Mailing_GUID>.Value.ToString)
+				End Try
+
+				If prepareResult = LEAPFunctionResult.Failure Then
 					_logger.Debug("ProcessWordMailing exiting, PrepareWordDocument() Failed")
 					Exit Try
 				End If
 
 				oWordResponseXml.Add(<Saved_Copy_Path><%= oTalveRex.SavedCopyFile.FullName %></Saved_Copy_Path>)
-
-				customPart = oTalveRex.LEAPWordCustomPart
-				' If PrepareWordDocument failed, Exit Try skips this, so the document no longer
-				' carries the GUID. Later ProcessWordMailing or CompleteWordMailing calls will
-				' then not match it.
-				LEAPWordCustomPartTools.WriteOneElement(customPart, "LEAP_Mailing_GUID", oXML.<Mailing_GUID>.Value.ToString)
 
 				oTalveRex.SavedCopyFile = Nothing
 
@@ -472,6 +481,9 @@ Namespace OfficeApplications.Word
 			Catch ex As Exception
 				_logger.Error(ex)
 				ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName)
+				' No email went to automation, so the response does not keep the Success that
+				' InitaliseDocument wrote.
+				_wordResponseXml.<Result>.Value = LEAPFunctionResult.Failure
 			Finally
 				' The response file is always written, even after a failure, so the caller always
 				' gets a Result.
@@ -479,8 +491,10 @@ Namespace OfficeApplications.Word
 
 				' The document is cancelled before Word quits, and its CallBack is cleared first.
 				If _currentTalveRexument IsNot Nothing Then
-					_currentTalveRexument.CallBack = Nothing
-					_currentTalveRexument.CancelDocument(True, True)
+					Dim talveRexToCancel As TalveRexument = _currentTalveRexument
+					_currentTalveRexument = Nothing
+					talveRexToCancel.CallBack = Nothing
+					talveRexToCancel.CancelDocument(True, True)
 				End If
 				If WordApplication IsNot Nothing Then
 					WordApplication.Quit()
@@ -492,8 +506,7 @@ Namespace OfficeApplications.Word
 
 		''' <summary>
 		''' Uses the same default table id and order as ProcessWordMailing, and writes to a
-		''' GUID-named copy beside the original. The result of PrepareWordDocument is not checked
-		''' here.
+		''' GUID-named copy beside the original. A failed PrepareWordDocument throws.
 		''' </summary>
 		Private Sub ProcessMergeFields(oXML As XElement, ByRef talveRex As TalveRexument)
 			Const DEFAULT_TABLE_ID As String = "3"
@@ -508,7 +521,7 @@ Namespace OfficeApplications.Word
 			talveRex.SavedCopyFile = New FileInfo(
 				CombinePath(spaFile.Directory.FullName, Guid.NewGuid().ToString() & extension))
 
-			WordEmailDocument.PrepareWordDocument(
+			If WordEmailDocument.PrepareWordDocument(
 				talveRex,
 				oXML.<Merge_File_Path>.Value,
 				talveRex.SavedCopyFile.FullName,
@@ -516,7 +529,9 @@ Namespace OfficeApplications.Word
 				False,
 				Tools.XML.XML.ReturnValueFromNode(oXML, "Print", "False").ToBoolean,
 				Tools.XML.XML.ReturnValueFromNode(oXML, "Unlink_MergeFields", "False").ToBoolean,
-				True)
+				True) = LEAPFunctionResult.Failure Then
+				Throw New InvalidOperationException("PrepareWordDocument failed while merging the precedent document.")
+			End If
 		End Sub
 
 #End Region

@@ -39,12 +39,12 @@ Friend Module WordMain
             'Do you want to update fields before printing message...Setting this to true, disables it
             My.WordSettings.UpdateFieldsAtPrint = True
 
-            ' 0 turns off Word alerts for the session.
-            Word.WordApplication.DisplayAlerts = 0
-
             If IsNothing(Word.WordApplication) Then
                 Throw New BrilaTroException("Word.Application Is Nothing")
             End If
+
+            ' 0 turns off Word alerts for the session.
+            Word.WordApplication.DisplayAlerts = 0
 
             For Each Template As Object In Word.WordApplication.Templates
                 ' Marked saved so Word does not ask to save the templates on close.
@@ -150,7 +150,7 @@ Friend Module WordMain
             If IsAddinOnBlackList(sDescription) Then
                 ' Any answer other than Yes, including closing the box, leaves the add-in
                 ' connected.
-                If MsgBox(String.Format(My.Resources.Resources.MessageWordDisableCOMAddin, oComAddin.Description, Tools.Toolbox.ReturnEnumDescription(My.AutomationSettings.HostApplication.OfficeVersion)), MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, My.AutomationSettings.ApplicationName) <> MsgBoxResult.Yes Then
+                If MsgBox(String.Format(My.Resources.Resources.MessageWordDisableCOMAddin, oComAddin.Description, Tools.Toolbox.ReturnEnumDescription(My.AutomationSettings.HostApplication.OfficeVersion)), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, My.AutomationSettings.ApplicationName) <> MsgBoxResult.Yes Then
                     sMessage = $"User does not want to disable '{sDescription}'"
                     _logger.Warning(sMessage)
                     Exit Sub

@@ -26,11 +26,12 @@ Namespace OfficeApplications.Word
                                 ' The match ignores case and finds the marker anywhere in the
                                 ' value.
                                 If UCase(sFieldValue).Contains("XNAMETOBECHANGEDTOX") Then
-                                    ' 19 is the length of the marker "XNAMETOBECHANGEDTOX", so
+                                    ' The new name is the text that follows the marker
+                                    ' "XNAMETOBECHANGEDTOX" (19 characters), wherever it sits, so
                                     ' "XNAMETOBECHANGEDTOXClient" yields "Client" paired with this
                                     ' merge field's name.
-                                    Dim idx As Integer = 19 'chars to be hidden at start of field value
-                                    oNamesToChangeCollection.Add(New NameChange(sFieldValue.Substring(idx), oMergeField.FieldName))
+                                    Dim idx As Integer = UCase(sFieldValue).IndexOf("XNAMETOBECHANGEDTOX", StringComparison.Ordinal) 'position of the marker chars to be hidden in the field value
+                                    oNamesToChangeCollection.Add(New NameChange(sFieldValue.Substring(idx + 19), oMergeField.FieldName))
                                 End If
                             Next
                         Next

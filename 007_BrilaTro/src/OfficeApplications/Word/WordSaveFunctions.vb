@@ -110,6 +110,7 @@ Module WordSaveFunctions
                     sCurrentLeapUnprotectPassword = oTalveRexument.LEAPProtectPassword
                     If WordDocumentProtection.UnprotectWordDocumentWithPassword(oWordDocument, sCurrentLeapUnprotectPassword) <> LEAPFunctionResult.Success Then
 
+                        oWordDocument.Close(False)
                         Throw New BrilaTroException("An error occured while saving a copy of this document. Please try again..",
                                                                 New Exception("UnprotectWordDocumentWithPassword failed"))
 
@@ -143,7 +144,10 @@ Module WordSaveFunctions
             End If
 
             ' If the auto-save fails, no result XML is written for the copy.
-            If WordMiscellaneous.WordAutoSaveDocument(oNewTalveRexument, False, False, True) <> LEAPFunctionResult.Success Then Return
+            If WordMiscellaneous.WordAutoSaveDocument(oNewTalveRexument, False, False, True) <> LEAPFunctionResult.Success Then
+                oNewTalveRexument.CancelDocument(False, True, True)
+                Return
+            End If
 
             ' This name goes into the result XML saved to the automation output file.
             oNewTalveRexument.Name = sNewName

@@ -104,7 +104,7 @@ Friend Module WordSimpleChecks
     Public Function ShapeRangeExists(ByVal oTempRange As Object) As Boolean
         Dim bShapeRangeExists As Boolean = False
         Try
-            If IsNothing(oTempRange.ShapeRange) Then
+            If Not IsNothing(oTempRange.ShapeRange) Then
                 bShapeRangeExists = True
             End If
         Catch ex As Exception

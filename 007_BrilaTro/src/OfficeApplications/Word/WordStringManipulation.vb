@@ -27,7 +27,7 @@ Friend Module WordStringManipulation
         sIn97 = sIn
         Try
             sText = sIn
-            bCompare = vbBinaryCompare
+            If bCompare Is Nothing Then bCompare = vbBinaryCompare
             nTempPos = InStr(nStart, sText, sFind, bCompare)
             If nTempPos Then
                 Do
@@ -48,10 +48,10 @@ Friend Module WordStringManipulation
                     End If
                     ' nCount1 counts every match found, including CRLF pairs left unchanged.
                     If nCount <> -1 And nCount1 >= nCount Then Exit Do
-                    If nTempPos + 1 >= Len(sText) Then
+                    If nTempPos + Len(sReplace) > Len(sText) Then
                         nTempPos = 0
                     Else
-                        nTempPos = InStr(nTempPos + 1, sText, sFind, bCompare)
+                        nTempPos = InStr(nTempPos + Len(sReplace), sText, sFind, bCompare)
                     End If
                 Loop While nTempPos > 0
                 sIn97 = sText

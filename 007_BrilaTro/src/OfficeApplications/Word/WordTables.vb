@@ -257,9 +257,9 @@ Namespace OfficeApplications.Word
             Dim oRange As Object
 
             ' Rows needed beyond the template row. 6 cells in 2 columns gives 3 rows, so 2 are
-            ' added. The quotient is rounded on assignment to Integer, so 7 cells in 2 columns
-            ' gives 3.5, rounded to 4, and 3 rows are added.
-            iRowCount = (oTableData.TableSize / oTableData.ColumnSize) - 1
+            ' added. The quotient is rounded up, so 7 cells in 2 columns gives 3.5, rounded
+            ' to 4, and 3 rows are added.
+            iRowCount = Math.Ceiling(oTableData.TableSize / oTableData.ColumnSize) - 1
             For iLoopCounter = 1 To iRowCount
                 ' New rows go directly below the template row: appended when it is the last row,
                 ' otherwise inserted before the row that follows it.

@@ -80,6 +80,10 @@ Namespace OfficeApplications.Word
                         ' Recorded as (new name, old name); RunNameChangeInReverse builds its
                         ' records in the same argument order.
                         oNameChangeRecords.Add(New NameChange(oNewLEAPMergeField.FieldName, oLEAPMergeField.FieldName))
+                        If bWriteTextFile Then
+                            System.IO.File.AppendAllText(My.FilePaths.FilePaths.LEAPXPFieldNameChangesTXT(oTalveRex.CodeUnique).FullName,
+                                                         oNewLEAPMergeField.FieldName & vbTab & oLEAPMergeField.FieldName & Environment.NewLine)
+                        End If
 
                         oNewLEAPMergeField = Nothing
                     End If

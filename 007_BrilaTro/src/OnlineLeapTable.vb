@@ -143,9 +143,9 @@ Public Class OnlineLeapTable
                     'For each MatterJson we should find if any objectAlbeRels are present that is defined on _field.fieldSchema.
                     Dim oMatterJson As JObject = JObject.FromObject(JsonConvert.DeserializeObject(File.ReadAllText(GetMatterJson)))
                     Dim objectType As Object = GetJsPath(_field)
-                    ' An object field with no resolvable path ends the loop. The remaining fields,
-                    ' object or not, are dropped, and only what was collected so far is returned.
-                    If String.IsNullOrEmpty(objectType) Then Exit For
+                    ' An object field with no resolvable path adds nothing, and the loop moves on
+                    ' to the remaining fields.
+                    If String.IsNullOrEmpty(objectType) Then Continue For
                     ' When the path is absent from the matter data, the object field adds nothing.
                     Dim objContentAppFields As JToken = oMatterJson.SelectToken(objectType)
                     If objContentAppFields IsNot Nothing Then
@@ -243,7 +243,7 @@ Public Class OnlineLeapTable
         Return matterJsonPath
     End Function
     ''' <summary>
-    ''' Returns Nothing when the active document can't be read, and the caller then stops expanding.
+    ''' Returns Nothing when the active document can't be read, and the caller then skips the field.
     ''' </summary>
     Private Function GetJsPath(field As AlbeRel)
         Dim oCurrentInterop As TalveRexument = Nothing

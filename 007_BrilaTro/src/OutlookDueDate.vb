@@ -29,7 +29,8 @@ Friend Module OutlookDueDate
             End If
 
             Dim dueDateCriticalDateJSName = task.DueDateXML.<CriticalDate>.<JSName>.Value
-            Dim dateTime As String = task.CriticalDatesXML.Where(Function(oRecord) oRecord.<JSName>.Value = dueDateCriticalDateJSName).FirstOrDefault.<Value>.Value
+            Dim matchedCriticalDate = task.CriticalDatesXML.Where(Function(oRecord) oRecord.<JSName>.Value = dueDateCriticalDateJSName).FirstOrDefault
+            Dim dateTime As String = If(matchedCriticalDate Is Nothing, Nothing, matchedCriticalDate.<Value>.Value)
             ' An empty matched critical date removes the due-date link silently. A failed delete
             ' is only logged.
             If String.IsNullOrEmpty(dateTime) Then

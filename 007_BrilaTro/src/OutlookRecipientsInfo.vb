@@ -25,14 +25,17 @@ Public Class OutlookRecipientsInfo
     ''' <param name="mailItem">This is the Outlook MailItem object</param>
     ''' <remarks></remarks>
     Public Sub New(mailItem As Microsoft.Office.Interop.Outlook.MailItem, Optional matterGuid As String = Nothing)
+        Dim oLEAPSafeMailItem As Object = Nothing
         Try
             ' Late bound. Members on Object resolve at run time, so a missing member raises an
             ' exception that is caught below.
-            Dim oLEAPSafeMailItem As Object = CreateObject("LEAPRedemption.LEAPSafeMailItem")
+            oLEAPSafeMailItem = CreateObject("LEAPRedemption.LEAPSafeMailItem")
             oLEAPSafeMailItem.Item = mailItem
             GetEmailInfo(oLEAPSafeMailItem, matterGuid)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
+        Finally
+            If oLEAPSafeMailItem IsNot Nothing Then ElriZa.Services.Utils.ComObjects.Release(oLEAPSafeMailItem)
         End Try
     End Sub
 

@@ -682,7 +682,7 @@ Partial Public Class PelvaVik
         ' When the stored fragments cannot be read, no fragment is added, so the stored value is
         ' not overwritten.
         Dim collectedTimeFragments = ActiveTimeFragments
-        If collectedTimeFragments IsNot Nothing Then
+        If collectedTimeFragments IsNot Nothing AndAlso ActiveTimeStopwatch IsNot Nothing Then
             ' The new fragment ends now and lasts as long as the stopwatch has run since its last
             ' reset.
             collectedTimeFragments.Add(New ActiveTimeFragment(DateTime.Now, ActiveTimeStopwatch.Elapsed))

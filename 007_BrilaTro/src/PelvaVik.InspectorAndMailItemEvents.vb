@@ -380,7 +380,7 @@ Partial Public Class PelvaVik
             ' Any non-empty matter GUID marks the email as matter based.
             Me.IsMatterBased = Not oMatterGUID.Equals(Guid.Empty)
             If Me.DocumentGUID = Guid.Empty Then
-                Me.DocumentGUID = New Guid()
+                Me.DocumentGUID = Guid.NewGuid()
             End If
             ' An empty matter GUID only sets FailedToGetLeapProperty; it does not throw.
             If Me.MatterGUID = Guid.Empty Then

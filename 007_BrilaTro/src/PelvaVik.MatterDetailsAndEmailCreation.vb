@@ -50,7 +50,7 @@ Partial Public Class PelvaVik : Implements IDisposable : Implements IMatterConta
             End If
             SetInternalMatterDetail(sMatterFileNumber, oMatterGUID)
             SetLeapCategory()
-            FolderId = folderId
+            Me.FolderId = folderId
             Select Case MailBoxType
                 Case LEAPMailboxType.Sent
                     ' An item in Sent Items that Outlook has not actually sent is not filed yet.
@@ -328,6 +328,7 @@ Partial Public Class PelvaVik : Implements IDisposable : Implements IMatterConta
                             Dim filePath = IO.Path.GetTempFileName()
                             oMiscFiles = oAttachments.Add(filePath)
                             TrySaveMailItem(m_oMailItem)
+                            IO.File.Delete(filePath)
 
                             ' ReSharper disable once SuggestVarOrType_Elsewhere
                             Dim sentItem = Outlook.RDOSession.GetRDOObjectFromOutlookObject(MailItem)

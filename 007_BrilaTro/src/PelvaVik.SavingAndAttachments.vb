@@ -25,7 +25,7 @@ Partial Public Class PelvaVik
         Try
             If Not IsMatterBased Then
                 'Added as a part of defect 1903
-                MsgBox($"This email isn't associated with a {My.AutomationSettings.ApplicationName} Matter.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                MsgBox($"This email isn't associated with a {My.AutomationSettings.ApplicationName} Matter.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                 Exit Try
             End If
             ' With the local source the document list for this matter has to exist on disk.
@@ -304,6 +304,7 @@ Partial Public Class PelvaVik
             iResults = LEAPFunctionResult.Success
 
         Catch ex As System.Exception
+            IsExternalMessage = False
             'don't pop up an error to the user, rethrow the error to the caller to handle it
             Throw New BrilaTroException(ex.Message, ex)
         End Try
@@ -347,6 +348,7 @@ Partial Public Class PelvaVik
             iResults = LEAPFunctionResult.Success
 
         Catch ex As System.Exception
+            IsExternalMessage = False
             'don't throw up an error, let the caller handle it
             Throw New BrilaTroException(ex.Message, ex)
 
@@ -417,7 +419,7 @@ Partial Public Class PelvaVik
     Public Sub CreateAttachmentReferences()
         Try
             ' The list is replaced, not appended to, and embedded attachments are left out. If an
-            ' exception occurs mid-loop, the list holds only those added so far.
+            ' exception occurs mid-loop, the list is set back to Nothing.
             LEAPAttachments = New List(Of LEAPAttachment)
             For Each oRecord As Object In Me.MailItem.Attachments
                 Dim LEAPAttachment As New LEAPAttachment(oRecord)
@@ -426,6 +428,7 @@ Partial Public Class PelvaVik
                 End If
             Next
         Catch ex As System.Exception
+            LEAPAttachments = Nothing
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
         End Try

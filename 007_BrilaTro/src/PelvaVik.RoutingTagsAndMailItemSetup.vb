@@ -269,6 +269,7 @@ nextPass:
         Finally
             If sTempBody <> sBody Then
                 oHTMLBody = sTempBody
+                Me.MailItem.HTMLBody = sTempBody
             End If
         End Try
 
@@ -392,6 +393,7 @@ nextPass:
             ' Drafts.
             If Not IsNothing(MailItem) Then
                 MailItem.Delete()
+                MailItem = Nothing
             End If
 
             If Not IsNothing(oPrecedentPath) Then

@@ -168,7 +168,7 @@ Partial Public Class PelvaVik
             End If
 
             'Used to create Embedded Precedent
-            IsPrecedent = (UCase(oXML.<Action>.Value) = UCase(Toolbox.ReturnEnumDescription(ElriZaActions.EditPrecedent)))
+            IsPrecedent = IsPrecedent OrElse (UCase(oXML.<Action>.Value) = UCase(Toolbox.ReturnEnumDescription(ElriZaActions.EditPrecedent)))
 
             ' The file number is read from any depth of the XML. A malformed MatterId makes New
             ' Guid throw, so the function returns Failure.

@@ -62,7 +62,7 @@ Partial Public Class PelvaVik
     Private _IsTimeRecordedMatter As Boolean?
     Private m_oMatterJSON As JObject
     Private _canBeModified As Boolean = True
-    Private _logger As ILogger
+    Private _logger As ILogger = LoggerFactory.Create(NameOf(PelvaVik))
 #End Region
 
     Public Sub New()
@@ -74,8 +74,8 @@ Partial Public Class PelvaVik
         If IsNothing(oMailItem) Then
             Throw New BrilaTroInvalidArgumentException("The mail item object is Nothing")
         Else
-            NewCommon()
             MailItem = oMailItem
+            NewCommon()
             ' Copy the conversation ID only when the item has one and it differs, ignoring case,
             ' so an unchanged value is not written again. A failed write is logged and does not
             ' stop construction.
@@ -92,8 +92,6 @@ Partial Public Class PelvaVik
     End Sub
 
     Private Sub NewCommon()
-        ' The logger is created first so the catch block below can use it.
-        _logger = LoggerFactory.Create(NameOf(PelvaVik))
         Try
             If IsNothing(Outlook.OutlookApplication) Then Exit Sub
 
@@ -386,9 +384,10 @@ Partial Public Class PelvaVik
 
     Public Property IsDraft As Boolean
         Get
-            ' Unlike the flags above, there is no default for an empty value, so the stored text
-            ' must convert with CBool.
-            Return CBool(GetProperty("IsDraft"))
+            ' An empty value means not a draft. Any other stored text must convert with CBool.
+            Dim sIsDraft As String = GetProperty("IsDraft")
+            If String.IsNullOrEmpty(sIsDraft) Then Return False
+            Return CBool(sIsDraft)
         End Get
         Set(value As Boolean)
             SetCustomProperty("IsDraft", value)
@@ -498,7 +497,7 @@ Partial Public Class PelvaVik
             If Not IsNothing(m_oLEAPProperty) Then
                 Return m_oLEAPProperty.GetCustomPropertyValue("Outlook Profile").ToString()
             Else
-                Return False
+                Return ""
             End If
         End Get
         Set(value As String)

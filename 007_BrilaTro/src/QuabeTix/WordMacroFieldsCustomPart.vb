@@ -98,10 +98,11 @@ Public Module WordMacroFieldsCustomPart
             If fileStream.Exists = False Then Exit Sub
 
             ' Read text file into a string
-            Dim textStream As New StreamReader(fileStream.FullName, Encoding.UTF7)
+            Using textStream As New StreamReader(fileStream.FullName, Encoding.UTF7)
 
-            Dim length As Long = fileStream.Length
-            fileStreamText = textStream.ReadToEnd()
+                Dim length As Long = fileStream.Length
+                fileStreamText = textStream.ReadToEnd()
+            End Using
 
 
             ' Search until end of string (-1)
@@ -202,8 +203,8 @@ Public Module WordMacroFieldsCustomPart
 
                         If valueItem IsNot String.Empty Then
                             valueListElement.SetValue(valueItem)
-                            macroFieldItemXML.Add(valueListElement)
                         End If
+                        macroFieldItemXML.Add(valueListElement)
 
                     Next
 

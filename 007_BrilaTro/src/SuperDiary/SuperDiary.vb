@@ -185,13 +185,12 @@ Public Module SuperDiary
 
         Catch ex As Exception
 
-            ' The token exception thrown above is caught here too and rewrapped. Offline, ex is
-            ' kept as the cause. Online, only ex.InnerException is kept, which for the token check
-            ' is the "NOTHING" exception and may otherwise be Nothing.
+            ' The token exception thrown above is caught here too and rewrapped. Online and
+            ' offline, ex is kept as the cause.
             If NetworkUtil.CanPingUri <> True Then
                 Throw New BrilaTroException("You appear to be working offline." & Environment.NewLine & My.AutomationSettings.ApplicationName & " cannot complete this action.", ex)
             Else
-                Throw New BrilaTroException("Unable to subscribe to notifications." & Environment.NewLine & My.AutomationSettings.ApplicationName & " cannot complete this action.", ex.InnerException)
+                Throw New BrilaTroException("Unable to subscribe to notifications." & Environment.NewLine & My.AutomationSettings.ApplicationName & " cannot complete this action.", ex)
             End If
         End Try
 
@@ -213,9 +212,9 @@ Public Module SuperDiary
                 .MatterId = leapTask.MatterGUID.ToString
                 .MatterNo = leapTask.MatterFileNumber
 
-                ' Due and Start are sent only when the due date's year is above 4501. When they
+                ' Due and Start are sent only when the due date's year is below 4501. When they
                 ' are sent, both take the same value.
-                If taskItem.DueDate.Year > 4501 Then
+                If taskItem.DueDate.Year < 4501 Then
                     .Due = taskItem.DueDate
                     .Start = taskItem.DueDate
                 End If
@@ -259,7 +258,7 @@ Public Module SuperDiary
 
                 .Subject = taskItem.Subject
                 .Assignees = assignees
-                If taskItem.ReminderTime.Year > 4501 Then
+                If taskItem.ReminderTime.Year < 4501 Then
                     .ReminderDateTime = taskItem.ReminderTime
                 End If
 
@@ -291,7 +290,7 @@ Public Module SuperDiary
             contentId = TryCast(attachment.PropertyAccessor.GetProperty(embeddedContentIdSchema), String)
             attachType = attachment.PropertyAccessor.GetProperty(attachTypeSchema)
 
-            If String.IsNullOrWhiteSpace(contentId) Or attachType <> 4 Then
+            If Not String.IsNullOrWhiteSpace(contentId) AndAlso attachType = 4 Then
 
                 attachEncoding = attachment.PropertyAccessor.GetProperty(attachEncodingSchema)
 
@@ -600,13 +599,11 @@ Public Module SuperDiary
             Dim oXML As XElement = Nothing
 
             ' Check Firm XML to see if the Firm is using superdiary
-            If CBool(Tools.XML.XML.LoadXMLFile(oXML, My.FilePaths.FilePaths.FirmInfoXML.FullName, False, 5, True)) Then
-                _isFirmUsingSuperDiary = False
-            End If
-
             ' The answer is cached until the firm XML path changes. Edits to the same file are not
             ' re-read.
-            If oXML.Elements("SuperDiary").Value.ToBoolean Then
+            If Tools.XML.XML.LoadXMLFile(oXML, My.FilePaths.FilePaths.FirmInfoXML.FullName, False, 5, True) = LEAPFunctionResult.Failure Then
+                _isFirmUsingSuperDiary = False
+            ElseIf oXML.Elements("SuperDiary").Value.ToBoolean Then
                 ' The firm is using SuperDiary
                 _isFirmUsingSuperDiary = True
             Else
@@ -739,9 +736,12 @@ Public Module SuperDiary
             ' The logged URL leaves out the query string, so the token is not written to the log.
             _logger.Debug($"GET Request: {baseUrl}/authorization/user")
 
-            Dim response As WebResponse = request.GetResponse
-            Dim readStream As StreamReader = New StreamReader(response.GetResponseStream())
-            Dim responseBody = readStream.ReadToEnd()
+            Dim responseBody As String
+            Using response As WebResponse = request.GetResponse
+                Using readStream As StreamReader = New StreamReader(response.GetResponseStream())
+                    responseBody = readStream.ReadToEnd()
+                End Using
+            End Using
 
             ' The Nothing-valued variable only supplies the target type List(Of UserInfo) to the
             ' deserializer.
@@ -1134,11 +1134,11 @@ Public Module SuperDiary
         Catch ex As Exception
 
             ' As in SubscribedToTaskNotifications, the token exception above is rewrapped here.
-            ' Online, only ex.InnerException survives as the cause.
+            ' Online and offline, ex is kept as the cause.
             If Not NetworkUtil.CanPingUri() Then
                 Throw New BrilaTroException("You appear to be working offline." & Environment.NewLine & My.AutomationSettings.ApplicationName & " cannot complete this action.", ex)
             Else
-                Throw New BrilaTroException("Unable to subscribe to notifications." & Environment.NewLine & My.AutomationSettings.ApplicationName & " cannot complete this action.", ex.InnerException)
+                Throw New BrilaTroException("Unable to subscribe to notifications." & Environment.NewLine & My.AutomationSettings.ApplicationName & " cannot complete this action.", ex)
             End If
 
         End Try
@@ -1313,6 +1313,9 @@ Public Module SuperDiary
             Dim firmGUID As String = propertyAccessor.GetCustomPropertyValue("SD_FirmGuid")
             Dim sdGuid As String = propertyAccessor.GetCustomPropertyValue("SD_AppointmentGuid")
             Dim criticaldateId As String = propertyAccessor.GetCustomPropertyValue("SD_CriticalDateId")
+            Dim parsedMatterGuid As Guid = New Guid(matterID)
+            Dim parsedFirmGuid As Guid = New Guid(firmGUID)
+            Dim parsedAppointmentGuid As Guid = New Guid(sdGuid)
 
             propertyAccessor.DeleteProperty("SD_MatterId")
             propertyAccessor.DeleteProperty("SD_MatterNo")
@@ -1325,11 +1328,11 @@ Public Module SuperDiary
 
             Dim leapAppointment = New LEAPAppointment(appointmentItem)
 
-            ' New Guid throws on an empty or malformed value, and by then the SD_ properties are
-            ' already deleted from the item.
-            leapAppointment.MatterGUID = New Guid(matterID)
-            leapAppointment.FirmGUID = New Guid(firmGUID)
-            leapAppointment.AppointmentGUID = New Guid(sdGuid)
+            ' New Guid throws on an empty or malformed value, and that happens above, before any
+            ' SD_ property is deleted from the item.
+            leapAppointment.MatterGUID = parsedMatterGuid
+            leapAppointment.FirmGUID = parsedFirmGuid
+            leapAppointment.AppointmentGUID = parsedAppointmentGuid
             leapAppointment.CriticalDateID = criticaldateId
 
             ' The cache entry is dropped before saving, so the next IsSuperdiaryItem call reads

@@ -545,9 +545,10 @@ Public Class SuperDiaryAPIAppointment
         Tools.XML.XML.SaveXML(My.FilePaths.FilePaths.RequestXML(messageId).FullName, xml)
 
         ' On a move between two different matters, a second RemoveFromMatter message is built
-        ' with the same message id and written to the same request path. Comparing a Guid with
+        ' with its own message id and written to its own request path. Comparing a Guid with
         ' Nothing compares it with Guid.Empty.
         If MatterGUID <> Nothing And PreviousMatterGUID <> Nothing And MatterGUID <> PreviousMatterGUID Then
+            messageId = Guid.NewGuid.ToString
             xml = OutlookLeapMarkup.GetAddToListAppointmentXml(messageId, InstanceGuid, authToken, Me, ElriZaActions.RemoveFromMatter)
             Tools.XML.XML.SaveXML(My.FilePaths.FilePaths.RequestXML(messageId).FullName, xml)
         End If

@@ -248,7 +248,7 @@ Public MustInherit Class TaskBase
             m_dateOpened = Value
 
             ' Functionality
-            m_oLEAPProperty.SetValue("Date Opened", CStr(Value.Value))
+            m_oLEAPProperty.SetValue("Date Opened", If(Value.HasValue, CStr(Value.Value), String.Empty))
 
         End Set
     End Property

@@ -66,7 +66,7 @@ Public Module TimeTracking
         ' With auto time disabled the result is always False, whatever the XML holds.
         If [Public].PublicInformation.AutoTimeEnabled Then
             'Check we have an answer from LEAP for billableDefault (it may return nothing if time tracking is disabled for a user)
-            If oXML.<Billable> IsNot Nothing Then
+            If oXML.<Billable>.Value IsNot Nothing Then
                 billableDefault = oXML.<Billable>.Value.ToBoolean()
             Else
                 billableDefault = True

@@ -51,12 +51,15 @@ Public Module Toolbox
     End Function
 
     Public Function RenderItem(ByVal e As DrawListViewItemEventArgs, ByVal g As Graphics, ByVal r As Rectangle, ByVal model As Object) As Boolean
-        Dim linGrBrush As New LinearGradientBrush(r, Color.Gold, Color.Fuchsia, LinearGradientMode.Horizontal)
-        g.FillRectangle(linGrBrush, r)
+        Using linGrBrush As New LinearGradientBrush(r, Color.Gold, Color.Fuchsia, LinearGradientMode.Horizontal)
+            g.FillRectangle(linGrBrush, r)
+        End Using
 
-        g.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), _
+        Using oPen As New Pen(Color.FromArgb(221, 221, 221), 2)
+            g.DrawLine(oPen, _
                    New Point(r.Left, r.Bottom),
                    New Point(r.Right, r.Bottom))
+        End Using
 
         Return True
     End Function
@@ -79,13 +82,15 @@ Public Module Toolbox
         newBounds.Height -= 1
 
         ' The line is drawn at Bottom - 1 because Bottom lies just outside the header bounds.
-        e.Graphics.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), _
+        Using oPen As New Pen(Color.FromArgb(221, 221, 221), 2)
+            e.Graphics.DrawLine(oPen, _
                             New Point(e.Bounds.Left, e.Bounds.Bottom - 1),
                             New Point(e.Bounds.Right, e.Bounds.Bottom - 1))
 
-        e.Graphics.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), _
+            e.Graphics.DrawLine(oPen, _
                         New Point(e.Bounds.Right, e.Bounds.Top),
                         New Point(e.Bounds.Right, e.Bounds.Bottom))
+        End Using
 
         Dim flags As TextFormatFlags
 
@@ -150,9 +155,9 @@ Public Module Toolbox
 
             oForm.SortDirection = oFormXML.<SortDirection>.Value
 
-            ' Order is compared as text, so a column with Order "10" sorts before one with Order
-            ' "2".
-            For Each oColumnXML In oFormXML.<Columns>.Elements().OrderBy(Function(oRecord) oRecord.@Order)
+            ' Order is compared as a number, so a column with Order "2" sorts before one with Order
+            ' "10".
+            For Each oColumnXML In oFormXML.<Columns>.Elements().OrderBy(Function(oRecord) Val(oRecord.@Order))
                 Dim oListViewColumn = New System.Windows.Forms.ColumnHeader() With {
                     .Text = oColumnXML.@Text,
                     .Width = CInt(oColumnXML.@Width)
@@ -183,7 +188,7 @@ Public Module Toolbox
 
             oForm.SortDirection = oFormXML.<SortDirection>.Value
 
-            For Each oColumnXML In oFormXML.<Columns>.Elements().OrderBy(Function(oRecord) oRecord.@Order)
+            For Each oColumnXML In oFormXML.<Columns>.Elements().OrderBy(Function(oRecord) Val(oRecord.@Order))
                 If Not isStaticHeaders Then
                     ' AspectName is set to the header text, so each model must expose a property
                     ' with that name.
@@ -210,9 +215,9 @@ Public Module Toolbox
             Throw New BrilaTroException(ex.Message, ex)
         Finally
             ' This runs on every exit, as in PrepareListOnForm, and recurses with the default
-            ' entry. The recursion ends only if that entry leaves the list with at least one
+            ' entry unless headers are static. The recursion ends only if that entry leaves the list with at least one
             ' column.
-            If Not IsNothing(oForm) AndAlso Not IsNothing(oListView) AndAlso oListView.Columns.Count = 0 Then
+            If Not isStaticHeaders AndAlso Not IsNothing(oForm) AndAlso Not IsNothing(oListView) AndAlso oListView.Columns.Count = 0 Then
                 Dim sDefaultFormName As String = oForm.Name
                 Dim oXMLForm As System.Xml.Linq.XElement = System.Xml.Linq.XElement.Parse(My.Resources.DefaultAutomationSettings).<Forms>.Elements().Where(Function(oRecord) oRecord.@Name = sDefaultFormName).FirstOrDefault
 
@@ -321,12 +326,13 @@ Public Module Toolbox
         ' Only spaces are removed, so "02-9876-5432" keeps its length of 12 and is returned
         ' unchanged.
         Dim sPhone As String = Replace(sPhoneNumber, " ", "")
+        If sPhone.Any(Function(c) "0123456789".IndexOf(c) < 0) Then Return sPhoneNumber
 
         Select Case sPhone.Length
             Case 8
                 ' CInt drops a leading zero and the format mask pads it back. For example,
                 ' "0298765432" becomes 298765432 and then "02 9876 5432". Ten-digit values above
-                ' 2147483647 and non-numeric text throw, and nothing here catches them.
+                ' 2147483647 throw, and nothing here catches them.
                 sNewPhoneNumber = Format(CInt(sPhone), "0000 0000")
             Case 10
                 sNewPhoneNumber = Format(CInt(sPhone), "00 0000 0000")
@@ -385,7 +391,7 @@ Public Module Toolbox
                 txtTextbox.Select(iLoop, 1)
 
                 If txtTextbox.SelectionFont.Underline = False Then
-                    iNewStart = iLoop
+                    iNewStart = Math.Min(iLoop + 1, iNewEnd)
                     Exit For
                 End If
             Next

@@ -133,7 +133,7 @@ Namespace Tools.XML
                                    While Not oCancellationToken.IsCancellationRequested AndAlso
                                    String.IsNullOrEmpty(sLastInstanceGUID)
                                        Dim oUserListXML = GetUserListXml() 'This contains the LastInstanceGUID of the signed in user
-                                       sLastInstanceGUID = oUserListXML.<LastInstanceGUID>.Value
+                                       If oUserListXML IsNot Nothing Then sLastInstanceGUID = oUserListXML.<LastInstanceGUID>.Value
                                        System.Threading.Thread.Sleep(1000)
                                    End While
                                    ' Reached when the loop ended because time ran out rather than
@@ -143,6 +143,8 @@ Namespace Tools.XML
             Catch ex As OperationCanceledException
                 _logger.Error(ex)
                 Return String.Empty
+            Finally
+                oCancellationTokenSource.Dispose()
             End Try
             oCancellationTokenSource = Nothing
             If Not sInstanceGUID.Equals(sLastInstanceGUID) Then
@@ -209,7 +211,7 @@ Namespace Tools.XML
                 If Not String.IsNullOrEmpty(sInstanceGUID) Then
                     oNodeToReturn = oUserListXML.Elements.Where(Function(oRecord) LCase(oRecord.<InstanceGUID>.Value) = sInstanceGUID).FirstOrDefault
                     If IsNothing(oNodeToReturn) Then
-                        _logger.Debug("The instance GUID from LAST.DAT {sInstanceGUID} cannot be found in this Windows Users UserListXML. We will need to ask the user to login to LEAP.")
+                        _logger.Debug($"The instance GUID from LAST.DAT {sInstanceGUID} cannot be found in this Windows Users UserListXML. We will need to ask the user to login to LEAP.")
                         Return oNodeToReturn
                     End If
                 Else

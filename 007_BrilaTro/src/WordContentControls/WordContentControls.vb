@@ -107,8 +107,10 @@ Public Module WordContentControls
                 Return False
             End If
 
-            ' Selecting the control moves the user's cursor as a side effect of the check.
-            contentControlToFill.Range.Select()
+            ' When requested, selecting the control moves the user's cursor as a side effect of the check.
+            If selectPlaceholder Then
+                contentControlToFill.Range.Select()
+            End If
 
             Return True
         Catch ex As Exception

@@ -88,6 +88,9 @@ Public Module WordInsertFieldCommon
                     ' only "[", so a typed bracket matches a literal bracket.
                     sQueryText = sQueryText.Replace("[", "[[]")
                 End If
+                ' "#", "?" and "*" are wildcards in the Like operator, so each is wrapped in a
+                ' character list to match itself.
+                sQueryText = sQueryText.Replace("#", "[#]").Replace("?", "[?]").Replace("*", "[*]")
 
                 ' Both sides are lowercased and wrapped in "*", so this is a case-insensitive
                 ' substring match. For example, "addr" matches "Client Address".
@@ -737,6 +740,7 @@ Public Module WordInsertFieldCommon
             Dim jsPath As String = WordContentControls.ReturnJSPath(selectedTable, oAlbeRel, fileOrder, authToken, False, oTalveRex.UseRenraRiaServices)
             If String.IsNullOrEmpty(jsPath) Then
                 MsgBox("Could not retrieve the JS Path for the selected LEAP Field.", vbInformation, My.AutomationSettings.ApplicationName)
+                Exit Sub
             End If
 
             ' The type check ignores case. A non-boolean field raises BrilaTroException, which is
@@ -819,8 +823,11 @@ Public Module WordInsertFieldCommon
                 ' [{"name":..,"dob":..},{..}] gives Name and Dob.
                 Dim singleData = jsonData.FirstOrDefault() ' to use single value from array 
                 For Each prop As JProperty In singleData.Children()
-                    ' The node text is proper-cased, while the Tag keeps the raw property name.
-                    node.Nodes.Add(StrConv(prop.Name, VbStrConv.ProperCase)).Tag = prop.Name
+                    ' The node text is proper-cased, while the Tag's field keeps the raw property name.
+                    node.Nodes.Add(StrConv(prop.Name, VbStrConv.ProperCase)).Tag = New AlbeRel() With {
+                        .name = StrConv(prop.Name, VbStrConv.ProperCase),
+                        .docName = prop.Name
+                    }
                 Next
             End If
         End If

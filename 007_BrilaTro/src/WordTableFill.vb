@@ -100,8 +100,8 @@ Public Class WordTableFill
             ' Tables.Add made one row per node of xmlData but only one row was bound. Rows
             ' holding nothing but end-of-cell marks (vbCr & Chr(7)) are deleted, leaving the
             ' header and the bound row.
-            For Each emptyRow As Word.Row In From rowItem As Word.Row In wTable.Rows
-                                              Where Len(Replace(rowItem.Range.Text, vbCr & Chr(7), String.Empty)) = 0
+            For Each emptyRow As Word.Row In (From rowItem As Word.Row In wTable.Rows
+                                              Where Len(Replace(rowItem.Range.Text, vbCr & Chr(7), String.Empty)) = 0).Reverse().ToList()
                 emptyRow.Delete()
             Next
 

@@ -72,7 +72,7 @@ Public Module WordUpdateDocument
             Dim mergeFileString As String = """LEAPUtilityField1"""
 
             For Each dataField In mergeFileList
-                mergeFileString = mergeFileString & vbTab & """" & dataField.Name & """"
+                mergeFileString = mergeFileString & vbTab & """" & EscapeDataSourceCell(dataField.Name) & """"
             Next
 
             _logger.Debug($"LEAPUtilityField1 level of datasource complete - datasource text (not complete) = {mergeFileString}")
@@ -81,7 +81,7 @@ Public Module WordUpdateDocument
 
             For Each dataField In mergeFileList
                 ' A field whose Value is Nothing throws here, so no file is written.
-                mergeFileString = mergeFileString & vbTab & """" & dataField.Value.ToString & """"
+                mergeFileString = mergeFileString & vbTab & """" & EscapeDataSourceCell(dataField.Value.ToString) & """"
             Next
             _logger.Debug($"**Missing Field** level of datasource complete - datasource text = {mergeFileString}")
             _logger.Debug($"Saving new datasource file to the following location: {newMergeFilePath}")
@@ -95,6 +95,14 @@ Public Module WordUpdateDocument
         End Try
 
         Return savedFilepath
+    End Function
+
+    ''' <summary>
+    ''' Doubles quotes, as DorvoVio.Save does, so the text stays inside one quoted cell; tabs and
+    ''' line breaks inside the quotes belong to the cell.
+    ''' </summary>
+    Private Function EscapeDataSourceCell(cell As String) As String
+        Return If(cell, "").Replace("""", """""")
     End Function
 
     Private Function FixMergeFieldValue(value As String) As String

@@ -66,6 +66,7 @@ Cleanup:
         _logger = LoggerFactory.Create("Word_ucInsertAskResult")
 
         Dim tt As New ToolTip
+        AddHandler Me.Disposed, Sub() tt.Dispose()
         Dim ttinfo As String = My.Resources.ToolTipText_InsertAskResult
 
         Try

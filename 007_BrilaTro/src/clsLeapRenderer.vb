@@ -4,7 +4,7 @@ Public Class LeapMatterNumColumnRenderer
     Inherits BaseRenderer
 
     Public Overrides Sub ConfigureSubItem(ByVal e As System.Windows.Forms.DrawListViewSubItemEventArgs, ByVal cellBounds As Rectangle, ByVal model As Object)
-        e.SubItem.Font = New Font("Segue UI Semibold", 9, FontStyle.Bold)
+        e.SubItem.Font = New Font("Segoe UI Semibold", 9, FontStyle.Bold)
         MyBase.ConfigureSubItem(e, cellBounds, model)
     End Sub
 
@@ -16,7 +16,9 @@ Public Class LeapMatterNumColumnRenderer
     Protected Overrides Sub DrawBackground(ByVal g As Graphics, ByVal r As Rectangle)
         MyBase.DrawBackground(g, r)
 
-        g.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        Using linePen As New Pen(Color.FromArgb(221, 221, 221), 2)
+            g.DrawLine(linePen, New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        End Using
 
 
     End Sub
@@ -30,7 +32,7 @@ Public Class LeapMatterStaffColumnRenderer
     Inherits BaseRenderer
 
     Public Overrides Sub ConfigureSubItem(ByVal e As System.Windows.Forms.DrawListViewSubItemEventArgs, ByVal cellBounds As Rectangle, ByVal model As Object)
-        e.SubItem.Font = New Font("Segue UI Semibold", 9)
+        e.SubItem.Font = New Font("Segoe UI Semibold", 9)
         MyBase.ConfigureSubItem(e, cellBounds, model)
     End Sub
 
@@ -49,7 +51,9 @@ Public Class LeapMatterStaffColumnRenderer
     Protected Overrides Sub DrawBackground(ByVal g As Graphics, ByVal r As Rectangle)
         MyBase.DrawBackground(g, r)
 
-        g.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        Using linePen As New Pen(Color.FromArgb(221, 221, 221), 2)
+            g.DrawLine(linePen, New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        End Using
 
         Dim padding As Integer = 6
         DrawCircle(g, r, padding)
@@ -85,6 +89,8 @@ Public Class LeapMatterStaffColumnRenderer
         Dim box As New Rectangle() With {.Height = diameter, .Width = diameter, .Location = topCorner}
 
         g.FillEllipse(myBrush, box)
+        myPen.Dispose()
+        myBrush.Dispose()
 
     End Function
 
@@ -96,7 +102,7 @@ Public Class LeapMatterStatusColumnRenderer
     Inherits BaseRenderer
 
     Public Overrides Sub ConfigureSubItem(ByVal e As System.Windows.Forms.DrawListViewSubItemEventArgs, ByVal cellBounds As Rectangle, ByVal model As Object)
-        e.SubItem.Font = New Font("Segue UI Semibold", 9)
+        e.SubItem.Font = New Font("Segoe UI Semibold", 9)
         MyBase.ConfigureSubItem(e, cellBounds, model)
     End Sub
 
@@ -124,7 +130,9 @@ Public Class LeapMatterStatusColumnRenderer
     Protected Overrides Sub DrawBackground(ByVal g As Graphics, ByVal r As Rectangle)
         MyBase.DrawBackground(g, r)
 
-        g.DrawLine(New Pen(Color.FromArgb(221, 221, 221), 2), New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        Using linePen As New Pen(Color.FromArgb(221, 221, 221), 2)
+            g.DrawLine(linePen, New Point(r.Left, r.Bottom), New Point(r.Right, r.Bottom))
+        End Using
 
         Dim padding As Integer = 6
         Me.DrawMyBackground(g, r, padding)
@@ -171,12 +179,14 @@ Public Class LeapMatterStatusColumnRenderer
             g.DrawLine(myPen, box3.Left, box3.Top, box3.Right, box3.Top)
             g.DrawLine(myPen, box3.Left, box3.Bottom, box3.Right, box3.Bottom)
             g.FillRectangle(myBrush, box3)
+            myPen.Dispose()
         Else
             g.FillEllipse(myBrush, box1)
             g.FillEllipse(myBrush, box2)
 
             g.FillRectangle(myBrush, box3)
         End If
+        myBrush.Dispose()
 
 
     End Function

@@ -126,9 +126,9 @@ Friend Class fAttachments
         End If
 
         With SettingsXML
-            .Elements("Height").Value = Me.Height
-            .Elements("SortDirection").Value = Me.SortDirection
-            .Elements("Width").Value = Me.Width
+            .SetElementValue("Height", Me.Height)
+            .SetElementValue("SortDirection", CInt(Me.SortDirection))
+            .SetElementValue("Width", Me.Width)
             ' Column layout is saved along with size and sort direction, under this form's
             ' settings.
             Tools.XML.AddColumnXMLToXML(SettingsXML, lvAttachments)

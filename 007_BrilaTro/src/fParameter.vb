@@ -102,10 +102,10 @@ Public Class fParameter
 
         If value Is Nothing Then errors.Add(New ValidationException("Please select a mapping"))
 
-        ' A single error is rethrown as itself. Several errors are wrapped together in an
-        ' AggregateException.
+        ' A single error is rethrown as itself. Several errors are combined into one
+        ' ValidationException whose message lists each of them.
         If errors.Count > 1 Then
-            Throw New AggregateException(errors)
+            Throw New ValidationException(String.Join(Environment.NewLine, errors.Select(Function(x) x.Message)))
         ElseIf errors.Count = 1 Then
             Throw errors.First()
         End If

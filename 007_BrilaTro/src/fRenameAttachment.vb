@@ -31,6 +31,7 @@ Friend Class fRenameAttachment
 
         ' Create tooltip
         Dim tooltip = New ToolTip()
+        AddHandler Me.Disposed, Sub() tooltip.Dispose()
 
         Try
 

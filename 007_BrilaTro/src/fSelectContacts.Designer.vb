@@ -260,6 +260,7 @@ Partial Class fSelectContacts
         Me.cmdOK.Font = New System.Drawing.Font("Segoe UI", 10.0!)
         Me.cmdOK.ForeColor = System.Drawing.Color.White
         Me.cmdOK.LeapButtonType = LeapButton.ButtonType.Ok
+        Me.cmdOK.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.cmdOK.Location = New System.Drawing.Point(433, 464)
         Me.cmdOK.Name = "cmdOK"
         Me.cmdOK.Size = New System.Drawing.Size(117, 33)
@@ -275,6 +276,7 @@ Partial Class fSelectContacts
         Me.cmdCancel.Font = New System.Drawing.Font("Segoe UI", 10.0!)
         Me.cmdCancel.ForeColor = System.Drawing.Color.FromArgb(CType(CType(0, Byte), Integer), CType(CType(72, Byte), Integer), CType(CType(118, Byte), Integer))
         Me.cmdCancel.LeapButtonType = LeapButton.ButtonType.Cancel
+        Me.cmdCancel.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.cmdCancel.Location = New System.Drawing.Point(557, 464)
         Me.cmdCancel.Name = "cmdCancel"
         Me.cmdCancel.Size = New System.Drawing.Size(117, 33)
@@ -290,6 +292,9 @@ Partial Class fSelectContacts
         Me.lvObjContacts.CellEditUseWholeCell = False
         Me.lvObjContacts.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.colFullName, Me.colEmail})
         Me.lvObjContacts.Cursor = System.Windows.Forms.Cursors.Default
+        Me.lvObjContacts.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+            Or System.Windows.Forms.AnchorStyles.Left) _
+            Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.lvObjContacts.Location = New System.Drawing.Point(3, 3)
         Me.lvObjContacts.Name = "lvObjContacts"
         Me.lvObjContacts.Size = New System.Drawing.Size(655, 265)
@@ -316,6 +321,9 @@ Partial Class fSelectContacts
         Me.LeapPanel1.BackColor = System.Drawing.Color.White
         Me.LeapPanel1.BorderColor = System.Drawing.Color.Silver
         Me.LeapPanel1.Controls.Add(Me.lvObjContacts)
+        Me.LeapPanel1.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+            Or System.Windows.Forms.AnchorStyles.Left) _
+            Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.LeapPanel1.Location = New System.Drawing.Point(12, 86)
         Me.LeapPanel1.Name = "LeapPanel1"
         Me.LeapPanel1.Size = New System.Drawing.Size(661, 271)

@@ -457,9 +457,9 @@ Friend Class fSelectContacts
     Private Sub ContactAddClick(sender As Object, e As EventArgs) Handles btnTo.Click, btnCC.Click, btnBcc.Click
         Dim oActiveTextBox As TextBox = LastUsedTextBox
         Try
-            ' Only a call with EventArgs.Empty keeps the remembered text box; any other call picks
-            ' by sender, and a sender that is neither btnBcc nor btnCC goes to txtTo.
-            If e IsNot EventArgs.Empty Then
+            ' Only a call from one of the three buttons picks by sender; any other call keeps the
+            ' remembered text box, and btnTo goes to txtTo.
+            If sender Is btnTo OrElse sender Is btnCC OrElse sender Is btnBcc Then
                 If sender Is btnBcc Then
                     oActiveTextBox = txtBcc
                 ElseIf sender Is btnCC Then
@@ -535,6 +535,8 @@ Friend Class fSelectContacts
         End If
     End Sub
     Private Sub lvObjContacts_DrawColumnHeader(sender As Object, e As DrawListViewColumnHeaderEventArgs) Handles lvObjContacts.DrawColumnHeader
-        DrawObjectListViewHeader(e, New Font("Segoe UI Semibold", 9.75), False)
+        Using headerFont As New Font("Segoe UI Semibold", 9.75)
+            DrawObjectListViewHeader(e, headerFont, False)
+        End Using
     End Sub
 End Class

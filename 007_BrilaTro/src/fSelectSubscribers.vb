@@ -153,8 +153,8 @@ Public Class fSelectSubscribers
         End If
 
         With SettingsXML
-            .Elements("Height").Value = Me.Height.ToString
-            .Elements("Width").Value = Me.Width.ToString
+            .SetElementValue("Height", Me.Height.ToString)
+            .SetElementValue("Width", Me.Width.ToString)
         End With
 
         My.AutomationSettings.SetFormSettings(SettingsXML)

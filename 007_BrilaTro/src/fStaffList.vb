@@ -31,6 +31,7 @@ Friend Class fStaffList
     Private Sub fStaffList_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         Call SaveSettings()
         ' The form disposes itself on close, so an instance cannot be shown twice.
+        If Not IsNothing(lvStaff.SmallImageList) Then lvStaff.SmallImageList.Dispose()
         Dispose()
     End Sub
     Private Sub SaveSettings()
@@ -159,16 +160,17 @@ Friend Class fStaffList
             If Tools.XML.XML.LoadXMLFile(oStaffListXML, My.FilePaths.FilePaths.StaffListXML.FullName, False, 5, True) = LEAPFunctionResult.Failure Then Exit Function
             If Not String.IsNullOrEmpty(sSearchText) Then
                 If sSearchText = SEARCH_TEXT Then
-                    ' An empty search matches every name, because Contains("") is always True.
+                    ' An empty search matches every name, because it leaves no terms to test.
                     sSearchText = String.Empty
                 Else
                     sSearchText = sSearchText.Replace(" ", " OR ")
                 End If
             End If
+            Dim sTerms() As String = sSearchText.Split(New String() {" OR "}, StringSplitOptions.RemoveEmptyEntries)
             ' Case-insensitive substring match on Name. Rows with DeleteCode "1" are excluded.
             ' ToList runs the query inside the Try.
             oStaffXML = (From oRecord In oStaffListXML.Elements
-                       Where oRecord.Elements("Name").Value.ToString.ToUpper.Contains(sSearchText.ToUpper) AndAlso oRecord.Elements("DeleteCode").Value <> "1").ToList
+                       Where (sTerms.Length = 0 OrElse sTerms.Any(Function(sTerm) oRecord.Elements("Name").Value.ToString.ToUpper.Contains(sTerm.ToUpper))) AndAlso oRecord.Elements("DeleteCode").Value <> "1").ToList
         Catch ex As Exception
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
@@ -240,7 +242,9 @@ Friend Class fStaffList
             ' SortOrder.None has no image, so no arrow is shown.
             imgList.Images.Add(SortOrder.Ascending.ToString, My.Resources.Resources.Arrow_Up)
             imgList.Images.Add(SortOrder.Descending.ToString, My.Resources.Resources.Arrow_Down)
+            Dim oOldImgList As ImageList = lvStaff.SmallImageList
             lvStaff.SmallImageList = imgList
+            If Not IsNothing(oOldImgList) Then oOldImgList.Dispose()
             oLVSorter = New ListViewItemComparer(lvStaff.Columns(Extension.ToInteger(SettingsXML.Elements("SortBy").Value)), Nothing)
             oLVSorter.SortOrder = Me.SortDirection
             lvStaff.ListViewItemSorter = oLVSorter

@@ -6,6 +6,8 @@ Partial Friend Class fStatus
     Private _logger As ILogger
 
     Private Sub fStatus_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        RemoveHandler Tools.StatusForm.StatusFormMessageUpdated, AddressOf UpdateMessage
+        RemoveHandler Tools.StatusForm.StatusFormClose, AddressOf CloseForm
         Dispose()
     End Sub
 

@@ -254,6 +254,10 @@ Public Class ucFieldsTree
         dblClick = (e.Button = MouseButtons.Left And e.Clicks = 2)
     End Sub
 
+    Private Sub tvFields_KeyDown(sender As Object, e As KeyEventArgs) Handles tvFields.KeyDown
+        dblClick = False
+    End Sub
+
     Private Sub tvFields_BeforeExpand(sender As Object, e As TreeViewCancelEventArgs) Handles tvFields.BeforeExpand
         ' Only mouse or keyboard toggles are cancelled; Expand called from code is not blocked.
         If e.Action = TreeViewAction.Expand Then

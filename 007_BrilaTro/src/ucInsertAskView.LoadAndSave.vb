@@ -223,9 +223,8 @@ Friend Partial Class ucInsertAskView
             End Select
 
             LoadPropmtParameters(ask.PromptParameters)
-            ' ConditionUnmetDisplay.Value throws when no value is set. The Catch then logs the
-            ' error, and IsModified is not reset.
-            LoadCondition(ask.Condition, ask.ConditionTestValue, ask.ConditionUnmetDisplay.Value)
+            ' When ConditionUnmetDisplay has no value, the default display mode is loaded.
+            LoadCondition(ask.Condition, ask.ConditionTestValue, ask.ConditionUnmetDisplay.GetValueOrDefault())
             ' This is cleared last so that loading an item never counts as an edit.
             IsModified = False
         Catch ex As Exception
@@ -263,7 +262,7 @@ Friend Partial Class ucInsertAskView
                 txtPrompt.Text = group.TextWithParameters
             End If
             LoadPropmtParameters(group.PromptParameters)
-            LoadCondition(group.Condition, group.ConditionTestValue, group.ConditionUnmetDisplay.Value)
+            LoadCondition(group.Condition, group.ConditionTestValue, group.ConditionUnmetDisplay.GetValueOrDefault())
             IsModified = False
 
         Catch ex As Exception

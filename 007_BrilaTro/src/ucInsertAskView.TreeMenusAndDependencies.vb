@@ -442,12 +442,16 @@ Partial Friend Class ucInsertAskView
     End Sub
 
     Private Sub tvAsks_DragEnter(sender As Object, e As DragEventArgs) Handles tvAsks.DragEnter
-        e.Effect = DragDropEffects.Move
+        e.Effect = If(e.Data.GetDataPresent(GetType(TreeNode)), DragDropEffects.Move, DragDropEffects.None)
     End Sub
 
     Private Sub tvAsks_DragOver(sender As Object, e As DragEventArgs) Handles tvAsks.DragOver
         _logger.Debug($"DragOver event")
         Dim nodeToMove As TreeNode = CType(e.Data.GetData(GetType(TreeNode)), TreeNode)
+        If nodeToMove Is Nothing Then
+            e.Effect = DragDropEffects.None
+            Return
+        End If
         Dim mousepoint As Point = tvAsks.PointToClient(New Point(e.X, e.Y))
 
         ' Within 20 pixels of the top or bottom edge, each DragOver event scrolls the tree one

@@ -257,7 +257,10 @@ Partial Friend Class ucInsertAskView
 
         g.FillPolygon(Brushes.Black, leftTriangle)
         g.FillPolygon(Brushes.Black, rightTriangle)
-        g.DrawLine(New Pen(Color.Black, 2), New Point(leftPos, nodeOver.Bounds.Top), New Point(rightPos, nodeOver.Bounds.Top))
+        Using p As New Pen(Color.Black, 2)
+            g.DrawLine(p, New Point(leftPos, nodeOver.Bounds.Top), New Point(rightPos, nodeOver.Bounds.Top))
+        End Using
+        g.Dispose()
     End Sub
 
     Private Sub DrawDropDestinationBox(ByVal nodeOver As TreeNode)
@@ -265,7 +268,10 @@ Partial Friend Class ucInsertAskView
         Dim imageWidth As Integer = tvAsks.ImageList.Images(nodeOver.ImageIndex).Size.Width + 8
         Dim leftPos As Integer = nodeOver.Bounds.Left - imageWidth
         Dim r As Rectangle = New Rectangle(leftPos, nodeOver.Bounds.Top, tvAsks.Width - 30, nodeOver.Bounds.Height)
-        g.DrawRectangle(New Pen(Color.Black, 2), r)
+        Using p As New Pen(Color.Black, 2)
+            g.DrawRectangle(p, r)
+        End Using
+        g.Dispose()
     End Sub
 
     Private Sub DrawDropDestinationLineOnBottom(ByVal nodeOver As TreeNode)
@@ -280,7 +286,10 @@ Partial Friend Class ucInsertAskView
 
         g.FillPolygon(Brushes.Black, leftTriangle)
         g.FillPolygon(Brushes.Black, rightTriangle)
-        g.DrawLine(New Pen(Color.Black, 2), New Point(leftPos, nodeOver.Bounds.Bottom), New Point(rightPos, nodeOver.Bounds.Bottom))
+        Using p As New Pen(Color.Black, 2)
+            g.DrawLine(p, New Point(leftPos, nodeOver.Bounds.Bottom), New Point(rightPos, nodeOver.Bounds.Bottom))
+        End Using
+        g.Dispose()
     End Sub
 
 #End Region

@@ -63,7 +63,7 @@ Public Class ucInsertField
         Dim numsOnly = ""
         Try
 
-            If Not Char.IsNumber(txtFileOrder.Text.ToString) Then
+            If Not txtFileOrder.Text.All(Function(c) Char.IsNumber(c)) Then
                 For i = 0 To txtFileOrder.Text.Length - 1
                     If Char.IsNumber(txtFileOrder.Text(i)) Then
                         numsOnly = numsOnly + txtFileOrder.Text(i)
@@ -595,6 +595,10 @@ Public Class ucInsertField
                     End If
                 Next
 
+                Tables = Tables _
+                    .Where(Function(table) Not String.IsNullOrWhiteSpace(table?.Name)) _
+                    .ToList()
+
                 _logger.AddMethodName(NameOf(ucInsertField_Load_Classic)).ForContext("cmbTables Count", cmbTables.Items.Count, False).Debug("After populating cmbTables.")
 
 
@@ -670,13 +674,17 @@ Public Class ucInsertField
         ' same order. A SelectedIndex of -1 throws here.
         Dim selectedTable = Me.Tables(cmbTables.SelectedIndex)
 
-        ' Writing DisplaySequence here raises txtFileOrder.TextChanged on every repopulate.
-        txtFileOrder.Text = selectedTable.DisplaySequence
+        ' Writing DisplaySequence here raises txtFileOrder.TextChanged when the selected table changes.
+        If selectedTable IsNot m_oFileOrderTable Then
+            txtFileOrder.Text = selectedTable.DisplaySequence
+            m_oFileOrderTable = selectedTable
+        End If
 
         Return selectedTable
     End Function
 
     Private m_bLoading As Boolean = False
+    Private m_oFileOrderTable As ILEAPTable = Nothing
 
     Private Sub PopulateFields_Classic(Optional sQueryText As String = "")
         Dim oXML As XElement = Nothing
@@ -708,6 +716,7 @@ Public Class ucInsertField
             If Not String.IsNullOrEmpty(sQueryText) Then
                 'FIX 10266 SEARCH FOR MERGE FIELDS DOESN'T SUPPORT '[' CHARACTER
                 If sQueryText.Contains("[") = True Then sQueryText = sQueryText.Replace("[", "[[]")
+                sQueryText = sQueryText.Replace("#", "[#]").Replace("?", "[?]").Replace("*", "[*]")
                 oFields = From oRecord In oXML.Elements _
                           Where oRecord.<Name>.Value.ToLower Like String.Format("*{0}*", sQueryText.ToLower) _
                           Order By oRecord.<Name>.Value

@@ -708,6 +708,9 @@ Public Class ucInsertFunctionView : Inherits UserControl
                     menuPaste.Visible = Clipboard.ContainsData(XmlConverterFactory.LeapFunctionsConfig.ElementName)
 
                     tvFunctions.SelectedNode = node
+                    If tvFunctions.SelectedNode IsNot node Then
+                        Return
+                    End If
                     Dim func As LeapFunction = tvFunctions.SelectedNode.Tag
                     menuInsertCheckbox.Visible = (func.ReturnDataType = DataType.Checkbox)
                     menuInsertRichText.Visible = (func.ReturnDataType = DataType.String)
@@ -726,6 +729,8 @@ Public Class ucInsertFunctionView : Inherits UserControl
                     menuCopy.Visible = False
                     menuInsertCheckbox.Visible = False
                     menuInsertRichText.Visible = False
+                    menuInsertAsIsEmpty.Visible = False
+                    menuInsertAsIsNotEmpty.Visible = False
                     menuPaste.Visible = True
                     menu.Show(tvFunctions, p)
                 End If
@@ -961,7 +966,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
             targetNode = tvFunctions.Nodes(tvFunctions.Nodes.Count - 1)
         End If
 
-        If targetNode IsNot Nothing AndAlso targetNode IsNot draggedNode Then
+        If targetNode IsNot Nothing AndAlso GetLeapFunctionNode(targetNode) IsNot draggedNode Then
             Dim halfwayPoint As Integer = targetNode.Bounds.Bottom - targetNode.Bounds.Height \ 2
             Dim bottomHalf As Boolean = targetPoint.Y >= halfwayPoint
 
@@ -1015,7 +1020,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
     ''' repaint erases it.
     ''' </summary>
     Private Sub DrawDropDestinationLineOnTop(ByVal NodeOver As TreeNode)
-        Dim Graphix As Graphics = tvFunctions.CreateGraphics()
+        Using Graphix As Graphics = tvFunctions.CreateGraphics()
 
         ' The line starts one image width plus 8 pixels left of the label. An image 16 pixels wide
         ' would start it 24 pixels to the left.
@@ -1037,11 +1042,14 @@ Public Class ucInsertFunctionView : Inherits UserControl
 
         Graphix.FillPolygon(Brushes.Black, leftTriangle)
         Graphix.FillPolygon(Brushes.Black, rightTriagle)
-        Graphix.DrawLine(New Pen(Color.Black, 2), New Point(leftPos, NodeOver.Bounds.Top), New Point(rightPos, NodeOver.Bounds.Top))
+        Using linePen As New Pen(Color.Black, 2)
+            Graphix.DrawLine(linePen, New Point(leftPos, NodeOver.Bounds.Top), New Point(rightPos, NodeOver.Bounds.Top))
+        End Using
+        End Using
     End Sub
 
     Private Sub DrawDropDestinationLineOnBottom(ByVal NodeOver As TreeNode)
-        Dim Graphix As Graphics = tvFunctions.CreateGraphics()
+        Using Graphix As Graphics = tvFunctions.CreateGraphics()
         Dim tvImagesWidth As Integer = tvFunctions.ImageList.Images(NodeOver.ImageIndex).Size.Width + 8
         Dim leftPos As Integer = NodeOver.Bounds.Left - tvImagesWidth
         Dim rightPos As Integer = tvFunctions.Width - 4
@@ -1060,7 +1068,10 @@ Public Class ucInsertFunctionView : Inherits UserControl
 
         Graphix.FillPolygon(Brushes.Black, leftTriangle)
         Graphix.FillPolygon(Brushes.Black, rightTriagle)
-        Graphix.DrawLine(New Pen(Color.Black, 2), New Point(leftPos, NodeOver.Bounds.Bottom), New Point(rightPos, NodeOver.Bounds.Bottom))
+        Using linePen As New Pen(Color.Black, 2)
+            Graphix.DrawLine(linePen, New Point(leftPos, NodeOver.Bounds.Bottom), New Point(rightPos, NodeOver.Bounds.Bottom))
+        End Using
+        End Using
     End Sub
 
 #End Region
@@ -1110,7 +1121,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
     ''' Yes saves and closes the edit panel, No discards, and cancelling the dialog keeps the user
     ''' editing.
     ''' </summary>
-    Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdCancel.Click
+    Private Async Sub cmdCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdCancel.Click
 
         If _IsModified Then
 
@@ -1119,8 +1130,9 @@ Public Class ucInsertFunctionView : Inherits UserControl
             Dim saveChangesDialog As New fSaveChanges(calcName)
             Dim result As DialogResult = saveChangesDialog.ShowDialog()
             If result = DialogResult.Yes Then
-                Save()
-                SetToViewMode()
+                If Await Save() Then
+                    SetToViewMode()
+                End If
             ElseIf result = DialogResult.No Then
                 DiscardChanges()
             End If
@@ -1452,6 +1464,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
     ''' pasting.
     ''' </summary>
     Private Async Sub menuPaste_Click(ByVal sender As Object, e As EventArgs) Handles menuPaste.Click
+        Try
         Dim result As Boolean = Await CanChangeCurrentItem()
         If result Then
             Dim formatId As String = XmlConverterFactory.LeapFunctionsConfig.ElementName
@@ -1460,9 +1473,14 @@ Public Class ucInsertFunctionView : Inherits UserControl
                 PasteFunction(func)
             End If
         End If
+        Catch ex As Exception
+            _logger.Error(ex)
+            ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "Unable to paste this calculation")
+        End Try
     End Sub
 
     Private Async Sub btnViewCode_Click(sender As Object, e As EventArgs) Handles btnViewCode.Click
+        Try
 
         ' GetValue returns Nothing when the key is missing and the empty default when the value is
         ' missing. The check below treats both as not installed.
@@ -1486,6 +1504,10 @@ Public Class ucInsertFunctionView : Inherits UserControl
             End If
         End If
         ' If the Edge WebView2 runtime is not installed, the editor is not launched.
+        Catch ex As Exception
+            _logger.Error(ex)
+            ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "Unable to open the code editor")
+        End Try
     End Sub
 
     ''' <summary>

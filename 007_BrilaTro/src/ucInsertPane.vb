@@ -94,8 +94,10 @@ Public Class ucInsertPane
     If itemList.count = 0 Then
       Return True
     End If
-    Dim unsavedItems = New fPromptSaveQuestionFunctionAndConditional(itemList)
-    Dim result As DialogResult = unsavedItems.ShowDialog
+    Dim result As DialogResult
+    Using unsavedItems = New fPromptSaveQuestionFunctionAndConditional(itemList)
+      result = unsavedItems.ShowDialog
+    End Using
     Select Case result
       Case DialogResult.Yes
         Return Await SaveUnsavedItems()

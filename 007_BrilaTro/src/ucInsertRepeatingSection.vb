@@ -467,8 +467,8 @@ Public Class ucInsertRepeatingSection
             Dim allFields = oTable(True, InsertPaneData.AuthToken)
             ' Only fields whose dataType is "Array" are offered.
             Dim filteredFields As IEnumerable(Of AlbeRel) = allFields.Where(Function(a) a.dataType = "Array")
-            If Not String.IsNullOrEmpty(sQueryText) Then
-                filteredFields.Where(Function(a) a.name.Contains(sQueryText))
+            If Not String.IsNullOrEmpty(sQueryText) AndAlso sQueryText <> SEARCH_TEXT Then
+                filteredFields = filteredFields.Where(Function(a) a.name.Contains(sQueryText))
             End If
             Dim fields As List(Of FieldInfo) = ConvertFieldsToFieldInfo(oTable.id, filteredFields.ToList, schemas)
             ucCalculatedFieldsTreeView.Fields = fields
@@ -727,7 +727,7 @@ Public Class ucInsertRepeatingSection
     Private Sub cboCalculatedFieldsTables_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboCalculatedFieldsTables.SelectedIndexChanged
         Try
             IsLoading(True)
-            PopulateCalculatedFields(txtSearch.Text.Trim)
+            PopulateCalculatedFields(txtSearchCalculatedFields.Text.Trim)
 
             'Changes the focus ensuring the on leave handler is fired
             tvFields.Select()

@@ -37,6 +37,7 @@ Partial Public Class ucJsPathList
     Private m_sCollection As String = String.Empty
     Private m_bLoading As Boolean = False
     Private m_bOnEnterLeave As Boolean = False
+    Private m_bTableHandlerDetached As Boolean = False
     Private WithEvents m_oTimeSinceLastKeyPress As Timer = Nothing
     Private ReadOnly _logger As ElriZa.Services.Logging.ILogger
 
@@ -187,7 +188,7 @@ Partial Public Class ucJsPathList
         Try
             ' Keeps only digits, for example "a1b2" becomes "12". Setting Text raises this event
             ' again.
-            If Not Char.IsNumber(Me.txtFileOrder.Text.ToString) Then
+            If Not Me.txtFileOrder.Text.All(Function(c) Char.IsNumber(c)) Then
                 For i As Integer = 0 To Me.txtFileOrder.Text.Length - 1
                     If Char.IsNumber(Me.txtFileOrder.Text(i)) Then
                         sValue &= Me.txtFileOrder.Text(i)
@@ -491,6 +492,7 @@ Partial Public Class ucJsPathList
                 ' Detaches the handler so that choosing the table does not repopulate child tables
                 ' and fields on its own. The Finally block reattaches it even after an error.
                 RemoveHandler cmbTables.SelectedIndexChanged, AddressOf cmbTables_SelectedIndexChanged
+                m_bTableHandlerDetached = True
 
                 SelectTable()
                 PopulateFields()
@@ -499,6 +501,7 @@ Partial Public Class ucJsPathList
                 Services.Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
             Finally
                 AddHandler cmbTables.SelectedIndexChanged, AddressOf cmbTables_SelectedIndexChanged
+                m_bTableHandlerDetached = False
             End Try
         End If
     End Sub
@@ -513,9 +516,10 @@ Partial Public Class ucJsPathList
                 Dim childTable = FindTableByJsNameAndFileOrder(pathParser.JsName1, pathParser.FileOrder)
                 If childTable IsNot Nothing Then
                     ' When the SelectedIndexChanged handler is attached, setting Text fills
-                    ' ChildZendaLio through PopulateChildTables. GetChildTable on the next line
+                    ' ChildZendaLio through PopulateChildTables. GetChildTable below
                     ' reads that list.
                     cmbTables.Text = childTable.tableName
+                    If m_bTableHandlerDetached Then PopulateChildTables()
 
                     Dim grandChildTable = GetChildTable(pathParser.JsName2, pathParser.ChildIndex)
                     cmbChildTables.Text = grandChildTable.tableName
@@ -538,6 +542,7 @@ Partial Public Class ucJsPathList
                 Else
                     cmbTables.SelectedIndex = 0
                 End If
+                If m_bTableHandlerDetached Then PopulateChildTables()
             End If
         End If
     End Sub

@@ -239,6 +239,7 @@ Public Class ucMapping
         ' For template fields the preselection is the XPath, not the display name.
         ucTemplateFields.SetSelectedField(selectedValue)
         EnbaleDisableFormatting()
+        RemoveHandler ucTemplateFields.SelectedFieldChanged, AddressOf TemplateFieldList_SelectedFieldChanged
         AddHandler ucTemplateFields.SelectedFieldChanged, AddressOf TemplateFieldList_SelectedFieldChanged
     End Sub
 
@@ -367,6 +368,7 @@ Public Class ucMapping
             jspathControl.InitializeUserControl()
         End If
         EnbaleDisableFormatting()
+        RemoveHandler jspathControl.SelectedFieldChanged, AddressOf JsPathList_SelectedFieldChanged
         AddHandler jspathControl.SelectedFieldChanged, AddressOf JsPathList_SelectedFieldChanged
     End Function
 

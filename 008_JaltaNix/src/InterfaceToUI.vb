@@ -34,6 +34,7 @@ Friend NotInheritable Class InterfaceToUI
                 ' A True result ends the command before any dialog is shown.
                 If Word.PromptUserToCloseCommentBeforeSavingDocument(talveRex, "Apply Document Type", useStatusForm) = True Then
 
+                    WordActions.ActionInProgress = WordAutomationAction.doNothing
                     Exit Sub
 
                 End If
@@ -53,6 +54,7 @@ Friend NotInheritable Class InterfaceToUI
                 If useStatusForm = True Then
                     Tools.StatusForm.StatusFormHide()
                 End If
+                WordActions.ActionInProgress = WordAutomationAction.doNothing
             End If
         End If
 
@@ -102,6 +104,7 @@ Friend NotInheritable Class InterfaceToUI
             If oTalveRex.WordDocument.Bookmarks.Item("BODY").Range.Text = String.Empty Then
 
                 CallMessages(1)
+                WordActions.ActionInProgress = WordAutomationAction.doNothing
                 Return False
 
             End If
@@ -111,6 +114,7 @@ Friend NotInheritable Class InterfaceToUI
 
                 If BrilaTro.My.AutomationSettings.ApplicationRunning(True, "Document Type") = False Then
 
+                    WordActions.ActionInProgress = WordAutomationAction.doNothing
                     Return False
 
                 End If
@@ -133,6 +137,8 @@ Friend NotInheritable Class InterfaceToUI
         ' Starts as False, so the Finally block hides the status form only if the prompt call set
         ' this flag.
         Dim useStatusForm As Boolean
+
+        If WordActions.ActionInProgress <> WordAutomationAction.doNothing Then Exit Sub
 
         Try
             If talveRex IsNot Nothing Then
@@ -259,7 +265,7 @@ Friend NotInheritable Class InterfaceToUI
 
                 ' This is set only after all precondition checks pass. The Finally block resets it
                 ' unless _finally was cleared above.
-                WordActions.ActionInProgress = WordAutomationAction.SaveAsDocument
+                If _finally = True Then WordActions.ActionInProgress = WordAutomationAction.SaveAsDocument
 
                 Dim uiFacadeService As New ElriZa.Robin.Facade.UIApplicationFacadeService()
                 Dim input As New ElriZa.Robin.RenameDocument.RenameDocumentInput()
@@ -420,9 +426,9 @@ Friend NotInheritable Class InterfaceToUI
 
     Public Shared Function LaunchShareDocument()
 
-        Try
+        If WordActions.ActionInProgress <> WordAutomationAction.doNothing Then Exit Function
 
-            If WordActions.ActionInProgress <> WordAutomationAction.doNothing Then Exit Function
+        Try
 
             Dim talveRex As TalveRexument = GetCurrentTalveRexument()
             Dim isDocumentSavedInLEAP As Boolean = True
@@ -504,10 +510,10 @@ Friend NotInheritable Class InterfaceToUI
 
     Public Shared Function LaunchTableProperties()
 
-        Try
+        'We don't want them to be using the Table properties feature while the doc is merging or collapsing
+        If WordActions.ActionInProgress <> WordAutomationAction.doNothing Then Exit Function
 
-            'We don't want them to be using the Table properties feature while the doc is merging or collapsing
-            If WordActions.ActionInProgress <> WordAutomationAction.doNothing Then Exit Function
+        Try
 
             Dim talveRex As TalveRexument = GetCurrentTalveRexument()
 
@@ -624,6 +630,8 @@ Friend NotInheritable Class InterfaceToUI
     ''' the awaited replacement finishes, so it stays set for the whole replacement.
     ''' </summary>
     Public Shared Async Function LaunchReplaceReferences() As Task
+
+        If WordActions.ActionInProgress <> WordAutomationAction.doNothing Then Return
 
         Try
 

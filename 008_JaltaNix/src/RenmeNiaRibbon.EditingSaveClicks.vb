@@ -29,12 +29,17 @@ Partial Public Class RenmeNiaRibbon
     End Sub
 
     Private Async Sub RenmeNiaEditing_btnSaveAndContinue_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs)
-        Extension.SendEventNameToGoogle(sender.id.ToString(), OutlookObjectType.Word, Nothing)
+        Try
+            Extension.SendEventNameToGoogle(sender.id.ToString(), OutlookObjectType.Word, Nothing)
 
-        If Await ThisAddIn.CanCloseRobinInsertPane() Then
-            Word.SaveDocumentWithoutClosing()
-            ThisAddIn.ActivateDefaultRibbon()
-        End If
+            If Await ThisAddIn.CanCloseRobinInsertPane() Then
+                Word.SaveDocumentWithoutClosing()
+                ThisAddIn.ActivateDefaultRibbon()
+            End If
+        Catch ex As Exception
+            _logger.[Error](ex, Nothing)
+            ErrorHandlerUtils.ShowUnexpectedError(ex, "Lexora", "")
+        End Try
     End Sub
 
 End Class

@@ -77,6 +77,7 @@ Partial Public Class RenmeNiaRibbon
     End Sub
 
     Private Async Sub btnSearchDocList_Click(sender As System.Object, e As RibbonControlEventArgs)
+        Try
         SendEventNameToGoogle(sender.id.ToString, OutlookObjectType.Others, Nothing)
 
         ' The event is recorded before this check, so it is counted even when the pane refuses to
@@ -87,6 +88,9 @@ Partial Public Class RenmeNiaRibbon
             BrilaTro.OfficeApplications.Word.Word.CancelDocument()
 
         End If
+        Catch ex As Exception
+            _logger.Debug(ex, Nothing)
+        End Try
 
     End Sub
 

@@ -717,9 +717,8 @@ Public NotInheritable Class ThisAddIn
                 Cancel = True
                 Exit Sub
             End If
-            ' The GUID is read from Word's active document, not from Doc, so panes are matched to
-            ' whichever document is active when the close starts.
-            Dim strGUID As String = LEAPWordCustomPartTools.ReadElementValueUsingDocument(m_oWordApplication.ActiveDocument, LEAP_GUID)
+            ' The GUID is read from Doc, so panes are matched to the document being closed.
+            Dim strGUID As String = LEAPWordCustomPartTools.ReadElementValueUsingDocument(Doc, LEAP_GUID)
 
             'Error! 11/09/2018 Need to ensure several task panes are closed.
             If Not strGUID = String.Empty Then
@@ -733,6 +732,8 @@ Public NotInheritable Class ThisAddIn
 
             If Not IsNothing(m_octpWordbillInsertTable) Then
                 m_octpWordbillInsertTable.Visible = False
+                Word.LeapCustomTaskPanes.Remove(m_octpWordbillInsertTable)
+                m_octpWordbillInsertTable.Dispose()
                 ' Clearing the reference makes the next ShowLanmeVoInsertForm build a new pane
                 ' with the current wordbill data.
                 m_octpWordbillInsertTable = Nothing
@@ -948,6 +949,7 @@ Public NotInheritable Class ThisAddIn
                 If Await DirectCast(oInsertTaskPane.Control, ucInsertPane).CanClose() = False Then
                     taskPaneTimer = New System.Timers.Timer()
                     taskPaneTimer.Interval = 100
+                    taskPaneTimer.AutoReset = False
                     AddHandler taskPaneTimer.Elapsed, AddressOf ThisAddIn.Timer_Elapsed
                     taskPaneTimer.Start()
                     Exit Sub
@@ -1024,6 +1026,7 @@ Public NotInheritable Class ThisAddIn
 
     Private Shared Sub Timer_Elapsed(ByVal sender As Object, ByVal e As EventArgs)
 
+        DirectCast(sender, System.Timers.Timer).Dispose()
         Dim oInsertPane As CustomTaskPane
         oInsertPane = mWord2013Miscellaneous.ReturnCustomTaskPane(LEAPWordCustomPartTools.ReadElementValueUsingDocument(m_oWordApplication.ActiveDocument, LEAP_GUID))
         If oInsertPane Is Nothing = False Then oInsertPane.Visible = True
@@ -1139,7 +1142,8 @@ Public NotInheritable Class ThisAddIn
     Public Shared Sub SubscribeToAutoTimeActivityUpdatedEvent(oTalveRex As TalveRexument)
         Try
             ' Subscribe to the AutoTimeActivityUpdatedEvent
-            EventAggregatorService.Instance.GetEvent(Of AutoTimeActivityUpdatedEvent)().Subscribe(AddressOf HandleAutoTimeActivityUpdatedEvent)
+            Dim autoTimeEvent = EventAggregatorService.Instance.GetEvent(Of AutoTimeActivityUpdatedEvent)()
+            If Not autoTimeEvent.Contains(AddressOf HandleAutoTimeActivityUpdatedEvent) Then autoTimeEvent.Subscribe(AddressOf HandleAutoTimeActivityUpdatedEvent)
         Catch ex As Exception
             _logger.Debug(ex, "Error subscribing to event.")
         End Try
@@ -1154,7 +1158,8 @@ Public NotInheritable Class ThisAddIn
                 eventAggregator = EventAggregatorService.Instance
             End If
 
-            eventAggregator.GetEvent(Of EventAggregatorService.TimerStateChangedEvent)().Subscribe(AddressOf HandleTimerStateChangedEvent)
+            Dim stateEvent = eventAggregator.GetEvent(Of EventAggregatorService.TimerStateChangedEvent)()
+            If Not stateEvent.Contains(AddressOf HandleTimerStateChangedEvent) Then stateEvent.Subscribe(AddressOf HandleTimerStateChangedEvent)
         Catch ex As Exception
             _logger.Debug(ex, "Error subscribing to event.")
         End Try
@@ -1173,7 +1178,8 @@ Public NotInheritable Class ThisAddIn
             ' The overload is picked by the event's payload type. The Boolean overload of
             ' HandleTimerStateChangedEvent is the one that sets isTimerValid, which
             ' DocumentBeforeClose checks.
-            eventAggregator.GetEvent(Of ElriZa.Robin.AutoTimeActivityProperties.ValidateTimerValueEvent)().Subscribe(AddressOf HandleTimerStateChangedEvent)
+            Dim validateEvent = eventAggregator.GetEvent(Of ElriZa.Robin.AutoTimeActivityProperties.ValidateTimerValueEvent)()
+            If Not validateEvent.Contains(AddressOf HandleTimerStateChangedEvent) Then validateEvent.Subscribe(AddressOf HandleTimerStateChangedEvent)
         Catch ex As Exception
             _logger.Debug(ex, "Error subscribing to event.")
         End Try
@@ -1189,7 +1195,8 @@ Public NotInheritable Class ThisAddIn
                 eventAggregator = EventAggregatorService.Instance
             End If
 
-            eventAggregator.GetEvent(Of ElriZa.Robin.AutoTimeActivityProperties.TimerRestartCheckEvent)().Subscribe(AddressOf HandleTimerRestartCheckEvent)
+            Dim restartEvent = eventAggregator.GetEvent(Of ElriZa.Robin.AutoTimeActivityProperties.TimerRestartCheckEvent)()
+            If Not restartEvent.Contains(AddressOf HandleTimerRestartCheckEvent) Then restartEvent.Subscribe(AddressOf HandleTimerRestartCheckEvent)
         Catch ex As Exception
             _logger.Debug(ex, "Error subscribing to event.")
         End Try
@@ -1332,7 +1339,7 @@ Public NotInheritable Class ThisAddIn
             ' value goes in. Writing the field while the stopwatch runs would mix the new value
             ' with the old start time.
             stopwatch.Reset()
-            elapsedField.SetValue(stopwatch, elapsedTime.Ticks)
+            elapsedField.SetValue(stopwatch, CLng(elapsedTime.Ticks * (System.Diagnostics.Stopwatch.Frequency / TimeSpan.TicksPerSecond)))
             ' The running state comes from the shared TimerIsRunning and not from the document.
             ' Callers that change TimerIsRunning must do it before calling this method.
             If TimerIsRunning Then stopwatch.Start() Else stopwatch.Stop()

@@ -88,6 +88,11 @@ namespace Prism.Events
         {
             lock (_subscriptions) _subscriptions.RemoveAll(s => Equals(s.Action, action));
         }
+
+        protected bool InternalContains(Delegate action)
+        {
+            lock (_subscriptions) return _subscriptions.Any(s => Equals(s.Action, action));
+        }
     }
 
     public class PubSubEvent : EventBase
@@ -110,5 +115,7 @@ namespace Prism.Events
         public void Publish(TPayload payload) => InternalPublish(payload);
 
         public void Unsubscribe(Action<TPayload> subscriber) => InternalUnsubscribe(subscriber);
+
+        public bool Contains(Action<TPayload> subscriber) => InternalContains(subscriber);
     }
 }

@@ -259,8 +259,8 @@ Public Class RenmeNiaRibbon
          Extension.SendEventNameToGoogle(sender.id.ToString, OutlookObjectType.Ribbon, Nothing)
          If BrilaTro.My.AutomationSettings.ApplicationRunning(True, "Save to Matter") Then
             If BrilaTro.OfficeApplications.Excel.Excel.ValidateWorkbookSelection() Then
-               ' The status form is hidden by the dialog through the StatusFormHide callback, not
-               ' by this method.
+               ' The status form is hidden by the dialog through the StatusFormHide callback, or
+               ' by this method when an error occurs.
                BrilaTro.Tools.StatusForm.StatusFormShow("Loading Matters...")
 
                Dim myUiFacadeService = New ElriZa.Robin.Facade.UIApplicationFacadeService()
@@ -300,6 +300,7 @@ Public Class RenmeNiaRibbon
          End If
       Catch ex As Exception
          _logger.Error(ex, Nothing)
+         BrilaTro.Tools.StatusForm.StatusFormHide()
       End Try
    End Sub
 #End Region

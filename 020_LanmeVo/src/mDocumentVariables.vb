@@ -96,11 +96,19 @@ Module mDocumentVariables
 
                     Case Else
 
-                        If oStoryRange.Fields.Count > 0 Then
+                        Dim oRange As Microsoft.Office.Interop.Word.Range = oStoryRange
 
-                            ProcessFields(oStoryRange.Fields, oResult)
+                        Do While oRange IsNot Nothing
 
-                        End If
+                            If oRange.Fields.Count > 0 Then
+
+                                ProcessFields(oRange.Fields, oResult)
+
+                            End If
+
+                            oRange = oRange.NextStoryRange
+
+                        Loop
 
                 End Select
 

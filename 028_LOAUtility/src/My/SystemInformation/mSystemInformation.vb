@@ -8,9 +8,11 @@ Module mSystemInformation
         Get
             Dim objWMIManagementClass As New System.Management.ManagementClass(WMI_CLASS_WIN32_OPERATINGSYSTEM)
             Dim result As OSArchitectureTypes = OSArchitectureTypes.Unknown
+            Dim objWMIInstances As System.Management.ManagementObjectCollection = Nothing
 
             Try
-                For Each objWMIManagementObject As System.Management.ManagementObject In objWMIManagementClass.GetInstances()
+                objWMIInstances = objWMIManagementClass.GetInstances()
+                For Each objWMIManagementObject As System.Management.ManagementObject In objWMIInstances
                     ' Compared in upper case, so any casing of 32-bit or 64-bit matches; any other
                     ' value leaves Unknown.
                     Select Case objWMIManagementObject.Properties.Item("OSArchitecture").Value.ToString.ToUpper
@@ -26,6 +28,9 @@ Module mSystemInformation
                 ' Any failure, including a missing or null OSArchitecture value, is only logged;
                 ' the caller gets Unknown.
                 _logger.[Error](ex, Nothing)
+            Finally
+                If objWMIInstances IsNot Nothing Then objWMIInstances.Dispose()
+                objWMIManagementClass.Dispose()
             End Try
 
             objWMIManagementClass = Nothing

@@ -122,7 +122,7 @@ Friend Module mMain
             Try
                 ' ReadToEnd blocks until standard input is closed. A read failure is logged
                 ' and treated as empty input.
-                sData = Console.In.ReadToEnd
+                sData = Console.In.ReadToEnd.TrimEnd(ControlChars.Cr, ControlChars.Lf)
             Catch ex1 As Exception
                 _logger.Debug(ex1, String.Format(BrilaTro.Public.Debug.PublicDebug.DebugErrorText, ex1.Message, New StackFrame().GetMethod.Name))
             End Try

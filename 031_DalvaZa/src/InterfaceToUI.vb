@@ -54,7 +54,10 @@ Public NotInheritable Class InterfaceToUI
         ' paths. The returned records are what the ObvoLio share uses.
         Dim documentRecords As List(Of System.Xml.Linq.XElement) = InsertAttachment.SaveAppointmentAttachments(appointment, attachmentData)
         ' Choosing plain attachments stops here, after saving, and no ObvoLio link is shared.
-        If attachmentData.AttachmentDocumentOutput.UsePlainAttachments Then Return
+        If attachmentData.AttachmentDocumentOutput.UsePlainAttachments Then
+            Tools.StatusForm.StatusFormHide()
+            Return
+        End If
         ' The share always uses the original format; no conversion choice is taken from the
         ' dialog.
         Dim sConvertOption As String = "Original"

@@ -108,10 +108,14 @@ Public Class Outlook2013Task
                 If m_oInspector IsNot Nothing Then
                     ' FinalReleaseComObject frees the wrapper completely; any other variable
                     ' holding the same object can no longer use it.
-                    Runtime.InteropServices.Marshal.FinalReleaseComObject(m_oInspector)
+                    Dim oInspector As Outlook.Inspector = m_oInspector
+                    m_oInspector = Nothing
+                    Runtime.InteropServices.Marshal.FinalReleaseComObject(oInspector)
                 End If
                 If m_oTaskItem IsNot Nothing Then
-                    Runtime.InteropServices.Marshal.FinalReleaseComObject(m_oTaskItem)
+                    Dim oTaskItem As Outlook.TaskItem = m_oTaskItem
+                    m_oTaskItem = Nothing
+                    Runtime.InteropServices.Marshal.FinalReleaseComObject(oTaskItem)
                 End If
                 m_oInspector = Nothing
                 m_oTaskItem = Nothing

@@ -252,8 +252,7 @@ Partial Public Class RenmeNiaRibbon
     End Function
 
     Public Function TabAppointmentGrpRenmeNia_btnIsBillable_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
-        ' The appointment value is cached, so the first item evaluated decides this for every
-        ' later call.
+        ' The appointment value is worked out again for the current item on every call.
         Return IsAppointmentBillableVisible(oControl)
 
     End Function
@@ -482,8 +481,9 @@ Partial Public Class RenmeNiaRibbon
 #End Region
 
     Public Function TabNewMailMessage_grpRenmeNia_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
-        ' Shown for emails that are not matter based, including when the add-in is inactive. The
+        ' Shown for emails that are not matter based, and hidden when the add-in is inactive. The
         ' matter-based menu below covers the opposite case.
+        If Not ThisAddIn.AddinActive Then Return False
         Return Not IsEmailMatterBased(oControl)
     End Function
 
@@ -650,9 +650,9 @@ Partial Public Class RenmeNiaRibbon
 
     Private Function IsAppointmentBillableVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
 
-        ' The value is worked out on the first call only and then reused for every later call,
-        ' whatever item oControl points at. A change to the matter link, time recording or feature
-        ' list after that call does not change what this returns.
+        ' The value is worked out again on every call for the item oControl points at, so a
+        ' change to the matter link, time recording or feature list is picked up.
+        _isAppointmentBillableVisible = Nothing
         If Not _isAppointmentBillableVisible.HasValue Then
             ' AndAlso stops at the first False, so the feature list service is only resolved when
             ' the item is time recorded, matter based and auto time is on.

@@ -204,7 +204,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Private Function CallAssignToMatterWindow(oControl As IRibbonControl, Optional hasBillableToggle As Boolean = True) As AssignToMatterOutput
         ' Shown before any work starts. It is hidden through the callback handed to the dialog,
-        ' not by this method.
+        ' or by this method when an error occurs.
         BrilaTro.Tools.StatusForm.StatusFormShow("Loading Matters...")
         Dim output As AssignToMatterOutput = Nothing
         Try
@@ -275,6 +275,7 @@ Partial Public Class RenmeNiaRibbon
                                                                   output.SortMemberPath, output.IsShortName, SourceApp.Outlook, output.MatterId, output.FolderId)
             End If
         Catch ex As System.Exception
+            BrilaTro.Tools.StatusForm.StatusFormHide()
             _logger.Debug(ex)
         End Try
         Return output
@@ -340,10 +341,10 @@ Partial Public Class RenmeNiaRibbon
 
             For Each hyperlink In hyperlinks
                 ' A failed match still returns a group whose Value is an empty string, not
-                ' Nothing, so a link that doesn't match adds "" to the list.
+                ' Nothing, so empty values are skipped.
                 Dim documentId As String = rx.Match(hyperlink.Address)?.Groups?(1)?.Value
 
-                If documentId IsNot Nothing Then
+                If Not String.IsNullOrEmpty(documentId) Then
                     documentIds.Add(documentId)
 
                 End If

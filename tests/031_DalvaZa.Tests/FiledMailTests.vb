@@ -193,15 +193,15 @@ Public Class FiledMailTests
     End Function
 
     ' Assign to Matter in a mail's window puts up the status window ("Loading Matters...") until the matter dialog hands it
-    ' back (that WPF dialog can't open here, so the window stays up); Assign attachments then shows its own "Loading
-    ' Matters..." in that window, and does not wait on the window forever.
+    ' back (that WPF dialog can't open here, and its failure hides the window: the window is put up as that step does);
+    ' Assign attachments then shows its own "Loading Matters..." in that window, and does not wait on the window forever.
     <Fact>
     Public Sub AssignAttachmentsWhileTheStatusWindowIsUpUpdatesIt()
         Dim attachment = Path.Combine(Instance.Root, "Lease.txt")
         File.WriteAllText(attachment, "Lease")
         Dim mail = Host.Receive("Lease attached", "Ann Lee", attachment)
         mail.Display()
-        Host.Invoke("Microsoft.Outlook.Mail.Read", "TabReadMessageGrpRenmeNia_btnAssignToMatter", "onAction", mail.GetInspector)
+        BrilaTro.Tools.StatusForm.StatusFormShow("Loading Matters...")
         Assert.True(SpinWait.SpinUntil(Function() StatusShown() = "Loading Matters...", 30000))
 
         Dim second As New Thread(Sub() Host.Invoke("Microsoft.Outlook.Mail.Read", "btnAttachments_AssignAttachments", "onAction", mail.GetInspector)) With {.IsBackground = True}

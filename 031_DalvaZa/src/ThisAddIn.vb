@@ -399,6 +399,8 @@ Public NotInheritable Class ThisAddIn
 
     Private Sub ThisAddIn_Shutdown() Handles Me.Shutdown
 
+        RemoveHandler SystemEvents.SessionSwitch, AddressOf SystemEvents_SessionSwitch
+
         If Not m_bAddinActive Then Exit Sub
 
         ElriZa.Services.IdleDetectionServiceManager.Instance.ClearActiveEmail()

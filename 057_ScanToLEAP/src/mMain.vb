@@ -71,7 +71,7 @@ Friend Module mMain
             ' The request goes to <CDEUser>\Office2LEAP\Request, named with a 21-digit
             ' timestamp (yyyyMMddHHmmssfffffff) down to 100 ns, so consecutive requests get
             ' distinct names.
-            mTools.SaveXML(Path.Combine(mTools.EnsureDirectoryExists(Path.Combine(My.DirectoryPaths.CDEUser.FullName, "Office2LEAP\Request")).ToString, "DocToLeap" & Now.ToString("yyyyMMddHHmmssfffffff") & ".xml"), xResult)
+            If mTools.SaveXML(Path.Combine(mTools.EnsureDirectoryExists(Path.Combine(My.DirectoryPaths.CDEUser.FullName, "Office2LEAP\Request")).ToString, "DocToLeap" & Now.ToString("yyyyMMddHHmmssfffffff") & ".xml"), xResult) = mTools.LEAPFunctionResult.Failure Then Exit Try
 
             eResult = mTools.LEAPFunctionResult.Success
 

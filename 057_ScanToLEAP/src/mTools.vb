@@ -96,8 +96,11 @@ Friend Module mTools
                 ' LastUserId is a direct child of the user list root, not of Last.dat.
                 Dim sLastUserID As String = LCase(CType(xUserList.Elements(usLastUserId).Value, String))
 
-                ' An empty id is only traced; the search below still runs.
-                If String.IsNullOrEmpty(sLastUserID) Then WriteDebugInfo("Unable to identify the User ID")
+                ' An empty id is traced and returns Nothing without searching.
+                If String.IsNullOrEmpty(sLastUserID) Then
+                    WriteDebugInfo("Unable to identify the User ID")
+                    Exit Try
+                End If
 
                 xRecordFound = xUserList.Elements().FirstOrDefault(Function(oRecord) LCase(CType(oRecord.Elements(usUserId).Value, String)) = sLastUserID)
 

@@ -36,6 +36,22 @@ Public Class MatterDocumentTests
         Assert.StartsWith("Client: Jane Citizen", document.Content.Text)
     End Sub
 
+    ''' <summary>A request named with another Word's process id (this one's with a digit more) is left for that Word: not
+    ''' run, answered or removed here.</summary>
+    <Fact>
+    Public Sub ARequestForAnotherWord_IsLeftInTheFolder()
+        Dim other = Path.Combine(_word.LEAP2Office, "Request", Process.GetCurrentProcess().Id & "0_" & Guid.NewGuid().ToString() & ".xml")
+        LeapInstance.Save(other, <LEAP_Data><Action>Make_Coffee</Action></LEAP_Data>)
+        Try
+            Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+            Assert.Equal("0", _word.OpenMatterDocument("Ours", document).<Result>.Value)
+            Assert.True(File.Exists(other))
+            Assert.False(File.Exists(Path.Combine(_word.LEAP2Office, "Response", Path.GetFileName(other))))
+        Finally
+            File.Delete(other)
+        End Try
+    End Sub
+
     ''' <summary>The desktop program's update request merges the matter's new data into the open document.</summary>
     <Fact>
     Public Sub UpdateRequest_MergesTheNewDataIntoTheOpenDocument()

@@ -226,7 +226,7 @@ Public Class FiledMailTests
             db.Open()
             Call New Data.SQLite.SQLiteCommand("CREATE TABLE IF NOT EXISTS CardList (CardId TEXT); CREATE TABLE IF NOT EXISTS `Table` (RecordId TEXT, JSName TEXT);
                 CREATE TABLE IF NOT EXISTS MatterCards (MatterId TEXT, CardId TEXT, TableId TEXT, SubstitutionTableId TEXT)", db).ExecuteNonQuery()
-            For Each card In {("Ms Ann Lee", {"ann@lee.example", "ann.lee@firm.example"}), ("Bob Ray", {"bob@ray.example"})}
+            For Each card In {("Ms Ann Lee", {"ann@lee.example", "ann.lee@firm.example"}), ("Bob M Ray", {"bob@ray.example"})}
                 Dim id = Guid.NewGuid().ToString()
                 Dim insert As New Data.SQLite.SQLiteCommand("INSERT INTO CardList VALUES (@card); INSERT INTO MatterCards VALUES (@matter, @card, '12', NULL)", db)
                 insert.Parameters.AddWithValue("@card", id)
@@ -247,6 +247,8 @@ Public Class FiledMailTests
         Dim folder = Host.Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts).Folders("Matter #F-Lease terms")
         Assert.Equal({"ann.lee@firm.example", "ann@lee.example", "bob@ray.example"},
                      folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.Email1Address).OrderBy(Function(a) a))
+        ' The title goes from the first name; a middle initial stays.
+        Assert.Equal({"Ann Lee", "Ann Lee", "Bob M Ray"}, folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.FirstName).OrderBy(Function(a) a))
     End Sub
 
     ' Assign to Matter on a received mail with an attachment (what the matter dialog hands back) files it for the desktop

@@ -2491,8 +2491,8 @@ Public Class TalveRexument
 
         Try
             'Get the user server
-            sUserServer = My.UserInformation.UserInformation.UserServer
-            sUserServer.ToLower()
+            sUserServer = My.UserInformation.UserInformation.UserServer.ToString()
+            sUserServer = sUserServer.ToLower()
 
             'Store the WordApp GUID
             Dim sWordAppValue As String = String.Empty

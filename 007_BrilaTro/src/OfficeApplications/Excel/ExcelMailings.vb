@@ -233,7 +233,7 @@ Namespace OfficeApplications.Excel
                         ' Only printable ASCII (32 to 126) is kept, so control characters that XML
                         ' 1.0 cannot hold are dropped; for example, "Client" followed by a
                         ' carriage return becomes "Client".
-                        If (Asc(c) >= 32 And Asc(c) <= 126) Then
+                        If (AscW(c) >= 32 And AscW(c) <= 126) Then
                             Text += c
                         End If
                     Next

@@ -817,7 +817,7 @@ Namespace OfficeApplications.Word
             Try
 
                 ' Save the document if required
-                If oTalveRex.Origin.Equals("New") OrElse HasDocumentChanged(oTalveRex) Then
+                If oTalveRex.Origin = "New" OrElse HasDocumentChanged(oTalveRex) Then
 
                     Dim userResponse = oTalveRex.PromptUserToSaveChanges(MsgBoxStyle.YesNoCancel)
                     If userResponse = MsgBoxResult.Yes Then

@@ -473,7 +473,7 @@ Public Module WordMiscellaneous
             WordDocumentProtection.ProtectDocument(oTalveRex)
 
             Dim originalXMLs = New Dictionary(Of String, String)
-            If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin.Equals("Existing") Then
+            If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin = "Existing" Then
                 ' Clearing bound values changes the text, so the cursor and character snapshot is
                 ' taken again. This keeps the stored counts equal to what is actually written to
                 ' disk.
@@ -483,7 +483,7 @@ Public Module WordMiscellaneous
 
             Dim SaveStatus As LEAPFunctionResult = WordUpdateDocument.DocumentSave(oTalveRex.WordDocument)
 
-            If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin.Equals("Existing") Then
+            If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin = "Existing" Then
                 ' The original parts go back before the save status is checked, so a cancelled
                 ' save still leaves the open document with its bound values.
                 RestoreCustomXML(oTalveRex, originalXMLs)
@@ -712,7 +712,7 @@ Public Module WordMiscellaneous
         If oTalveRex.WordDocument.FormsDesign Then oTalveRex.WordDocument.ToggleFormsDesign()
         ' For existing precedents, only the copy is saved without bound values. The originals are
         ' restored before the document is saved back under its own name.
-        If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin.Equals("Existing") Then
+        If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin = "Existing" Then
             removeListObjects = ClearCustomXMLAndContentControls(oTalveRex)
         End If
 
@@ -725,7 +725,7 @@ Public Module WordMiscellaneous
             StatusBarText = ReturnEnumDescription(WordAutomationAction.SaveDocumentVersion)
             System.Threading.Thread.Sleep(500)
         End If
-        If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin.Equals("Existing") Then
+        If oTalveRex.IsPrecedent AndAlso oTalveRex.Origin = "Existing" Then
             RestoreCustomXML(oTalveRex, removeListObjects)
         End If
 

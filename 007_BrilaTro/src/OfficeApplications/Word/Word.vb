@@ -873,7 +873,7 @@ Public Module Word
             ' Read-only or read-mode documents return Success without merging, so the caller
             ' carries on; Finally still re-protects the document.
             If oTalveRex.WordDocument.ReadOnly = True OrElse oTalveRex.DocumentInReadMode Then
-                MsgBox("This document is ReadOnly, or in Read Mode and cannot be merged.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                MsgBox("This document is ReadOnly, or in Read Mode and cannot be merged.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                 MergeDocumentMergeField = LEAPFunctionResult.Success
                 Exit Try
             End If
@@ -1203,7 +1203,7 @@ Public Module Word
 
                 Case Else
                     _logger.Debug("User tried to close the document while " + WordActions.ActionInProgress.ToString + " was running")
-                    MsgBox("Unable to close the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                    MsgBox("Unable to close the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                     ' Re-applies the last message so Word's status bar shows it again with the
                     ' application-name prefix.
                     StatusBarText = StatusBarText
@@ -1348,7 +1348,7 @@ Public Module Word
 
                 Case Else
                     _logger.Debug("User tried to print the document while " + WordActions.ActionInProgress.ToString + " was running")
-                    MsgBox("Unable to print the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                    MsgBox("Unable to print the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                     StatusBarText = StatusBarText
 
                     If My.Computer.Keyboard.CtrlKeyDown = True Then

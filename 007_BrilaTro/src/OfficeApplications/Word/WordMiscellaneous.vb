@@ -176,7 +176,7 @@ Public Module WordMiscellaneous
         If oTalveRex.ForceBodyBookmark Then
             If Not oTalveRex.WordDocument.Bookmarks.Exists("BODY") Then
                 DocumentContainsBodyBookmark = LEAPFunctionResult.Failure
-                MsgBox(MessageMissingBodyBookmark, MsgBoxStyle.MsgBoxSetForeground + MsgBoxStyle.Critical + MsgBoxStyle.Question, AutomationSettings.ApplicationName)
+                MsgBox(MessageMissingBodyBookmark, MsgBoxStyle.MsgBoxSetForeground + MsgBoxStyle.Critical, AutomationSettings.ApplicationName)
             End If
         End If
         _logger.Debug($"DocumentContainsBodyBookmark: {DocumentContainsBodyBookmark}")

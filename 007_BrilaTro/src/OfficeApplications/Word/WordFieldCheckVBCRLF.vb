@@ -95,7 +95,7 @@ Module WordFieldCheckVBCRLF
                                             ' The match is exact once tabs are removed and the
                                             ' ends trimmed, so any other spacing or quoting in the
                                             ' field code will not match.
-                                            If Trim(Replace(field.Code.ToString(), Chr(9), String.Empty)) = "IF Separate = " & "No".EncloseInQuotes() & " " & ("Deponent: " & Chr(19) & " MERGEFIELD EXECUTOR__Full_Legal_Descript_Mul " & Chr(21) & vbCr & "Date: ").EncloseInQuotes() & " " & (Chr(19) & " MERGEFIELD Deponent " & Chr(21)).EncloseInQuotes() Then
+                                            If Trim(Replace(field.Code.Text, Chr(9), String.Empty)) = "IF Separate = " & "No".EncloseInQuotes() & " " & ("Deponent: " & Chr(19) & " MERGEFIELD EXECUTOR__Full_Legal_Descript_Mul " & Chr(21) & vbCr & "Date: ").EncloseInQuotes() & " " & (Chr(19) & " MERGEFIELD Deponent " & Chr(21)).EncloseInQuotes() Then
                                                 ReplaceFieldWithResultText(field)
                                             End If
                                         End If

@@ -26,6 +26,8 @@ namespace Microsoft.Office.Interop.Word
         {
             var type = Type == null ? WdFieldType.wdFieldEmpty : (WdFieldType)Convert.ToInt32(Type);
             var code = (Field.Keyword(type) + " " + Convert.ToString(Text)).Trim();
+            // The code range of a field just deleted stands where that field stood, as in Word: the new field goes there.
+            if (Range.Story.Owner != null && !_doc.FieldList.Contains(Range.Story.Owner)) Range = Range.Story.Owner.Result;
             Range.Text = "";
             var field = new Field(_doc, Range.Story, Range.Start, " " + code + " ");
             _doc.FieldList.Add(field);
@@ -61,7 +63,7 @@ namespace Microsoft.Office.Interop.Word
         {
             _doc = doc;
             Anchor = new Range(story, at, at);
-            CodeStory = new Story(doc, story.Type, code);
+            CodeStory = new Story(doc, story.Type, code) { Owner = this };
         }
 
         internal static string Keyword(WdFieldType type) => Keywords.TryGetValue(type, out var k) ? k : "";

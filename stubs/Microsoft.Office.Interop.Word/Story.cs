@@ -19,6 +19,8 @@ namespace Microsoft.Office.Interop.Word
         private readonly List<WeakReference<Span>> _spans = new List<WeakReference<Span>>();
 
         public readonly WdStoryType Type;
+        /// <summary>The field whose code this story holds (field-code stories only).</summary>
+        public Field Owner;
 
         public Story(Document document, WdStoryType type = WdStoryType.wdMainTextStory, string text = "")
         {

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Extensions.DependencyInjection
 Imports Xunit
 
 ''' <summary>The LEAP merge file (tab-separated, a header row of field names, then one row per record).</summary>
@@ -49,6 +50,22 @@ Public Class MergeFileTests
             Assert.Equal({"Smith", ""}, oMerge.Fields(0).FieldValues.ToArray())
             Assert.Equal({"M-1", "M-2"}, oMerge.Fields(1).FieldValues.ToArray())
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALongFieldNameShortenedForWordXPIsRestoredByTheReversePass()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.CDEUser = New DirectoryInfo(Path.GetTempPath())
+        Const sLong As String = "Client__Full_Legal_Name_Of_The_First_Party"
+        Dim oDoc = New Microsoft.Office.Interop.Word.Application().Documents.Add()
+        oDoc.Fields.Add(oDoc.Content, Microsoft.Office.Interop.Word.WdFieldType.wdFieldMergeField, sLong)
+        Dim oTalveRex As New TalveRexument() With {.WordDocument = oDoc, .MergeFilePath = WriteMergeFile(sLong & vbCrLf & "Smith" & vbCrLf), .CodeUnique = Guid.NewGuid().ToString("N")}
+        Dim FieldNames = Function() oDoc.Fields.Cast(Of Object)().Select(Function(f) f.Code.Text.Trim()).ToArray()
+
+        Assert.Equal(LEAPFunctionResult.Success, OfficeApplications.Word.WordWordXPFieldInconsistency.Analyse38FieldLength(oTalveRex))
+        Assert.Equal({"MERGEFIELD CLIENTfull_legal_name_of_the_first_party"}, FieldNames())
+        Assert.Equal(LEAPFunctionResult.Success, OfficeApplications.Word.WordWordXPFieldInconsistency.RunNameChangeInReverse(oTalveRex))
+        Assert.Equal({"MERGEFIELD " & sLong}, FieldNames())
     End Sub
 
 End Class

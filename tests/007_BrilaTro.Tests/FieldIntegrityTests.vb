@@ -48,4 +48,13 @@ Public Class FieldIntegrityTests
         Assert.Null(oTalveRex.PreOpenMergeFieldNames)
     End Sub
 
+    <Fact>
+    Public Sub AFieldCodesKeywordIsDroppedWhateverItsCase()
+        Dim sFormat As String = String.Empty
+        Dim sName As String = " mergefield Client_Name \* Upper "
+        Assert.Equal(LEAPFunctionResult.Success, OfficeApplications.Word.WordMiscellaneous.GetFieldNameAndFormatSwitch(sFormat, sName))
+        Assert.Equal("Client_Name", sName)
+        Assert.Equal("\* Upper", sFormat)
+    End Sub
+
 End Class

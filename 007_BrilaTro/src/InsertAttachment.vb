@@ -37,7 +37,7 @@ Public Module InsertAttachment
 
     Private Function CanSaveAttachments(attachmentData As AttachmentData) As Boolean
         If Not attachmentData.IsMatterBased Then
-            MsgBox($"This email isn't associated with a {My.AutomationSettings.ApplicationName} Matter.", MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+            MsgBox($"This email isn't associated with a {My.AutomationSettings.ApplicationName} Matter.", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
             Return False
         End If
 

@@ -1108,7 +1108,7 @@ Public MustInherit Class TaskBase
             ' and its XML unchanged.
             If String.IsNullOrEmpty(oCriticalDate.<Value>.Value) Then
 
-                MsgBox(String.Format(My.Resources.MessageTaskMissingCriticalDateValue, oCriticalDate.<Name>.Value), MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                MsgBox(String.Format(My.Resources.MessageTaskMissingCriticalDateValue, oCriticalDate.<Name>.Value), MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                 Exit Sub
 
             End If

@@ -402,7 +402,7 @@ Public Module Excel
                 Case Else
                     _logger.Debug("User tried to close the workbook while " & ActionInProgress().ToString() & " was running")
                     MsgBox("Unable to close the workbook until the current " & My.AutomationSettings.ApplicationName & " process has completed.", _
-                        MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.MsgBoxSetForeground,
+                        MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground,
                         My.AutomationSettings.ApplicationName)
                     ' Reassigning rewrites the status bar with the stored unprefixed text,
                     ' restoring it after the message box without doubling the "RenmeNia: "
@@ -487,8 +487,7 @@ Public Module Excel
         ' Are there any workbooks open
         If ExcelApplication.Workbooks.Count = 0 Then
             ValidateWorkbookSelection = False
-            ' Critical (16) Or Question (32) makes 48, shown as the exclamation icon.
-            MsgBox("There are no Workbooks open.", MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+            MsgBox("There are no Workbooks open.", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
         End If
     End Function
 

@@ -625,6 +625,7 @@ Public Class SuperDiaryAPITask
             ' When the task moved between two non-empty matters, a removal message is also
             ' written for the old matter.
             If MatterGUID <> Guid.Empty And PreviousMatterGUID <> Guid.Empty And MatterGUID <> PreviousMatterGUID Then
+                messageId = Guid.NewGuid.ToString
                 Dim listTaskXml As XElement = OfficeApplications.Outlook.OutlookLeapMarkup.GetAddToListTaskXml(messageId, InstanceGuid, Me, ElriZaActions.RemoveFromMatter)
                 Tools.XML.XML.SaveXML(My.FilePaths.RequestXML(messageId).FullName, listTaskXml)
             End If

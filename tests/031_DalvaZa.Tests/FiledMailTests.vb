@@ -277,6 +277,22 @@ Public Class FiledMailTests
         Assert.Equal("Inbound LEAP Matter Based Emails", Host.Application.Session.GetItemFromID(mail.EntryID).Parent.Name)
     End Sub
 
+    ' Assign to Matter into one of the matter's folders (what the matter dialog hands back) files the mail in that folder:
+    ' its Save_Email request names the folder.
+    <Fact>
+    Public Sub AssigningAReceivedMailToAMattersFolderFilesItInThatFolder()
+        Dim mail = Host.Receive("Lease plan", "Ann Lee")
+        Dim folder = Guid.NewGuid().ToString()
+        Host.Explorer.ClearSelection()
+        Host.Explorer.AddToSelection(mail)
+        Dim boxes = Answering()
+        BrilaTro.OfficeApplications.Outlook.Emails.OutlookEmail.AssignEmailToMatter(Host.Explorer, Guid.NewGuid(), "F-203", folder, Nothing, False)
+        boxes.User.Stop()
+        Assert.Empty(boxes.Texts)
+
+        Assert.Equal(folder, SavedEmail("Lease plan").<FolderId>.Value)
+    End Sub
+
     ' A new mail to one To and one CC address, assigned to a matter of the user's matter list in its window and then sent,
     ' is filed once sent: Save_Email with its recipients and the current user as its sender.
     <Fact>

@@ -39,10 +39,10 @@ Friend Class fStaffList
             SettingsXML = New System.Xml.Linq.XElement(New XElement("fStaffList", ""))
         End If
         With SettingsXML
-            .Elements("Height").Value = Me.Height.ToString
+            .SetElementValue("Height", Me.Height.ToString)
             ' CStr on the enum stores its number, e.g. "1" for Ascending, not the name.
-            .Elements("SortDirection").Value = CStr(Me.SortDirection)
-            .Elements("Width").Value = Me.Width.ToString
+            .SetElementValue("SortDirection", CStr(Me.SortDirection))
+            .SetElementValue("Width", Me.Width.ToString)
         End With
         Call Tools.XML.XML.AddColumnXMLToXML(SettingsXML, lvStaff)
         Call My.AutomationSettings.SetFormSettings(SettingsXML)

@@ -61,10 +61,10 @@ Friend Class fSelectContacts
             SettingsXML = New XElement(oElement)
         End If
         With SettingsXML
-            .<Height>.Value = Me.Height.ToString
+            .SetElementValue("Height", Me.Height.ToString)
             ' The enum is stored as its number, e.g. "1" for Ascending.
-            .<SortDirection>.Value = SortDirection
-            .<Width>.Value = Me.Width.ToString
+            .SetElementValue("SortDirection", CStr(SortDirection))
+            .SetElementValue("Width", Me.Width.ToString)
             XML.AddColumnXMLToXML(SettingsXML, lvObjContacts)
             My.AutomationSettings.SetFormSettings(SettingsXML)
         End With

@@ -906,7 +906,7 @@ Public Class ucInsertFunctionView : Inherits UserControl
     End Sub
 
     Private Sub tvFunctions_DragEnter(sender As Object, e As DragEventArgs) Handles tvFunctions.DragEnter
-        e.Effect = DragDropEffects.Move
+        e.Effect = If(e.Data.GetDataPresent(GetType(TreeNode)), DragDropEffects.Move, DragDropEffects.None)
     End Sub
 
     Private Sub tvFunctions_DragOver(sender As Object, e As DragEventArgs) Handles tvFunctions.DragOver

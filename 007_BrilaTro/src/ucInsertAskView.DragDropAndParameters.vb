@@ -55,7 +55,7 @@ Partial Friend Class ucInsertAskView
             nodeToBeDisplace = tvAsks.Nodes(tvAsks.Nodes.Count - 1)
         End If
 
-        If nodeToBeDisplace IsNot Nothing AndAlso nodeToBeDisplace IsNot nodeToMove Then
+        If nodeToBeDisplace IsNot Nothing AndAlso nodeToBeDisplace IsNot nodeToMove AndAlso nodeToBeDisplace.Parent IsNot nodeToMove Then
             tvAsks.BeginUpdate()
 
             ' Detach the node before either helper reads nodeToBeDisplace.Index, so the index is

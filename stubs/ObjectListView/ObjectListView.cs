@@ -36,7 +36,7 @@ namespace BrightIdeasSoftware
         public object RowObject { get; }
     }
 
-    public class ObjectListView : ListView
+    public class ObjectListView : ListView, System.ComponentModel.ISupportInitialize
     {
         private readonly List<object> objects = new List<object>();
 
@@ -55,6 +55,10 @@ namespace BrightIdeasSoftware
         public IEnumerable Objects => objects;
 
         public OLVColumn GetColumn(int index) => (OLVColumn)Columns[index];
+
+        // The forms' designer code brackets its settings with these.
+        public void BeginInit() { }
+        public void EndInit() { }
 
         /// <summary>Shows the columns of AllColumns in the list, in their order.</summary>
         public void RebuildColumns()

@@ -610,6 +610,8 @@ Public NotInheritable Class ThisAddIn
     End Sub
 
     Private Sub ThisAddIn_Shutdown() Handles Me.Shutdown
+        RemoveHandler SystemEvents.SessionSwitch, AddressOf SystemEvents_SessionSwitch
+
         ' Clean-up runs before the task panes and the application reference are released. The
         ' shutdown does not wait for the startup thread.
         AddinAccessable.CleanUp()

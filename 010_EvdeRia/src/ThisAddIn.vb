@@ -119,6 +119,7 @@ Partial Public NotInheritable Class ThisAddIn
         ' The refresh handler is removed first so no ribbon refresh runs against objects being
         ' torn down.
         RemoveHandler BrilaTro.OfficeApplications.Excel.Excel.RefreshLEAPToolbar, AddressOf ShowHideControls
+        RemoveHandler Microsoft.Win32.SystemEvents.SessionSwitch, AddressOf SystemEvents_SessionSwitch
 
 
         BrilaTro.AddinAccessable.CleanUp()

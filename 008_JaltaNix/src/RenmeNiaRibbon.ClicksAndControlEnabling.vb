@@ -100,9 +100,6 @@ Partial Public Class RenmeNiaRibbon
     Private Sub RenmeNiaAdvancedFunctions_btnFormatFields_Click(sender As Object, e As RibbonControlEventArgs)
         SendEventNameToGoogle(sender.id.ToString, OutlookObjectType.RibbonControl, Nothing)
         FormatFields()
-        ' The flag is raised only after FormatFields has returned and before the default ribbon is
-        ' activated.
-        WordActions.ActionInProgress = True
         ThisAddIn.ActivateDefaultRibbon()
     End Sub
 

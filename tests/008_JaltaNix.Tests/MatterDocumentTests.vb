@@ -156,4 +156,16 @@ Public Class MatterDocumentTests
         Assert.False(ribbon.TabHome_grpRecoverToolbar.Visible)
     End Sub
 
+    ''' <summary>Format Fields (here on a document of no matter, where it does nothing) leaves the add-in ready: the
+    ''' field buttons still work on a matter document afterwards.</summary>
+    <Fact>
+    Public Sub FormatFields_LeavesTheOtherButtonsWorking()
+        _word.Host.Open(_word.MakeDocument("memo.xml"))
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnFormatFields")
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Formatted", document)
+        _word.Host.Click("RenmeNiaAdvancedFunctions_btnToggleFields")
+        Assert.True(document.MailMerge.ViewMailMergeFieldCodes)
+    End Sub
+
 End Class

@@ -135,6 +135,17 @@ Public Class LOAUtilityTests
         Assert.Equal("9d2b7c1e-4f3a-4b5c-8d6e-7f8091a2b3c4", oResponse.<Mailing_GUID>.Value)
     End Sub
 
+    ''' <summary>A request named on standard input as a shell's echo sends it, with the line's end.</summary>
+    <Fact>
+    Public Sub RequestNamedOnStandardInput_WithItsLineEnd_IsRun()
+        DesktopInstall.Save(Path.Combine(_desktop.Work, "Piped.xml"),
+            <LEAP_Data><Action>Prepare_Word_Mailing</Action><Mailing_GUID>5c0e1a2b-3d4f-4a5b-8c6d-7e8f9a0b1c2d</Mailing_GUID><%= Letter() %></LEAP_Data>)
+
+        _desktop.Run("", "Piped.xml" & vbLf)
+
+        Assert.Equal("0", FrontEndResponse("Piped").<Result>.Value)
+    End Sub
+
     ''' <summary>/C asks the user to close the running Office program; with none running it answers Success at once.</summary>
     <Fact>
     Public Sub SwitchC_AnswersSuccessWithNoWordRunningAndFailureForAnUnknownProgram()

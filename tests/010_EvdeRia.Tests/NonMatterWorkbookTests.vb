@@ -52,4 +52,18 @@ Public Class NonMatterWorkbookTests
         Assert.Same(workbook, host.Application.ActiveWorkbook)
     End Sub
 
+    ''' <summary>Save to Matter while the desktop program runs: when the matter dialog fails (WPF does not run here), the
+    ''' "Loading Matters..." window it was shown for goes away.</summary>
+    <Fact>
+    Public Sub SaveToMatter_HidesTheLoadingWindowWhenTheDialogFails()
+        _session.Host.Open(_session.MakeWorkbookFile("Fees.csv", "Item,Amount", "Search fee,120"))
+        Dim desktop = Path.Combine(_session.Instance.Root, "brilalio")
+        If Not File.Exists(desktop) Then File.Copy("/bin/sleep", desktop)
+        Using running = Process.Start(desktop, "60")
+            _session.Host.Click("TabHomeRenmeNia_btnSaveToLEAP")
+            running.Kill()
+        End Using
+        Assert.Equal("", BrilaTro.Tools.StatusForm.StatusFormMessage)
+    End Sub
+
 End Class

@@ -151,7 +151,7 @@ namespace Microsoft.Office.Interop.Excel
             var name = Convert.ToString(Name ?? NameLocal);
             Items.RemoveAll(n => string.Equals(n.Name, name, StringComparison.OrdinalIgnoreCase));
             var refersTo = Convert.ToString(RefersTo ?? RefersToLocal ?? "");
-            var created = new DefinedName(_wb, name, refersTo.StartsWith("=") ? refersTo : "=" + refersTo) { Visible = !(Visible is bool v) || v };
+            var created = new DefinedName(_wb, name, refersTo.StartsWith("=") ? refersTo : "=\"" + refersTo + "\"") { Visible = !(Visible is bool v) || v };
             Items.Add(created);
             _wb.Saved = false;
             return created;

@@ -193,15 +193,15 @@ Public Class FiledMailTests
     End Function
 
     ' Assign to Matter in a mail's window puts up the status window ("Loading Matters...") until the matter dialog hands it
-    ' back (that WPF dialog can't open here, so the window stays up); Assign attachments then shows its own "Loading
-    ' Matters..." in that window, and does not wait on the window forever.
+    ' back (that WPF dialog can't open here, and its failure hides the window: the window is put up as that step does);
+    ' Assign attachments then shows its own "Loading Matters..." in that window, and does not wait on the window forever.
     <Fact>
     Public Sub AssignAttachmentsWhileTheStatusWindowIsUpUpdatesIt()
         Dim attachment = Path.Combine(Instance.Root, "Lease.txt")
         File.WriteAllText(attachment, "Lease")
         Dim mail = Host.Receive("Lease attached", "Ann Lee", attachment)
         mail.Display()
-        Host.Invoke("Microsoft.Outlook.Mail.Read", "TabReadMessageGrpRenmeNia_btnAssignToMatter", "onAction", mail.GetInspector)
+        BrilaTro.Tools.StatusForm.StatusFormShow("Loading Matters...")
         Assert.True(SpinWait.SpinUntil(Function() StatusShown() = "Loading Matters...", 30000))
 
         Dim second As New Thread(Sub() Host.Invoke("Microsoft.Outlook.Mail.Read", "btnAttachments_AssignAttachments", "onAction", mail.GetInspector)) With {.IsBackground = True}
@@ -226,7 +226,7 @@ Public Class FiledMailTests
             db.Open()
             Call New Data.SQLite.SQLiteCommand("CREATE TABLE IF NOT EXISTS CardList (CardId TEXT); CREATE TABLE IF NOT EXISTS `Table` (RecordId TEXT, JSName TEXT);
                 CREATE TABLE IF NOT EXISTS MatterCards (MatterId TEXT, CardId TEXT, TableId TEXT, SubstitutionTableId TEXT)", db).ExecuteNonQuery()
-            For Each card In {("Ms Ann Lee", {"ann@lee.example", "ann.lee@firm.example"}), ("Bob Ray", {"bob@ray.example"})}
+            For Each card In {("Ms Ann Lee", {"ann@lee.example", "ann.lee@firm.example"}), ("Bob M Ray", {"bob@ray.example"})}
                 Dim id = Guid.NewGuid().ToString()
                 Dim insert As New Data.SQLite.SQLiteCommand("INSERT INTO CardList VALUES (@card); INSERT INTO MatterCards VALUES (@matter, @card, '12', NULL)", db)
                 insert.Parameters.AddWithValue("@card", id)
@@ -247,6 +247,8 @@ Public Class FiledMailTests
         Dim folder = Host.Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts).Folders("Matter #F-Lease terms")
         Assert.Equal({"ann.lee@firm.example", "ann@lee.example", "bob@ray.example"},
                      folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.Email1Address).OrderBy(Function(a) a))
+        ' The title goes from the first name; a middle initial stays.
+        Assert.Equal({"Ann Lee", "Ann Lee", "Bob M Ray"}, folder.Items.Cast(Of Outlook.ContactItem)().Select(Function(c) c.FirstName).OrderBy(Function(a) a))
     End Sub
 
     ' Assign to Matter on a received mail with an attachment (what the matter dialog hands back) files it for the desktop
@@ -273,6 +275,22 @@ Public Class FiledMailTests
         Assert.True(File.Exists(Path.Combine(folder, "MSG.MSG")))
         Assert.Equal("Invoice 42", File.ReadAllText(Path.Combine(folder, filed...<Attachment>.Single().@File_Name)))
         Assert.Equal("Inbound LEAP Matter Based Emails", Host.Application.Session.GetItemFromID(mail.EntryID).Parent.Name)
+    End Sub
+
+    ' Assign to Matter into one of the matter's folders (what the matter dialog hands back) files the mail in that folder:
+    ' its Save_Email request names the folder.
+    <Fact>
+    Public Sub AssigningAReceivedMailToAMattersFolderFilesItInThatFolder()
+        Dim mail = Host.Receive("Lease plan", "Ann Lee")
+        Dim folder = Guid.NewGuid().ToString()
+        Host.Explorer.ClearSelection()
+        Host.Explorer.AddToSelection(mail)
+        Dim boxes = Answering()
+        BrilaTro.OfficeApplications.Outlook.Emails.OutlookEmail.AssignEmailToMatter(Host.Explorer, Guid.NewGuid(), "F-203", folder, Nothing, False)
+        boxes.User.Stop()
+        Assert.Empty(boxes.Texts)
+
+        Assert.Equal(folder, SavedEmail("Lease plan").<FolderId>.Value)
     End Sub
 
     ' A new mail to one To and one CC address, assigned to a matter of the user's matter list in its window and then sent,

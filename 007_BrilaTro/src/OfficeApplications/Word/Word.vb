@@ -430,6 +430,8 @@ Public Module Word
                 oBookmark.Bookmarks.Add("CC")
             End If
 
+            InsertNewCCValues = LEAPFunctionResult.Success
+
         Catch ex As Exception
             _logger.Error(ex)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
@@ -871,7 +873,7 @@ Public Module Word
             ' Read-only or read-mode documents return Success without merging, so the caller
             ' carries on; Finally still re-protects the document.
             If oTalveRex.WordDocument.ReadOnly = True OrElse oTalveRex.DocumentInReadMode Then
-                MsgBox("This document is ReadOnly, or in Read Mode and cannot be merged.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                MsgBox("This document is ReadOnly, or in Read Mode and cannot be merged.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                 MergeDocumentMergeField = LEAPFunctionResult.Success
                 Exit Try
             End If
@@ -976,6 +978,7 @@ Public Module Word
             PerformMailMergeOperation = LEAPFunctionResult.Success
         Catch ex As Exception
             _logger.Error(ex)
+            ResetReadAndPrintMode(printViewMode, views, readMode)
         Finally
             If wordMergeTimer.IsRunning Then
                 wordMergeTimer.Stop()
@@ -1200,7 +1203,7 @@ Public Module Word
 
                 Case Else
                     _logger.Debug("User tried to close the document while " + WordActions.ActionInProgress.ToString + " was running")
-                    MsgBox("Unable to close the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                    MsgBox("Unable to close the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                     ' Re-applies the last message so Word's status bar shows it again with the
                     ' application-name prefix.
                     StatusBarText = StatusBarText
@@ -1345,7 +1348,7 @@ Public Module Word
 
                 Case Else
                     _logger.Debug("User tried to print the document while " + WordActions.ActionInProgress.ToString + " was running")
-                    MsgBox("Unable to print the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
+                    MsgBox("Unable to print the document until the current " & My.AutomationSettings.ApplicationName & " process has completed.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                     StatusBarText = StatusBarText
 
                     If My.Computer.Keyboard.CtrlKeyDown = True Then
@@ -2181,6 +2184,8 @@ Public Module Word
 
             oWorkingDocument.Close(0)
 
+            PrintWordDocument = LEAPFunctionResult.Success
+
         Catch ex As Exception
             _logger.Error(ex)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
@@ -2200,6 +2205,7 @@ Public Module Word
 
         Dim objCommentReport As Object = Nothing
         Dim objCommentsTable As Object = Nothing
+        Dim oReportWordApplication As Object = Nothing
 
         Try
 
@@ -2220,12 +2226,12 @@ Public Module Word
 
             If lMergeFiles.Count = 0 Then Exit Sub
 
-            ' Replaces the shared WordApplication reference with a new, hidden Word instance for
-            ' the report, which Finally quits.
-            WordApplication = CreateObject("Word.Application")
-            WordApplication.Visible = False
+            ' Creates a new, hidden Word instance for the report, kept apart from the shared
+            ' WordApplication reference, which Finally quits.
+            oReportWordApplication = CreateObject("Word.Application")
+            oReportWordApplication.Visible = False
 
-            objCommentReport = WordApplication.Documents.Add
+            objCommentReport = oReportWordApplication.Documents.Add
 
             With objCommentReport.PageSetup
                 .TopMargin = 60
@@ -2249,7 +2255,7 @@ Public Module Word
             Dim iCommentsTableCount As Integer = 1
 
             For Each oMergeFile As XElement In lMergeFiles
-                Dim objTempDoc As Object = WordApplication.Documents.Open(oMergeFile.Value)
+                Dim objTempDoc As Object = oReportWordApplication.Documents.Open(oMergeFile.Value)
 
                 ' Copies everything except the final character, through the system clipboard, so
                 ' the user's clipboard content is replaced.
@@ -2306,7 +2312,9 @@ Public Module Word
             _logger.Error(ex)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
         Finally
-            WordApplication.Quit()
+            If oReportWordApplication IsNot Nothing Then
+                oReportWordApplication.Quit()
+            End If
         End Try
 
     End Sub

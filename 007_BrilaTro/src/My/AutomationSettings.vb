@@ -762,7 +762,7 @@ Public Module AutomationSettings
             ' This runs after the reads, so a stored zero or negative value becomes 500.
             If MaxSearchRecords <= 0 Then MaxSearchRecords = 500
 
-            ' always set JSCalculationEngine to true #1197578
+            ' always set JSCalculationEngine to true
             JSCalculationEngineEnabled = True
             ' This overrides the value just read, so the next Save always writes False for
             ' SendDebugEmails.

@@ -732,12 +732,12 @@ Namespace OfficeApplications.Excel
 
                 Dim sExtension = Path.GetExtension(sFullPath)
                 If ".xlm".Equals(sExtension, StringComparison.InvariantCultureIgnoreCase) Then
-                    Rem GH-952: Convert .xlm to .xmls
+                    Rem Convert .xlm to .xmls
                     Dim asposeWorkbook = New Aspose.Cells.Workbook(sFullPath)
                     sFullPath = Path.ChangeExtension(sFullPath, "xlsm")
                     asposeWorkbook.Save(sFullPath, SaveFormat.Xlsm)
                 ElseIf ExcelDeclarations.EXCEL_LEGACY_FILE_EXTENSIONS.Any(Function(fileExt) fileExt.Equals(sExtension, StringComparison.InvariantCultureIgnoreCase)) Then
-                    Rem GH-922: convert xls to xlsx
+                    Rem convert xls to xlsx
                     Dim asposeWorkbook = New Aspose.Cells.Workbook(sFullPath)
                     sFullPath = Path.ChangeExtension(sFullPath, "xlsx")
                     asposeWorkbook.Save(sFullPath, SaveFormat.Xlsx)

@@ -721,7 +721,7 @@ Namespace OfficeApplications.Outlook
                     oCOMAddin.Connect = False
                     _logger.Debug(String.Format("Unloaded Addin: {0} ({1})", oCOMAddin.ProgId, oCOMAddin.Description))
                 ElseIf UCase(oCOMAddin.ProgId) = UCase("SalesforceForOutlook") Then
-                    'salesforceforoutlook addin erroring out, attempt to suppress custom ui errors. JIRA AN-672
+                    'salesforceforoutlook addin erroring out, attempt to suppress custom ui errors.
                     _logger.Debug("SuppressAddinCustomUIErrors for SalesforceForOutlook: " & SuppressAddinCustomUIErrors().ToString())
                 End If
 

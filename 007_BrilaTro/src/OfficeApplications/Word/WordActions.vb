@@ -382,7 +382,7 @@ Namespace OfficeApplications.Word
 
             End If
 
-            ' LP-3002 - Manual request to update bookmark fields
+            ' Manual request to update bookmark fields
             If (updateBookmarks) Then
                 ' Bookmark fields are updated after either path, and only when they were asked
                 ' for.
@@ -576,7 +576,7 @@ Namespace OfficeApplications.Word
                 '*** Does the document have any MergeFields or AutoFields
                 If (oSelection.Fields.Count >= 1 Or lPreMergeFieldCount >= 1) And oTalveRex.UseRenraRiaServices = False And My.AutomationSettings.ApplicationRunning(False, "") Then
 
-                    ' LP-4076 - BrilaTro replace fields with content controls affects the mailmerge fields
+                    ' BrilaTro replace fields with content controls affects the mailmerge fields
                     Call SetFieldDisplay(oTalveRex)
 
                     '*** List Of Fields
@@ -1085,7 +1085,6 @@ Namespace OfficeApplications.Word
                         oWordDocument = Word.WordApplication.Documents.Open(sNewDocName, , , , , , , , , , , False)
                         Threading.Thread.Sleep(2000)
 
-                        ' LP-3611
                         If (oTalveRex.MergeFieldsAndAutoFieldsCount > 0) Then
                             If (CInt(oWordDocument.MailMerge.MainDocumentType) = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdNotAMergeDocument) Then
                                 oWordDocument.MailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters
@@ -1417,10 +1416,9 @@ Namespace OfficeApplications.Word
 
                 End If
 
-                'LP-4837-Changes to insert fields in subbodies
+                'Changes to insert fields in subbodies
                 Dim displaySequence As String = oXML.<TableOrder>.Value
 
-                'Changes done for LP-4915
                 If (oXML.<TableCode>.Value = "-4") And (Not String.IsNullOrEmpty(oXML.<DisplaySequence>.Value)) Then
                     If (CDbl(oXML.<DisplaySequence>.Value) > 1) Then
                         displaySequence = oXML.<DisplaySequence>.Value
@@ -1440,7 +1438,6 @@ Namespace OfficeApplications.Word
                     Call customXml.AddSignatureCustomXml(objDocument.WordDocument, signature)
                 End If
 
-                'changes for LP-5523
                 WordXMLToLEAP.InsertFieldXML(oXML.<TableCode>.Value, displaySequence, oXML.<FieldCode>.Value, oXML.<FieldFormat>.Value, objDocument, isSignatureField)
 
                 RaiseEventRequestSent(Tools.Toolbox.ReturnEnumDescription(WordActions.WordAutomationAction.InsertField))

@@ -90,7 +90,7 @@ Namespace OfficeApplications.Word
 
                 End If
 
-                'Bug 1007 remove container fields from the sections of the document as well
+                'Remove container fields from the sections of the document as well
                 For Each oSection In oWordDocument.Sections
 
                     If Not oSection Is Nothing Then
@@ -532,7 +532,6 @@ Namespace OfficeApplications.Word
                 'add the missing fields result if there are missing fields
                 If sDocumentFields.Count > 0 Then
 
-                    'BUG 2949
                     heading = New XElement("Missing_Fields", "")
                     row = New XElement(heading)
 
@@ -547,16 +546,15 @@ Namespace OfficeApplications.Word
                     Next
 
                     xResponseData.Add(row)
-                    'END BUG 2949
 
                 End If
 
                 'everything checks out with the container and the precedent document. So save the template
-                'BUG 3474. For some reason the template does not get marked as saved when we loaded it up
+                'For some reason the template does not get marked as saved when we loaded it up
                 'by calling the app directly. So we need to do the saved=true part here
                 oTemplateDocument.Saved = True
 
-                'BUG 4644. The saved = true must also be set on the document so that the red full screen bar does not show
+                'The saved = true must also be set on the document so that the red full screen bar does not show
                 oWordDocument.Saved = True
 
 
@@ -665,7 +663,7 @@ Namespace OfficeApplications.Word
 
                 Next
 
-                'Bug 1007 remove container fields from the sections of the document as well
+                'Remove container fields from the sections of the document as well
                 For Each oSection In oWordDocument.Sections
 
                     If Not oSection Is Nothing Then
@@ -906,7 +904,7 @@ Namespace OfficeApplications.Word
                 ' For precedents only, the reason-for-change display is turned off before anything
                 ' is saved.
                 If m_oTalveRex.IsPrecedent Then
-                    'BUG 5860 - currently we cannot remove the container fields
+                    'Currently we cannot remove the container fields
                     'from the document in the flipped state therefore we will disable the show 
                     'reason for change checkbox and set it to false.
                     'we will have a less confusion
@@ -917,7 +915,7 @@ Namespace OfficeApplications.Word
                 m_oTalveRex.SaveDocument(False, False, False)
 
 
-                'Bug 1935 this is set, so that the visibility of the doc is not set
+                'This is set, so that the visibility of the doc is not set
                 'to True when it shouldn't be
                 WordActions.ActionInProgress(True) = WordActions.WordAutomationAction.ApplyContainer
 
@@ -926,7 +924,6 @@ Namespace OfficeApplications.Word
 
                 Word.WordApplication.ActiveWindow.View.ShowFieldCodes = False
 
-                'BUG 5299
                 'Hide the field codes for {Mail Merge} fields.
                 If m_oTalveRex.WordDocument.MailMerge.MainDocumentType = Microsoft.Office.Interop.Word.WdMailMergeMainDocType.wdFormLetters Then
                     m_oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
@@ -942,7 +939,7 @@ Namespace OfficeApplications.Word
                 'revert the field names so that the template is set up exactly like the document was
                 WordWordXPFieldInconsistency.RunNameChangeInReverse(m_oTalveRex)
 
-                'Bug 1892 - temporarily show the hidden text so the content control gets a chance to act
+                'Temporarily show the hidden text so the content control gets a chance to act
 
                 'show the hidden text or else things may get lost on the apply container
                 If (m_oTalveRex.WordDocument.ActiveWindow.View.ShowHiddenText <> True) Then
@@ -965,7 +962,7 @@ Namespace OfficeApplications.Word
                 CreateApplyContainerBookmarkContentData(m_oTalveRex)
 
 
-                'Bug 1892 - hide the hidden text again so the content control gets a chance to act
+                'Hide the hidden text again so the content control gets a chance to act
                 If (boolShowHiddenText = True) Then
 
                     m_oTalveRex.WordDocument.ActiveWindow.View.ShowHiddenText = False
@@ -976,7 +973,7 @@ Namespace OfficeApplications.Word
                 'mark the template as saved so that the user does not get prompted to save that
                 m_oTalveRex.WordDocument.Saved = True
 
-                'BUG 2820: MT Annotations
+                'MT Annotations
                 'Save the template before we call the addin
                 Word.SaveLEAPTemplate(m_oTalveRex.WordDocument)
 
@@ -986,14 +983,14 @@ Namespace OfficeApplications.Word
 
                 m_oTalveRex.TimeEntry.Stop()
 
-                'BUG 2333 remember how many documents were open before the close so we know how many 
+                'Remember how many documents were open before the close so we know how many 
                 'documents should be open after the xml was added to the precedent
                 iDocumentsCount = Word.WordApplication.Documents.Count
 
                 m_oTalveRex.CloseInProgress = True
 
-                'Bug 1204. Shut down the original precedent document. This will stop the prompt from asking if the LEAP document should be saved or not
-                'Bug 1934 - save the precedent before the apply container gets run since the apply container
+                'Shut down the original precedent document. This will stop the prompt from asking if the LEAP document should be saved or not
+                'Save the precedent before the apply container gets run since the apply container
                 'may not have left the document in the state where it can be saved. So to avoid an error - if
                 'the file gets corrupted - the error will be shown. This causes the app not to work correctly for
                 'the user. So we save the doc here so that the flipping into the container has a chance to work and
@@ -1010,11 +1007,11 @@ Namespace OfficeApplications.Word
                 'write the response data to the Automation_Output.LEAP file
                 BrilaTro.Tools.XML.XML.SaveXML(My.FilePaths.FilePaths.AutomationOutputFileNamePath.FullName, xResponseData)
 
-                'BUG 2333 set the document collection object to nothing so that the CheckForFiles does not try to open it again
+                'Set the document collection object to nothing so that the CheckForFiles does not try to open it again
                 m_oTalveRex.WordDocument = Nothing
 
                 'remove the document collection object so the leap user can flip in again
-                'Bug 1917 - add the doc to the history collection
+                'Add the doc to the history collection
                 Word.DocumentCollectionHistory.Add(m_oTalveRex)
                 ' Added to the history before removal, so a lookup during the wait below still
                 ' finds it.
@@ -1023,7 +1020,7 @@ Namespace OfficeApplications.Word
                 WordActions.ActionInProgress(True) = WordActions.WordAutomationAction.None
 
 
-                'Bug 1917 - wait for the word documents to close - we have added the doc to the history so that the lookup
+                'Wait for the word documents to close - we have added the doc to the history so that the lookup
                 'to see if it is a mirror doc is correct - otherwise there is some race condition and the user is back in
                 'a side normal document instead of a mirrored document. The system says is not normal or mirror and this bug
                 'follows
@@ -1035,7 +1032,6 @@ Namespace OfficeApplications.Word
                     ' without raising.
                     If Word.WordApplication.Documents.Count = iDocumentsCount - 1 Then
 
-                        'bug 1892
                         'everything is done. Now user can flip into the container directly if they want
                         If (Word.DocumentCollection.Count = 0 AndAlso m_oTalveRex.UseRenraRiaServices = False AndAlso My.AutomationSettings.ApplicationRunning(False, "")) Then
 

@@ -40,9 +40,9 @@ Module WordFieldCheckVBCRLF
     ''' holds a line break. A grouped shape stops at the first item that reports one.
     ''' </summary>
     Private Function CheckFieldValueWithinShape(oShape As Object, bPerformFix As Boolean, sDocumentName As String) As Boolean
-        ''TFS 12181 : The macro performs a check on the provided document for fields content and 1 or more CR/LF
-        ''TFS 12181 : Also performs a check for the following ‘if’ merge field rule which will also contain 1 or more CR/LF 
-        ''TFS 17457 : The macro should loop through shapes in the header/footer
+        ''The macro performs a check on the provided document for fields content and 1 or more CR/LF
+        ''Also performs a check for the following ‘if’ merge field rule which will also contain 1 or more CR/LF 
+        ''The macro should loop through shapes in the header/footer
 
         Dim bReturn As Boolean
 
@@ -73,8 +73,8 @@ Module WordFieldCheckVBCRLF
     End Function
 
     Private Function ProcessFields(oFields As Object, bPerformFix As Boolean, sDocumentName As String) As Boolean
-        ''TFS 12181 : The macro performs a check on the provided document for fields content and 1 or more CR/LF
-        ''TFS 12181 : Also performs a check for the following ‘if’ merge field rule which will also contain 1 or more CR/LF 
+        ''The macro performs a check on the provided document for fields content and 1 or more CR/LF
+        ''Also performs a check for the following ‘if’ merge field rule which will also contain 1 or more CR/LF 
 
         Dim bReturn As Boolean = False
 

@@ -116,7 +116,7 @@ Friend Module WordFunctionalityMessages
                 Word.SaveLEAPTemplate(w)
 
                 'Always when the template is opened from Admin or a cancel is called on a pdf preview exe
-                'BUG#2678 resolved by avoiding the save prompt using a Saved property when the oword document is Closed
+                'Avoids the save prompt by using a Saved property when the oword document is Closed
                 w.Saved = True
 
                 'CREATE NEW ADMIN XML FILE IF NECESSARY

@@ -581,7 +581,7 @@ Public Module WordMiscellaneous
                     oTalveRex.ShowESignatureFields()
                 End If
 
-                If wordSetting.ShadeContentControlFields Then ' SONARE-1255
+                If wordSetting.ShadeContentControlFields Then
                     _fieldHighlightService.HighlightAllFields(talveRexument)
                 End If
 

@@ -274,13 +274,10 @@ Public Module OutlookAppointment
                 Case OutlookAppointment.AppointmentEvents.Write
                     UpdateorDeleteZoomAppointment(oAppointment)
 
-                    '*****MP CHANGE MP-1786*****
-                    '* Summary: Donot save appointment again if changes already saved individually e.g via Assign to matter action.
+                    'Donot save appointment again if changes already saved individually e.g via Assign to matter action.
                     If oAppointment.ByPassWriteEvent(bCancel) = LEAPFunctionResult.Success Then
                         oAppointment.SaveAppointment()
                     End If
-
-                    '**End MP-1786**
 
                     If DirectCast(oAppointment, LEAPAppointment).AppointmentBeforePaste = True Then
                         oAppointment.CloseAppointment()
@@ -297,7 +294,6 @@ Public Module OutlookAppointment
 
     End Sub
 
-    'MP-3255
     Private Sub AddAppointmentCategory(appt As Microsoft.Office.Interop.Outlook.AppointmentItem, category As String)
         If String.IsNullOrEmpty(appt.Categories) Then
             appt.Categories = category
@@ -537,7 +533,6 @@ Public Module OutlookAppointment
                             End If
                         Case UCase("Subject")
 
-                            'METASD-4943
                             If My.OutlookSettings.IncludeClientNameInSubject AndAlso
                                Not IsNothing(oXML.<AppointmentInformation>.<Client_Name>.FirstOrDefault()) Then
                                 oLEAPAppointment.AppointmentItem.Subject =
@@ -680,7 +675,6 @@ Public Module OutlookAppointment
                     MsgBox("An error was encountered when trying to create an appointment.", MsgBoxStyle.OkOnly, "Lawdesk")
                     Exit Sub
                 End If
-                'found its no.1 issue in MP-755
                 'Normally Back end prevents it from going to Outlook when Crit Date is repeatedly used. But a bug with Outlook intercept triggers occasinally results in
                 'folks going to Addappointment function multiple times during server load etc.
                 'So to add safety to the system , adding checks in Outlook users will only see an error message if they try to exploit this issue ,
@@ -1109,7 +1103,7 @@ Public Module OutlookAppointment
                                     System.Windows.Forms.MessageBox.Show("Please install the Microsoft Teams Meeting Add-in.")
                                 End If
                             End If
-                        Case "RequiredAttendees"  '' prioritize front end data for appointment has been created from - METASD-805
+                        Case "RequiredAttendees"  '' prioritize front end data for appointment has been created from
                             oAppointment.RequiredAttendees = GetAttendeeString(oPropertyXML.Value)
                         Case "OptionalAttendees"
                             oAppointment.OptionalAttendees = GetAttendeeString(oPropertyXML.Value)
@@ -1130,7 +1124,7 @@ Public Module OutlookAppointment
         End If
 
         ' This should only be done for Webapp superdiary appointments
-        ' METASD-7459: As we are not using AutoCAT in some cases (text contacts list) , there is risk of duplicate IDs. Therefore,
+        ' As we are not using AutoCAT in some cases (text contacts list) , there is risk of duplicate IDs. Therefore,
         ' not sending isrequired=true will not update the New appts recipients list from front end
         If sdAppointment.IsNew Then
             For Each subscriber In sdAppointment.Attendees

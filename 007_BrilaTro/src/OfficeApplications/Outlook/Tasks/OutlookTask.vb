@@ -448,7 +448,7 @@ Partial Public Module OutlookTask
         Dim objLEAPTask As LEAPTask = Nothing
 
         Try
-            'SDA-3805 - Validate the task object before initializing
+            'Validate the task object before initializing
             If Not IsNothing(oTaskItem) AndAlso GetItemFromCollection(oTaskItem, objLEAPTask) = 0 Then
 
                 Dim checker As ISuperDiaryChecker = New SuperDiaryChecker(New SuperDiaryOutlookItem(oTaskItem))
@@ -603,7 +603,7 @@ Partial Public Module OutlookTask
         Dim objLEAPTask As SuperDiaryAPITask = Nothing
 
         Try
-            'SDA-3805 - Validate the task object before initializing
+            'Validate the task object before initializing
             If Not IsNothing(oTaskItem) Then
 
                 ' A non-zero result means the item is not in the diary collection. In that case
@@ -704,7 +704,7 @@ Partial Public Module OutlookTask
         Try
             Dim bDisplayCurrentUserMessage As Boolean = DisplayTaskMessages(oXML)
 
-            'SDA-3805 - Instantiate Outlook before checking if it has been got
+            'Instantiate Outlook before checking if it has been got
             If IsNothing(Outlook.OutlookApplication) Then
                 _logger.Debug("TaskAutomationEvent: The Outlook Application object is nothing")
                 Exit Try
@@ -1389,10 +1389,10 @@ Partial Public Module OutlookTask
         ' task.
         Dim linkedOwner As String = If(oTaskXML IsNot Nothing, oTaskXML.<LinkedOwner>.<Address>.Value, String.Empty)
 
-        ' AP-28392 - MAPI Action deleting records automatically
+        ' MAPI Action deleting records automatically
         If (Not String.IsNullOrEmpty(linkedOwner) AndAlso SuperDiary.IsDefaultMailboxAndLinkedEmailTheSame(linkedOwner, OlDefaultFolders.olFolderTasks)) OrElse (
             oTaskItem.Ownership <> OlTaskOwnership.olDelegatedTask) Then
-            ' SDA-3992 - Disable Legacy Task automation if SubscribedToTaskNotification is set to false
+            ' Disable Legacy Task automation if SubscribedToTaskNotification is set to false
             If SuperDiary.SubscribedToTaskNotifications = False Then
                 Return Nothing
             End If

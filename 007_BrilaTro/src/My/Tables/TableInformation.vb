@@ -28,7 +28,7 @@ Module TableInformation
         GetTableXMLFromTableList = Nothing
         Try
             If LoadList() = LEAPFunctionResult.Success Then
-                Dim oResults = From oRecord In ListXML.Elements Where CStr(oRecord.Elements("TableId").Value) = sTableId
+                Dim oResults = From oRecord In ListXML.Elements Where oRecord.Elements("TableId").Value = sTableId
                 ' Returns Nothing when the TableId matches no entry or more than one.
                 If oResults.Count = 1 Then
                     GetTableXMLFromTableList = oResults.First
@@ -44,7 +44,7 @@ Module TableInformation
         IsSingleton = False
         Try
             If LoadList() = LEAPFunctionResult.Success Then
-                Dim oTable As XElement = ListXML.Elements.Where(Function(oRecord) CStr(oRecord.Elements("TableId").Value) = sTableId).FirstOrDefault
+                Dim oTable As XElement = ListXML.Elements.Where(Function(oRecord) oRecord.Elements("TableId").Value = sTableId).FirstOrDefault
                 If Not IsNothing(oTable) Then
                     ' Only the exact lowercase "true" counts, so "True" or a missing element gives
                     ' False.
@@ -117,7 +117,7 @@ Module TableInformation
         Dim oSourceXML As XElement
         Try
             If Not IsNothing(ListXML) Then
-                If CDate(LastListChange) = FilePaths.TableListXML.LastWriteTime Then
+                If LastListChange = FilePaths.TableListXML.LastWriteTime Then
                     Return LEAPFunctionResult.Success
                 End If
             End If
@@ -175,7 +175,7 @@ Module TableInformation
                                 Dim oExistingTableNode As XElement
                                 ' Only the first entry with this TableId is removed, and the
                                 ' shadow copy is then added at the end of the list.
-                                oExistingTableNode = (From oRecord In ListXML.Elements Where CStr(oRecord.Elements("TableId").Value) = CStr(oShadowTableXML.Elements("TableId").Value)).FirstOrDefault
+                                oExistingTableNode = (From oRecord In ListXML.Elements Where oRecord.Elements("TableId").Value = oShadowTableXML.Elements("TableId").Value).FirstOrDefault
                                 If Not IsNothing(oExistingTableNode) Then
                                     oExistingTableNode.Remove()
                                 End If

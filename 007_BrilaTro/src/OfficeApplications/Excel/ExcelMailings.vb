@@ -204,7 +204,7 @@ Namespace OfficeApplications.Excel
                 ' The data source is checked after the workbook opens but before Merge, so a
                 ' missing file stops the merge.
                 If Not .MergeFilePath.Exists Then
-                    Throw New FileNotFoundException($"Unable to locate the data source for this Workbook({CStr(.MergeFilePath.FullName)})")
+                    Throw New FileNotFoundException($"Unable to locate the data source for this Workbook({.MergeFilePath.FullName})")
                 End If
 
                 .RunNameChange = True
@@ -278,7 +278,7 @@ Namespace OfficeApplications.Excel
                         ' A workbook matches when its trimmed name value is a GUID that the mailing
                         ' GUID text contains. The first workbook with any such name wins.
                         Dim oNameGuid As Guid
-                        If Guid.TryParse(strCustomDataName, oNameGuid) AndAlso (CStr(oXML.<Mailing_GUID>.Value).ToString.Contains(strCustomDataName)) Then
+                        If Guid.TryParse(strCustomDataName, oNameGuid) AndAlso (oXML.<Mailing_GUID>.Value.Contains(strCustomDataName)) Then
                             blnExitLoop = True
                             Exit For
                         End If

@@ -35,10 +35,10 @@ Namespace OfficeApplications.Outlook
                 oXMLElement.Add(New XElement("All_Day_Event"))
                 oXMLElement.Element("All_Day_Event").Add(oLEAPAppointment.AppointmentItem.AllDayEvent)
                 oXMLElement.Add(New XElement("Busy_Status"))
-                oXMLElement.Element("Busy_Status").Add(CType(oLEAPAppointment.AppointmentItem.BusyStatus.ToString, String))
+                oXMLElement.Element("Busy_Status").Add(oLEAPAppointment.AppointmentItem.BusyStatus.ToString)
                 oXMLElement.Add(New XElement("End_DateTime"))
                 ' Empty placeholder. AddValidDate below is passed this same element name.
-                oXMLElement.Element("End_DateTime").Add(CType("", String))
+                oXMLElement.Element("End_DateTime").Add("")
                 oXMLElement.Add(New XElement("Location"))
                 oXMLElement.Element("Location").Add(oLEAPAppointment.AppointmentItem.Location)
                 oXMLElement.Add(New XElement("Organiser"))
@@ -47,12 +47,12 @@ Namespace OfficeApplications.Outlook
                 oXMLElement.Element("Reminder_Minutes").Add(oLEAPAppointment.AppointmentItem.ReminderMinutesBeforeStart)
                 oXMLElement.Add(New XElement("Start_DateTime"))
                 ' Empty placeholder. AddValidDate below is passed this same element name.
-                oXMLElement.Element("Start_DateTime").Add(CType("", String))
+                oXMLElement.Element("Start_DateTime").Add("")
                 oXMLElement.Add(New XElement("Subject"))
                 oXMLElement.Element("Subject").Add(oLEAPAppointment.AppointmentItem.Subject)
 
                 oXMLElement.Add(New XElement("Attendees"))
-                oXMLElement.Element("Attendees").Add(CType(oLEAPAppointment.AppointmentItem.RequiredAttendees.ToString, String))
+                oXMLElement.Element("Attendees").Add(oLEAPAppointment.AppointmentItem.RequiredAttendees.ToString)
 
                 'Convert to UTC and output in a standard format before setting in the XElement
                 Dim lastModificationTime = CType(oLEAPAppointment.AppointmentItem.LastModificationTime, DateTime)
@@ -62,7 +62,7 @@ Namespace OfficeApplications.Outlook
                 lastModificationTime = lastModificationTime.ToUniversalTime
                 Dim strLastModificationTime = lastModificationTime.ToString("u")
                 oXMLElement.Add(New XElement("Last_Modification_Time"))
-                oXMLElement.Element("Last_Modification_Time").Add(CType(strLastModificationTime, String))
+                oXMLElement.Element("Last_Modification_Time").Add(strLastModificationTime)
 
                 ' The Online block is written only when a provider meeting ID exists. MeetingId or
                 ' Provider can still be Nothing, and LINQ to XML ignores Nothing content, so those
@@ -75,13 +75,13 @@ Namespace OfficeApplications.Outlook
                     xeOnline.Add(New XAttribute("IsOnline", "true"))
 
                     xeOnline.Add(New XElement("MeetingId"))
-                    xeOnline.Element("MeetingId").Add(CType(oLEAPAppointment.OnlineMeetingID, String))
+                    xeOnline.Element("MeetingId").Add(oLEAPAppointment.OnlineMeetingID)
 
                     xeOnline.Add(New XElement("Provider"))
-                    xeOnline.Element("Provider").Add(CType(oLEAPAppointment.OnlineProvider, String))
+                    xeOnline.Element("Provider").Add(oLEAPAppointment.OnlineProvider)
 
                     xeOnline.Add(New XElement("ProviderMeetingId"))
-                    xeOnline.Element("ProviderMeetingId").Add(CType(oLEAPAppointment.OnlineProviderMeetingID, String))
+                    xeOnline.Element("ProviderMeetingId").Add(oLEAPAppointment.OnlineProviderMeetingID)
                 End If
 
                 'Set the calendar - time zones
@@ -91,9 +91,9 @@ Namespace OfficeApplications.Outlook
                 Dim endTimeZone As String = oLEAPAppointment.AppointmentItem.EndTimeZone.ID
 
                 oXMLElement.Add(New XElement("Start_DateTime_TimeZone"))
-                oXMLElement.Element("Start_DateTime_TimeZone").Add(CType(startTimeZone, String))
+                oXMLElement.Element("Start_DateTime_TimeZone").Add(startTimeZone)
                 oXMLElement.Add(New XElement("End_DateTime_TimeZone"))
-                oXMLElement.Element("End_DateTime_TimeZone").Add(CType(endTimeZone, String))
+                oXMLElement.Element("End_DateTime_TimeZone").Add(endTimeZone)
 
                 ' OriginalDate takes the start time in the start zone. It differs from
                 ' Start_DateTime only in the last argument.
@@ -104,7 +104,7 @@ Namespace OfficeApplications.Outlook
                 ' Billable is written only when automatic time recording is enabled.
                 If [Public].PublicInformation.AutoTimeEnabled Then
                     oXMLElement.Add(New XElement("Billable"))
-                    oXMLElement.Element("Billable").Add(CType(oLEAPAppointment.IsBillable, Boolean))
+                    oXMLElement.Element("Billable").Add(oLEAPAppointment.IsBillable)
                 End If
 
 
@@ -336,13 +336,13 @@ Namespace OfficeApplications.Outlook
                 xeOnline.Add(New XAttribute("IsOnline", "true"))
 
                 xeOnline.Add(New XElement("MeetingId"))
-                xeOnline.Element("MeetingId").Add(CType(superDiaryAPIAppointment.OnlineMeetingID, String))
+                xeOnline.Element("MeetingId").Add(superDiaryAPIAppointment.OnlineMeetingID)
 
                 xeOnline.Add(New XElement("Provider"))
-                xeOnline.Element("Provider").Add(CType(superDiaryAPIAppointment.OnlineProvider, String))
+                xeOnline.Element("Provider").Add(superDiaryAPIAppointment.OnlineProvider)
 
                 xeOnline.Add(New XElement("ProviderMeetingId"))
-                xeOnline.Element("ProviderMeetingId").Add(CType(superDiaryAPIAppointment.OnlineProviderMeetingID, String))
+                xeOnline.Element("ProviderMeetingId").Add(superDiaryAPIAppointment.OnlineProviderMeetingID)
             End If
 
             xeOut.Add(xeAppt)
@@ -360,7 +360,7 @@ Namespace OfficeApplications.Outlook
                 ''If a precedent add in the reason for change
                 If oPelvaVik.IsPrecedent Then
                     oBasicXML.Add(New XElement("Reason"))
-                    oBasicXML.Element("Reason").Add(CType(oPelvaVik.PrecedentChangeReason, String))
+                    oBasicXML.Element("Reason").Add(oPelvaVik.PrecedentChangeReason)
                 End If
                 BrilaTro.Tools.XML.XML.SaveXML(My.FilePaths.FilePaths.AutomationOutputFileNamePath.FullName, oBasicXML)
             Catch ex As Exception

@@ -279,9 +279,9 @@ Public Module OutlookAppointment
                         oAppointment.SaveAppointment()
                     End If
 
-                    If DirectCast(oAppointment, LEAPAppointment).AppointmentBeforePaste = True Then
+                    If oAppointment.AppointmentBeforePaste = True Then
                         oAppointment.CloseAppointment()
-                        Outlook.LEAPAppointmentCollection.Remove(DirectCast(oAppointment, LEAPAppointment).AppointmentGUID)
+                        Outlook.LEAPAppointmentCollection.Remove(oAppointment.AppointmentGUID)
                     End If
 
                 Case Else

@@ -112,13 +112,13 @@ Namespace OfficeApplications.Outlook
             Dim oExceptions As New List(Of String)
 
             Try
-                RemoveContactsFolder(Outlook.OutlookApplication.Session.GetDefaultFolder(10), oExceptions)
+                RemoveContactsFolder(Outlook.OutlookApplication.Session.GetDefaultFolder(olFolderContacts), oExceptions)
 
                 ' The first pass runs before the recorded exceptions are loaded, so it attempts
                 ' every Matter folder; only the second pass checks the recorded entry IDs.
                 GetExceptions(oExceptions, OutlookDeletionExceptions.ContactFolderException)
 
-                RemoveContactsFolder(Outlook.OutlookApplication.Session.GetDefaultFolder(3), oExceptions)
+                RemoveContactsFolder(Outlook.OutlookApplication.Session.GetDefaultFolder(olFolderDeletedItems), oExceptions)
 
                 eResult = LEAPFunctionResult.Success
             Catch ex As Exception
@@ -323,7 +323,7 @@ Namespace OfficeApplications.Outlook
             Try
                 If ContactsFolderInUse(sMatterFileNumber, oItem) Then Return
 
-                For Each oSearchFolder In Outlook.OutlookApplication.Session.GetDefaultFolder(10).Folders
+                For Each oSearchFolder In Outlook.OutlookApplication.Session.GetDefaultFolder(olFolderContacts).Folders
                     ' The name match here ignores case, but DeleteContactFolder's "Matter #"
                     ' prefix check is case-sensitive, so a folder found in a different case is not
                     ' deleted.

@@ -852,12 +852,12 @@ Public Module Word
         ' Runs before the file is attached as the data source.
         FixMergeFile(oTalveRex.MergeFilePath)
 
-        oTalveRex.WordDocument.MailMerge.MainDocumentType = 0
+        oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters
 
         If PerformMailMergeOperation(oTalveRex) = LEAPFunctionResult.Failure Then
             MsgBox("The document merge was unsuccessful. Please restart Word and try again.", MsgBoxStyle.Information, My.AutomationSettings.ApplicationName)
             ErrorHandlerUtils.ShowUnexpectedError(New BrilaTroException("PerformMailMergeOperation was unsuccessful"), False)
-            oTalveRex.WordDocument.MailMerge.MainDocumentType = 0
+            oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters
             Return False
         End If
 
@@ -1467,7 +1467,7 @@ Public Module Word
 
             ' The document's data source file is written before Word opens it as the merge source.
             StatusForm.StatusFormShow($"Importing document to {PublicInformation.ApplicationName}...")
-            oTalveRex.WordDocument.MailMerge.MainDocumentType = 0
+            oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters
 
             WordMiscellaneous.CreateDataSourceFile(oTalveRex.MergeFilePath, oTalveRex.WordDocument)
             oTalveRex.WordDocument.MailMerge.OpenDataSource(oTalveRex.MergeFilePath)
@@ -2182,7 +2182,7 @@ Public Module Word
                 _logger.Error(ex)
             End Try
 
-            oWorkingDocument.Close(0)
+            oWorkingDocument.Close(wdDoNotSaveChanges)
 
             PrintWordDocument = LEAPFunctionResult.Success
 
@@ -2271,7 +2271,7 @@ Public Module Word
                     .Cells(3).Range.Paste()
                 End With
 
-                objTempDoc.Close(0)
+                objTempDoc.Close(wdDoNotSaveChanges)
                 iCommentsTableCount += 1
             Next
 
@@ -2306,7 +2306,7 @@ Public Module Word
                 _logger.Error(ex)
             End Try
 
-            objCommentReport.Close(0)
+            objCommentReport.Close(wdDoNotSaveChanges)
 
         Catch ex As Exception
             _logger.Error(ex)

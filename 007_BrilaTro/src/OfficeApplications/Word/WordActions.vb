@@ -631,7 +631,7 @@ Namespace OfficeApplications.Word
 
                     ' MainDocumentType 0 is wdFormLetters. The mail merge field code view is
                     ' toggled only for form letter documents.
-                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                         oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = Not CBool(oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes)
                     End If
                 End If
@@ -792,7 +792,7 @@ Namespace OfficeApplications.Word
                 Dim oCustomPart As Microsoft.Office.Core.CustomXMLPart = oTalveRex.LEAPWordCustomPart
                 BrilaTro.WordCustomPart.LEAPWordCustomPartTools.WriteOneElement(oCustomPart, "UserRequestedUpdate", "True")
 
-                If CInt(oTalveRex.WordDocument.MailMerge.MainDocumentType) = 0 Then
+                If CInt(oTalveRex.WordDocument.MailMerge.MainDocumentType) = wdFormLetters Then
                     oTalveRex.ActiveWindowFieldCodes = Word.WordApplication.ActiveWindow.View.ShowFieldCodes
                     oTalveRex.MailMergeFieldCodes = oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes
                 End If
@@ -1153,7 +1153,7 @@ Namespace OfficeApplications.Word
 
                         End With
 
-                        If oWord.MailMerge.MainDocumentType = 0 Then
+                        If oWord.MailMerge.MainDocumentType = wdFormLetters Then
                             oWord.MailMerge.ViewMailMergeFieldCodes = False
 
 
@@ -1412,7 +1412,7 @@ Namespace OfficeApplications.Word
                     objDocument.ActiveWindowFieldCodes = Word.WordApplication.ActiveWindow.View.ShowFieldCodes
 
                     ' Disable ViewMailMergeFieldCodes
-                    If objDocument.WordDocument.MailMerge.MainDocumentType = 0 Then objDocument.MailMergeFieldCodes = objDocument.WordDocument.MailMerge.ViewMailMergeFieldCodes
+                    If objDocument.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then objDocument.MailMergeFieldCodes = objDocument.WordDocument.MailMerge.ViewMailMergeFieldCodes
 
                 End If
 

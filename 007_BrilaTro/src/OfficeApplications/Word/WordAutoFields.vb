@@ -194,7 +194,7 @@ Friend Module WordAutoFields
     Private Sub FieldAction_SpellChecker(oTalveRex As TalveRexument)
         For Each oField In oTalveRex.DocumentFields
             With oField.Field.Result
-                .LanguageID = 3081
+                .LanguageID = wdEnglishAUS
                 ' NoProofing is cleared so that spell checking covers field results.
                 .NoProofing = False
             End With

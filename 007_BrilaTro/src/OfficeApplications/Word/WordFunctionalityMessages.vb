@@ -66,7 +66,7 @@ Friend Module WordFunctionalityMessages
 
             ' -1 is wdNotAMergeDocument, which removes the mail merge setup so the saved copy is
             ' no longer tied to the data source.
-            oTalveRex.WordDocument.MailMerge.MainDocumentType = -1
+            oTalveRex.WordDocument.MailMerge.MainDocumentType = wdNotAMergeDocument
 
             Dim customPart = oTalveRex.LEAPWordCustomPart
             ' The custom part is read again before each deletion instead of reusing the first
@@ -249,7 +249,7 @@ Friend Module WordFunctionalityMessages
 
         Try
 
-            oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 'WdMailMergeMainDocType.wdFormLetters
+            oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters
 
             ' Printing happens only when the merge file check returns wdFieldNoError. Any other
             ' result leaves the method without printing or showing a message.
@@ -301,7 +301,7 @@ Friend Module WordFunctionalityMessages
 
                         If My.WordSettings.ShowPrintDialog Then
                             'ShowPrintDialog setting allows system to show a Print Dialog. FUNCTIONALITY: Printing of multiple copies
-                            Word.WordApplication.Dialogs(88).Show() 'WdWordDialog.wdDialogFilePrint
+                            Word.WordApplication.Dialogs(wdDialogFilePrint).Show()
                         Else
                             'BUG: Word Template for Azure when Printing multiple copies will print only 1 document. It ignores the number chosen
                             oTalveRex.WordDocument.PrintOut(False)

@@ -44,7 +44,7 @@ Friend Module WordMain
             End If
 
             ' 0 turns off Word alerts for the session.
-            Word.WordApplication.DisplayAlerts = 0
+            Word.WordApplication.DisplayAlerts = wdAlertsNone
 
             For Each Template As Object In Word.WordApplication.Templates
                 ' Marked saved so Word does not ask to save the templates on close.

@@ -76,7 +76,7 @@ Public Module WordMiscellaneous
             oTalveRex.ActiveWindowFieldCodes = WordApplication.ActiveWindow.View.ShowFieldCodes
 
             If oTalveRex.DocumentNotMerged = False Then
-                If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                     oTalveRex.MailMergeFieldCodes = oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes
                 End If
             End If
@@ -200,7 +200,7 @@ Public Module WordMiscellaneous
             If oTalveRex.IsPrecedent Then
                 oTalveRex.SaveWithCodes = True
                 If oTalveRex.DocumentNotMerged = False Then
-                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                         oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = True
                     End If
                 End If
@@ -209,7 +209,7 @@ Public Module WordMiscellaneous
                 If WordFieldCheckVBCRLF.CheckFieldValueVBCRLFInShape(oTalveRex.WordDocument, False) Then
                     oTalveRex.SaveWithCodes = True
                     If oTalveRex.DocumentNotMerged = False Then
-                        If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                        If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                             oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = True
                         End If
                     End If
@@ -217,7 +217,7 @@ Public Module WordMiscellaneous
                 Else
                     oTalveRex.SaveWithCodes = False
                     If Not oTalveRex.DocumentNotMerged Then
-                        If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                        If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                             oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
                         End If
                     End If
@@ -278,7 +278,7 @@ Public Module WordMiscellaneous
                 ' this call is used to detect that. It has side effects: the document becomes a
                 ' form letter main document (0 is wdFormLetters) with its data source opened. Only
                 ' that exact message returns True. Any other error is logged and returns False.
-                .MainDocumentType = 0
+                .MainDocumentType = wdFormLetters
                 .OpenDataSource(oTalveRex.MergeFilePath)
                 .ViewMailMergeFieldCodes = False
             End With
@@ -373,7 +373,7 @@ Public Module WordMiscellaneous
                 ' Codes are shown on save only when the document is a merge main document of a
                 ' type other than form letters and it has merge or auto fields. Otherwise the
                 ' precedent and shape checks decide.
-                If CInt(oTalveRex.WordDocument.MailMerge.MainDocumentType) = 0 OrElse
+                If CInt(oTalveRex.WordDocument.MailMerge.MainDocumentType) = wdFormLetters OrElse
                    oTalveRex.MergeFieldsAndAutoFieldsCount = 0 Then
                     If oTalveRex.IsPrecedent Then
                         ' A precedent that must have a BODY bookmark but lacks one ends the save
@@ -383,7 +383,7 @@ Public Module WordMiscellaneous
                         Else
                             oTalveRex.SaveWithCodes = True
                             If oTalveRex.DocumentNotMerged = False Then
-                                If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                                If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                                     oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = True
                                 End If
                             End If
@@ -393,7 +393,7 @@ Public Module WordMiscellaneous
                         If WordFieldCheckVBCRLF.CheckFieldValueVBCRLFInShape(oTalveRex.WordDocument, False) Then
                             oTalveRex.SaveWithCodes = True
                             If oTalveRex.DocumentNotMerged = False Then
-                                If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                                If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                                     oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = True
                                 End If
                             End If
@@ -402,7 +402,7 @@ Public Module WordMiscellaneous
                             oTalveRex.SaveWithCodes = False
                             WordApplication.ActiveWindow.View.ShowFieldCodes = False
                             If oTalveRex.DocumentNotMerged = False Then
-                                If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                                If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                                     oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
                                 End If
                             End If
@@ -420,7 +420,7 @@ Public Module WordMiscellaneous
                         _logger.Debug("CheckPrecedentNeedsFurtherValidation() returned Failure, exiting save")
                         WordApplication.ActiveWindow.View.ShowFieldCodes = False
                         If oTalveRex.DocumentNotMerged = False Then
-                            If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                            If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                                 oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
                             End If
                         End If
@@ -437,10 +437,10 @@ Public Module WordMiscellaneous
                 End If
 
                 If oTalveRex.DocumentNotMerged = False Then
-                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                         ' The mail merge is detached while saving (-1 is wdNotAMergeDocument). It
                         ' is reattached below when there are merge fields and a merge file path.
-                        oTalveRex.WordDocument.MailMerge.MainDocumentType = -1
+                        oTalveRex.WordDocument.MailMerge.MainDocumentType = wdNotAMergeDocument
                     End If
                 End If
 
@@ -545,7 +545,7 @@ Public Module WordMiscellaneous
                     ' OpenDataSource throws, so the document never stays unprotected here.
                     If WordDocumentProtection.UnprotectDocument(oTalveRex) = LEAPFunctionResult.Success Then
                         With oTalveRex.WordDocument.MailMerge
-                            .MainDocumentType = 0
+                            .MainDocumentType = wdFormLetters
                             .OpenDataSource(oTalveRex.MergeFilePath)
                             .ViewMailMergeFieldCodes = False
                         End With
@@ -567,7 +567,7 @@ Public Module WordMiscellaneous
             oTalveRex.SaveWithCodes = False
             WordApplication.ActiveWindow.View.ShowFieldCodes = False
             If oTalveRex.DocumentNotMerged = False Then
-                If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                     oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
                 End If
             End If
@@ -629,12 +629,12 @@ Public Module WordMiscellaneous
             ' On any result other than Success, the views recorded by SetFieldDisplay are
             ' restored. This happens only for form letter documents.
             If WordAutoSaveDocument <> LEAPFunctionResult.Success _
-               AndAlso oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+               AndAlso oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
 
                 WordApplication.ActiveWindow.View.ShowFieldCodes = oTalveRex.ActiveWindowFieldCodes
 
                 If oTalveRex.DocumentNotMerged = False Then
-                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = 0 Then
+                    If oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters Then
                         oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = oTalveRex.MailMergeFieldCodes
                     End If
                 End If

@@ -278,7 +278,7 @@ Namespace OfficeApplications.Word
                 ' next row. Cell 1 keeps the table field, and cells 2 to TableSize get
                 ' "xCellx{index}x{cell}x", for example xCellx2x3x for the third cell of the second
                 ' definition.
-                oRange.Move(12)
+                oRange.Move(wdCell)
                 oRange.Fields.Add(oRange, WordFieldTypes.wdFieldMergeField, $"xCellx{iTableDataIndex}x{iLoopCounter}x")
             Next
 

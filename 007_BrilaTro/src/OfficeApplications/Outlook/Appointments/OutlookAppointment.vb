@@ -1216,7 +1216,7 @@ Public Module OutlookAppointment
     End Function
 
     Private Function GetRdoAppointmentFromDefaultCalendar(globalAppointmentID As String) As Object
-        Return Outlook.RDOSession.GetDefaultFolder(9).Items.Find(String.Format("SELECT EntryID FROM Folder WHERE GlobalAppointmentID = '{0}'", If(globalAppointmentID, String.Empty).Replace("'", "''")))
+        Return Outlook.RDOSession.GetDefaultFolder(olFolderCalendar).Items.Find(String.Format("SELECT EntryID FROM Folder WHERE GlobalAppointmentID = '{0}'", If(globalAppointmentID, String.Empty).Replace("'", "''")))
     End Function
 
     Public Function CaptureAppointmentViaRedemption(oXML As XElement) As Microsoft.Office.Interop.Outlook.AppointmentItem
@@ -1832,7 +1832,7 @@ Public Module OutlookAppointment
             Dim ent As Object
             Dim fldEntryId As Object
             fld = ap.Parent
-            ent = Outlook.OutlookApplication.Session.GetDefaultFolder(9)
+            ent = Outlook.OutlookApplication.Session.GetDefaultFolder(olFolderCalendar)
             fldEntryId = fld.EntryID
             If ent.EntryID <> fldEntryId AndAlso IsSharedCalendar(fld.EntryID) Then
                 Return fld.Name

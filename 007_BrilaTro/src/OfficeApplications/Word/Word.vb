@@ -2275,7 +2275,7 @@ Public Module Word
                 iCommentsTableCount += 1
             Next
 
-            objCommentReport.Sections(1).Headers(WordFieldTypes.wdLineStyleSingle).Range.Text = oXML.<Header>.Value
+            objCommentReport.Sections(1).Headers(WordFieldTypes.wdHeaderFooterPrimary).Range.Text = oXML.<Header>.Value
 
             Try
 

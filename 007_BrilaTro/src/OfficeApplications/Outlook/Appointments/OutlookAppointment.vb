@@ -1323,7 +1323,7 @@ Public Module OutlookAppointment
     Private Function GetAppointmentInfo(oAppointmentItem As Object, oInfoRequested As AppointmentInfo, oDefaultResult As Object, Optional resourceSet As System.Resources.ResourceSet = Nothing, Optional defaultResourceSet As System.Resources.ResourceSet = Nothing) As Object
 
         Dim oLEAPAppointment As LEAPAppointment = Nothing
-        Dim oReturnVariant As New Object
+        Dim oReturnVariant As Object
 
         oReturnVariant = oDefaultResult
 
@@ -1647,7 +1647,7 @@ Public Module OutlookAppointment
 
         Dim oSuperdiaryAppointment As SuperDiaryAPIAppointment = Nothing
 
-        Dim oReturnVariant As New Object
+        Dim oReturnVariant As Object
 
         oReturnVariant = oDefaultResult
 

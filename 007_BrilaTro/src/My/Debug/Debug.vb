@@ -14,13 +14,13 @@ Module Debug
     End Property
 
 
-    Private _TextCounterXML As XElement = Nothing
-    Private Property TextCounterXML() As XElement
+    Private _TestCounterXML As XElement = Nothing
+    Private Property TestCounterXML() As XElement
         Get
-            Return _TextCounterXML
+            Return _TestCounterXML
         End Get
         Set(ByVal value As XElement)
-            _TextCounterXML = value
+            _TestCounterXML = value
         End Set
     End Property
 
@@ -111,18 +111,18 @@ Module Debug
         If Not TestCounter.Exists Then
             Dim oRoot As New XElement("AutomationTestCounter")
             oRoot.Add("")
-            TextCounterXML = New XElement(oRoot)
+            TestCounterXML = New XElement(oRoot)
         Else
-            TextCounterXML = XElement.Load(TestCounter.FullName)
+            TestCounterXML = XElement.Load(TestCounter.FullName)
         End If
-        oCounterElement = TextCounterXML.Elements.Where(Function(oRecord) oRecord.Name = sElementName).FirstOrDefault
+        oCounterElement = TestCounterXML.Elements.Where(Function(oRecord) oRecord.Name = sElementName).FirstOrDefault
         If IsNothing(oCounterElement) Then
             oCounterElement = New XElement(sElementName, GetIndex)
-            TextCounterXML.Add(oCounterElement)
+            TestCounterXML.Add(oCounterElement)
         End If
         GetIndex = CInt(oCounterElement.Value) + 1
         oCounterElement.Value = CStr(GetIndex)
-        TextCounterXML.Save(TestCounter.FullName)
+        TestCounterXML.Save(TestCounter.FullName)
     End Function
 
 End Module

@@ -448,7 +448,7 @@ Namespace My.Matters
                         End Function).Take(AutomationSettings.MaxSearchRecords)
         End Function
 
-        Private Function SplitSearchText(sSearchText As String, sSeperator As String) As List(Of String)
+        Private Function SplitSearchText(sSearchText As String, sSeparator As String) As List(Of String)
             Dim sRemainingText As String = sSearchText
             Dim index As Integer
             Dim oResult As New List(Of String)
@@ -456,21 +456,21 @@ Namespace My.Matters
 
             ' "smith AND jones AND" splits into "smith" and "jones". Empty pieces between repeated
             ' separators are dropped.
-            While sRemainingText.Contains(sSeperator)
-                index = sRemainingText.IndexOf(sSeperator)
+            While sRemainingText.Contains(sSeparator)
+                index = sRemainingText.IndexOf(sSeparator)
                 sSearchValue = sRemainingText.Substring(0, index)
 
                 If Not String.IsNullOrEmpty(sSearchValue) Then
                     oResult.Add(sSearchValue)
                 End If
 
-                sRemainingText = sRemainingText.Substring(index + sSeperator.Length)
+                sRemainingText = sRemainingText.Substring(index + sSeparator.Length)
             End While
 
             ' A trailing separator without its final space (" AND") is stripped here, because the
             ' loop only finds the full separator.
-            If sRemainingText.EndsWith(sSeperator.TrimEnd) Then
-                sRemainingText = sRemainingText.Substring(0, sRemainingText.Length - sSeperator.TrimEnd.Length)
+            If sRemainingText.EndsWith(sSeparator.TrimEnd) Then
+                sRemainingText = sRemainingText.Substring(0, sRemainingText.Length - sSeparator.TrimEnd.Length)
             End If
 
             If Not String.IsNullOrEmpty(sRemainingText) Then

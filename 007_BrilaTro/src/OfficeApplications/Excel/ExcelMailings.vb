@@ -14,7 +14,7 @@ Namespace OfficeApplications.Excel
 
         ''' <summary>
         ''' This is module-level, so the PID recorded in CreateExcelSession is still available when
-        ''' InitaliseMailingWorkbook reports it.
+        ''' InitialiseMailingWorkbook reports it.
         ''' </summary>
         Private Property m_iExcelProcessID As Int32
 
@@ -46,7 +46,7 @@ Namespace OfficeApplications.Excel
 
                 ' On failure the response is not saved, but it is still returned with Result set
                 ' to Failure. A session started by this call is quit so that it does not linger.
-                If InitaliseMailingWorkbook(oXML, oReturnXML) = LEAPFunctionResult.Failure Then
+                If InitialiseMailingWorkbook(oXML, oReturnXML) = LEAPFunctionResult.Failure Then
                     If Not IsNothing(Excel.ExcelApplication) AndAlso Not Excel.ExcelApplication Is oPreviousSession Then
                         Excel.ExcelApplication.DisplayAlerts = False
                         Excel.ExcelApplication.Quit()
@@ -104,7 +104,7 @@ Namespace OfficeApplications.Excel
             Catch ex As Exception
 
                 ' Errors are only logged here, so PrepareExcelMailing goes on to
-                ' InitaliseMailingWorkbook even if Excel failed to start.
+                ' InitialiseMailingWorkbook even if Excel failed to start.
                 _logger.Error(ex)
 
             Finally
@@ -120,7 +120,7 @@ Namespace OfficeApplications.Excel
         '----------------------------------------------------
         '   Load the Workbook to have Data applied to it
         '----------------------------------------------------
-        Public Function InitaliseMailingWorkbook(ByVal oXML As XElement, ByRef oReturnXML As XElement) As LEAPFunctionResult
+        Public Function InitialiseMailingWorkbook(ByVal oXML As XElement, ByRef oReturnXML As XElement) As LEAPFunctionResult
 
             Dim m_oLEAPWorkbook As LEAPWorkbook
             Dim eResult As LEAPFunctionResult = LEAPFunctionResult.Failure

@@ -155,7 +155,7 @@ Partial Friend Module OutlookLeapMarkup
         Try
 
             Dim sCodeDocument As String = oPelvaVik.DocumentGUID.ToString
-            Dim oOutlookReciepents As New OutlookRecipientsInfo(oPelvaVik)
+            Dim oOutlookRecipients As New OutlookRecipientsInfo(oPelvaVik)
             Dim sOriginDocumentGUID As String
             ' An empty string stands for no origin document, so OriginDocumentGuid is always
             ' written.
@@ -178,12 +178,12 @@ Partial Friend Module OutlookLeapMarkup
                 xDoc.Add(New XElement("InternetMessageId", oPelvaVik.InternetMessageId))
                 xDoc.Add(New XElement("ParentInternetMessageId", oPelvaVik.ParentInternetMessageId))
 
-                xDoc.Add(New XElement("E_Mail_Address_To", oOutlookReciepents.ToEmails))
-                xDoc.Add(New XElement("E_Mail_Address_To_Name", oOutlookReciepents.ToNames))
-                xDoc.Add(New XElement("E_Mail_Address_CC", oOutlookReciepents.CCEmails))
-                xDoc.Add(New XElement("E_Mail_Address_CC_Name", oOutlookReciepents.CCNames))
-                xDoc.Add(New XElement("E_Mail_Address_Sender", oOutlookReciepents.SenderEmail))
-                xDoc.Add(New XElement("E_Mail_Address_Sender_Name", oOutlookReciepents.SenderName))
+                xDoc.Add(New XElement("E_Mail_Address_To", oOutlookRecipients.ToEmails))
+                xDoc.Add(New XElement("E_Mail_Address_To_Name", oOutlookRecipients.ToNames))
+                xDoc.Add(New XElement("E_Mail_Address_CC", oOutlookRecipients.CCEmails))
+                xDoc.Add(New XElement("E_Mail_Address_CC_Name", oOutlookRecipients.CCNames))
+                xDoc.Add(New XElement("E_Mail_Address_Sender", oOutlookRecipients.SenderEmail))
+                xDoc.Add(New XElement("E_Mail_Address_Sender_Name", oOutlookRecipients.SenderName))
                 xDoc.Add(data)
 
                 If oPelvaVik.EmailDateTime.HasValue Then

@@ -8,23 +8,23 @@ Imports BrilaTro.OfficeApplications.Outlook.Emails
 Namespace OfficeApplications.Outlook
 Partial Module OutlookLeapMarkup
 
-    Public Function SendSaveNewTimeEntryXML(oLEAPSomething As Object) As LEAPFunctionResult
+    Public Function SendSaveNewTimeEntryXML(oLEAPItem As Object) As LEAPFunctionResult
 
         Dim result As LEAPFunctionResult = LEAPFunctionResult.Failure
         Dim timeEntryElement As XElement = Nothing
         ' The argument must not be Nothing. GetType runs outside the Try, so a Nothing argument
         ' throws straight to the caller instead of being logged.
-        Dim somethingType As Type = oLEAPSomething.GetType
+        Dim itemType As Type = oLEAPItem.GetType
         Try
 
             ' Select Case on a Type compares exact types, so a subclass of any listed type falls
             ' through to Case Else.
-            Select Case somethingType
+            Select Case itemType
                 Case GetType(PelvaVik)
-                    timeEntryElement = CreateStandardPrecedentXML(oLEAPSomething, ReturnEnumDescription(ElriZaActions.SaveNewTimeEntry), False)
-                    timeEntryElement.Add(<Description><%= GetTimeEntryDescription(oLEAPSomething) %></Description>)
+                    timeEntryElement = CreateStandardPrecedentXML(oLEAPItem, ReturnEnumDescription(ElriZaActions.SaveNewTimeEntry), False)
+                    timeEntryElement.Add(<Description><%= GetTimeEntryDescription(oLEAPItem) %></Description>)
                 Case GetType(LEAPAppointment), GetType(LEAPTask), GetType(SuperDiaryAPIAppointment), GetType(SuperDiaryAPITask)
-                    timeEntryElement = CreateTimeEntryXML(oLEAPSomething, somethingType)
+                    timeEntryElement = CreateTimeEntryXML(oLEAPItem, itemType)
                 Case Else
                     _logger.Debug("SendSaveNewTimeEntryXML Exiting - Unsupported Type")
                     ' Exit Try leaves before any file is written, so the result stays Failure.
@@ -33,7 +33,7 @@ Partial Module OutlookLeapMarkup
 
             ' TimeEntry is reached late-bound on Object. The value is written in seconds and can
             ' have a fraction, e.g. 1 min 30.5 s gives 90.5.
-            timeEntryElement.Add(<Time_Entry><%= oLEAPSomething.TimeEntry.Elapsed.TotalSeconds() %></Time_Entry>)
+            timeEntryElement.Add(<Time_Entry><%= oLEAPItem.TimeEntry.Elapsed.TotalSeconds() %></Time_Entry>)
             SaveXML(My.FilePaths.FilePaths.AutomationOutputFileNamePath.FullName, timeEntryElement)
             result = LEAPFunctionResult.Success
         Catch ex As Exception
@@ -87,7 +87,7 @@ Partial Module OutlookLeapMarkup
     ''' Always returns the LEAP_Data element. If an error occurs, the element lacks MatterId and
     ''' Name. An empty matter GUID or subject gives an empty MatterId or Name.
     ''' </summary>
-    Private Function CreateTimeEntryXML(oLEAPSomething As Object, oLEAPType As Type) As XElement
+    Private Function CreateTimeEntryXML(oLEAPItem As Object, oLEAPType As Type) As XElement
 
         Dim matterName As String = String.Empty
         Dim matterId As String = String.Empty
@@ -97,25 +97,25 @@ Partial Module OutlookLeapMarkup
                                       </LEAP_Data>
 
         ' The XElement constructor copies the literal, so the additions below go onto the copy.
-        Dim oXSomething As XElement = New XElement(dataElement)
+        Dim oTimeEntryXML As XElement = New XElement(dataElement)
 
         Try
 
 
             If oLEAPType = GetType(LEAPAppointment) OrElse oLEAPType = GetType(SuperDiaryAPIAppointment) Then
                 ' MatterGUID is read late-bound, so it is cast to compare with Guid.Empty.
-                If CType(oLEAPSomething.MatterGUID, Guid) <> Guid.Empty Then
-                    matterId = oLEAPSomething.MatterGUID.ToString
+                If CType(oLEAPItem.MatterGUID, Guid) <> Guid.Empty Then
+                    matterId = oLEAPItem.MatterGUID.ToString
                 End If
-                If Not String.IsNullOrEmpty(oLEAPSomething.AppointmentItem.Subject) Then
-                    matterName = oLEAPSomething.AppointmentItem.Subject
+                If Not String.IsNullOrEmpty(oLEAPItem.AppointmentItem.Subject) Then
+                    matterName = oLEAPItem.AppointmentItem.Subject
                 End If
             ElseIf oLEAPType = GetType(LEAPTask) OrElse oLEAPType = GetType(SuperDiaryAPITask) Then
-                If CType(oLEAPSomething.MatterGUID, Guid) <> Guid.Empty Then
-                    matterId = oLEAPSomething.MatterGUID.ToString
+                If CType(oLEAPItem.MatterGUID, Guid) <> Guid.Empty Then
+                    matterId = oLEAPItem.MatterGUID.ToString
                 End If
-                If Not String.IsNullOrEmpty(oLEAPSomething.TaskItem.Subject) Then
-                    matterName = oLEAPSomething.TaskItem.Subject
+                If Not String.IsNullOrEmpty(oLEAPItem.TaskItem.Subject) Then
+                    matterName = oLEAPItem.TaskItem.Subject
                 End If
 
             Else
@@ -124,14 +124,14 @@ Partial Module OutlookLeapMarkup
             End If
 
 
-            oXSomething.Add(<MatterId><%= matterId %></MatterId>)
-            oXSomething.Add(<Name><%= matterName %></Name>)
+            oTimeEntryXML.Add(<MatterId><%= matterId %></MatterId>)
+            oTimeEntryXML.Add(<Name><%= matterName %></Name>)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
         End Try
 
-        Return oXSomething
+        Return oTimeEntryXML
 
     End Function
 

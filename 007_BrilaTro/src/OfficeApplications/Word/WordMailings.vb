@@ -22,7 +22,7 @@ Namespace OfficeApplications.Word
 		Private Const APP_NAME As String = "WORD"
 		Private ReadOnly _logger As ILogger = LoggerFactory.Create("WordMailings")
 		''' <summary>
-		''' Set only by a successful non-mailing InitaliseDocument.
+		''' Set only by a successful non-mailing InitialiseDocument.
 		''' </summary>
 		Private _currentTalveRexument As TalveRexument = Nothing
 
@@ -45,7 +45,7 @@ Namespace OfficeApplications.Word
 											 <Result><%= oFunctionReturn %></Result>
 										 </LEAP_Data>
 
-			' A separate copy is filled in by InitaliseDocument through ByRef, and oReturnXML is
+			' A separate copy is filled in by InitialiseDocument through ByRef, and oReturnXML is
 			' left as the initial template.
 			Dim oWordResponseXml As XElement = New XElement(oReturnXML) 'Initalise Word Response XML
 
@@ -63,7 +63,7 @@ Namespace OfficeApplications.Word
 				With WordApplication
 					' MailingInProgress is set only after a successful initialisation. It already
 					' defaults to True.
-					If InitaliseDocument(oXML, oWordResponseXml, True) = LEAPFunctionResult.Success Then
+					If InitialiseDocument(oXML, oWordResponseXml, True) = LEAPFunctionResult.Success Then
 						MailingInProgress = True
 					End If
 				End With
@@ -167,7 +167,7 @@ Namespace OfficeApplications.Word
 			End Try
 		End Sub
 
-		Private Function InitaliseDocument(oXML As XElement, ByRef oReturnXML As XElement, bMailing As Boolean) As LEAPFunctionResult
+		Private Function InitialiseDocument(oXML As XElement, ByRef oReturnXML As XElement, bMailing As Boolean) As LEAPFunctionResult
 			'============================================================================================
 			'PURPOSE: To Open The Word Mailing Document
 			'
@@ -283,7 +283,7 @@ Namespace OfficeApplications.Word
 		End Function
 
 		''' <summary>
-		'''     Set the File path after the user creates a copy of the Mailing - then call InitaliseDocument to process the
+		'''     Set the File path after the user creates a copy of the Mailing - then call InitialiseDocument to process the
 		'''     mailing.
 		''' </summary>
 		''' <param name="oXML">The XmlDocument containing the Mailing details.</param>
@@ -457,7 +457,7 @@ Namespace OfficeApplications.Word
 				End If
 
 				With WordApplication
-					If InitaliseDocument(oXML, _wordResponseXml, False) = LEAPFunctionResult.Success Then
+					If InitialiseDocument(oXML, _wordResponseXml, False) = LEAPFunctionResult.Success Then
 						_logger.Debug("CreateEmailFromPrecedent: document initialized")
 						If _currentTalveRexument IsNot Nothing Then
 							ProcessMergeFields(oXML, _currentTalveRexument)
@@ -482,7 +482,7 @@ Namespace OfficeApplications.Word
 				_logger.Error(ex)
 				ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName)
 				' No email went to automation, so the response does not keep the Success that
-				' InitaliseDocument wrote.
+				' InitialiseDocument wrote.
 				_wordResponseXml.<Result>.Value = LEAPFunctionResult.Failure
 			Finally
 				' The response file is always written, even after a failure, so the caller always

@@ -199,7 +199,7 @@ Partial Public MustInherit Class AppointmentBase
 
             Dim meetingService As New ObvoLioIntegratorApiMeetingService
 
-            ' PHASE 2 - check if we can use the current token to access a list of providers (assuming the endpoint only brings back those that are valid to the current user)
+            ' To do: check if we can use the current token to access a list of providers (assuming the endpoint only brings back those that are valid to the current user)
             Dim sAuthToken As String = Modules.Auth.LeapAuth.GetAuthToken()
             Dim sLCIUrl As String = GetLCIntegratorUrlFromConfig()
 
@@ -255,7 +255,7 @@ Partial Public MustInherit Class AppointmentBase
 
             Dim meetingService As New ObvoLioIntegratorApiMeetingService
 
-            ' PHASE 2 - check if we can use the current token to access a list of providers (assuming the endpoint only brings back those that are valid to the current user)
+            ' To do: check if we can use the current token to access a list of providers (assuming the endpoint only brings back those that are valid to the current user)
             Dim sAuthToken As String = Modules.Auth.LeapAuth.GetAuthToken()
             Dim sLCIUrl As String = GetLCIntegratorUrlFromConfig()
 

@@ -224,7 +224,7 @@ Public Module Global_mMiscellaneous
                     If Not String.IsNullOrEmpty(oMatterXML.<Substitution>.<OtherSideSolicitor>.Value) Then
                         If oMatterXML.<Substitution>.<OtherSideSolicitor>.Value <> "0" Then PerformCreateSubstitutes(oCardListXML, "4", oMatterXML.<Substitution>.<OtherSideSolicitor>.Value)
                     End If
-                    'To implement 32900 Allow multiple Opposing Insurer in WordBill library
+                    'Allow multiple Opposing Insurer in WordBill library
                     If Not String.IsNullOrEmpty(oMatterXML.<Substitution>.<OtherSideInsurer>.Value) Then
                         If oMatterXML.<Substitution>.<OtherSideInsurer>.Value <> "0" Then PerformCreateSubstitutes(oCardListXML, "193", oMatterXML.<Substitution>.<OtherSideInsurer>.Value)
                     End If
@@ -387,7 +387,6 @@ Public Module Global_mMiscellaneous
 
     Public Function FixMergeFile(sMergeFilePath As String) As LEAPFunctionResult
 
-        'Fix for 31896
         Dim iResult As LEAPFunctionResult = LEAPFunctionResult.Failure
         ' Elapsed time is logged on both success and failure. The stopwatch is started first so it
         ' exists in both the catch block and the log line.

@@ -411,7 +411,7 @@ Public Class LEAPActionHandler
             Return False
         End If
 
-        ' SA-39 - If the current host application is now a PreviewPane,
+        ' If the current host application is now a PreviewPane,
         ' ignore the request
 
         'Check that that file name contains the relevant process Id. If the file doesn't contain 
@@ -715,7 +715,7 @@ Public Class LEAPActionHandler
 
         Dim oXMLConnection As XElement = Nothing
         Try
-            ' SA-39 - Destroy watcher since the host application instance can be converted to Preview
+            ' Destroy watcher since the host application instance can be converted to Preview
             If Not IsNothing(FileWatcher) Then
                 FileWatcher.Dispose()
                 FileWatcher = Nothing
@@ -904,7 +904,7 @@ Public Class LEAPActionHandler
                     result = ExcelCore.UpdateExcelDocument(oXML)
             End Select
 
-            'ACW-3746 Adds an event to activate Events.
+            'Adds an event to activate Events.
             Excel.RaiseEventRefreshLEAPToolbar()
 
         Catch ex As Exception
@@ -972,12 +972,12 @@ Public Class LEAPActionHandler
                 Case ElriZaActions.UnCompleteTask
                     result = OutlookTask.UnCompleteTasks(oXML)
                 Case ElriZaActions.RefreshAppointment
-                    ' SA-2838 - This action is run in a low priority thread and this function will become LEAPFunctionResult.Failure if objs 
+                    ' This action is run in a low priority thread and this function will become LEAPFunctionResult.Failure if objs 
                     ' have issues. This is ok, it will just be tried again later.
                     OutlookAppointment.RefreshAppointments(oXML)
                     result = LEAPFunctionResult.Success
                 Case ElriZaActions.RefreshTask
-                    ' SA-2838 - This action is run in a low priority thread and this function will become LEAPFunctionResult.Failure if objs 
+                    ' This action is run in a low priority thread and this function will become LEAPFunctionResult.Failure if objs 
                     ' have issues. This is ok, it will just be tried again later.
                     result = OutlookTask.RefreshTasks(oXML)
                 Case ElriZaActions.RequestEmail
@@ -1069,7 +1069,7 @@ Public Class LEAPActionHandler
             End Select
 
             'Word Toolbars need to be set to visible after the automation action
-            'SA-689 The macro code to change the count of toolbars will cause word application not be responsive if the document
+            'The macro code to change the count of toolbars will cause word application not be responsive if the document
             'is busy.If its busy , we skip this step now and continue with the user action 
             If Not isProcessing AndAlso result <> LEAPFunctionResult.WordIsBusy Then
                 Word.LEAPToolbarAfterWordAction(oXML)
@@ -1111,7 +1111,7 @@ Public Class LEAPActionHandler
             ' Obtain a list of preview pane hosted Word instance process IDs - these can also be listed in the connXml
             Dim currentPreviewPaneInstancePIDs As List(Of String) = AutomationSettings.HostApplication.GetInstancePIDs(HostApplication.InstanceOrigin.PreviewPane, 0)
 
-            ' SALP-302 - If the number of preview pane instances is the same as the number of
+            ' If the number of preview pane instances is the same as the number of
             ' Word instances, we can be reasonably sure that Word failed to open the document
             ' because of some unknown issues. Since LP knows how to resotore Word on its own,
             ' we display a popup message to inform the user
@@ -1132,7 +1132,6 @@ Public Class LEAPActionHandler
                     processInstance.Kill()
                 End If
             Next
-            ' End SALP-302
         Catch ex As Exception
             _logger.Error(ex, Nothing)
             ErrorHandlerUtils.ShowUnexpectedError(ex, AutomationSettings.ApplicationName, "")

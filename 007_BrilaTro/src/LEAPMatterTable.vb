@@ -336,7 +336,7 @@ Friend Class LEAPMatterTable
             ' order.
             GetCardCustomFields(oResult)
 
-            'Add Matter object LEAP field (OMEX-242 & OMEX-243)
+            'Add Matter object LEAP field
             If Name = "Matter" And My.AutomationSettings.LEAPServerLocation = ServerLocation.UK Then
                 FieldUtils.AppendObjectArrayFields(oResult, Me, MatterJSON.SelectToken("matter._legalAid"), "Object")
             End If

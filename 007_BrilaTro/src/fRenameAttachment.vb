@@ -83,14 +83,14 @@ Friend Class fRenameAttachment
                 Return
             End If
 
-            ' 529: Check that new name is a valid file name
+            ' Check that new name is a valid file name
             If Me.ValidateFileName Then
                 If Not Tools.FileSystem.FileSystem.ValidateFileName(Me.txtNewDocumentName.Text) Then
                     Return
                 End If
             End If
 
-            ' 530: Set new name
+            ' Set new name
             Me.NewName = NewName
             _logger.Debug($"Renaming '{CurrentName}' to '{Me.NewName}'")
             Me.DialogResult = System.Windows.Forms.DialogResult.OK

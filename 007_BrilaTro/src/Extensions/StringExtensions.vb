@@ -174,7 +174,7 @@ Public Module StringExtensions
     
     <Extension()>
     Public Function Contains(self As Char(), value As Char, Optional cultureInfo As Globalization.CultureInfo = Nothing) As Boolean
-        'CORPT-967 Improve performance for our DocGEN process, cache a CultureInfo.CurrentCulture method call ~49ms each
+        'Improve performance for our DocGEN process, cache a CultureInfo.CurrentCulture method call ~49ms each
         Dim compare As Comparison(Of Char) = Function(cx As Char, cy As Char)
                                                   cultureInfo = If(cultureInfo, Globalization.CultureInfo.CurrentCulture)
                                                   Return AscW(Char.ToUpper(cx, cultureInfo)) - AscW(Char.ToUpper(cy, cultureInfo))

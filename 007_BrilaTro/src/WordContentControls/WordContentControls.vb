@@ -129,7 +129,6 @@ Public Module WordContentControls
     ''' <returns></returns>
     Public Function InsertPlaceholderContentControl(title As String, placeholdertext As String, tag As String) As LEAPFunctionResult
         Dim Result As LEAPFunctionResult = LEAPFunctionResult.Failure
-        'LEAP-11
         'insert field on the cursor
         Dim oDoc As TalveRexument = Nothing
         Try
@@ -154,7 +153,6 @@ Public Module WordContentControls
     ''' <returns></returns>
     Public Function InsertUnboundContentControl(ByVal title As String) As LEAPFunctionResult
         Dim Result As LEAPFunctionResult = LEAPFunctionResult.Failure
-        'LEAP-11
         'insert field on the cursor
         Dim oDoc As TalveRexument = Nothing
         Try
@@ -237,7 +235,6 @@ Public Module WordContentControls
     Public Function InsertContentControl(ByVal oLEAPTable As LEAPTable, ByVal oAlbeRel As AlbeRel, ByVal MatterGuid As Guid, ByVal AuthToken As String, Optional IsSignatureField As Boolean = False, Optional isCheckbox As Boolean = False, Optional isRichText As Boolean = False) As LEAPFunctionResult
         Dim Result As LEAPFunctionResult = LEAPFunctionResult.Failure
 
-        'LEAP-11
         'insert field on the cursor
         Dim oTalveRex As TalveRexument = Nothing
 
@@ -311,7 +308,6 @@ Public Module WordContentControls
                 signatureFieldRange.Start = contentControl.Range.Start - 1
                 signatureFieldRange.End = contentControl.Range.End + 1
 
-                ' For US-17044
                 ' Make sure the ESignature Fields Test is visible if we are inserting a ESignature Field
                 If oTalveRex.IsESignatureFieldsVisible = False Then oTalveRex.ShowESignatureFields()
 
@@ -334,7 +330,6 @@ Public Module WordContentControls
     End Function
 
 
-    'LEAP-11
     ''' <summary>
     ''' Create a AlbeRel for insert as Content Control
     ''' </summary>
@@ -586,7 +581,6 @@ Public Module WordContentControls
     End Function
 
     Public Async Function ReplaceReferencesRobinAsync(datastore As IDataStore, sDocumentGuid As String, token As String, ByVal oldTableId As String, ByVal oldFileOrder As String, ByVal newTableId As String, ByVal newFileOrder As String) As Task(Of Boolean)
-        'LEAP-851
         Dim oReplaceReferenceService As IReplaceReferenceService = ServiceLocator.Resolve(Of IReplaceReferenceService)
         Dim result = oReplaceReferenceService.GetFieldsToReplace(datastore, oldTableId, oldFileOrder)
 

@@ -245,7 +245,7 @@ Public Class FileRequest
                 _logger.Debug($"{NameOf(FileRequestGetFile)}: File xml is nothing")
                 Exit Try
             End If
-            Dim sFileXML As String = oFileXML.Value.ToString.Trim
+            Dim sFileXML As String = oFileXML.Value.Trim
             oFile = New IO.FileInfo(sFileXML)
             If Not oFile.Exists Then
                 _logger.Debug($"{NameOf(FileRequestGetFile)}: File doesn't exist at ({sFileXML})")

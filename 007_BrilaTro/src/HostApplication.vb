@@ -240,7 +240,7 @@ Public Class HostApplication
 
             ' Drops any earlier record with this process's PID, so a repeated call leaves one
             ' record per process instead of piling up duplicates.
-            oExistingInstanceElement = oRecordSet.Elements.FirstOrDefault(Function(oRecord As XElement) CStr(oRecord.Elements(<PID></PID>.Name).Value) = My.AutomationSettings.HostApplication.Process.Id.ToString())
+            oExistingInstanceElement = oRecordSet.Elements.FirstOrDefault(Function(oRecord As XElement) oRecord.Elements(<PID></PID>.Name).Value = My.AutomationSettings.HostApplication.Process.Id.ToString())
 
             If Not IsNothing(oExistingInstanceElement) Then oExistingInstanceElement.Remove()
 

@@ -210,7 +210,7 @@ Public Module InsertAttachment
 
                 ' The body length is read again for each file, so every attachment goes after the
                 ' current end of the body.
-                InsertAttachment.AddAttachments(outlookItem.Attachments, newName, CInt(outlookItem.RTFBody.Length) + 1, CStr(fName + fInfo.Extension))
+                InsertAttachment.AddAttachments(outlookItem.Attachments, newName, CInt(outlookItem.RTFBody.Length) + 1, fName + fInfo.Extension)
             Next
         Catch ex As Exception
             _logger.Error(ex, Nothing)

@@ -301,7 +301,7 @@ Friend Class fSelectContacts
         Dim oComparer As ListViewItemComparer
         Try
             oComparer = New ListViewItemComparer(lvObjContacts.Columns(SettingsXML.<SortBy>.Value.ToInteger), Nothing)
-            oComparer.SortOrder = CType(SortDirection, System.Windows.Forms.SortOrder)
+            oComparer.SortOrder = SortDirection
             lvObjContacts.ListViewItemSorter = oComparer
         Catch ex As Exception
             _logger.Error(ex, Nothing)

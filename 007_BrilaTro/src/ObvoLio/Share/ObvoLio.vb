@@ -298,7 +298,7 @@ Public Module ObvoLio
             linkAddress = linkAddress.Replace("https://", "")
             linkAddress = linkAddress.Replace("http://", "")
             If linkAddress.Contains("/nodes") Then
-                Dim index As Integer = CInt(linkAddress.IndexOf("/nodes"))
+                Dim index As Integer = linkAddress.IndexOf("/nodes")
                 prefix = linkAddress.Substring(0, index)
             End If
         Catch ex As Exception
@@ -794,7 +794,7 @@ Public Module ObvoLio
             objFileRequest = New FileRequest(matterGUID)
             objFileRequest.OutputFormat = FileRequest.FileRequestFormat.PDF
             objFileRequest.AddSecurity = addSecurity
-            objFileRequest.CombinedPDF = CBool("true")
+            objFileRequest.CombinedPDF = True
             objFileRequest.CombinePDFName = combinedPDFName
 
             For Each oAttachment As XElement In oAttachments
@@ -856,7 +856,7 @@ Public Module ObvoLio
 
             ' When the staff file cannot be loaded, StaffInitials is Nothing and the upload still
             ' goes ahead.
-            docInfo.StaffInitials = CStr(If(Not IsNothing(staffXML), staffXML.<Initials>.Value, Nothing))
+            docInfo.StaffInitials = If(Not IsNothing(staffXML), staffXML.<Initials>.Value, Nothing)
 
             Dim apiRequestUrl As String = $"{ApiTools.GetDocsApiFromDesktopConfig()}/api/v1/docfiles"
             Dim uploadRequest As HttpRequestMessage = New HttpRequestMessage With {

@@ -154,11 +154,11 @@ Public Module Global_mMiscellaneous
                 MsgBox(String.Format("Timed out waiting for a response from {0}", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
             Case 43                                     ' = LEAP returned an invalid DocumentCodeUnique or Action
                 MsgBox(String.Format("{0} returned an invalid DocumentCodeUnique or Action", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
-            Case 44                                     ' = LEAP did not return the expected LEAP attachments
+            Case LEAP_DIDNT_RETURN_EXPECTED_ATTACHMENTS ' = LEAP did not return the expected LEAP attachments
                 MsgBox(String.Format("{0} did not return the expected {1} attachments", PublicInformation.ApplicationName, PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
-            Case 45                                     ' = LEAP did not write the attachment to disk, please try to open this document in LEAP before trying again
+            Case LEAP_DIDNT_WRITE_ATTACHMENT_TO_DISK ' = LEAP did not write the attachment to disk, please try to open this document in LEAP before trying again
                 MsgBox(String.Format("{0} did not write the attachment to disk", PublicInformation.ApplicationName) & vbCrLf & String.Format("Please try to open this document in {0} before trying again", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
-            Case 46                                     ' = LEAP did not write the attachment merge file to disk
+            Case LEAP_DIDNT_WRITE_ATTACHMENT_MERGE_FILE_TO_DISK ' = LEAP did not write the attachment merge file to disk
                 MsgBox(String.Format("{0} did not write the attachment merge file to disk", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
             Case 47                                     ' = "An permission error has been encountered while trying the delete the temporary working files in ..doc\LEAPAttachments\Validated, please ensure you have the appropriate access rights and that this directory is not currently open with Windows file explorer"
                 MsgBox("An permission error has been encountered while trying the delete the temporary working files in " & Extension.EncloseInQuotes("...doc\LEAPAttachments\Validated") & vbCrLf & "please ensure you have the appropriate access rights and that this directory is not currently open with Windows file explorer", MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)

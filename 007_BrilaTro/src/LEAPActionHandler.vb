@@ -910,7 +910,7 @@ Public Class LEAPActionHandler
         Catch ex As Exception
             ' This one COM error code is reported as ExcelIsBusy and logged at debug level,
             ' with no error dialog.
-            If TypeOf ex Is COMException AndAlso DirectCast(ex, COMException).ErrorCode = -2147417846 Then
+            If TypeOf ex Is COMException AndAlso DirectCast(ex, COMException).ErrorCode = APPLICATION_BUSY Then
                 _logger.Debug(ex, Nothing)
                 result = LEAPFunctionResult.ExcelIsBusy
             Else

@@ -665,7 +665,7 @@ Friend Class fAttachments
             Dim toolTip1 As New ToolTip()
 
             With toolTip1
-                .AutoPopDelay = 20000
+                .AutoPopDelay = LEAP_TOOLTIP_DELAY
                 .ToolTipTitle = "Attachments"
             End With
 
@@ -675,7 +675,7 @@ Friend Class fAttachments
             Dim toolTip2 As New ToolTip()
 
             With toolTip2
-                .AutoPopDelay = 20000
+                .AutoPopDelay = LEAP_TOOLTIP_DELAY
                 .ToolTipTitle = "Combined PDF"
             End With
 
@@ -687,7 +687,7 @@ Friend Class fAttachments
             Dim toolTip3 As New ToolTip()
 
             With toolTip3
-                .AutoPopDelay = 20000
+                .AutoPopDelay = LEAP_TOOLTIP_DELAY
                 .ToolTipTitle = "Combined PDF Filename"
             End With
 
@@ -696,7 +696,7 @@ Friend Class fAttachments
             Dim toolTip4 As New ToolTip()
 
             With toolTip4
-                .AutoPopDelay = 20000
+                .AutoPopDelay = LEAP_TOOLTIP_DELAY
                 .ToolTipTitle = "Move Item up"
             End With
 
@@ -705,7 +705,7 @@ Friend Class fAttachments
             Dim toolTip5 As New ToolTip()
 
             With toolTip5
-                .AutoPopDelay = 20000
+                .AutoPopDelay = LEAP_TOOLTIP_DELAY
                 .ToolTipTitle = "Move Item Down"
             End With
 
@@ -714,7 +714,7 @@ Friend Class fAttachments
             Dim toolTip6 As New ToolTip()
 
             With toolTip6
-                .AutoPopDelay = 20000
+                .AutoPopDelay = LEAP_TOOLTIP_DELAY
                 .ToolTipTitle = "Protect  the PDF"
             End With
 

@@ -50,7 +50,7 @@ Friend Class fRenameAttachment
             txtNewDocumentName.Text = System.IO.Path.GetFileNameWithoutExtension(Me.CurrentName)
 
             ' Configure tooltip
-            tooltip.AutoPopDelay = 20000
+            tooltip.AutoPopDelay = LEAP_TOOLTIP_DELAY
             ' Must follow the header assignment so the title matches HeaderText.
             tooltip.ToolTipTitle = Me.lblHeader.Text
             tooltip.SetToolTip(lblHeader, My.Resources.ToolTipText_Rename)

@@ -276,7 +276,7 @@ Public Module Global_mMiscellaneous
     ''' </summary>
     Public Function CaptureWordSession(ByRef bDidWeStartWord As Boolean, Optional ByVal bShowMessage As Boolean = True) As LEAPFunctionResult
 
-        Dim oTemp As Object = Nothing
+        Dim oWordApplication As Object = Nothing
         Dim iResult As LEAPFunctionResult = LEAPFunctionResult.Failure
         Dim sDebugText As String = String.Empty
         Try
@@ -305,14 +305,14 @@ Public Module Global_mMiscellaneous
             If bShowMessage Then StatusFormShow("Connecting to Word...")
 
             'Try to CaptureWordApplication
-            CaptureExistingWordApplication(oTemp, sDebugText)
+            CaptureExistingWordApplication(oWordApplication, sDebugText)
 
             'If this fails then we need to create a new word session
-            If IsNothing(oTemp) Then
+            If IsNothing(oWordApplication) Then
                 Try
                     ' Reached only when no running instance was found. This starts a new Word
                     ' process.
-                    oTemp = CreateObject("Word.Application", "")
+                    oWordApplication = CreateObject("Word.Application", "")
                     sDebugText = "Created new Word Session"
                     bDidWeStartWord = True
                 Catch ex As Exception
@@ -322,9 +322,9 @@ Public Module Global_mMiscellaneous
             End If
 
             'Set the returned Application Object to Global Variable
-            WordApplication = oTemp
+            WordApplication = oWordApplication
             ' Success is set once the capture steps have produced a Word session.
-            If Not IsNothing(oTemp) Then iResult = LEAPFunctionResult.Success
+            If Not IsNothing(oWordApplication) Then iResult = LEAPFunctionResult.Success
 
         Catch ex As Exception
             _logger.Error(ex, Nothing)

@@ -359,10 +359,10 @@ Public Module InsertAttachment
                     If Not srcAtt.Value.StartsWith("cid:") Then Continue For 'not an embedded image
                     Dim contentID As String = srcAtt.Value.Replace("cid:", "")
 
-                    Dim bas64String As String = String.Empty
+                    Dim base64String As String = String.Empty
                     ' A cid with no matching attachment keeps its original src.
-                    If embeddedDict.TryGetValue(contentID, bas64String) Then
-                        srcAtt.Value = $"data:image/png;base64,{bas64String}"
+                    If embeddedDict.TryGetValue(contentID, base64String) Then
+                        srcAtt.Value = $"data:image/png;base64,{base64String}"
                     End If
                 Next
             End If
@@ -449,12 +449,12 @@ Public Module InsertAttachment
             Dim dataIndexAtt As HtmlAgilityPack.HtmlAttribute = docNode.Attributes.Item("data-index")
 
             If dataIndexAtt IsNot Nothing Then
-                Dim bas64String As String = String.Empty
+                Dim base64String As String = String.Empty
                 Dim contentId As String = $"data-index-{dataIndexAtt.Value}"
-                If embeddedDict.TryGetValue(contentId, bas64String) Then
+                If embeddedDict.TryGetValue(contentId, base64String) Then
                     Dim imageN As HtmlAgilityPack.HtmlNode = HtmlAgilityPack.HtmlNode.CreateNode("<img />")
                     imageN.Id = contentId
-                    imageN.Attributes.Add("src", $"data:image/png;base64,{bas64String}")
+                    imageN.Attributes.Add("src", $"data:image/png;base64,{base64String}")
                     ' The whole span is replaced, and the image id is the dictionary key. Spans
                     ' with no matching key are left in place.
                     docNode.ParentNode.ReplaceChild(imageN, docNode)

@@ -552,14 +552,14 @@ Public Class LEAPActionHandler
         Dim automationCountryCode = CType(pathService.CountryCode, ElriZa.Services.Contracts.Enums.CountryCode)
         Dim automationEnv = pathService.Environment
 
-        Dim requestCountryCoude = CType([Enum].Parse(GetType(ElriZa.Services.Contracts.Enums.CountryCode), payload.CountryCode), ElriZa.Services.Contracts.Enums.CountryCode)
+        Dim requestCountryCode = CType([Enum].Parse(GetType(ElriZa.Services.Contracts.Enums.CountryCode), payload.CountryCode), ElriZa.Services.Contracts.Enums.CountryCode)
 
-        If requestCountryCoude = automationCountryCode AndAlso
+        If requestCountryCode = automationCountryCode AndAlso
            String.Compare(payload.Environment, automationEnv, StringComparison.InvariantCultureIgnoreCase).Equals(0) Then
             Return True
         End If
 
-        Dim message As String = $"{AutomationSettings.ApplicationName} Document Automation has been initialized for {automationCountryCode} {automationEnv.ToProperCase} and will not process a request from {requestCountryCoude} {payload.Environment.ToProperCase}.{Environment.NewLine}Please launch {AutomationSettings.ApplicationName} with the matching login details for the default user or update the default user and try again."
+        Dim message As String = $"{AutomationSettings.ApplicationName} Document Automation has been initialized for {automationCountryCode} {automationEnv.ToProperCase} and will not process a request from {requestCountryCode} {payload.Environment.ToProperCase}.{Environment.NewLine}Please launch {AutomationSettings.ApplicationName} with the matching login details for the default user or update the default user and try again."
 
         MsgBox(message, MsgBoxStyle.MsgBoxSetForeground, AutomationSettings.ApplicationName)
 

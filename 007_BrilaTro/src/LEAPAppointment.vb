@@ -8,7 +8,7 @@ Imports ElriZa.Services.Logging
 Imports ElriZa.Services.SuperDiary
 Imports ElriZa.Services.Utils
 Imports BrilaTro.OfficeApplications.Outlook
-Imports Newtonsoq = Newtonsoft.Json.Linq
+Imports Newtonsoft.Json.Linq
 
 Public Class LEAPAppointment
     Inherits AppointmentBase
@@ -157,7 +157,7 @@ Public Class LEAPAppointment
     End Property
 
     Private Property MessageQueue As New Queue(Of XElement)
-    Public ReadOnly Property MatterJSON As Newtonsoq.JObject
+    Public ReadOnly Property MatterJSON As JObject
         Get
             Throw New NotSupportedException
         End Get

@@ -664,7 +664,7 @@ Public Class LEAPTask
     End Function
 
     Public Overrides Function SetActualMatterBasedDetail(sMatterFileNumber As String, oMatterGlobalID As System.Guid) As LEAPFunctionResult
-        Dim oOldGuuid As Guid = Guid.Empty
+        Dim oOldGuid As Guid = Guid.Empty
         Dim oXml As XElement = Nothing
         Dim res As LEAPFunctionResult = LEAPFunctionResult.Failure
         Try
@@ -677,11 +677,11 @@ Public Class LEAPTask
             ' Built before MatterGUID changes, so the RemoveTask message carries the old matter.
             oXml = OutlookLeapMarkup.CreateLEAPTaskXML(Me, TaskXMLActions.RemoveTask)
 
-            oOldGuuid = MatterGUID
+            oOldGuid = MatterGUID
             ' For delegated tasks the old id is taken to be the new one, so the matter never
             ' counts as changed and an UpdateTask is queued.
             If Not String.IsNullOrEmpty(m_oTaskItem.Delegator) Then
-                oOldGuuid = oMatterGlobalID
+                oOldGuid = oMatterGlobalID
             End If
 
 
@@ -692,11 +692,11 @@ Public Class LEAPTask
             Me.MatterGUID = oMatterGlobalID
             AttachLEAPInfo()
             ' Nothing is queued for a task that was never saved and had no previous matter.
-            If Not String.IsNullOrEmpty(Me.TaskItem.EntryId) OrElse oOldGuuid <> Guid.Empty Then
+            If Not String.IsNullOrEmpty(Me.TaskItem.EntryId) OrElse oOldGuid <> Guid.Empty Then
                 If Me.MatterGUID <> Guid.Empty Then
                     ' On a move from one matter to another, a RemoveTask for the old matter is
                     ' queued. Otherwise an UpdateTask is queued.
-                    If Me.MatterGUID <> oOldGuuid And oOldGuuid <> Guid.Empty Then
+                    If Me.MatterGUID <> oOldGuid And oOldGuid <> Guid.Empty Then
                         Me.MessageQueue.Enqueue(oXml)
                     Else
                         Me.MessageQueue.Enqueue(OutlookLeapMarkup.CreateLEAPTaskXML(Me, TaskXMLActions.UpdateTask))

@@ -21,11 +21,11 @@ Public Module OutlookOpenExtensions
         Return Nothing
     End Function
 
-    Public Function GetLeapPropertyAccesorOpenExtensions(propertyAccesor As Outlook.PropertyAccessor) As LeapTodoOpenExtensionModelProperties
+    Public Function GetLeapPropertyAccesorOpenExtensions(propertyAccessor As Outlook.PropertyAccessor) As LeapTodoOpenExtensionModelProperties
         Try
             ' The extension data is read as a JSON string from a named MAPI property. Any read or
             ' parse failure falls through to Nothing.
-            Dim propertyModel As LeapTodoOpenExtensionModel = JsonConvert.DeserializeObject(Of LeapTodoOpenExtensionModel)(CType(propertyAccesor.GetProperty("http://schemas.microsoft.com/mapi/string/{E550B918-9859-47B9-8095-97E4E72F1926}/IOpenTypedFacet.Leap_Todo_ExtendedProperties/0x0000001F"), String))
+            Dim propertyModel As LeapTodoOpenExtensionModel = JsonConvert.DeserializeObject(Of LeapTodoOpenExtensionModel)(CType(propertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/string/{E550B918-9859-47B9-8095-97E4E72F1926}/IOpenTypedFacet.Leap_Todo_ExtendedProperties/0x0000001F"), String))
             If propertyModel IsNot Nothing AndAlso propertyModel.Properties IsNot Nothing Then
                 Return propertyModel.Properties
             End If

@@ -107,18 +107,18 @@ Public Class LeapMatterStatusColumnRenderer
     End Sub
 
     Public Overrides Function GetForegroundColor() As System.Drawing.Color
-        Dim sdddd As Color
+        Dim textColor As Color
 
         ' Exact, case-sensitive match including the leading symbol; keep these three strings
         ' identical to those in DrawMyBackground so text and pill colours agree.
         If Me.GetText = "◯ (APPLICATION FILED)" Or Me.GetText = "◯ (COMPLETE)" Or Me.GetText = "◯ (CONDITIONAL)" Then
-            sdddd = Color.FromArgb(99, 159, 203)
+            textColor = Color.FromArgb(99, 159, 203)
         Else
-            sdddd = Color.Black
+            textColor = Color.Black
 
         End If
 
-        Return sdddd
+        Return textColor
 
     End Function
 

@@ -102,11 +102,11 @@ Namespace Request
         End Property
 
         ''' <summary>
-        ''' Re-read from LastestVersionXML on every access; nothing is cached.
+        ''' Re-read from LatestVersionXML on every access; nothing is cached.
         ''' </summary>
         Private ReadOnly Property LatestVersionGUID() As Guid
             Get
-                Return (LastestVersionXML.<DocumentVersionId>.Value).ToGUID
+                Return (LatestVersionXML.<DocumentVersionId>.Value).ToGUID
             End Get
         End Property
 
@@ -116,7 +116,7 @@ Namespace Request
             End Get
         End Property
 
-        Private Property LastestVersionXML As Xml.Linq.XElement
+        Private Property LatestVersionXML As Xml.Linq.XElement
 
         Private Property MissingConversionFile As Boolean = False
 
@@ -280,7 +280,7 @@ Namespace Request
                 ' The latest version is the DocumentVersions entry whose DocumentVersionId equals
                 ' LatestDocumentVersionId; with no match this is Nothing. If the XML could not be
                 ' loaded, the query throws and the catch leaves the remaining fields empty.
-                LastestVersionXML = (From oRecord In oDocumentXML.<DocumentVersions>.Elements
+                LatestVersionXML = (From oRecord In oDocumentXML.<DocumentVersions>.Elements
                                      Where oRecord.<DocumentVersionId>.Value = oDocumentXML.<DocumentVersions>.<LatestDocumentVersionId>.Value).FirstOrDefault
 
 
@@ -290,11 +290,11 @@ Namespace Request
 
                 m_bLocked = (oDocumentXML.<Locked>.Value).ToBoolean
 
-                MissingConversionFile = (LastestVersionXML.@MissingInDocs).ToBoolean
+                MissingConversionFile = (LatestVersionXML.@MissingInDocs).ToBoolean
 
 
                 ' The version's own Type wins; the document's Type is the fallback.
-                m_sFileExtension = LCase(LastestVersionXML.<Type>.Value)
+                m_sFileExtension = LCase(LatestVersionXML.<Type>.Value)
                 If String.IsNullOrEmpty(m_sFileExtension) Then
                     m_sFileExtension = LCase(oDocumentXML.<Type>.Value)
                 End If
@@ -454,7 +454,7 @@ Namespace Request
                 Next
 
                 'Load the data from documentVersion XML for DocumentVersionId = currentLatestVersion
-                For Each oField As Xml.Linq.XElement In LastestVersionXML.<Fields>.<Field>
+                For Each oField As Xml.Linq.XElement In LatestVersionXML.<Fields>.<Field>
                     Dim oMergeField As New DorvoVio.LEAPMergeField
 
                     ' Only the value is escaped; the field name is written as stored.

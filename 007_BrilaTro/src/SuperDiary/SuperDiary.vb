@@ -179,9 +179,9 @@ Public Module SuperDiary
 
             Dim superDiaryApiService As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
 
-            Dim appPAth As String = ApiTools.GetSuperDiaryApiURLFromConfig
+            Dim apiPath As String = ApiTools.GetSuperDiaryApiURLFromConfig
 
-            Return superDiaryApiService.SubscribeToTaskNotifications(appPAth, authToken)
+            Return superDiaryApiService.SubscribeToTaskNotifications(apiPath, authToken)
 
         Catch ex As Exception
 
@@ -818,7 +818,7 @@ Public Module SuperDiary
     ''' A missing token or a service error propagates to the caller after the status form is hidden.
     ''' The service's result is converted with CInt.
     ''' </summary>
-    Friend Function PreSaveAppointmentToMatter(ByVal email As String, ByVal calendarName As String, ByVal iCaluId As String, ByVal matterId As String, ByVal matterNumbermatterNumber As String, ByVal appointmentGuid As String, ByVal appointmentTimeZone As String, ByVal subject As String, ByVal startDate As Date, ByVal endDate As Date, ByVal criticaldateId As String, ByVal isBillable As Boolean, ByVal onlineMeetingUrl As String) As Integer
+    Friend Function PreSaveAppointmentToMatter(ByVal email As String, ByVal calendarName As String, ByVal iCaluId As String, ByVal matterId As String, ByVal matterNumber As String, ByVal appointmentGuid As String, ByVal appointmentTimeZone As String, ByVal subject As String, ByVal startDate As Date, ByVal endDate As Date, ByVal criticaldateId As String, ByVal isBillable As Boolean, ByVal onlineMeetingUrl As String) As Integer
 
         Dim result As Integer
 
@@ -832,8 +832,8 @@ Public Module SuperDiary
                 Throw New BrilaTroException("The appointment could not be saved to", New BrilaTroException("The AuthToken we got is NOTHING"))
             End If
 
-            Dim serivce As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
-            result = CInt(serivce.PreSaveAppointmentToMatter(apiPath, email, calendarName, iCaluId, matterId, matterNumbermatterNumber, appointmentGuid, appointmentTimeZone, subject, startDate, endDate, criticaldateId, isBillable, onlineMeetingUrl, authToken))
+            Dim superDiaryService As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
+            result = CInt(superDiaryService.PreSaveAppointmentToMatter(apiPath, email, calendarName, iCaluId, matterId, matterNumber, appointmentGuid, appointmentTimeZone, subject, startDate, endDate, criticaldateId, isBillable, onlineMeetingUrl, authToken))
 
         Finally
             StatusForm.StatusFormHide()
@@ -859,8 +859,8 @@ Public Module SuperDiary
                 Throw New BrilaTroException("The appointment could not be saved to", New BrilaTroException("The AuthToken we got is NOTHING"))
             End If
 
-            Dim serivce As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
-            result = CInt(serivce.PreSaveTaskToMatter(apiPath, matterId, matterNumber, todoGuid, clientGuid, leapDueDateXML, precedentName, precedentId, isRemoved, assignedTaskFlag, taskTimeZone, isBillable, subject, startDate, ownerEmail, delegationState, authToken))
+            Dim superDiaryService As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
+            result = CInt(superDiaryService.PreSaveTaskToMatter(apiPath, matterId, matterNumber, todoGuid, clientGuid, leapDueDateXML, precedentName, precedentId, isRemoved, assignedTaskFlag, taskTimeZone, isBillable, subject, startDate, ownerEmail, delegationState, authToken))
 
         Finally
             StatusForm.StatusFormHide()
@@ -901,7 +901,7 @@ Public Module SuperDiary
         Return appointmentId
     End Function
 
-    Friend Function ChangeAppointmentMatter(ByVal matterId As String, ByVal matterNumbermatterNumber As String, ByVal appointmentGuid As String) As Integer
+    Friend Function ChangeAppointmentMatter(ByVal matterId As String, ByVal matterNumber As String, ByVal appointmentGuid As String) As Integer
         Dim appointmentId As Integer
 
         Try
@@ -915,7 +915,7 @@ Public Module SuperDiary
             End If
 
             Dim superDiaryService As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
-            appointmentId = CInt(superDiaryService.ChangeMatter(apiPath, matterId, matterNumbermatterNumber, appointmentGuid, authToken))
+            appointmentId = CInt(superDiaryService.ChangeMatter(apiPath, matterId, matterNumber, appointmentGuid, authToken))
 
         Finally
             StatusForm.StatusFormHide()
@@ -1126,9 +1126,9 @@ Public Module SuperDiary
 
             Dim superDiaryApiService As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
 
-            Dim appPAth As String = ApiTools.GetSuperDiaryApiURLFromConfig
+            Dim apiPath As String = ApiTools.GetSuperDiaryApiURLFromConfig
 
-            Return superDiaryApiService.SubscribeToNotifications(appPAth, type.ToString(), authToken)
+            Return superDiaryApiService.SubscribeToNotifications(apiPath, type.ToString(), authToken)
 
 
         Catch ex As Exception
@@ -1358,8 +1358,8 @@ Public Module SuperDiary
                 Throw New BrilaTroException("The appointment could not be saved to", New BrilaTroException("The AuthToken we got is NOTHING"))
             End If
 
-            Dim serivce As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
-            result = CInt(serivce.DelegateTodo(apiPath, clientGuid, email, authToken))
+            Dim superDiaryService As ISuperDiaryAPIService = ServiceLocator.Resolve(Of ISuperDiaryAPIService)()
+            result = CInt(superDiaryService.DelegateTodo(apiPath, clientGuid, email, authToken))
 
         Finally
             StatusForm.StatusFormHide()

@@ -29,11 +29,11 @@ Public Module LEAPWordCustomPartTools
     Private Function DeleteOldDocumentVariables(document As Object) As String
         ' Returns the LEAPDefaultTable value, or an empty string when there is none, no document
         ' or an error. An error can leave some variables already deleted.
-        Dim defaulTableValue As String = String.Empty
+        Dim defaultTableValue As String = String.Empty
 
         Dim tempVariableName As String = String.Empty
         Try
-            If IsNothing(document) Then Return defaulTableValue
+            If IsNothing(document) Then Return defaultTableValue
 
             ' Counts down because deleting a variable shifts the index of those after it, and
             ' counting up would skip entries.
@@ -50,7 +50,7 @@ Public Module LEAPWordCustomPartTools
                     If tempVariableName = "LEAPDefaultTable" Then
                         'this code here is designed to carry forward a LEAPDefaultTable
                         'so that the code below might be used to define it in the CustomXML
-                        defaulTableValue = variable.Value
+                        defaultTableValue = variable.Value
                         variable.Delete()
                     Else
                         variable.Delete()
@@ -62,7 +62,7 @@ Public Module LEAPWordCustomPartTools
             _logger.Error(ex, Nothing)
         End Try
 
-        Return defaulTableValue
+        Return defaultTableValue
     End Function
 
     ''' <summary>
@@ -86,12 +86,12 @@ Public Module LEAPWordCustomPartTools
         ' Returns Nothing when either argument is Nothing. Otherwise it returns the part's
         ' LEAPDefaultTable value if present, else the variable value: Nothing with no variables,
         ' or an empty string when no variable is LEAPDefaultTable. Errors are only logged.
-        Dim defaulTableValue As String = Nothing
+        Dim defaultTableValue As String = Nothing
 
         Try
-            If IsNothing(document) Then Return defaulTableValue
+            If IsNothing(document) Then Return defaultTableValue
 
-            If IsNothing(ourCustomPart) Then Return defaulTableValue
+            If IsNothing(ourCustomPart) Then Return defaultTableValue
 
             ' DoesElementExist finds the part again from the document rather than using
             ' ourCustomPart, so both should be the same LEAP part.
@@ -99,18 +99,18 @@ Public Module LEAPWordCustomPartTools
                 'when something goes wrong with creating the default table value, in the past, the code will see if it
                 'should be placing that value in a Document Variable. This is still kind of needed until ALL the new
                 'Word Custom Part code is finished and debugged. This code deletes any Document Variables it sees
-                'and returns the defaulTableValue if it finds one, so that the result may be put into the new Word Custom Part
+                'and returns the defaultTableValue if it finds one, so that the result may be put into the new Word Custom Part
                 'if it is not Nothing.
                 If document.Variables.Count > 0 Then
-                    defaulTableValue = DeleteOldDocumentVariables(document)
+                    defaultTableValue = DeleteOldDocumentVariables(document)
                     ' A variable holding the text NULL maps to Nothing; any other text, including
                     ' empty, is returned as is.
-                    If defaulTableValue = "NULL" Then defaulTableValue = Nothing
+                    If defaultTableValue = "NULL" Then defaultTableValue = Nothing
                 End If
             Else
                 ' The custom part value wins. It is read before the element is deleted, and any
                 ' LEAPDefaultTable variable deleted below is discarded.
-                defaulTableValue = ReadElementValue(ourCustomPart, "LEAPDefaultTable")
+                defaultTableValue = ReadElementValue(ourCustomPart, "LEAPDefaultTable")
                 DeleteElement(ourCustomPart, "LEAPDefaultTable")
                 If document.Variables.Count > 0 Then
                     DeleteOldDocumentVariables(document)
@@ -122,7 +122,7 @@ Public Module LEAPWordCustomPartTools
             _logger.Error(ex, Nothing)
         End Try
 
-        Return defaulTableValue
+        Return defaultTableValue
     End Function
 
     ''' <summary>

@@ -433,7 +433,7 @@ Partial Public Class PelvaVik
     ''' <summary>
     '''     Remove Assigned Matter Details Sent Items
     ''' </summary>
-    ''' <remarks> 2012-02-08 - Added folder comparison to fix CR92 </remarks>
+    ''' <remarks> Added folder comparison </remarks>
     Private Sub RemoveMatterDetails_Sent(ByVal oMatterGUID As System.Guid, _
                                          ByVal oDocumentGUID As System.Guid)
 

@@ -62,7 +62,7 @@ Partial Public Class PelvaVik
                     _logger.Debug(String.Format("{0:hh:mm:ss:ff} [AUTOTIME] Email Time Recording already stopped for ""{1}"": {2}", DateTime.Now, sEmailName, m_oTimeRecording.Elapsed))
                 End If
             End If
-            'FB 8609 - Stop the Active Time Recording
+            'Stop the Active Time Recording
             If Not IsNothing(ActiveTimeStopwatch) Then
                 If ActiveTimeStopwatch.IsRunning Then
                     ActiveTimeStopwatch.Stop()
@@ -114,7 +114,6 @@ Partial Public Class PelvaVik
                 _logger.Debug(String.Format("{0:hh:mm:ss:ff} [AUTOTIME] Email Time Recording already stopped for ""{1}"": {2}", DateTime.Now, sEmailName, m_oTimeRecording.Elapsed))
             End If
 
-            'FB 8609
             If ActiveTimeStopwatch.IsRunning Then
                 ActiveTimeStopwatch.Stop()
                 _logger.Debug(String.Format("{0:hh:mm:ss:ff} [AUTOTIME] Email ActiveTime Recording STOPPED for ""{1}"": {2}", DateTime.Now, sEmailName, ActiveTimeStopwatch.Elapsed))
@@ -257,7 +256,6 @@ Partial Public Class PelvaVik
                 m_oTimeRecording.Start()
                 _logger.Debug(String.Format("{0:hh:mm:ss:ff} [AUTOTIME] Email Time Recording STARTED for ""{1}"": {2}", DateTime.Now, sEmailName, m_oTimeRecording.Elapsed))
             End If
-            'FB 8609
             If ActiveTimeStopwatch.IsRunning Then
                 _logger.Debug(String.Format("{0:hh:mm:ss:ff} [AUTOTIME] Email ActiveTime Recording already running for ""{1}"": {2}", DateTime.Now, sEmailName, ActiveTimeStopwatch.Elapsed))
             Else
@@ -294,7 +292,7 @@ Partial Public Class PelvaVik
                     MsgBox(My.Resources.MessageOutlookCantSendPrecedent, MsgBoxStyle.Exclamation, My.AutomationSettings.ApplicationName)
                     Exit Sub
                 End If
-                'Bug 3618, check if current firm GUID matches. If not cancel the send.
+                'Check if current firm GUID matches. If not cancel the send.
                 If Me.FirmGUID <> My.AutomationSettings.FirmGUID Then
                     Cancel = True
                     MsgBox(String.Format(My.Resources.MessageCancelSendWrongFirm, My.AutomationSettings.ApplicationName), MsgBoxStyle.Exclamation, My.AutomationSettings.ApplicationName)
@@ -308,7 +306,7 @@ Partial Public Class PelvaVik
             'create just before send since information is available.
             InsertEmailRoutingTag()
 
-            'Bug 4264. We only stop time recording
+            'We only stop time recording
             'on SEND
             ActiveTimeStopwatch.Stop()
             _logger.Debug($"{Date.Now:hh:mm:ss:ff} [AUTOTIME] Email ActiveTime Recording STOPPED for ""{Me.Name}"": {ActiveTimeStopwatch.Elapsed}")

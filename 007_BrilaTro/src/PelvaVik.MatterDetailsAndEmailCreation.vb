@@ -95,7 +95,6 @@ Partial Public Class PelvaVik : Implements IDisposable : Implements IMatterConta
                 'if it is in the target folder , it just saves the mail item and will not throw 
                 'the not found error coming from move method of outlook if the email is already 
                 'moved to the target folder
-                'Bug 71170 & 83892
                 If UCase(MailItem.Parent.Name) = UCase(oMoveFolder.Name) Then
                     If My.OutlookSettings.CloseAssignedEmail Then MailItem.Close(0)
                 Else

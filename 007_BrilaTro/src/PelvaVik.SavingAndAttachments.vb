@@ -24,7 +24,6 @@ Partial Public Class PelvaVik
 
         Try
             If Not IsMatterBased Then
-                'Added as a part of defect 1903
                 MsgBox($"This email isn't associated with a {My.AutomationSettings.ApplicationName} Matter.", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
                 Exit Try
             End If
@@ -126,7 +125,6 @@ Partial Public Class PelvaVik
                 ' When the check returns True the save is abandoned: the flag makes the check run
                 ' again when the email closes, and the result stays Failure.
                 If OutlookFieldIntegrityCheck.FieldIntegrityCheck(Me) Then
-                    'Call for 1603
                     CheckFieldsOnClosing = True
                     Exit Try
                 End If
@@ -146,7 +144,6 @@ Partial Public Class PelvaVik
                     End If
                 End If
                 If Me.UpdateWarning Then
-                    'Call for Bug 1073
                     Dim oPrecedentService As UIApplicationFacadeService = New UIApplicationFacadeService
                     Dim oModifyOutput As ModifyPrecedentInput = New ModifyPrecedentInput
                     oModifyOutput.WindowTitle = My.AutomationSettings.ApplicationName
@@ -465,7 +462,6 @@ Partial Public Class PelvaVik
             'HACK - If its passed to Acrobat for sending etc, then DO NOTHING
             If Me.FrontEndExternalMessage Then Exit Sub
 
-            'vb closed parenthesis added as a part of defect 1757
             If Not String.IsNullOrEmpty(Me.MailItem.Subject) Then sEmailTitle = Me.MailItem.Subject
             ' The title falls back from the subject to Name, and then to "Untitled - Message".
             If String.IsNullOrEmpty(sEmailTitle) Then sEmailTitle = "Untitled - Message"

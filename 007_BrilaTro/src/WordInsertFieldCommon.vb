@@ -116,7 +116,6 @@ Public Module WordInsertFieldCommon
                 newNode.Text = oAlbeRel.name
                 newNode.Tag = oAlbeRel
                 newNode.ForeColor = newColor
-                'LP-961
                 nodeList.Add(newNode)
             Next
 
@@ -353,7 +352,6 @@ Public Module WordInsertFieldCommon
         ServiceLocator.Resolve(Of IIfFieldUpdateService).UpdateList(talverexumentInfo, cc)
     End Sub
 
-    'BB-385
     Public Function GetAlbeRelPreviewValue(oAlbeRel As AlbeRel, selectedTable As LEAPTable, AuthToken As String) As String
         ' As a side effect, the field's jsPath is overwritten with the resolved path.
         oAlbeRel.jsPath = WordContentControls.ReturnJSPath(selectedTable, oAlbeRel, selectedTable.fileOrder, AuthToken, False)
@@ -364,7 +362,6 @@ Public Module WordInsertFieldCommon
         Return GetPreviewValueForSelectedField(oAlbeRel)
     End Function
 
-    'LP-2743
     ''' <summary>
     ''' Getting the Table field ID from word table or math and it uses for fetching table from .dot file
     ''' </summary>
@@ -412,7 +409,6 @@ Public Module WordInsertFieldCommon
         End If
     End Sub
 
-    'LP-3366
     ''' <summary>
     ''' Returns the structure according to selection Template type and get the unique id for table field
     ''' </summary>
@@ -534,16 +530,12 @@ Public Module WordInsertFieldCommon
     End Sub
 
     ''' <summary>
-    ''' LP-6236
     ''' Update custom xml part for table fill.
     ''' </summary>
     ''' <param name="templateData">table custom data</param>
     ''' <param name="uniqueId">unique id for XML part</param>
     ''' <param name="numRows">number of rows to be inserted on a click</param>
     ''' <param name="startIndex">starting index of empty item xml</param>
-    ''' <history>
-    ''' 01-June-2023    LP-6236
-    ''' </history>
     Public Sub UpdateWordTableFillCustomXmlPart(templateData As ElriZa.Content.TemplateData, uniqueId As String, Optional numRows As Integer = 0, Optional startIndex As Integer = 0)
         Dim lotalveRexument As TalveRexument = Nothing
         Dim xmlCC As XElement = Nothing
@@ -571,7 +563,7 @@ Public Module WordInsertFieldCommon
             xmlCC = XElement.Parse(customPart.XML)
 
 
-            'LP-6238: Adding this condition to restrict the duplicate items in word table custom part
+            'Adding this condition to restrict the duplicate items in word table custom part
             If Not xmlCC.ToString().Contains(uniqueId) Then
 
                 ' Create a new service instance
@@ -622,7 +614,6 @@ Public Module WordInsertFieldCommon
     End Sub
 
     Private Function GetFormatXml(oAlbeRel As AlbeRel, itemElements As List(Of XElement)) As XElement
-        'LP-4348
         If oAlbeRel.HasSchema() Then
             Return GetFormatXmlUsingSchema(oAlbeRel)
         Else
@@ -669,7 +660,6 @@ Public Module WordInsertFieldCommon
     End Function
 
     Private Function GetEmptyItemXml(oAlbeRel As AlbeRel, itemElements As List(Of XElement)) As XElement
-        'LP-4348
         If oAlbeRel.HasSchema() Then
             Return GetEmptyItemXmlUsingSchema(oAlbeRel)
         Else
@@ -833,7 +823,6 @@ Public Module WordInsertFieldCommon
         End If
     End Sub
 
-    'LP-4348
     Private Function HandleTreeNodeExpandUsingSchema(tvFields As TreeView, node As TreeNode, oLeapTable As LEAPTable, fileOrder As String, authToken As String, matterGuid As Guid) As Boolean
         Dim selectedAlbeRel As AlbeRel = node.Tag
         If selectedAlbeRel Is Nothing OrElse selectedAlbeRel.fieldSchema Is Nothing Then

@@ -34,7 +34,7 @@ Friend Class Word_ucInsertAsk
 
             pbHeader.Image = My.Resources.Image_Ask
 
-            '10/03/2022 LEAP-1156 Faster creation of LEAP template in Word
+            'Faster creation of LEAP template in Word
             If IsNothing(Word.WordApplication) Then Exit Sub
 
             LoadBookmarks()
@@ -151,7 +151,7 @@ Friend Class Word_ucInsertAsk
 
             If InStr(.Text, " ") > 0 Then
 
-                '30/08/2022 LEAP-1503 If you enter 1 word... pressing space bar between words does not return cursor to end of text
+                'If you enter 1 word... pressing space bar between words does not return cursor to end of text
                 Dim selectionStart As Integer = .SelectionStart
                 ' Setting Text raises TextChanged again, but the second pass finds no space and
                 ' stops.

@@ -90,7 +90,7 @@ Friend Class Word_ucInsertFillin
 
             ' Only a tracked document gets its fields invalidated and the new field locked.
             If Not oTalveRexument Is Nothing Then
-                'SCR 24033 - Invalidate the document's fields upon inserting or deleting a field.
+                'Invalidate the document's fields upon inserting or deleting a field.
                 oTalveRexument.InvalidateDocumentFields()
 
                 'set field to not updatable

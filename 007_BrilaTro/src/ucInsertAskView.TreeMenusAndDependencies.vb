@@ -24,7 +24,7 @@ Partial Friend Class ucInsertAskView
     'Create LEAP Field From an Ask
     Private Sub CreateAlbeRelFromAsk(ask As LeapAsk, insertAsCheckbox As Boolean, op As LeapValueOps)
         Try
-            'INFRA-36 Disabled context menu items on locked document/Field
+            'Disabled context menu items on locked document/Field
             If Not WordContentControls.WordContentControls.CheckContentControlsCompatibility(_TalveRex) Then
                 Return
             End If

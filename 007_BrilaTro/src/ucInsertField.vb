@@ -453,7 +453,7 @@ Public Class ucInsertField
 
     Private Sub AddObjectArrayField(ByRef oItemList As List(Of TreeNode), oTable As LEAPMatterTable, oJSONField As Newtonsoft.Json.Linq.JToken, sDataType As String)
         Try
-            'WI 3698 - Display the Field Names in the Insert Fields dialog
+            'Display the Field Names in the Insert Fields dialog
 
             'Exit if the JS Engine is not enabled
             If Not My.AutomationSettings.JSCalculationEngineEnabled Then Exit Sub
@@ -485,7 +485,7 @@ Public Class ucInsertField
             For Each oProp As Newtonsoft.Json.Linq.JProperty In oObjectField.Children
                 'IF item doesn't start with __ then add it to the list of field names to show the user
                 If Not Strings.Left(oProp.Name, 2) = "__" Then
-                    'WI 14651 - MatterXML - Allow fields to be hidden via the mattertypeXML file
+                    'MatterXML - Allow fields to be hidden via the mattertypeXML file
                     Dim bHidden As Boolean = False
                     Dim sFieldJsonCode As String = oProp.Path
                     ' Path is the full JSON path, so every property under a root key starting with
@@ -691,7 +691,7 @@ Public Class ucInsertField
 
         Dim oField As XElement
 
-        'WI 3698 - Display the Field Names in the Insert Fields dialog
+        'Display the Field Names in the Insert Fields dialog
         Dim oSelectedTable As ILEAPTable
         Dim oTreeNodeList As New List(Of TreeNode)
 
@@ -714,7 +714,7 @@ Public Class ucInsertField
             If sQueryText = SEARCH_TEXT Then sQueryText = ""
 
             If Not String.IsNullOrEmpty(sQueryText) Then
-                'FIX 10266 SEARCH FOR MERGE FIELDS DOESN'T SUPPORT '[' CHARACTER
+                'SEARCH FOR MERGE FIELDS DOESN'T SUPPORT '[' CHARACTER
                 If sQueryText.Contains("[") = True Then sQueryText = sQueryText.Replace("[", "[[]")
                 sQueryText = sQueryText.Replace("#", "[#]").Replace("?", "[?]").Replace("*", "[*]")
                 oFields = From oRecord In oXML.Elements _

@@ -331,7 +331,7 @@ Partial Public Class PelvaVik
                 TrySaveMailItem(m_oMailItem)
             End If
 
-            Dim orginalReceivedTime = MailItem.ReceivedTime
+            Dim originalReceivedTime = MailItem.ReceivedTime
 
             'Jump NOW to XML
 
@@ -340,7 +340,7 @@ Partial Public Class PelvaVik
                 ' No remove XML is sent for front-end replies or forwards, or for items not
                 ' saved to the front end. The event and cache removal below still run.
                 OutlookLeapMarkup.SendPelvaVikRemoveXML(oMatterGUID, oDocumentGUID, _
-                                                         MailItem.EntryID, orginalReceivedTime)
+                                                         MailItem.EntryID, originalReceivedTime)
 
             End If
 
@@ -391,14 +391,14 @@ Partial Public Class PelvaVik
 
             'Jump NOW to XML
 
-            Dim orginalReceivedTime
+            Dim originalReceivedTime
 
             '2013-07-17 - Read OutlookSetting and send remove XML if parameter is appropriate
             If Not Me.FrontEndReplyOrForward And Not Me.NotSavedToFrontEnd Then
                 ' ReceivedTime is read only when the remove XML is actually sent.
-                orginalReceivedTime = MailItem.ReceivedTime
+                originalReceivedTime = MailItem.ReceivedTime
                 OutlookLeapMarkup.SendPelvaVikRemoveXML(oMatterGUID, oDocumentGUID, _
-                    MailItem.EntryID, orginalReceivedTime)
+                    MailItem.EntryID, originalReceivedTime)
 
             End If
 
@@ -453,10 +453,10 @@ Partial Public Class PelvaVik
             ' because saving does not keep the EntryID.
             If MailItem.Sent = True Then
                 '----SendPelvaVikRemoveXML Uses EntryID, save data and event handlers do not preserve EntryID
-                Dim orginalReceivedTime = MailItem.ReceivedTime
+                Dim originalReceivedTime = MailItem.ReceivedTime
 
                 OutlookLeapMarkup.SendPelvaVikRemoveXML(oMatterGUID, oDocumentGUID, _
-                    MailItem.EntryID, orginalReceivedTime)
+                    MailItem.EntryID, originalReceivedTime)
             End If
 
             If MailItem.Sent = False Then

@@ -68,11 +68,11 @@ Partial Public Class PelvaVik
             Next
 
             For Each oRecipient As LEAPRecipient In dupRecipsList
-                Dim oTemp As Object
-                oTemp = Me.MailItem.Recipients.Add(oRecipient.Address)
+                Dim oAddedRecipient As Object
+                oAddedRecipient = Me.MailItem.Recipients.Add(oRecipient.Address)
                 ' Restores the To, CC or BCC placement, which the re-add would not keep otherwise.
-                oTemp.Type = oRecipient.Type
-                oTemp = Nothing
+                oAddedRecipient.Type = oRecipient.Type
+                oAddedRecipient = Nothing
             Next
 
             ' With more than one account, recipients are re-added but left unresolved.

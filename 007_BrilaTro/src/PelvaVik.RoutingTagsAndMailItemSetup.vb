@@ -89,21 +89,21 @@ Partial Public Class PelvaVik
 
         Dim regA As New System.Text.RegularExpressions.Regex(sRemoveRegEx, RegexOptions.IgnoreCase)      ' use to remove old tag
 
-        Dim sTemp As String
-        sTemp = mailItem.HTMLBody
+        Dim sHtmlBody As String
+        sHtmlBody = mailItem.HTMLBody
 
-        sTemp = regA.Replace(sTemp, String.Empty)
+        sHtmlBody = regA.Replace(sHtmlBody, String.Empty)
         ' InStr is 1-based. If "</BODY>" starts at position 50, Left keeps characters 1 to 49
         ' and Mid resumes at 50, so the tag lands just inside the closing body tag.
-        nInsertPos = InStr(nSearchPos, UCase(sTemp), "</BODY>")
+        nInsertPos = InStr(nSearchPos, UCase(sHtmlBody), "</BODY>")
 
         If lngBodyFormat = 2 Then ' olFormatHTML
             If nInsertPos > 0 Then
-                mailItem.HTMLBody = Left(sTemp, nInsertPos - 1) & "<P><FONT SIZE='1'>" & sTag & "</FONT></P>" & Mid(sTemp, nInsertPos)
+                mailItem.HTMLBody = Left(sHtmlBody, nInsertPos - 1) & "<P><FONT SIZE='1'>" & sTag & "</FONT></P>" & Mid(sHtmlBody, nInsertPos)
             Else
                 ' With no closing body tag, the tag paragraph is appended to the end of the
                 ' HTML.
-                mailItem.HTMLBody = sTemp & "<P><FONT SIZE='1'>" & sTag & "</FONT></P>"
+                mailItem.HTMLBody = sHtmlBody & "<P><FONT SIZE='1'>" & sTag & "</FONT></P>"
             End If
         Else
             ' olFormatUnspecified = 0, olFormatPlain = 1, olFormatRichText = 3

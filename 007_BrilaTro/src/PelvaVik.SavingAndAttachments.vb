@@ -222,10 +222,10 @@ Partial Public Class PelvaVik
             ' If any attachment is marked as encrypted email, the message found by that
             ' attachment's ParentEntryId through the RDO session is saved instead of the safe mail
             ' item.
-            Dim attachMentE As LEAPAttachment = (From attachment As LEAPAttachment In Me.LEAPAttachments Where attachment.IsEmailEncrypted).FirstOrDefault
-            If Not attachMentE Is Nothing Then
+            Dim encryptedAttachment As LEAPAttachment = (From attachment As LEAPAttachment In Me.LEAPAttachments Where attachment.IsEmailEncrypted).FirstOrDefault
+            If Not encryptedAttachment Is Nothing Then
 
-                Dim RDFFileObject = OfficeApplications.Outlook.Outlook.RDOSession.GetMessageFromID(attachMentE.ParentEntryId)
+                Dim RDFFileObject = OfficeApplications.Outlook.Outlook.RDOSession.GetMessageFromID(encryptedAttachment.ParentEntryId)
                 RDFFileObject.SaveAs(oUniqueMessageFile.FullName, olSaveType)
             Else
                 Me.SafeMailItem.SaveAs(oUniqueMessageFile.FullName, olSaveType)

@@ -401,8 +401,8 @@ Public Class SuperDiaryAPIAppointment
             ' Attendees is appended to and not cleared first.
             For Each Attendee As Recipient In AppointmentItem.Recipients
                 If Not Attendee.Type = 0 Then
-                    Dim fildPs As Microsoft.Office.Interop.Outlook.PropertyAccessor = Attendee.PropertyAccessor
-                    Attendees.Add(New EmailAddress() With {.Address = fildPs.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x39FE001E").ToString(),
+                    Dim attendeePropertyAccessor As Microsoft.Office.Interop.Outlook.PropertyAccessor = Attendee.PropertyAccessor
+                    Attendees.Add(New EmailAddress() With {.Address = attendeePropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x39FE001E").ToString(),
                                        .Name = Attendee.Name})
                 End If
 

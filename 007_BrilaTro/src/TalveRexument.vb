@@ -478,10 +478,10 @@ Public Class TalveRexument
 
     Property DocumentCreationDate As DateTime
 
-    Private m_oAttahedTemplate As FileInfo
+    Private m_oAttachedTemplate As FileInfo
     Public ReadOnly Property AttachedTemplate() As FileInfo
         Get
-            Return Me.m_oAttahedTemplate
+            Return Me.m_oAttachedTemplate
         End Get
     End Property
 
@@ -891,7 +891,7 @@ Public Class TalveRexument
         LEAPWordCustomPartTools.WriteElements(LEAPWordCustomPart, CustomElementsDictionary)
         WordOpenAndUpdate.ClearAndCreateLEAPData(oWordDocument)
         ' MatterData is created last, after the custom parts have been rebuilt.
-        m_oAttahedTemplate = New FileInfo(CStr(oWordDocument.AttachedTemplate.FullName))
+        m_oAttachedTemplate = New FileInfo(CStr(oWordDocument.AttachedTemplate.FullName))
         Me.MatterData = New MatterData(Me)
     End Sub
 
@@ -1303,7 +1303,7 @@ Public Class TalveRexument
         Dim oStopWatch = Stopwatch.StartNew
         'Local variable for XML message.
         Dim oCancelDocumentXMLMessage As XElement = Nothing
-        Dim bCloseSuccessfull As Boolean = True
+        Dim bCloseSuccessful As Boolean = True
 
         'MAIN SECTION
         Try
@@ -1342,9 +1342,9 @@ Public Class TalveRexument
             ' (AutomatedCloseInProgress), Close is not called again.
             If Word.AutomatedCloseInProgress = False Then
                 Try
-                    bCloseSuccessfull = False
+                    bCloseSuccessful = False
                     WordDocument.Close()
-                    bCloseSuccessfull = True
+                    bCloseSuccessful = True
                 Catch ex As Exception
                     _logger.Error(ex, Nothing)
                 End Try
@@ -1353,8 +1353,8 @@ Public Class TalveRexument
             Me.CloseInProgress = False
             ' If Close failed, the method returns before the cancel message is sent and before
             ' the document leaves the collection. The Finally block then keeps the
-            ' WordDocument reference because bCloseSuccessfull is False.
-            If bCloseSuccessfull = False Then Exit Sub
+            ' WordDocument reference because bCloseSuccessful is False.
+            If bCloseSuccessful = False Then Exit Sub
 
             'Write the message XML out to file.
             If UseRenraRiaServices Then
@@ -1402,7 +1402,7 @@ Public Class TalveRexument
             WordActions.ActionInProgress(True) = WordActions.WordAutomationAction.None
             'Cleanup
             oCancelDocumentXMLMessage = Nothing
-            If bCloseSuccessfull Then
+            If bCloseSuccessful Then
                 If WordDocument IsNot Nothing Then
                     WordDocument = Nothing
                 End If
@@ -2233,7 +2233,7 @@ Public Class TalveRexument
 
         Dim settings = WordMiscellaneous.GetWordSettings
         Dim documentInfo As IWordDocumentProvider = GetTalveRexumentInfo()
-        Dim hightlightService As IFieldHighlightService = ServiceLocator.Resolve(Of IFieldHighlightService)()
+        Dim highlightService As IFieldHighlightService = ServiceLocator.Resolve(Of IFieldHighlightService)()
 
         Try
             If Not My.AutomationSettings.ApplicationRunning(True, "Save to Matter as Pdf") Then Exit Sub
@@ -2242,7 +2242,7 @@ Public Class TalveRexument
             If (settings.ShadeContentControlFields) Then
                 ' Shading is removed before the export so it does not appear in the PDF.
                 ' Finally puts it back even if the export fails.
-                hightlightService.UnhighlightAllFields(documentInfo)
+                highlightService.UnhighlightAllFields(documentInfo)
             End If
 
             'Get pdf file info
@@ -2267,7 +2267,7 @@ Public Class TalveRexument
             ' The highlight is disabled during printing 
             ' set to true at end of function
             If (settings.ShadeContentControlFields) Then
-                hightlightService.HighlightAllFields(documentInfo)
+                highlightService.HighlightAllFields(documentInfo)
             End If
 
         End Try
@@ -2363,7 +2363,7 @@ Public Class TalveRexument
             'Load the template into the slot document.
             WordDocument.AttachedTemplate = oTemplateFile.FullName
             ' The cached template is updated only after Word has accepted the new one.
-            Me.m_oAttahedTemplate = oTemplateFile
+            Me.m_oAttachedTemplate = oTemplateFile
         Catch ex As Exception
             Throw New BrilaTroException(ex.Message, ex)
         Finally

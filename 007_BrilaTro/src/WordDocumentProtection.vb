@@ -40,11 +40,11 @@ Public Module WordDocumentProtection
                     If ret <> LEAPFunctionResult.Success Then
                         ' Returns an empty string when the user cancels, so the retry then runs
                         ' with an empty password.
-                        Dim enteredPasswod As String = AskUserForPassword()
+                        Dim enteredPassword As String = AskUserForPassword()
 
-                        ret = UnprotectWithPassword(talveRex, enteredPasswod)
+                        ret = UnprotectWithPassword(talveRex, enteredPassword)
                         If ret = LEAPFunctionResult.Success Then
-                            talveRex.ExternalProtectPassword = enteredPasswod
+                            talveRex.ExternalProtectPassword = enteredPassword
                         Else
                             ' Leaves functionReturn as Failure. The document stays protected and
                             ' nothing is saved as the external password.
@@ -118,9 +118,9 @@ Public Module WordDocumentProtection
                 Dim ret = UnprotectWordDocumentWithPassword(doc, "")
                 If ret <> LEAPFunctionResult.Success Then
                     'сanceled by the user or failed set the user password
-                    Dim enteredPasswod As String = AskUserForPassword()
+                    Dim enteredPassword As String = AskUserForPassword()
 
-                    ret = UnprotectWordDocumentWithPassword(doc, enteredPasswod)
+                    ret = UnprotectWordDocumentWithPassword(doc, enteredPassword)
                     If ret <> LEAPFunctionResult.Success Then
                         Exit Try
                     End If

@@ -264,9 +264,9 @@ Module WordEmailDocument
     ''' </summary>
     ''' <param name="oTalveRex">TalveRexument contains the document used for working with automation.</param>
     ''' <param name="sWordMergeFileNamePath">The merge XML that is currently active.</param>
-    ''' <param name="oOrignalFileName">The orignal file name.</param>
+    ''' <param name="oOriginalFileName">The original file name.</param>
     ''' <returns>The result of opening the document.</returns>
-    Private Function OpenWordDocument(ByRef oTalveRex As TalveRexument, sWordMergeFileNamePath As String, ByRef oOrignalFileName As IO.FileInfo) As LEAPFunctionResult
+    Private Function OpenWordDocument(ByRef oTalveRex As TalveRexument, sWordMergeFileNamePath As String, ByRef oOriginalFileName As IO.FileInfo) As LEAPFunctionResult
         Dim eResult As LEAPFunctionResult = LEAPFunctionResult.Failure
 
         Try
@@ -313,7 +313,7 @@ Module WordEmailDocument
             oTalveRex.MergeFilePath = sWordMergeFileNamePath
 
             If IsNothing(oTalveRex.WordDocument) Then Return eResult
-            oOrignalFileName = New IO.FileInfo(oTalveRex.WordDocument.FullName)
+            oOriginalFileName = New IO.FileInfo(oTalveRex.WordDocument.FullName)
             eResult = LEAPFunctionResult.Success
         Catch ex As Exception
             _logger.Error(ex, Nothing)
@@ -393,14 +393,14 @@ Module WordEmailDocument
     ''' <param name="bUnlinkFields">If True then remove all the LEAP merge fields.</param>
     Public Function PrepareWordDocument(ByRef oTalveRex As TalveRexument, sWordMergeFileNamePath As String, Optional ByRef sFileNamePath As String = "", Optional sPDFDocumentName As String = "", Optional bCloseDocument As Boolean = True, Optional bPrintDocument As Boolean = False, Optional bUnlinkFields As Boolean = False, Optional bIsMailing As Boolean = False) As LEAPFunctionResult
         Dim eResult As LEAPFunctionResult = LEAPFunctionResult.Failure
-        Dim oOrignalFileName As IO.FileInfo = Nothing
+        Dim oOriginalFileName As IO.FileInfo = Nothing
 
         Try
             '--Modify extended characters within merge data XML file
             FixLineBreaks(sWordMergeFileNamePath)
             _logger.Debug("FixLineBreaks() complete")
 
-            If OpenWordDocument(oTalveRex, sWordMergeFileNamePath, oOrignalFileName) = LEAPFunctionResult.Failure Then
+            If OpenWordDocument(oTalveRex, sWordMergeFileNamePath, oOriginalFileName) = LEAPFunctionResult.Failure Then
                 _logger.Debug("PrepareWordDocument - OpenWordDocument failed.")
                 Return eResult
             End If
@@ -443,7 +443,7 @@ Module WordEmailDocument
                 End If
                 _logger.Debug("PreparePDFDocument() complete")
             Else
-                If PrepareWordDocumentVersion(oTalveRex, bUnlinkFields, sFileNamePath, oOrignalFileName, bCloseDocument, bIsMailing) = LEAPFunctionResult.Failure Then
+                If PrepareWordDocumentVersion(oTalveRex, bUnlinkFields, sFileNamePath, oOriginalFileName, bCloseDocument, bIsMailing) = LEAPFunctionResult.Failure Then
                     _logger.Debug("PrepareWordDocument - PrepareWordDocumentVersion failed.")
                     Return eResult
                 End If
@@ -491,7 +491,7 @@ Module WordEmailDocument
         System.IO.File.WriteAllText(sWordMergeFileNamePath, xmlData, New System.Text.UTF8Encoding(False))
     End Sub
 
-    Private Function PrepareWordDocumentVersion(ByRef oTalveRex As TalveRexument, ByRef bUnlinkFields As Boolean, ByRef sFileNamePath As String, ByRef oOrignalFileName As IO.FileInfo, ByRef bCloseDocument As Boolean, Optional bIsMailing As Boolean = False) As LEAPFunctionResult
+    Private Function PrepareWordDocumentVersion(ByRef oTalveRex As TalveRexument, ByRef bUnlinkFields As Boolean, ByRef sFileNamePath As String, ByRef oOriginalFileName As IO.FileInfo, ByRef bCloseDocument As Boolean, Optional bIsMailing As Boolean = False) As LEAPFunctionResult
         Dim eResult As LEAPFunctionResult = LEAPFunctionResult.Failure
         Dim eActiveWindowType As Microsoft.Office.Interop.Word.WdViewType
 
@@ -525,7 +525,7 @@ Module WordEmailDocument
                 ' When unlinking, the merged but still linked document is first saved under its
                 ' original name. That file is reopened further down once the output copy has lost
                 ' its links.
-                WordUpdateDocument.DocumentSaveAs(oTalveRex.WordDocument, oOrignalFileName.FullName, WordSaveFormat.None)
+                WordUpdateDocument.DocumentSaveAs(oTalveRex.WordDocument, oOriginalFileName.FullName, WordSaveFormat.None)
                 System.Threading.Thread.Sleep(500)
             End If
 
@@ -574,10 +574,10 @@ Module WordEmailDocument
             ' the original saved earlier is reopened.
             If bCloseDocument = False Then
                 If bUnlinkFields = False Then
-                    WordUpdateDocument.DocumentSaveAs(oTalveRex.WordDocument, oOrignalFileName.FullName, WordSaveFormat.None)
+                    WordUpdateDocument.DocumentSaveAs(oTalveRex.WordDocument, oOriginalFileName.FullName, WordSaveFormat.None)
                 Else
                     oTalveRex.WordDocument.Close(0)
-                    oTalveRex.WordDocument = WordApplication.Documents.Open(oOrignalFileName.FullName, Visible:=False)
+                    oTalveRex.WordDocument = WordApplication.Documents.Open(oOriginalFileName.FullName, Visible:=False)
                 End If
 
                 If bIsMailing Then

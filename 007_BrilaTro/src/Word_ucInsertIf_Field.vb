@@ -12,18 +12,18 @@ Friend Class Word_ucInsertIf_Field
     Friend SelectedTable As LEAPTable = Nothing
 
     Private Sub cmdBrowse_Click(sender As Object, e As EventArgs) Handles cmdBrowse.Click
-        Using oTemp = New Word_fFindField
-            oTemp.MatterGUID = ParentInsertField.MatterGUID
-            oTemp.AuthToken = ParentInsertField.AuthToken
+        Using oFindFieldForm = New Word_fFindField
+            oFindFieldForm.MatterGUID = ParentInsertField.MatterGUID
+            oFindFieldForm.AuthToken = ParentInsertField.AuthToken
             ' Cancelling leaves the earlier selection and both labels unchanged.
-            If oTemp.ShowDialog() = DialogResult.OK Then
-                SetSelectedField(oTemp)
+            If oFindFieldForm.ShowDialog() = DialogResult.OK Then
+                SetSelectedField(oFindFieldForm)
             End If
         End Using
     End Sub
 
-    Private Sub SetSelectedField(oTempForm As Word_fFindField)
-        oFieldXML = oTempForm.SelectedFieldInfo
+    Private Sub SetSelectedField(oFindFieldForm As Word_fFindField)
+        oFieldXML = oFindFieldForm.SelectedFieldInfo
         ' A missing element yields Nothing, leaving the label blank.
         lblTable.Text = oFieldXML.<TableName>.Value
         lblFieldName.Text = oFieldXML.<FieldName>.Value

@@ -1034,14 +1034,14 @@ Public Class ucInsertFunctionView : Inherits UserControl
                                                         New Point(leftPos + 4, NodeOver.Bounds.Top - 1),
                                                         New Point(leftPos, NodeOver.Bounds.Top - 5)}
 
-        Dim rightTriagle As Point() = New Point(4) {New Point(rightPos, NodeOver.Bounds.Top - 4),
+        Dim rightTriangle As Point() = New Point(4) {New Point(rightPos, NodeOver.Bounds.Top - 4),
                                                         New Point(rightPos, NodeOver.Bounds.Top + 4),
                                                         New Point(rightPos - 4, NodeOver.Bounds.Y),
                                                         New Point(rightPos - 4, NodeOver.Bounds.Top - 1),
                                                         New Point(rightPos, NodeOver.Bounds.Top - 5)}
 
         Graphix.FillPolygon(Brushes.Black, leftTriangle)
-        Graphix.FillPolygon(Brushes.Black, rightTriagle)
+        Graphix.FillPolygon(Brushes.Black, rightTriangle)
         Using linePen As New Pen(Color.Black, 2)
             Graphix.DrawLine(linePen, New Point(leftPos, NodeOver.Bounds.Top), New Point(rightPos, NodeOver.Bounds.Top))
         End Using
@@ -1060,14 +1060,14 @@ Public Class ucInsertFunctionView : Inherits UserControl
                                                         New Point(leftPos + 4, NodeOver.Bounds.Bottom - 1),
                                                         New Point(leftPos, NodeOver.Bounds.Bottom - 5)}
 
-        Dim rightTriagle As Point() = New Point(4) {New Point(rightPos, NodeOver.Bounds.Bottom - 4),
+        Dim rightTriangle As Point() = New Point(4) {New Point(rightPos, NodeOver.Bounds.Bottom - 4),
                                                         New Point(rightPos, NodeOver.Bounds.Bottom + 4),
                                                         New Point(rightPos - 4, NodeOver.Bounds.Bottom),
                                                         New Point(rightPos - 4, NodeOver.Bounds.Bottom - 1),
                                                         New Point(rightPos, NodeOver.Bounds.Bottom - 5)}
 
         Graphix.FillPolygon(Brushes.Black, leftTriangle)
-        Graphix.FillPolygon(Brushes.Black, rightTriagle)
+        Graphix.FillPolygon(Brushes.Black, rightTriangle)
         Using linePen As New Pen(Color.Black, 2)
             Graphix.DrawLine(linePen, New Point(leftPos, NodeOver.Bounds.Bottom), New Point(rightPos, NodeOver.Bounds.Bottom))
         End Using

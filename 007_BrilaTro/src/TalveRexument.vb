@@ -1041,12 +1041,12 @@ Public Class TalveRexument
                     ' values.
                     Action = Toolbox.ReturnEnum(GetType(ElriZaActions), oElement.Value)
                 Case "Ask_Questions".ToUpper
-                    AskQuestions = oElement.Value.ToString.ToBoolean
+                    AskQuestions = oElement.Value.ToBoolean
                     ShowPrecedentInterviewDialogs = AskQuestions
                 Case "AutoCheckOut".ToUpper
-                    AutoCheckOut = oElement.Value.ToString.ToBoolean
+                    AutoCheckOut = oElement.Value.ToBoolean
                 Case "Body_Bookmark_Exists".ToUpper
-                    m_bForceBodyBookmark = oElement.Value.ToString.ToBoolean
+                    m_bForceBodyBookmark = oElement.Value.ToBoolean
                 Case "CallBack".ToUpper
                     CallBack = oElement
                 Case "Code_Document".ToUpper
@@ -1054,7 +1054,7 @@ Public Class TalveRexument
                 Case "Deleted_Description".ToUpper
                     DeletedDescription = oElement.Value
                 Case "Delete_Reason".ToUpper
-                    DeleteReason = oElement.Value.ToString.ToBoolean
+                    DeleteReason = oElement.Value.ToBoolean
                 Case "Document_Path".ToUpper
                     DocumentPath = oElement.Value
                 Case "Enclosures_Text".ToUpper
@@ -1091,9 +1091,9 @@ Public Class TalveRexument
                 Case "Replace_Default_Reference".ToUpper
                     ReplaceDefaultReference = oElement.Value.ToBoolean
                 Case "Run_Field_Check".ToUpper
-                    RunFieldCheck = oElement.Value.ToString.ToBoolean
+                    RunFieldCheck = oElement.Value.ToBoolean
                 Case "Run_Name_Change".ToUpper
-                    RunNameChange = oElement.Value.ToString.ToBoolean
+                    RunNameChange = oElement.Value.ToBoolean
                 Case "Table_Fields".ToUpper
                     TableFields = oElement.Value
                 Case "Table_Sizes".ToUpper

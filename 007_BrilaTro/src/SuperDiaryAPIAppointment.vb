@@ -97,7 +97,6 @@ Public Class SuperDiaryAPIAppointment
     Public Property IsRemoved As Boolean
         Get
             Dim result = False
-            Dim removalMes = String.Empty
             Try
                 ' The comparison ignores case, matching the "True" written by the setter. Any
                 ' failure while reading gives False after the error is shown.

@@ -459,8 +459,7 @@ Public Class SuperDiaryAPITask
     Private Function GetReferenceText(referenceNumber As String) As String
         ' For example, reference "abc" gives "LEAP Task reference number abc : (please do not
         ' delete)".
-        Dim output = String.Format("{0} {1} {2}", "LEAP Task reference number", referenceNumber, ": (please do not delete)")
-        Return output
+        Return String.Format("{0} {1} {2}", "LEAP Task reference number", referenceNumber, ": (please do not delete)")
     End Function
 
     Private Function InsertTaskReferenceNumber() As Boolean

@@ -662,8 +662,7 @@ Public Class ucInsertRepeatingSection
         Try
             Dim calcTable As LocalLeapTable = SelectTable(txtFileOrder, CalculatedFieldsZendaLio, cboCalculatedFieldsTables.SelectedIndex)
             ' The returned JS path becomes both the mapping and the title suffix.
-            Dim albeRelJSPath = WordContentControls.ReturnJSPath(calcTable, field.FieldObject, calcTable.fileOrder, InsertPaneData.AuthToken, True, TalveRexInfo.UseRenraRiaServices)
-            Dim mapping = albeRelJSPath
+            Dim mapping = WordContentControls.ReturnJSPath(calcTable, field.FieldObject, calcTable.fileOrder, InsertPaneData.AuthToken, True, TalveRexInfo.UseRenraRiaServices)
             Dim rawValue = field.FieldObject(TalveRexInfo)
             Dim rsTitle = $"RepeatingSection - {mapping}"
             Dim sectionInfo = New TableFieldInfo With {

@@ -71,7 +71,7 @@ public class DocumentNodeModel : BindableBase
     private string _expandCollapseIcon = "../Resources/chevron-right@2x.png";
 
     /// <summary>
-    /// Used to display the icon aligned with the treeview expand collapse icon. See 3845 & 4167
+    /// Used to display the icon aligned with the treeview expand collapse icon.
     /// </summary>
     public string ExpandCollapseIcon
     {
@@ -87,7 +87,7 @@ public class DocumentNodeModel : BindableBase
 
 
     /// <summary>
-    /// Used to display the icon aligned with the treeview expand collapse icon. This is to display the backgorund of folder and file see.3845
+    /// Used to display the icon aligned with the treeview expand collapse icon. This is to display the backgorund of folder and file
     /// </summary>
     public bool IsFolder
     {

@@ -227,7 +227,7 @@ public class AutoTimeActivityUserControlViewModel : BindableBase
     {
         // Days are folded into hours so the display never wraps; 1 day 2 h 5 min shows as
         // "26":"05".
-        Hours = ((int)_elapsedTime.Hours + ((int)_elapsedTime.Days * 24)).ToString("D2");
+        Hours = (_elapsedTime.Hours + (_elapsedTime.Days * 24)).ToString("D2");
         Minutes = _elapsedTime.Minutes.ToString("D2");
         Seconds = _elapsedTime.Seconds.ToString("D2");
     }

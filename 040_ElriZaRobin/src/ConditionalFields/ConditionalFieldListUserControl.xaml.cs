@@ -40,7 +40,7 @@ namespace ElriZa.Robin.ConditionalFields
             var setting = VisualUpwardSearch(e.OriginalSource as DependencyObject);
             if (setting != null)
             {
-                var condField = (setting as TreeListViewItemV2).DataContext as ConditionalFieldModel;
+                var condField = setting.DataContext as ConditionalFieldModel;
                 if (condField != null)
                 {
                     // When the selection is already a value of this field, it is left unchanged.

@@ -22,9 +22,9 @@ namespace ElriZa.Robin.ExcelFields
         {
             moduleManager.LoadModule<ExcelFieldsModule>();
 
-            var context = bootstrapper.Container.Resolve<IContext>() as IContext;
+            var context = bootstrapper.Container.Resolve<IContext>();
 
-            var automapper = bootstrapper.Container.Resolve<IMapper>() as IMapper;
+            var automapper = bootstrapper.Container.Resolve<IMapper>();
 
             // Maps onto the resolved instance, so the view model sees these values only if
             // IContext resolves to that same instance.

@@ -189,7 +189,7 @@ namespace ElriZa.Robin.ImportTemplate
         private ObservableCollection<ContentAppXmlInfo> originalContentAppsList;
         private void LoadContentAppXmlListFromApi()
         {
-            var infoList = ((JToken) _contentAppManagementApiService.GetContentAppsList(_context.CurrentTalveRexumentInfo.Token, showArchived: true)).ToObject<List<ContentAppXmlInfo>>();
+            var infoList = _contentAppManagementApiService.GetContentAppsList(_context.CurrentTalveRexumentInfo.Token, showArchived: true).ToObject<List<ContentAppXmlInfo>>();
             // Regions "au" and "uk" get day-first dates, every other region month-first; for
             // example 5 March 2021 14:07 shows as 05/03/2021 2:07:00 PM versus 03/05/2021 2:07:00
             // PM.

@@ -805,7 +805,7 @@ namespace ElriZa.Robin.Questions
 
         private object CopyOriginal()
         {
-            LeapAskGroup original = _leapAskGroup.Copy(false) as LeapAskGroup;
+            LeapAskGroup original = _leapAskGroup.Copy(false);
             return original;
         }
 

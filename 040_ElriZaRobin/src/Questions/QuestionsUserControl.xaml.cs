@@ -75,7 +75,7 @@ namespace ElriZa.Robin.Questions
         /// </summary>
         private void pasteMenu_Click(object sender, RoutedEventArgs e)
         {
-            ((DataContext as QuestionsUserControlViewModel).QuestionsListUserControlDataContext as QuestionsListUserControlViewModel).PasteCommand.Execute();
+            (DataContext as QuestionsUserControlViewModel).QuestionsListUserControlDataContext.PasteCommand.Execute();
         }
 
         /// <summary>
@@ -83,7 +83,7 @@ namespace ElriZa.Robin.Questions
         /// </summary>
         private void Grid_PreviewMouseRightButtonDown(object sender, MouseButtonEventArgs e)
         {
-            ((this.DataContext as QuestionsUserControlViewModel).QuestionsListUserControlDataContext as QuestionsListUserControlViewModel).SetPasteMenuVisibility();
+            (this.DataContext as QuestionsUserControlViewModel).QuestionsListUserControlDataContext.SetPasteMenuVisibility();
         }
     }
 }

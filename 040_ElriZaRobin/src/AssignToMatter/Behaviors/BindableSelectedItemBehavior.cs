@@ -31,7 +31,7 @@ namespace ElriZa.Robin.AssignToMatter.Behaviors
         #region Dependency property
         public object SelectedItem
         {
-            get { return (object)this.GetValue(SelectedItemProperty); }
+            get { return this.GetValue(SelectedItemProperty); }
             set { this.SetValue(SelectedItemProperty, value); }
         }
         public static readonly DependencyProperty SelectedItemProperty =

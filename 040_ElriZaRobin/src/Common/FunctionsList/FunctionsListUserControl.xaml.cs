@@ -224,7 +224,7 @@ namespace ElriZa.Robin.Common.FunctionsList
             if (e.Data.GetDataPresent(typeof(LeapFunctionModel)))
             {
                 LeapFunctionModel itemBeingDragged = e.Data.GetData(typeof(LeapFunctionModel)) as LeapFunctionModel;
-                TreeListViewItemV2 tvi = FindAncestor<TreeListViewItemV2>((DependencyObject)e.OriginalSource) as TreeListViewItemV2;
+                TreeListViewItemV2 tvi = FindAncestor<TreeListViewItemV2>((DependencyObject)e.OriginalSource);
                 if (tvi == null)
                 {
                     // A drop on empty space below the last node counts as a drop on that node. It
@@ -403,7 +403,7 @@ namespace ElriZa.Robin.Common.FunctionsList
             {
                 // The adorner is removed from the layer of the element it was added to, which may
                 // differ from the current target.
-                AdornerLayer layer = AdornerLayer.GetAdornerLayer(_previousDropPreviewLine.AdornedElement as Visual);
+                AdornerLayer layer = AdornerLayer.GetAdornerLayer(_previousDropPreviewLine.AdornedElement);
                 layer.Remove(_previousDropPreviewLine);
                 _previousDropPreviewLine = null;
             }

@@ -19,7 +19,7 @@ namespace ElriZa.Robin.Common.MatterFields
 
             if (groups.ContainsKey(groupName))
             {
-                g = groups[groupName] as FieldModel;
+                g = groups[groupName];
             }
             else
             {
@@ -45,7 +45,7 @@ namespace ElriZa.Robin.Common.MatterFields
 
             if (groups.ContainsKey(groupName))
             {
-                g = groups[groupName] as FieldInfoList.GroupTreeNode;
+                g = groups[groupName];
             }
             else
             {

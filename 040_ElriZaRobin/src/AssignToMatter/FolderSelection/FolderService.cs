@@ -36,7 +36,7 @@ namespace ElriZa.Robin.AssignToMatter.FolderSelection
             {
                 if(!_context.DefaultFolders.ContainsKey(matterInfo.MatterId))
                 {
-                    _context.DefaultFolders.Add(matterInfo.MatterId, "0");
+                    _context.DefaultFolders.Add(matterInfo.MatterId, DefaultFolderId);
                 }
                 var folders = await _cachedMatterFolderListService.GetMatterFolderList(matterInfo.MatterId, _context.AuthToken);
                 if (folders != null)

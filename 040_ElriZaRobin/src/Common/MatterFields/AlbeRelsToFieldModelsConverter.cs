@@ -50,7 +50,7 @@ namespace ElriZa.Robin.Common.MatterFields
                 f.Name = nameInfo.Name;
                 f.Description = string.Join(", ", nameInfo.Descriptions);
                 f.IsHiddenField = albeRel.Hidden;
-                f.ItemType = "Field";
+                f.ItemType = FieldModel.ITEMTYPE_FIELD;
                 f.Tags = FieldTagCreator.GetOrCreateTags(tags, nameInfo.Tags);
 
                 FieldModel group = FieldGroupCreator.GetOrCreateGroup(nameInfo.Group, groups);
@@ -64,7 +64,7 @@ namespace ElriZa.Robin.Common.MatterFields
 
                     // Placeholder column marks the array field as expandable until real columns
                     // load.
-                    FieldModel staticColumn = new FieldModel {ItemType = "Column", Name = "loading..."};
+                    FieldModel staticColumn = new FieldModel {ItemType = FieldModel.ITEMTYPE_COLUMN, Name = "loading..."};
                     f.Children.Add(staticColumn);
                     staticColumn.Parent = f;
                 }

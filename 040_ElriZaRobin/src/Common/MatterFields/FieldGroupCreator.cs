@@ -25,7 +25,7 @@ namespace ElriZa.Robin.Common.MatterFields
             {
                 g = new FieldModel
                 {
-                    ItemType = "Group",
+                    ItemType = FieldModel.ITEMTYPE_GROUP,
                     Name = groupName,
                     IsExpanded = true
                 };

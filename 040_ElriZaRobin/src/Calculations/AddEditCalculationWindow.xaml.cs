@@ -58,8 +58,8 @@ namespace ElriZa.Robin.Calculations
         /// </summary>
         private void ConfigureWindow()
         {
-            WindowInteropHelper htmHlpr = new WindowInteropHelper(this);
-            htmHlpr.Owner = Process.GetCurrentProcess().MainWindowHandle;
+            WindowInteropHelper helper = new WindowInteropHelper(this);
+            helper.Owner = Process.GetCurrentProcess().MainWindowHandle;
         }
 
         private void SetupViewModel(AddEditCalculationWindowInput addEditCalculationWindowInput)

@@ -207,7 +207,7 @@ namespace ElriZa.Robin.ClauseLibrary
                     //last folder was default clause folder, myclause folder or Precedents(all)
                     if (lastFolderId == "-1")
                     {
-                        ClearBreadCurmbNodes();
+                        ClearBreadCrumbNodes();
                         _eventAggregator.GetEvent<BreadCrumbsRouteChangedEvent>().Publish("");
                         return;
                     }
@@ -267,7 +267,7 @@ namespace ElriZa.Robin.ClauseLibrary
                 {
                     // Clause default folder
                     AddCurrentFolderToHistory();
-                    ClearBreadCurmbNodes();
+                    ClearBreadCrumbNodes();
                 }
 
                 // When the parent id is empty, the published id is empty too, which listeners
@@ -284,7 +284,7 @@ namespace ElriZa.Robin.ClauseLibrary
         /// <summary>
         /// This method is used when the user navigates to the default clause folder (like the root folder or MyClauseFolder)
         /// </summary>
-        private void ClearBreadCurmbNodes()
+        private void ClearBreadCrumbNodes()
         {
             _allNodes = new List<IBreadCrumbNode>();
             this.StartNode = null;
@@ -500,9 +500,9 @@ namespace ElriZa.Robin.ClauseLibrary
             return result;
         }
 
-        private void UpdateIsClauseFolder(bool newIsCluaseFolderValue)
+        private void UpdateIsClauseFolder(bool newIsClauseFolderValue)
         {
-            IsClauseFolder = newIsCluaseFolderValue;
+            IsClauseFolder = newIsClauseFolderValue;
         }
     }
 }

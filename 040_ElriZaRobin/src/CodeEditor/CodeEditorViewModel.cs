@@ -234,7 +234,7 @@ namespace ElriZa.Robin.CodeEditor
                 var contract = new LeapFunctionParameter() { DefaultValue = new LeapValue() { MappingType = MappingType.Text, Value = string.Empty } };
                 var input = new InputParameterInput
                 {
-                    MappingInputContract = CreatetMappingInputContract(contract.DefaultValue, _ShowHidden),
+                    MappingInputContract = CreateMappingInputContract(contract.DefaultValue, _ShowHidden),
                     Mode = "LeapFunctionParameter",
                     Action = "add",
                     Parameter = contract,
@@ -265,7 +265,7 @@ namespace ElriZa.Robin.CodeEditor
 
                 var input = new InputParameterInput
                 {
-                    MappingInputContract = CreatetMappingInputContract(parameter.DefaultValue, _ShowHidden),
+                    MappingInputContract = CreateMappingInputContract(parameter.DefaultValue, _ShowHidden),
                     Mode = "LeapFunctionParameter",
                     Action = "edit",
                     Parameter = parameter,
@@ -284,7 +284,7 @@ namespace ElriZa.Robin.CodeEditor
             }
         }
 
-        private MappingInputContract CreatetMappingInputContract(LeapValue selectedMapping, bool showHidden = false)
+        private MappingInputContract CreateMappingInputContract(LeapValue selectedMapping, bool showHidden = false)
         {
             var model = new MappingInputContract
             {

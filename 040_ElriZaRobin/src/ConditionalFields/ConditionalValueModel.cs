@@ -162,11 +162,11 @@ namespace ElriZa.Robin.ConditionalFields
             set => SetProperty(ref _isEmptyBlock, value);
         }
 
-        public void SetTagColor(int index, List<int> asignedColors = null)
+        public void SetTagColor(int index, List<int> assignedColors = null)
         {
             // index is the count of colours given out so far; ColorGenerator also receives the
             // colours already in use.
-            var color = ColorGenerator.GetColor(index, asignedColors);
+            var color = ColorGenerator.GetColor(index, assignedColors);
             TagColor = color;
         }
 

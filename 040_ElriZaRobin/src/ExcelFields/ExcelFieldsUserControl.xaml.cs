@@ -44,7 +44,7 @@ namespace ElriZa.Robin.ExcelFields
 
         public void SetSelectTable(string tableClassName)
         {
-            (DataContext as ExcelFieldsUserControlViewModel).SetSlectedTable(tableClassName);
+            (DataContext as ExcelFieldsUserControlViewModel).SetSelectedTable(tableClassName);
         }
     }
 }

@@ -80,13 +80,13 @@ namespace ElriZa.Robin.ExcelFields
 
         private void Init()
         {
-            var jsPathusercontorlData = new JSPathUserControlInputContract()
+            var jsPathUserControlData = new JSPathUserControlInputContract()
             {
                 ContentDevelopmentEnabled = _context.ContentDevelopmentEnabled,
                 Mode = _context.Mode,
                 DocumentInfo = _context.CurrentDocument
             };
-            JSPathsUserControlDataContext = new JSPathsUserControlViewModel(jsPathusercontorlData);
+            JSPathsUserControlDataContext = new JSPathsUserControlViewModel(jsPathUserControlData);
             Title = _context.Mode == InsertFieldsMode.eSignature ? "eSignatures" : "Fields";
         }
         #endregion
@@ -117,7 +117,7 @@ namespace ElriZa.Robin.ExcelFields
             }
         }
         #endregion    
-        public void SetSlectedTable(string tableClassName)
+        public void SetSelectedTable(string tableClassName)
         {
             _jsPathsUserControlDataContext.SelectTable(tableClassName);
         }

@@ -286,15 +286,15 @@ namespace ElriZa.Robin.FieldProperties
             {
                 // Replaces the number inside the last brackets, e.g. "a[0].b[2].c" with row 5
                 // becomes "a[0].b[4].c" for Field.
-                var indexOfFirstBrackteStart = mapping.LastIndexOf("[");
-                if (indexOfFirstBrackteStart == -1)
+                var indexOfFirstBracketStart = mapping.LastIndexOf("[");
+                if (indexOfFirstBracketStart == -1)
                 {
                     throw new ApplicationException(LocalisationUtils.GetResource("messageBox_InvalidMapping_Error"));
                 }
-                var indexOfFirstBrackteEnd = mapping.IndexOf("]", indexOfFirstBrackteStart);
+                var indexOfFirstBracketEnd = mapping.IndexOf("]", indexOfFirstBracketStart);
                 // Field paths count rows from zero, while template data counts from one.
                 var updatedRowNumber = mappingType == "Field" ? rowNumber - 1 : rowNumber;
-                var updatedMapping = mapping.Substring(0, indexOfFirstBrackteStart + 1) + updatedRowNumber.ToString() + mapping.Substring(indexOfFirstBrackteEnd);
+                var updatedMapping = mapping.Substring(0, indexOfFirstBracketStart + 1) + updatedRowNumber.ToString() + mapping.Substring(indexOfFirstBracketEnd);
                 return updatedMapping;
             }
             // Other binding kinds are kept as they are, but their tag index is still updated.

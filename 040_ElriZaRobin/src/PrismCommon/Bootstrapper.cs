@@ -12,7 +12,7 @@ namespace ElriZa.Robin.PrismCommon
     public class Bootstrapper : PrismBootstrapper
     {
         private readonly Type _moduleType;
-        private IModuleCatalog _moduleCatlog;
+        private IModuleCatalog _moduleCatalog;
 
         public Bootstrapper(Type moduleType)
         {
@@ -32,11 +32,11 @@ namespace ElriZa.Robin.PrismCommon
         /// </summary>
         protected override void ConfigureModuleCatalog(IModuleCatalog moduleCatalog)
         {
-            _moduleCatlog = moduleCatalog;
+            _moduleCatalog = moduleCatalog;
 
-            base.ConfigureModuleCatalog(_moduleCatlog);
+            base.ConfigureModuleCatalog(_moduleCatalog);
 
-            _moduleCatlog.AddModule(new ModuleInfo
+            _moduleCatalog.AddModule(new ModuleInfo
             {
                 ModuleName = _moduleType.Name,
                 ModuleType = _moduleType.AssemblyQualifiedName,
@@ -56,7 +56,7 @@ namespace ElriZa.Robin.PrismCommon
         /// </summary>
         public void AddModuleDependency(Type moduleType)
         {
-            _moduleCatlog.AddModule(new ModuleInfo
+            _moduleCatalog.AddModule(new ModuleInfo
             {
                 ModuleName = moduleType.Name,
                 ModuleType = moduleType.AssemblyQualifiedName,

@@ -960,7 +960,7 @@ namespace ElriZa.Robin.Questions
         {
             var inputParameterInput = new InputParameterInput()
             {
-                MappingInputContract = CreatetMappingInputContract(null),
+                MappingInputContract = CreateMappingInputContract(null),
                 Mode = "LeapAskPromptParameter",
                 Action = "add",
                 Parameter = null,
@@ -1036,7 +1036,7 @@ namespace ElriZa.Robin.Questions
         /// <summary>
         /// Prompt parameter mappings may use any binding source except None.
         /// </summary>
-        private MappingInputContract CreatetMappingInputContract(LeapValue selectedMapping)
+        private MappingInputContract CreateMappingInputContract(LeapValue selectedMapping)
         {
             return new MappingInputContract()
             {
@@ -1062,7 +1062,7 @@ namespace ElriZa.Robin.Questions
 
         private void ExecuteEditPromptParameterCommand()
         {
-            string initialtParameterNameDisplay = SelectedPromptParameter.ParameterNameDisplay;
+            string initialParameterNameDisplay = SelectedPromptParameter.ParameterNameDisplay;
             LeapAskPromptParameter promptParameter = SelectedPromptParameter.ToLeapAskPromptParameter();
             // Parameters are filtered by the original name, so the parameter being edited can keep
             // its own name in the dialog's name check.
@@ -1070,7 +1070,7 @@ namespace ElriZa.Robin.Questions
 
             var inputParameterInput = new InputParameterInput()
             {
-                MappingInputContract = CreatetMappingInputContract(promptParameter.MappingValue),
+                MappingInputContract = CreateMappingInputContract(promptParameter.MappingValue),
                 Mode = "LeapAskPromptParameter",
                 Action = "edit",
                 Parameter = promptParameter,

@@ -1235,7 +1235,7 @@ namespace ElriZa.Robin.Questions
         {
             var inputParameter = new InputParameterInput()
             {
-                MappingInputContract = CreatetMappingInputContract(null),
+                MappingInputContract = CreateMappingInputContract(null),
                 Mode = "LeapAskPromptParameter",
                 Action = "add",
                 Parameter = null,
@@ -1325,7 +1325,7 @@ namespace ElriZa.Robin.Questions
             }
         }
 
-        private MappingInputContract CreatetMappingInputContract(LeapValue selectedMapping)
+        private MappingInputContract CreateMappingInputContract(LeapValue selectedMapping)
         {
             var mappingInputContract = new MappingInputContract()
             {
@@ -1380,7 +1380,7 @@ namespace ElriZa.Robin.Questions
             
             var inputParameter = new InputParameterInput()
             {
-                MappingInputContract = CreatetMappingInputContract(promptParameter.MappingValue),
+                MappingInputContract = CreateMappingInputContract(promptParameter.MappingValue),
                 Mode = "LeapAskPromptParameter",
                 Action = "edit",
                 Parameter = promptParameter,

@@ -188,7 +188,7 @@ namespace ElriZa.Robin.RepeatingSection
                     RepeatingSectionUserControlViewModel viewModel = this.DataContext as RepeatingSectionUserControlViewModel;
                     // The true argument is passed straight through. Its meaning is defined by the
                     // view model.
-                    viewModel?.AutoDetectColumnsOfCalcuatedField(parentNode, true);
+                    viewModel?.AutoDetectColumnsOfCalculatedField(parentNode, true);
                 }
             }
         }

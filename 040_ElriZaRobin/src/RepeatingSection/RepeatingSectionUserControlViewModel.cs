@@ -52,7 +52,7 @@ namespace ElriZa.Robin.RepeatingSection
         private readonly IEventAggregator _eventAggregator;
         private readonly ILeapFunctionService _leapFunctionService;
         private readonly ILeapAskService _leapAskService;
-        private readonly IRepository<SytaRen> _schemaRespository;
+        private readonly IRepository<SytaRen> _schemaRepository;
         private readonly IZendaLioervice _zendaLioervice;
 
         private readonly ITemplateDataMetadataService _templateDataMetaDataService;
@@ -328,7 +328,7 @@ namespace ElriZa.Robin.RepeatingSection
             _leapAskService = _documentDataServicesFactory.GetILeapAskServiceInstance(_context.CurrentDocument.WordDocument);
             _leapFunctionService = CustomXmlServiceFactory.CreateLeapFunctionService(store);
             var xmlConverter = XmlConverterFactory.GetXmlConverter<SytaRen>();
-            _schemaRespository = new EntityRepository<SytaRen, WordDocumentDataStore>(xmlConverter, store);
+            _schemaRepository = new EntityRepository<SytaRen, WordDocumentDataStore>(xmlConverter, store);
 
             // The design table service is used for design-service documents, and the desktop
             // service otherwise.
@@ -377,7 +377,7 @@ namespace ElriZa.Robin.RepeatingSection
                 case "Field":
                     // This call is not awaited. Tables load in the background while the rest of
                     // this method continues.
-                    LoadTablesForCalulatedFields();
+                    LoadTablesForCalculatedFields();
                     break;
                 case "Question":
                     LoadQuestions();
@@ -401,9 +401,9 @@ namespace ElriZa.Robin.RepeatingSection
             // stored empty. Saving the last property after a delete therefore drops the whole
             // schema entry.
             if (fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema.Properties.Count > 0)
-                _schemaRespository.AddOrUpdate(fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema, fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema.Id);
+                _schemaRepository.AddOrUpdate(fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema, fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema.Id);
             else
-                _schemaRespository.Remove(fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema.Id);
+                _schemaRepository.Remove(fieldPropertyTreeNode.Parent.SourceFieldInfoInstance.Schema.Id);
 
             // Bindings in the document are only rewritten for a real rename. The old name must be
             // non-empty, must differ from the new name, and must not be the localised default name
@@ -467,7 +467,7 @@ namespace ElriZa.Robin.RepeatingSection
             });
         }
 
-        private async Task LoadTablesForCalulatedFields()
+        private async Task LoadTablesForCalculatedFields()
         {
             // Tables are loaded only while no calculated-field tree exists, so switching back to
             // "Field" keeps the earlier table and tree.
@@ -595,7 +595,7 @@ namespace ElriZa.Robin.RepeatingSection
 
         private void LoadCalculations()
         {
-            var oldSchemas = _schemaRespository.List();
+            var oldSchemas = _schemaRepository.List();
             var funcs = _leapFunctionService.getFunctions();
             if (funcs != null)
             {
@@ -667,7 +667,7 @@ namespace ElriZa.Robin.RepeatingSection
         {
             var albeRels = selectedTable.GetAlbeRels(true, _context.CurrentDocument.GetSessionContext(), _context.CurrentDocument.Token,
                 _context.ContentDevelopmentEnabled, _context.CurrentDocument.MatterId, InsertFieldsMode.RepeatingSection, _context.CurrentDocument.UseRenraRiaServices);
-            var oldSchemas = _schemaRespository.List();
+            var oldSchemas = _schemaRepository.List();
             if (albeRels == null)
                 return null;
 
@@ -1019,7 +1019,7 @@ namespace ElriZa.Robin.RepeatingSection
                 // and replaces the placeholder.
                 if (sender is FieldInfoTreeNode node && node.Children.Count == 1 && node.Children.First().Name == "loading...")
                 {
-                    AutoDetectColumnsOfCalcuatedField(node, false);
+                    AutoDetectColumnsOfCalculatedField(node, false);
                 }
             }
             catch (Exception ex)
@@ -1029,7 +1029,7 @@ namespace ElriZa.Robin.RepeatingSection
             }
         }
 
-        public void AutoDetectColumnsOfCalcuatedField(FieldInfoTreeNode node, bool showErrorMessage)
+        public void AutoDetectColumnsOfCalculatedField(FieldInfoTreeNode node, bool showErrorMessage)
         {
             var localField = node.SourceFieldInfoInstance.FieldObject as LocalAlbeRel;
             var fieldListService = ServiceLocator.Resolve<IAlbeRelListService>();

@@ -15,12 +15,12 @@ namespace ElriZa.Robin.Utility
             
             // True means menus open to the left of the cursor, which is why the menu width is
             // added to the offset below.
-            var windowDropAlignement = SystemParameters.MenuDropAlignment;
+            var windowDropAlignment = SystemParameters.MenuDropAlignment;
             //Check if the ContextMenu will breach the right edge of the parent
             var isBreachingRight = mouseXCoordinate + contextMenuActualWidth > parentRightEdge;
 
-            //If the context menu's width wasn't calculated yet, assume that the windowDropAlignement is false, and get its actual width
-            if (contextMenuActualWidth == 0 && windowDropAlignement)
+            //If the context menu's width wasn't calculated yet, assume that the windowDropAlignment is false, and get its actual width
+            if (contextMenuActualWidth == 0 && windowDropAlignment)
             {
                 // This fallback comes after isBreachingRight, so the breach test still uses the
                 // zero width.
@@ -33,12 +33,12 @@ namespace ElriZa.Robin.Utility
             {
                 //Offset the ContextMenu so that it opens at the left of the parent control's right edge + margin 
                 var breach = (int)(mouseXCoordinate + contextMenuActualWidth - parentRightEdge);
-                offset = windowDropAlignement ? contextMenuActualWidth - breach : -breach;
+                offset = windowDropAlignment ? contextMenuActualWidth - breach : -breach;
             }
             else
             {
                 //Offset = width of the user's dropalignement setting
-                offset = windowDropAlignement ? contextMenuActualWidth : 0;
+                offset = windowDropAlignment ? contextMenuActualWidth : 0;
 
                 //If the windowDropingAlignement is set to left, show the ContextMenu below the mouse (default behavior)
             }

@@ -171,11 +171,11 @@ namespace ElriZa.Robin.AssignToMatter.AttachmentOptions
             {
                 return string.Empty;
             }
-            string[] extentions = fileName.Split(new char[] { '.' }, StringSplitOptions.RemoveEmptyEntries);
+            string[] extensions = fileName.Split(new char[] { '.' }, StringSplitOptions.RemoveEmptyEntries);
 
-            if (extentions != null && extentions.Count() > 1)
+            if (extensions != null && extensions.Count() > 1)
             {
-                return extentions[extentions.Length - 1].Trim().ToLower();
+                return extensions[extensions.Length - 1].Trim().ToLower();
             }
 
             return string.Empty;

@@ -96,7 +96,7 @@ namespace ElriZa.Robin.AssignToMatter.MatterList
         private bool _showShortName = true;
         private bool _showFullName;
         private MatterInfo _selectedMatter;
-        private Visibility _stateColumnVisbility;
+        private Visibility _stateColumnVisibility;
         private string _stateHeader;
         private string SearchTerm;
         private string SelectedFilter;
@@ -284,8 +284,8 @@ namespace ElriZa.Robin.AssignToMatter.MatterList
 
         public Visibility StateColumnVisibility
         {
-            get { return _stateColumnVisbility; }
-            set { SetProperty(ref _stateColumnVisbility, value); }
+            get { return _stateColumnVisibility; }
+            set { SetProperty(ref _stateColumnVisibility, value); }
         }
 
         public string StateHeader

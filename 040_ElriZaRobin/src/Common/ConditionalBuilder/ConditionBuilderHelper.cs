@@ -22,14 +22,14 @@ namespace ElriZa.Robin.Common.ConditionalBuilder
         /// </summary>
         public static IfThenStatement CreateDefaultIfThenStatement()
         {
-            var newExpressions = new List<BooleanExpression> { CreateDeaultExpression() };
+            var newExpressions = new List<BooleanExpression> { CreateDefaultExpression() };
             return new IfThenStatement()
             {
                 Expressions = newExpressions,
                 TrueValue = string.Empty
             };
         }
-        public static BooleanExpression CreateDeaultExpression()
+        public static BooleanExpression CreateDefaultExpression()
         {
             var defaultLeftOperand = new Operand(string.Empty);
             var defaultRightOperand = new Operand(string.Empty, default(DataType));

@@ -113,9 +113,9 @@ namespace ElriZa.Robin.Common.ConditionalBuilder
         /// <summary>
         /// Unknown or null type strings fall back to String.
         /// </summary>
-        private ElriZa.Content.Contracts.Models.DataType InferParameterDataType(string dataTaype)
+        private ElriZa.Content.Contracts.Models.DataType InferParameterDataType(string dataType)
         {
-            switch (dataTaype)
+            switch (dataType)
             {
                 case "boolean":
                     return Content.Contracts.Models.DataType.Boolean;

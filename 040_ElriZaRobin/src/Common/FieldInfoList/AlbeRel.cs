@@ -91,9 +91,9 @@ namespace ElriZa.Robin.Common.FieldInfoList
         /// </summary>
         public AlbeRel GetChild(string key)
         {
-            var newi = this.MemberwiseClone() as AlbeRel;
-            newi.jsPath += "." + key;
-            return newi;
+            var child = this.MemberwiseClone() as AlbeRel;
+            child.jsPath += "." + key;
+            return child;
         }
 
         public bool HasSchema()

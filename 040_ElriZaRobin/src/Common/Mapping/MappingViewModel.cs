@@ -119,7 +119,7 @@ namespace ElriZa.Robin.Common.Mapping
                         // LoadAsks to have run first, or _allQuestions is null.
                         Questions = _allQuestions.Where(q => !(this.MappingInputContract.MappingTypeToExclude == MappingType.LEAPAsk
                                 && this.MappingInputContract.MappingToExcludeFromList is LeapAsk askToExclude && q.Id == askToExclude.Id)
-                            && GetAlloweableUITypesFromDataType(_currentFilteredDataType.Value).Contains(q.UIType)).ToList();
+                            && GetAllowableUITypesFromDataType(_currentFilteredDataType.Value).Contains(q.UIType)).ToList();
                         break;
                     case BindingSource.LEAPFunction:
                         // This also starts again from the full unhidden list, so the exclusion
@@ -765,7 +765,7 @@ namespace ElriZa.Robin.Common.Mapping
         /// <summary>
         /// Determines which UI controls are allowed for a given DataType
         /// </summary>
-        private List<LeapAskUIType> GetAlloweableUITypesFromDataType(DataType dataType)
+        private List<LeapAskUIType> GetAllowableUITypesFromDataType(DataType dataType)
         {
             List<LeapAskUIType> allowedControlTypes = new List<LeapAskUIType>();
             // Each case lists the LeapAsk control types accepted for that type; String is also the

@@ -538,7 +538,7 @@ namespace ElriZa.Robin.Common.QuestionsList
                 // When a group's own name matches, all its members stay visible, even if they do
                 // not match. A member is highlighted only when its own name matches.
                 var itemVisible = item.Name.ContainsText(_searchText);
-                var atLestOneGroupVisible = false;
+                var atLeastOneGroupVisible = false;
                 if (item.GroupedAsks != null)
                 {
                     foreach (LeapAskModel gItem in item.GroupedAsks)
@@ -548,7 +548,7 @@ namespace ElriZa.Robin.Common.QuestionsList
                         gItem.IsHighlighted = groupItemVisible;
                         if (groupItemVisible)
                         {
-                            atLestOneGroupVisible = true;
+                            atLeastOneGroupVisible = true;
                         }
                     }
                 }
@@ -556,10 +556,10 @@ namespace ElriZa.Robin.Common.QuestionsList
                 // A group with a matching member is shown and expanded, even when its own name
                 // does not match. It is highlighted only for its own match. A non-matching
                 // top-level item is hidden.
-                if (atLestOneGroupVisible || itemVisible)
+                if (atLeastOneGroupVisible || itemVisible)
                 {
                     item.IsHighlighted = itemVisible;
-                    item.IsExpanded = atLestOneGroupVisible;
+                    item.IsExpanded = atLeastOneGroupVisible;
                     return true;
                 }
                 else
@@ -654,11 +654,11 @@ namespace ElriZa.Robin.Common.QuestionsList
         /// pointed at this same instance so it matches what was saved. This throws if the Id is no
         /// longer stored.
         /// </summary>
-        internal void UpdateAsk(LeapAskModel leapAskModel, string newGroupid)
+        internal void UpdateAsk(LeapAskModel leapAskModel, string newGroupId)
         {
             var ask = _leapAskService.GetAsks().Where(f => f.Id == leapAskModel.Id).FirstOrDefault();
-            ask.GroupId = newGroupid;
-            leapAskModel.GroupId = newGroupid;
+            ask.GroupId = newGroupId;
+            leapAskModel.GroupId = newGroupId;
             leapAskModel.SourceLeapAsk = ask;
             _leapAskService.AddOrUpdate(ask);
         }

@@ -139,7 +139,7 @@ namespace BrataNia.Client.Sync.Requests
                 // attribute to null deletes it.
                 xml.Name = "Persons";
                 xml.SetAttributeValue("LastRowVersionFromBuild", null);
-                //don't transcode, see #3101
+                //don't transcode
                 _personRepository.SavePersonListNoMap(new PersonList(xml));
             }
             finally

@@ -154,7 +154,7 @@ namespace BrataNia.Client.Sync.Helper
             finally
             {
                 var fi = new FileInfo(file);
-                _ipcChannel.Send(new IpcMessage.IpcMessage(7, new DocumentBinary(fi.Name, sentToServer, fi.Length)));
+                _ipcChannel.Send(new IpcMessage.IpcMessage(IpcMessage.IpcMessageType.DocumentBinaryUploaded, new DocumentBinary(fi.Name, sentToServer, fi.Length)));
             }
         }
 
@@ -205,7 +205,7 @@ namespace BrataNia.Client.Sync.Helper
             finally
             {
                 var fi = new FileInfo(file);
-                _ipcChannel.Send(new IpcMessage.IpcMessage(7, new DocumentBinary(fi.Name, sentToServer, fi.Length)));
+                _ipcChannel.Send(new IpcMessage.IpcMessage(IpcMessage.IpcMessageType.DocumentBinaryUploaded, new DocumentBinary(fi.Name, sentToServer, fi.Length)));
             }
         }
 
@@ -271,7 +271,7 @@ namespace BrataNia.Client.Sync.Helper
                     // The HttpClient route has no completion event, so it sends the success notice
                     // itself.
                     _ipcChannel.Send(
-                        new IpcMessage.IpcMessage(7, new DocumentBinary(_uploadFile.Name, true, _uploadFile.Length)));
+                        new IpcMessage.IpcMessage(IpcMessage.IpcMessageType.DocumentBinaryUploaded, new DocumentBinary(_uploadFile.Name, true, _uploadFile.Length)));
                 }
             }
             catch (Exception ex)
@@ -280,7 +280,7 @@ namespace BrataNia.Client.Sync.Helper
                 // Null when UploadFileCompleted has already sent the failure notice.
                 if (_uploadFile != null)
                     _ipcChannel.Send(
-                        new IpcMessage.IpcMessage(7, new DocumentBinary(_uploadFile.Name, false, _uploadFile.Length)));
+                        new IpcMessage.IpcMessage(IpcMessage.IpcMessageType.DocumentBinaryUploaded, new DocumentBinary(_uploadFile.Name, false, _uploadFile.Length)));
                 // The error is rethrown after the failure notice so the caller's retry logic still
                 // sees it.
                 throw;
@@ -296,7 +296,7 @@ namespace BrataNia.Client.Sync.Helper
             if (progress % UploadNotificationSize != 0 || _uploadNotificationMarks[e.ProgressPercentage] || _uploadFile == null) return;
 
             _uploadNotificationMarks[e.ProgressPercentage] = true;
-            _ipcChannel.Send(new IpcMessage.IpcMessage(7,
+            _ipcChannel.Send(new IpcMessage.IpcMessage(IpcMessage.IpcMessageType.DocumentBinaryUploaded,
                                        new DocumentBinary(_uploadFile.Name, e.TotalBytesToSend, e.BytesSent)));
         }
 
@@ -324,7 +324,7 @@ namespace BrataNia.Client.Sync.Helper
                 sentToServer = false;
             }
 
-            _ipcChannel.Send(new IpcMessage.IpcMessage(7, new DocumentBinary(uploadFile.Name, sentToServer, uploadFile.Length)));
+            _ipcChannel.Send(new IpcMessage.IpcMessage(IpcMessage.IpcMessageType.DocumentBinaryUploaded, new DocumentBinary(uploadFile.Name, sentToServer, uploadFile.Length)));
         }
 
         private void UploadFileWebClient(Guid firmId, string file)

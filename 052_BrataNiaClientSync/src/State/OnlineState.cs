@@ -131,13 +131,13 @@ namespace BrataNia.Client.Sync.State
 
             // Start(first, period) in milliseconds: for example the small-file task first runs
             // after 1 s, then every 3 s.
-            _smallFileUploadTask.Start(OneSecond, 3 * 1000);
-            _mediumFileUploadTask.Start(OneSecond, 5 * 1000);
-            _bigFileUploadTask.Start(OneSecond, 10 * 1000);
+            _smallFileUploadTask.Start(OneSecond, 3 * OneSecond);
+            _mediumFileUploadTask.Start(OneSecond, 5 * OneSecond);
+            _bigFileUploadTask.Start(OneSecond, 10 * OneSecond);
             // The document-register upload waits 10 s before its first run, then repeats every 2
             // s.
-            _docRegisterFileUploadTask.Start(10 * OneSecond, 2 * 1000);
-            _documentMetaDataTask.Start(OneSecond, 3 * 1000);
+            _docRegisterFileUploadTask.Start(10 * OneSecond, 2 * OneSecond);
+            _documentMetaDataTask.Start(OneSecond, 3 * OneSecond);
 
             _poisonFolderManager = new PoisonFolderManager();
             _documentFolderManager = new DocumentFolderManager();

@@ -104,7 +104,7 @@ namespace BrataNia.SyncClient
                 try
                 {
                     var instance = IpcMessageChannel.GetInstance();
-                    var ipcMessage = new IpcMessage(4, new ClearMessageQueueMessage());
+                    var ipcMessage = new IpcMessage(IpcMessageType.ClearMessageQueue, new ClearMessageQueueMessage());
                     instance.Send(ipcMessage);
 
                 }

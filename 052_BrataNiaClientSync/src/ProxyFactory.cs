@@ -17,7 +17,7 @@ namespace BrataNia.Client.Sync
     /// </summary>
     public class ProxyFactory : IProxyFactory
     {
-        private static readonly string authServiceEndpoingConfigurationName;
+        private static readonly string authServiceEndpointConfigurationName;
 
         private static readonly string fileServiceEndpointConfigurationName;
 
@@ -63,7 +63,7 @@ namespace BrataNia.Client.Sync
                 var serviceType = Type.GetType(item.ServiceType);
                 if (serviceType == typeof(IAuthenticationService))
                 {
-                    authServiceEndpoingConfigurationName = item.Name;
+                    authServiceEndpointConfigurationName = item.Name;
                 }
                 else if (serviceType == typeof(IFileService))
                 {
@@ -90,7 +90,7 @@ namespace BrataNia.Client.Sync
             // A contract with no configured endpoint leaves its name null, and the ChannelFactory
             // constructor then uses the default endpoint for that contract from the WCF client
             // configuration.
-            _authServiceChannelFactory = new ChannelFactory<IAuthenticationService>(authServiceEndpoingConfigurationName).UseLeapHeaders();
+            _authServiceChannelFactory = new ChannelFactory<IAuthenticationService>(authServiceEndpointConfigurationName).UseLeapHeaders();
             // Each factory gets a Faulted handler so a broken factory is swapped out without
             // waiting for the next proxy request.
             _authServiceChannelFactory.Faulted += OnAuthServiceChannelFactoryFaulted;
@@ -147,7 +147,7 @@ namespace BrataNia.Client.Sync
         private static void OnAuthServiceChannelFactoryFaulted(object sender, EventArgs e)
         {
             _authServiceChannelFactory.Abort();
-            _authServiceChannelFactory = new ChannelFactory<IAuthenticationService>(authServiceEndpoingConfigurationName).UseLeapHeaders();
+            _authServiceChannelFactory = new ChannelFactory<IAuthenticationService>(authServiceEndpointConfigurationName).UseLeapHeaders();
         }
 
         public IAuthenticationService CreateAuthServiceProxy()
@@ -156,7 +156,7 @@ namespace BrataNia.Client.Sync
             // yet. Each channel returned is new and belongs to the caller to close or abort.
             if (_authServiceChannelFactory.State == CommunicationState.Faulted)
             {
-                _authServiceChannelFactory = new ChannelFactory<IAuthenticationService>(authServiceEndpoingConfigurationName).UseLeapHeaders();
+                _authServiceChannelFactory = new ChannelFactory<IAuthenticationService>(authServiceEndpointConfigurationName).UseLeapHeaders();
             }
 
             return _authServiceChannelFactory.CreateChannel();

@@ -25,7 +25,7 @@ namespace BrataNia.Client.Sync.Channel
         private readonly ISyncMessageDispatcher _syncManager;
         private readonly ISyncMessageQueue _messageQueue;
         private readonly ISyncMessageReadClient _syncMessageReadClient;
-        private bool _isNetworkAvaiable;
+        private bool _isNetworkAvailable;
         public static IPollingManager GetInstance()
         {
             return Instance.Value;
@@ -42,7 +42,7 @@ namespace BrataNia.Client.Sync.Channel
             _syncManager = ObjectBuilderFactory.Instance().GetBuilder().Get<ISyncMessageDispatcher>();
             _messageQueue = ObjectBuilderFactory.Instance().GetBuilder().Get<ISyncMessageQueue>();
             _syncMessageReadClient = ObjectBuilderFactory.Instance().GetBuilder().Get<ISyncMessageReadClient>();
-            _isNetworkAvaiable = new NetworkManager().IsNetworkAvailable();
+            _isNetworkAvailable = new NetworkManager().IsNetworkAvailable();
 
             RegisterDomainEvents();
             
@@ -60,13 +60,13 @@ namespace BrataNia.Client.Sync.Channel
 
         private void OnNetworkAvailable(NetworkAvailableEvent e)
         {
-            _isNetworkAvaiable = true;
+            _isNetworkAvailable = true;
             _log.Info("RegularePollingManager received network available event ");
         }
 
         private void OnNetworkUnavailable(NetworkUnavailableEvent e)
         {
-            _isNetworkAvaiable = false;
+            _isNetworkAvailable = false;
             _log.Info("RegularePollingManager received network unavailable event ");
         }
 
@@ -135,8 +135,8 @@ namespace BrataNia.Client.Sync.Channel
             _log.Info(" polling enabled: " + _enabled);
             if (!_enabled) return;
 
-            _isNetworkAvaiable = _networkManager.IsNetworkAvailable();
-            if (!_isNetworkAvaiable)
+            _isNetworkAvailable = _networkManager.IsNetworkAvailable();
+            if (!_isNetworkAvailable)
             {
                 return;
             }
@@ -154,9 +154,9 @@ namespace BrataNia.Client.Sync.Channel
                 // Same lock as long polling, so a tick waits while a long-poll drain is running.
                 lock (_syncManager.SyncLock)
                 {
-                    while (_enabled && !_stopped && _isNetworkAvaiable == true)
+                    while (_enabled && !_stopped && _isNetworkAvailable == true)
                     {
-                        _log.Info("IsNetworkUp : " + _isNetworkAvaiable);
+                        _log.Info("IsNetworkUp : " + _isNetworkAvailable);
                         var instanceMessages = _syncMessageReadClient.GetInstanceMessagesAsync(
                             ContextManager.CurrentContext.Token.InstanceId,
                             SyncMessageBatchSize, CancellationToken.None).GetAwaiter().GetResult();

@@ -7,9 +7,9 @@ namespace BrataNia.Client.Sync.Events
     /// </summary>
     internal class DeleteRequestEvent : IDomainEvent
     {
-        public DeleteRequestEvent(Guid requetId)
+        public DeleteRequestEvent(Guid requestId)
         {
-            RequestId = requetId;
+            RequestId = requestId;
         }
 
 

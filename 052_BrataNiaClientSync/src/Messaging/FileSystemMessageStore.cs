@@ -22,11 +22,11 @@ namespace BrataNia.Client.Sync.Messaging
             _folder = folder ?? ContextManager.CurrentContext.Storage.MessageFolder;
         }
 
-        public Message Fetch(int mesageId)
+        public Message Fetch(int messageId)
         {
             // Messages are stored as "<MessageId>.json", so saving two messages with the same id
             // keeps only the later one.
-            var filename = Path.Combine(_folder, "{0}.json".FormatWith(mesageId));
+            var filename = Path.Combine(_folder, "{0}.json".FormatWith(messageId));
             return File.Exists(filename) ? Load(filename) : null;
         }
 

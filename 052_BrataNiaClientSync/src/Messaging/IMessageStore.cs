@@ -8,7 +8,7 @@ namespace BrataNia.Client.Sync.Messaging
     /// </summary>
     public interface IMessageStore
     {
-        Message Fetch(int mesageId);
+        Message Fetch(int messageId);
         IEnumerable<Message> FetchAll();
         void Save(Message message);
         void Delete(Message message);

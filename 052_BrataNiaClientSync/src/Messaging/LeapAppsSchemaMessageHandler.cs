@@ -59,10 +59,10 @@ namespace BrataNia.Client.Sync.Messaging
 
             // Throws when version.xml is missing under the app root.
             string nordeDorVersion = NordeDorVerion();
-            string appSchemaDesktopVersoin = AppSchemaDesktopVersion();
+            string appSchemaDesktopVersion = AppSchemaDesktopVersion();
 
-            bool isLatest = (appSchemaDesktopVersoin?.Length > 0) &&
-                             nordeDorVersion.StartsWith(appSchemaDesktopVersoin);
+            bool isLatest = (appSchemaDesktopVersion?.Length > 0) &&
+                             nordeDorVersion.StartsWith(appSchemaDesktopVersion);
 
             if (forceDownload || !isLatest)
             {

@@ -61,10 +61,10 @@ namespace BrataNia.Client.Sync.Messaging
             Directory.CreateDirectory(copyFrom);
             _compressionService.Unzip(localFile, copyFrom, true);
             
-            UpdateClientComponentAndRestartServcie(copyFrom);
+            UpdateClientComponentAndRestartService(copyFrom);
         }
 
-        static void UpdateClientComponentAndRestartServcie(string copyFrom)
+        static void UpdateClientComponentAndRestartService(string copyFrom)
         {
             var copyTo = Path.GetDirectoryName(Assembly.GetEntryAssembly().Location);
             var process = new Process();

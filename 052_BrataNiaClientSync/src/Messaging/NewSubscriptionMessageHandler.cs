@@ -30,12 +30,12 @@ namespace BrataNia.Client.Sync.Messaging
 
         readonly ILog _log = log4net.LogManager.GetLogger("NewSubscriptionMessageHandler");
 
-        public NewSubscriptionMessageHandler(ISyncQueryService qureyService, ISyncFileService fileService, ISyncFileManager syncFileManager, ICompressionService compressionService)
+        public NewSubscriptionMessageHandler(ISyncQueryService queryService, ISyncFileService fileService, ISyncFileManager syncFileManager, ICompressionService compressionService)
             : base(MessageType.NewSubscription)
         {
             // Each null argument falls back to a default service, so the parameterless constructor
             // is usable.
-            _queryService = qureyService ?? new SyncQueryService();
+            _queryService = queryService ?? new SyncQueryService();
             _fileService = fileService ?? new SyncFileService();
             _syncFileManager = syncFileManager ?? SyncFileManager.GetInstance();
             _compressionService = compressionService ?? new CompressionService();

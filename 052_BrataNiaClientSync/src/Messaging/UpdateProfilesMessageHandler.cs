@@ -31,11 +31,11 @@ namespace BrataNia.Client.Sync.Messaging
 
         private readonly ILog _log = LogManager.GetLogger("UpdateProfilesMessageHandler");
 
-        public UpdateProfilesMessageHandler(ISyncQueryService qureyService, ISyncFileService fileService, 
+        public UpdateProfilesMessageHandler(ISyncQueryService queryService, ISyncFileService fileService, 
             ISyncFileManager syncFileManager, ICompressionService compressionService)
             : base(MessageType.UpdateProfiles)
         {
-            _queryService = qureyService ?? new SyncQueryService();
+            _queryService = queryService ?? new SyncQueryService();
             _fileService = fileService ?? new SyncFileService();
             _syncFileManager = syncFileManager ?? SyncFileManager.GetInstance();
             _compressionService = compressionService ?? new CompressionService();

@@ -30,8 +30,8 @@ namespace BrataNia.Client.Sync.Model
 
         public string GetFilename()
         {
-            var tmp = _uri.Replace(_baseUri, "");
-            return tmp.Substring(tmp.LastIndexOf("/") + 1);
+            var relativePath = _uri.Replace(_baseUri, "");
+            return relativePath.Substring(relativePath.LastIndexOf("/") + 1);
         }
 
     }

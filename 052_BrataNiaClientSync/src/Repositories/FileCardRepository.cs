@@ -153,9 +153,9 @@ namespace BrataNia.Client.Sync.Repositories
 
             // AddOrReplace keeps one entry per card, so if the same card appears twice in the
             // input, the later entry wins.
-            foreach (var curentry in cardListEntries)
+            foreach (var cardListEntry in cardListEntries)
             {
-                cardList.AddOrReplace(curentry);
+                cardList.AddOrReplace(cardListEntry);
             }
 
             cardList.Flush(fileName);

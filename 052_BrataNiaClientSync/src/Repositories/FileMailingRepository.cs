@@ -106,12 +106,12 @@ namespace BrataNia.Client.Sync.Repositories
         /// </summary>
         public void MoveToPoisonQueue(Mailing mailing)
         {
-            var filenName = mailing.Filename;
-            if (string.IsNullOrWhiteSpace(filenName))
+            var fileName = mailing.Filename;
+            if (string.IsNullOrWhiteSpace(fileName))
             {
-                filenName = Path.Combine(SendFolder, mailing.MailingId + ".xml");
+                fileName = Path.Combine(SendFolder, mailing.MailingId + ".xml");
             }
-            SaveToPoison(filenName);
+            SaveToPoison(fileName);
         }
 
         public void RemoveFromChangeQueue(Mailing mailing)

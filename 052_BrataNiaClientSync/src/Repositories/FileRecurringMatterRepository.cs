@@ -111,12 +111,12 @@ namespace BrataNia.Client.Sync.Repositories
         /// </summary>
         public void MoveToPoisonQueue(RecurringMatter recurringMatter)
         {
-            var filenName = recurringMatter.Filename;
-            if (string.IsNullOrWhiteSpace(filenName))
+            var fileName = recurringMatter.Filename;
+            if (string.IsNullOrWhiteSpace(fileName))
             {
-                filenName = Path.Combine(SendFolder, recurringMatter.RecurringMatterId + ".xml");
+                fileName = Path.Combine(SendFolder, recurringMatter.RecurringMatterId + ".xml");
             }
-            SaveToPoison(filenName);
+            SaveToPoison(fileName);
         }
 
         public IRepository New()

@@ -35,8 +35,8 @@ namespace BrataNia.Client.Sync.Requests
       // at a time.
       foreach (string key in ((AddToLocalPrecedentChangeListRequest)request).BasePrecedentIdList)
       {
-        LocalPrecedentChange localPrecePrecedentChange = _localPrecedentChangeRepository.Find(key);
-          _localPrecedentChangeRepository.AddToList(localPrecePrecedentChange);
+        LocalPrecedentChange localPrecedentChange = _localPrecedentChangeRepository.Find(key);
+          _localPrecedentChangeRepository.AddToList(localPrecedentChange);
       }
     }
   }

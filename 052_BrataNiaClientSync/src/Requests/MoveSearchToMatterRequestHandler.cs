@@ -37,11 +37,11 @@ namespace BrataNia.Client.Sync.Requests
         protected override void HandleRequest(Request request)
         {
             var moveSearchToMatterRequest = (MoveSearchToMatterRequest)request;
-            DeleteFromOrignalMatterDocList(moveSearchToMatterRequest.FromMatterId, moveSearchToMatterRequest.SearchId);
+            DeleteFromOriginalMatterDocList(moveSearchToMatterRequest.FromMatterId, moveSearchToMatterRequest.SearchId);
             _commandService.MoveSearchToMatter(moveSearchToMatterRequest.SearchId, moveSearchToMatterRequest.ToMatterId);
         }
 
-        private void DeleteFromOrignalMatterDocList(Guid matterId, Guid searchId)
+        private void DeleteFromOriginalMatterDocList(Guid matterId, Guid searchId)
         {
             _matterRepository.RemoveFromDocList(matterId, searchId);
         }

@@ -22,11 +22,11 @@ namespace BrataNia.Client.Sync.Requests
         {
         }
 
-        public SubscribeMatterRequestHandler(ISyncFileService fileService, ICompressionService compressionSerivce, IResponseManager responseManager)
+        public SubscribeMatterRequestHandler(ISyncFileService fileService, ICompressionService compressionService, IResponseManager responseManager)
         {
             _responseManager = responseManager ?? new FileResponseManager();
             _fileService = fileService ?? new SyncFileService();
-            _compressionService = compressionSerivce ?? new CompressionService();
+            _compressionService = compressionService ?? new CompressionService();
         }
 
         /// <summary>

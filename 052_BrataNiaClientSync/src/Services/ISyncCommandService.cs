@@ -15,7 +15,7 @@ namespace BrataNia.Client.Sync.Services
         /// <summary>
         /// Deletes an instance by its Guid.
         /// </summary>
-        void DeleteInstance(Guid instaneGuid);
+        void DeleteInstance(Guid instanceGuid);
         void DeleteSyncMessage(Guid messageId);
     }
 }

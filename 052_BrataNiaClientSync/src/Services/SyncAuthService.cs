@@ -47,15 +47,15 @@ namespace BrataNia.Client.Sync.Services
             var proxyFactory = new ProxyFactory();
 
             // The proxy is released as soon as the call completes.
-            var serivce = proxyFactory.CreateAuthServiceProxy();
+            var service = proxyFactory.CreateAuthServiceProxy();
 
             try
             {
-                return serivce.LogOn(token);
+                return service.LogOn(token);
             }
             finally
             {
-                Release(serivce);
+                Release(service);
             }
         }
 
@@ -63,15 +63,15 @@ namespace BrataNia.Client.Sync.Services
         {
             var proxyFactory = new ProxyFactory();
 
-            var serivce = proxyFactory.CreateAuthServiceProxy();
+            var service = proxyFactory.CreateAuthServiceProxy();
 
             try
             {
-                return serivce.GetUserMetaData(token);
+                return service.GetUserMetaData(token);
             }
             finally
             {
-                Release(serivce);
+                Release(service);
             }
         }
     }

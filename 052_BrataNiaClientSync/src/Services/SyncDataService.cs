@@ -22,10 +22,10 @@ namespace BrataNia.Client.Sync.Services
     internal class SyncDataService : ISyncDataService, IDisposable
     {
         private ICommunicationObject _queryComm;
-        private ICommunicationObject _commondComm;
+        private ICommunicationObject _commandComm;
 
         private IQueryService _queryService;
-        private ICommandService _commondService;
+        private ICommandService _commandService;
         private readonly string _syncFolder;
         public SyncDataService() : this(null) { }
 
@@ -49,10 +49,10 @@ namespace BrataNia.Client.Sync.Services
         
         private void InitCommandService()
         {
-            _commondService = new ProxyFactory().CreateCommandServiceProxy();
+            _commandService = new ProxyFactory().CreateCommandServiceProxy();
 
-            _commondComm = (ICommunicationObject)_commondService;
-            _commondComm.Faulted += CommandCommFaulted;
+            _commandComm = (ICommunicationObject)_commandService;
+            _commandComm.Faulted += CommandCommFaulted;
         }
 
         /// <summary>
@@ -74,7 +74,7 @@ namespace BrataNia.Client.Sync.Services
         
         private void CommandCommFaulted(object sender, EventArgs e)
         {
-            _commondComm.Abort();
+            _commandComm.Abort();
             InitCommandService();
         }
 
@@ -88,7 +88,7 @@ namespace BrataNia.Client.Sync.Services
 
             // Each save carries a fresh request id, so repeating the same record sends a new
             // request each time.
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncDocument(Model.Document document)
@@ -96,7 +96,7 @@ namespace BrataNia.Client.Sync.Services
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = document.Data.ToString(), Type = SyncDataType.Document, Id = document.DocumentGuid };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
 		public void SyncRecurringMatter(RecurringMatter recurringMatter)
@@ -104,7 +104,7 @@ namespace BrataNia.Client.Sync.Services
 			var token = ContextManager.CurrentContext.Token;
 			var syncData = new XmlSyncData { SyncXml = recurringMatter.Data.ToString(), Type = SyncDataType.RecurringMatter, Id = recurringMatter.RecurringMatterId };
 
-			_commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+			_commandService.SaveUserData(token, Guid.NewGuid(), syncData);
 		}
 
 		public void SyncMailing(Mailing mailing)
@@ -112,14 +112,14 @@ namespace BrataNia.Client.Sync.Services
 			var token = ContextManager.CurrentContext.Token;
 			var syncData = new XmlSyncData { SyncXml = mailing.Data.ToString(), Type = SyncDataType.Mailing, Id = mailing.MailingId };
 
-			_commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+			_commandService.SaveUserData(token, Guid.NewGuid(), syncData);
 		}
         public void SyncCard(Model.Card card)
         {
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = card.Data.ToString(), Type = SyncDataType.Card, Id = card.CardGuid };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncMatter(Model.Matter matter)
@@ -127,7 +127,7 @@ namespace BrataNia.Client.Sync.Services
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = matter.Data.ToString(), Type = SyncDataType.Matter, Id = matter.MatterGuid };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncPrecedentVersions(FirmPrecedentVersions firmPrecedentVersions)
@@ -135,7 +135,7 @@ namespace BrataNia.Client.Sync.Services
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = firmPrecedentVersions.Data.ToString(), Type = SyncDataType.FirmPrecedentVersions, Id = Guid.NewGuid() };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncActivities(List<Model.Activity> activities)
@@ -146,7 +146,7 @@ namespace BrataNia.Client.Sync.Services
             var data = new XElement("Activities", activities.Select(a => a.ToXml()));
             var syncData = new XmlSyncData { SyncXml = data.ToString(), Type = SyncDataType.Activity, Id = Guid.NewGuid() };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncMatterDocFolder(MatterDocFolder docFolder)
@@ -155,7 +155,7 @@ namespace BrataNia.Client.Sync.Services
             // Keyed by the matter, so a matter has one document folder record on the server.
             var syncData = new XmlSyncData { SyncXml = docFolder.Data.ToString(), Type = SyncDataType.MatterDocFolder, Id = docFolder.MatterId };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncTask(Model.Task task)
@@ -163,7 +163,7 @@ namespace BrataNia.Client.Sync.Services
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = task.Data.ToString(), Type = SyncDataType.Task, Id = task.TaskId };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncAppointment(Model.Appointment appointment)
@@ -171,33 +171,33 @@ namespace BrataNia.Client.Sync.Services
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = appointment.ToXml().ToString(), Type = SyncDataType.Appointment, Id = appointment.AppointmentId };
 
-            _commondService.SaveUserData(token, Guid.NewGuid(), syncData);
+            _commandService.SaveUserData(token, Guid.NewGuid(), syncData);
         }
 
         public void SyncLocalPrecedentChange(LocalPrecedentChange change)
         {
-            _commondService.SaveUserData(
+            _commandService.SaveUserData(
                 ContextManager.CurrentContext.Token, Guid.NewGuid(),
                 new XmlSyncData { SyncXml = change.Data.ToString(), Type = SyncDataType.LocalPrecedentChange, Id = change.PrefId });
         }
 
         public void SyncStaff(Staff staff)
         {
-            _commondService.SaveUserData(
+            _commandService.SaveUserData(
                 ContextManager.CurrentContext.Token, Guid.NewGuid(),
                 new XmlSyncData { SyncXml = staff.Data.ToString(), Type = SyncDataType.Staff, Id = staff.StaffId });
         }
 
         public void SyncFirmInfo(FirmInfo firm)
         {
-            _commondService.SaveUserData(
+            _commandService.SaveUserData(
                 ContextManager.CurrentContext.Token, Guid.NewGuid(),
                 new XmlSyncData { SyncXml = firm.Data.ToString(), Type = SyncDataType.Firm, Id = XmlHelper.GetAttr<Guid>(firm.Data, "Id") });
         }
 
         public void SyncSearchOrder(SearchOrder searchOrder)
         {
-            _commondService.SaveUserData(
+            _commandService.SaveUserData(
                 ContextManager.CurrentContext.Token, Guid.NewGuid(),
                 new XmlSyncData { SyncXml = searchOrder.Data.ToString(), Type = SyncDataType.SearchOrder, Id = XmlHelper.Get<Guid>(searchOrder.Data, "RecordId") });
         }
@@ -209,7 +209,7 @@ namespace BrataNia.Client.Sync.Services
 
             // Precedents, custom precedents and task lists are sent with an empty request id
             // rather than a fresh one.
-            _commondService.SaveUserData(token, Guid.Empty, syncData);
+            _commandService.SaveUserData(token, Guid.Empty, syncData);
         }
 
         public void SyncCustomPrecedent(CustomPrecedent customPrecedent)
@@ -217,7 +217,7 @@ namespace BrataNia.Client.Sync.Services
             var token = ContextManager.CurrentContext.Token;
             var syncData = new XmlSyncData { SyncXml = customPrecedent.Data.ToString(), Type = SyncDataType.CustomPrecedent, Id = customPrecedent.CustomPrecedentGuid };
 
-            _commondService.SaveUserData(token, Guid.Empty, syncData);
+            _commandService.SaveUserData(token, Guid.Empty, syncData);
         }
 
         public Precedent GetPrecedent(AccessToken token, string precedentId, Guid requestId)
@@ -313,13 +313,13 @@ namespace BrataNia.Client.Sync.Services
         {
             // Branch details go through the admin save with a fixed key rather than as typed user
             // data.
-            _commondService.SaveAdminData(ContextManager.CurrentContext.Token, "BranchInfo", branchInfo.Data.ToString());
+            _commandService.SaveAdminData(ContextManager.CurrentContext.Token, "BranchInfo", branchInfo.Data.ToString());
         }
 
         public void SyncTaskTemplates(UserDefinedTaskList taskList)
         {
             var syncData = new XmlSyncData { SyncXml = taskList.Data.ToString(), Type = SyncDataType.UserDefinedTaskList, Id = taskList.TaskListId };
-            _commondService.SaveUserData(ContextManager.CurrentContext.Token, Guid.Empty, syncData);
+            _commandService.SaveUserData(ContextManager.CurrentContext.Token, Guid.Empty, syncData);
         }
 
         /// <summary>

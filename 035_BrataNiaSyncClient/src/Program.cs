@@ -28,7 +28,7 @@ namespace BrataNia.SyncClient
 
             LogManager.GetLogger("TorriRa").Info("TorriRa started.");
 
-            RegistryHelper.ConfigureReoveryAction("TorriRa");
+            RegistryHelper.ConfigureRecoveryAction("TorriRa");
             RegistryHelper.SetDelayedAutoStart("TorriRa");
             
             var servicesToRun = new ServiceBase[] {

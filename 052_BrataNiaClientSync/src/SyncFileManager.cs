@@ -73,7 +73,7 @@ namespace BrataNia.Client.Sync
 
         public void HandleSyncFile(SyncFile syncFile)
         {
-            SyncDataType fileType = syncFile.GetySyncType();
+            SyncDataType fileType = syncFile.GetSyncType();
             _log.Debug("recieved sync file of type " + fileType.ToString());
             bool hasHandler = false;
             // An exception from a handler stops the loop, and the handlers after it do not see the

@@ -329,7 +329,7 @@ namespace BrataNia.Client.Sync.Handler
             _log.Info("Handle Commentaries");
             try
             {
-                _commonRepo.SaveCommentrayList(new CommentaryList(commentariesXml), notifyNordeDor);
+                _commonRepo.SaveCommentaryList(new CommentaryList(commentariesXml), notifyNordeDor);
                 Tick(AdminDataName.Commentaries);
             }
             catch (Exception ex) { _log.Error(ex); }

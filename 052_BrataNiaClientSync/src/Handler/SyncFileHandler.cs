@@ -27,7 +27,7 @@ namespace BrataNia.Client.Sync.Handler
 
         public void Handle(SyncFile syncFile)
         {
-            var dataType = syncFile.GetySyncType();
+            var dataType = syncFile.GetSyncType();
 
             if (!CanHandle(dataType))
             {

@@ -9,7 +9,7 @@ namespace BrataNia.Client.Sync.Helper
 	/// </summary>
 	class DirectoryResolver : IDirectoryResolver
 	{
-		public string ResovleByEntity(string entity, IContext context)
+		public string ResolveByEntity(string entity, IContext context)
 		{
 			// A null or empty entity is treated like "precedent".
 			if (string.IsNullOrEmpty(entity))

@@ -7,6 +7,6 @@ namespace BrataNia.Client.Sync.Helper
     /// </summary>
     public interface IDirectoryResolver
     {
-        string ResovleByEntity(string entity, IContext context);
+        string ResolveByEntity(string entity, IContext context);
     }
 }

@@ -72,7 +72,7 @@ namespace BrataNia.Client.Sync.Helper
         ///     Second failure  -> restart after 1min
         ///     Third failure   -> restart after 1min
         /// </summary>
-        public static void ConfigureReoveryAction(string serviceName)
+        public static void ConfigureRecoveryAction(string serviceName)
         {
             try
             {

@@ -52,7 +52,7 @@ namespace BrataNia.Client.Sync.Model
         /// <summary>
         /// Reads the "Multiple" element.
         /// </summary>
-        public bool Mutilple
+        public bool Multiple
         {
             get { return Data.Get<bool>("Multiple"); }
         }

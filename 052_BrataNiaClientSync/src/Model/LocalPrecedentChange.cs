@@ -21,11 +21,11 @@ namespace BrataNia.Client.Sync.Model
             PrefId = localPrecedentChangeXml.Get<Guid>("Version/RecordId");
 
             // Base precedent id
-            BasePrecentId = localPrecedentChangeXml.Get<string>("BasePrecedentId");
+            BasePrecedentId = localPrecedentChangeXml.Get<string>("BasePrecedentId");
         }
 
         public Guid PrefId { get; private set; }
-        public string BasePrecentId { get; private set; }
+        public string BasePrecedentId { get; private set; }
 
         /// <summary>
         /// Gets the Local precedent's modified Xml that needs to be sent
@@ -53,7 +53,7 @@ namespace BrataNia.Client.Sync.Model
         public bool IsValid()
         {
             // A change with no base precedent id, or only whitespace, is treated as invalid.
-            return !string.IsNullOrWhiteSpace(BasePrecentId);
+            return !string.IsNullOrWhiteSpace(BasePrecedentId);
         }
 
         public string FileName { get; set; }

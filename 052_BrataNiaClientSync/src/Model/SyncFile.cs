@@ -39,7 +39,7 @@ namespace BrataNia.Client.Sync.Model
         /// <summary>
         /// An explicitly set type other than None wins; otherwise the file is parsed on every call.
         /// </summary>
-        public SyncDataType GetySyncType()
+        public SyncDataType GetSyncType()
         {
             if (_dataType != SyncDataType.None)
             {

@@ -45,9 +45,9 @@ namespace BrataNia.Client.Sync.Repositories
 
         public void Save(LocalPrecedentChange localPrecedentChange)
         {
-            // The file name comes from BasePrecentId, so saving again for the same base id
+            // The file name comes from BasePrecedentId, so saving again for the same base id
             // overwrites the earlier change.
-            string localFile = Path.Combine(DataFileFolder, localPrecedentChange.BasePrecentId + ".xml");
+            string localFile = Path.Combine(DataFileFolder, localPrecedentChange.BasePrecedentId + ".xml");
             XmlFile.ExclusiveSave(localPrecedentChange.LocalPrecedentChangeXml, localFile);
         }
 
@@ -65,7 +65,7 @@ namespace BrataNia.Client.Sync.Repositories
 
             // Entries are keyed by BasePrecedentId. The existing entry is removed before the new
             // one is added, so the list holds at most one entry per id.
-            var exist = string.Format("Local[BasePrecedentId=\"{0}\"]", localPrecedentChange.BasePrecentId);
+            var exist = string.Format("Local[BasePrecedentId=\"{0}\"]", localPrecedentChange.BasePrecedentId);
             // rewind, remove the existing one first
             var existRecord = XmlHelper.Find(localList, exist);
             if (existRecord != null)
@@ -97,7 +97,7 @@ namespace BrataNia.Client.Sync.Repositories
 
             foreach (var localPrecedentChange in localPrecedentChanges)
             {
-                var exist = "Local[BasePrecedentId=\"" + localPrecedentChange.BasePrecentId + "\"]";
+                var exist = "Local[BasePrecedentId=\"" + localPrecedentChange.BasePrecedentId + "\"]";
                 // rewind, remove the existing one first
                 XmlHelper.Find(localList, exist)?.Remove();
                 // add

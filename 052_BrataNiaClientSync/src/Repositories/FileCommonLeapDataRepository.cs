@@ -92,7 +92,7 @@ namespace BrataNia.Client.Sync.Repositories
 		}
 
 		/// <param name="notifyNordeDor">Set to true to have file change notification sent to the nordedor.</param>
-		public void SaveCommentrayList(CommentaryList commentaryList, bool notifyNordeDor = true)
+		public void SaveCommentaryList(CommentaryList commentaryList, bool notifyNordeDor = true)
 		{
 			Arguments.EnsureNotNull(commentaryList, "commentaryList");
 			var fileName = Path.Combine(ContextManager.CurrentContext.Storage.PrecedentsFolder, "CommentaryList.xml");

@@ -28,7 +28,7 @@ namespace BrataNia.Client.Sync.Repositories
 
         void SaveSearchTermsConditions(SearchTermsConditions searchTermsCond);
 
-        void SaveCommentrayList(CommentaryList commentaryList, bool notifyNordeDor = true);
+        void SaveCommentaryList(CommentaryList commentaryList, bool notifyNordeDor = true);
 
         void SaveBranchList(BranchList branchList, bool notifyNordeDor = true);
 

@@ -41,7 +41,7 @@ namespace BrataNia.Client.Sync.Requests
             }
 
             var firmId = ContextManager.CurrentContext.FirmId;
-            var localDirectory = _directoryResolver.ResovleByEntity(getFileRequest.EntityName, ContextManager.CurrentContext);
+            var localDirectory = _directoryResolver.ResolveByEntity(getFileRequest.EntityName, ContextManager.CurrentContext);
             foreach (string fileName in getFileRequest.RequestedFileNames)
             {
                 var localFile = CombineWithinDirectory(localDirectory, fileName);

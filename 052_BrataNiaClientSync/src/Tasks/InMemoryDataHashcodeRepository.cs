@@ -33,7 +33,7 @@ namespace BrataNia.Client.Sync.Tasks
             {
                 string key = file.ToLower();
                 Hashcode h = lookup.ContainsKey(key) ? lookup[key] : null;
-                if (h != null) h.IncreseAccessCount();
+                if (h != null) h.IncreaseAccessCount();
                 return h;
             }
         }
@@ -47,7 +47,7 @@ namespace BrataNia.Client.Sync.Tasks
                 // purge longer.
                 foreach (Hashcode h in lookup.Values)
                 {
-                    h.DecreseAccessCount();
+                    h.DecreaseAccessCount();
                 }
                 IList<string> toRemove = lookup.Keys.Where(key => lookup[key].AccessCount < 0).ToList();
 
@@ -80,7 +80,7 @@ namespace BrataNia.Client.Sync.Tasks
             _hcode = hcode;
         }
 
-        public long IncreseAccessCount()
+        public long IncreaseAccessCount()
         {
             _accessCount++;
             return _accessCount;
@@ -91,7 +91,7 @@ namespace BrataNia.Client.Sync.Tasks
             get { return _accessCount; }
         }
 
-        public long DecreseAccessCount()
+        public long DecreaseAccessCount()
         {
             _accessCount--;
             return _accessCount;

@@ -44,7 +44,7 @@ namespace BrataNia.Client.Sync.Tasks
         protected override void OnFailure(BaseData<XElement> data)
         {
             var localPrecedentChange = (LocalPrecedentChange) data;
-            Log.Error("sync local precedent change " + localPrecedentChange.BasePrecentId + " failed. move to poison");
+            Log.Error("sync local precedent change " + localPrecedentChange.BasePrecedentId + " failed. move to poison");
             _localPrecedentChangeRepository.MoveToPoisonQueue(localPrecedentChange);
         }
 
@@ -53,7 +53,7 @@ namespace BrataNia.Client.Sync.Tasks
             var localPrecedentChange = (LocalPrecedentChange) data;
             // The debug entry logs the id before the send, so a hang or crash in the service can
             // be tied to a specific change.
-            Log.Debug("TrySync local precedent change " + localPrecedentChange.BasePrecentId);
+            Log.Debug("TrySync local precedent change " + localPrecedentChange.BasePrecedentId);
             _dataService.SyncLocalPrecedentChange(localPrecedentChange);
         }
     }

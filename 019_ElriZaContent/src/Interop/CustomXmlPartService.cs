@@ -300,7 +300,7 @@ namespace ElriZa.Content.Interop
             CustomXMLPart customXmlPart = null;
             try
             {
-                //LEAP-4170: call word method to find custom part
+                //call word method to find custom part
                 CustomXMLPart foundPart = wordDocument.CustomXMLParts.Cast<CustomXMLPart>().Where(oPart => !oPart.BuiltIn).Where(oPart => oPart.NamespaceURI == nameSpaceUri).FirstOrDefault();
 
                 if (foundPart != null) return foundPart;
@@ -420,7 +420,7 @@ namespace ElriZa.Content.Interop
                 XElement xEl = XElement.Parse(documentFieldsXml);
                 CustomXMLNode oCustomNode = docFieldsPart.SelectSingleNode(xPathToUse);
 
-                // LEAP-5042: should only copy the XML within the 
+                // should only copy the XML within the 
                 // parent node so that we don't duplicate the parent nodes
                 if (xEl.Nodes().Count() > 0)
                 {
@@ -672,7 +672,7 @@ namespace ElriZa.Content.Interop
                         // the catch moves on to the next node.
                         fieldNode.SelectSingleNode("@Mapping").Text = dictJSPaths[fieldId];
 
-                        // LEAP-4110: update field name
+                        // update field name
                         UpdateFieldName(fieldNameAttr, newTableDocName);
                     }
                 }
@@ -683,7 +683,7 @@ namespace ElriZa.Content.Interop
 
         private void UpdateFieldName(CustomXMLNode fieldNameNode, string newTableDocName)
         {
-            //LEAP-4110: update field name
+            //update field name
             if (!string.IsNullOrEmpty(newTableDocName) && fieldNameNode != null && !string.IsNullOrEmpty(fieldNameNode.Text))
             {
                 // <leapWordTable name>.variableName ==> need to only split once in case the variable has a .
@@ -817,7 +817,7 @@ namespace ElriZa.Content.Interop
                     // still in use are known.
                     if (conditionalFieldNode != null && conditionalFieldNode.NodeValue.ToString() == "true")
                     {
-                        // LEAP-3959 we should not be removing the field info if it's in a conditional field
+                        // we should not be removing the field info if it's in a conditional field
                         return;// Note: If it is in a conditional field, we will have to CleanUp the ones that were Deleted later, so just go on
                     }
                     node.Delete();

@@ -385,7 +385,7 @@ namespace ElriZa.Services
                     {
                         // With clausePrecedentOnly set, non-docx items still pass and docx items
                         // pass only when their Class is "Clause".
-                        if (!clausePrecedentOnly || contentGatewayPrecedent.Type != "docx" || contentGatewayPrecedent.Class == "Clause") //LAW-6420 - Filtering by "Clause" class type for Smart Clause Picker.
+                        if (!clausePrecedentOnly || contentGatewayPrecedent.Type != "docx" || contentGatewayPrecedent.Class == "Clause") //Filtering by "Clause" class type for Smart Clause Picker.
                         {
                             listPrecedentInfos.Add(ToPrecedentInfo(contentGatewayPrecedent));
                         }

@@ -102,7 +102,7 @@ public class LocalAlbeRel : IAlbeRel, IEquatable<LocalAlbeRel>
             }
             else
             {
-                //PCE-253, PCE-177 : Return dummy values when there is no (valid) matter selected
+                //Return dummy values when there is no (valid) matter selected
                 if (ReturnDummyData() && SampleData != null && SampleData.Count > 0)
                 {
                     return SampleData[0].ToString() ;

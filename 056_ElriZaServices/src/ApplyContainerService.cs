@@ -173,7 +173,7 @@ namespace ElriZa.Services
             // check if the template is saved
             foreach (Microsoft.Office.Interop.Word.Template currentTemplate in document.Application.Templates)
             {
-                if (Convert.ToString(currentTemplate.Name.ToUpper()) == Convert.ToString(leapTemplateName.ToUpper()))
+                if (currentTemplate.Name.ToUpper() == leapTemplateName.ToUpper())
                 {
                     currentTemplate.Saved = true;
                     break;

@@ -94,7 +94,7 @@ namespace ElriZa.Services
                 {
                     var subFolder = folder.Folders[i];
                     //delete matter based contacts folder
-                    if (subFolder.Name.ToString().StartsWith(LEAP_CONTACTS_FOLDER_PREFIX))
+                    if (subFolder.Name.StartsWith(LEAP_CONTACTS_FOLDER_PREFIX))
                     {
                         subFolder.Delete();
                     }

@@ -127,7 +127,7 @@ namespace ElriZa.Services
             var cards = matterContacts.Elements("Card").Where(c => !string.IsNullOrWhiteSpace(c.Element("RecordId")?.Value));
             foreach (var card in cards)
             {
-                var matterCard = await GetMatterCard(card, matterId) as MatterCard;
+                var matterCard = await GetMatterCard(card, matterId);
                 if (matterCard != null && !string.IsNullOrWhiteSpace(matterCard.CardId))
                 {
                     var ldcs = ProcessCard(matterCard);

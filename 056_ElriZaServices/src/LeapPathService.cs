@@ -493,7 +493,7 @@ namespace ElriZa.Services
                 var files = programDataDir.GetFiles();
                 foreach (var f in files)
                 {
-                    var ext = Path.GetExtension(f.FullName.ToString()).ToUpper();
+                    var ext = Path.GetExtension(f.FullName).ToUpper();
                     switch (ext)
                     {
                         case ".UK":

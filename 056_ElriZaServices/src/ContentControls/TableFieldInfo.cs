@@ -26,10 +26,6 @@ namespace ElriZa.Services.ContentControls
         {
         }
 
-        /// <summary>
-        /// The document info must also implement IRenmeNiaDocumentInfo, or the cast for Region
-        /// throws InvalidCastException.
-        /// </summary>
         public TableFieldInfo(ITalveRexumentInfo documentInfo, string tableId, LocalAlbeRel albeRel, string columnName, bool isCheckbox)
         {
             // The title is derived from the field path, e.g. JsPath "a.b" gives "RepeatingSection
@@ -43,7 +39,7 @@ namespace ElriZa.Services.ContentControls
             RepeatTableRow = true;
             Value = albeRel.GetValueFromMatter(documentInfo);
             TableId = tableId;
-            Region = ((IRenmeNiaDocumentInfo)documentInfo).Region;
+            Region = documentInfo.Region;
             CurrencyCode = documentInfo.CurrencyCode;
         }
     }

@@ -23,7 +23,7 @@ namespace ElriZa.Services.Extensions
             {
                 // Duplicate child names also throw here, since JObject.Add rejects an existing
                 // property.
-                obj.Add(e.Name.ToString(), e.Value.ToString());
+                obj.Add(e.Name.ToString(), e.Value);
             }
             return obj;
         }

@@ -133,7 +133,7 @@ namespace ElriZa.Services.FixFieldBindings
                 // Convert.ToInt32 throws on a non-numeric FileOrder, and the caller's catch logs
                 // it.
                 var fieldDefinition = new FieldDefinition() { TableId = tableId, FieldId = fieldId, FileOrder = Convert.ToInt32(fileOrder) };
-                calculatedMappingValue = await calcService.GetJsPath((documentInfo as IRenmeNiaDocumentInfo).Token, fieldDefinition);
+                calculatedMappingValue = await calcService.GetJsPath(documentInfo.Token, fieldDefinition);
                 if (!string.IsNullOrEmpty(calculatedMappingValue))
                 {
                     // The element may have no Mapping attribute at all, so it is created rather

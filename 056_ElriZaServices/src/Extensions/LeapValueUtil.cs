@@ -52,8 +52,7 @@ namespace ElriZa.Services.Extensions
 
         public static string GetMappingName(LeapValue mapping)
         {
-            string mappingName = mapping.Mapping!;
-            return mappingName;
+            return mapping.Mapping!;
         }
     }
 }

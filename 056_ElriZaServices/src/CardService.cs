@@ -231,13 +231,13 @@ namespace ElriZa.Services
             var matterTimestampString = File.GetLastWriteTimeUtc(_leapPathService.MatterXmlPath(matterId)).ToString();
             var matterCards = await _sqliteCardListService.GetMatterCardListForMatter(matterId, matterTimestampString).ConfigureAwait(false);
 
-            var matterCards2 = await _docsApiService.GetMatterCardsAndDefinableTables(_tokenService.CurrentToken.AuthToken, matterId, matterTimestampString).ConfigureAwait(false);
+            var matterCardsAndTables = await _docsApiService.GetMatterCardsAndDefinableTables(_tokenService.CurrentToken.AuthToken, matterId, matterTimestampString).ConfigureAwait(false);
 
             foreach (var matterCard in matterCards)
             {
                 // Local cards are matched to remote ones by table id and by the remote Inherited
                 // value equalling the local RecordId; unmatched cards keep their local values.
-                var actualMatterCard = matterCards2?.MatterCards?.FirstOrDefault(x => x.TableId == matterCard.Table_TableId && x.Inherited == matterCard.RecordId);
+                var actualMatterCard = matterCardsAndTables?.MatterCards?.FirstOrDefault(x => x.TableId == matterCard.Table_TableId && x.Inherited == matterCard.RecordId);
                 if (actualMatterCard is not null)
                 {
                     matterCard.MatterCardId = actualMatterCard.MatterCardId;
@@ -246,11 +246,11 @@ namespace ElriZa.Services
                     matterCard.Order = actualMatterCard.DisplayOrder.ToString();
                 }
             }
-            if (matterCards2 is not null)
+            if (matterCardsAndTables is not null)
             {
                 // Roles with no card get a placeholder with an empty RecordId and display sequence
                 // 1, so later filtering on RecordId drops them from person lists.
-                matterCards.AddRange(matterCards2.EmptyCardRoles.Select(emptyCard => new MatterCardListDTO()
+                matterCards.AddRange(matterCardsAndTables.EmptyCardRoles.Select(emptyCard => new MatterCardListDTO()
                 {
                     MatterId = matterId,
                     RecordId = string.Empty,

@@ -51,18 +51,18 @@ namespace ElriZa.Services
                     hitIfCondition = !string.IsNullOrEmpty(comparison);
                     if (hitIfCondition)
                     {
-                        var seperatorIndex = fieldText.IndexOf(comparison);
+                        var separatorIndex = fieldText.IndexOf(comparison);
                         // IndexOf never returns a value past the length here, so this test always
                         // passes.
-                        if (seperatorIndex < fieldText.Length)
+                        if (separatorIndex < fieldText.Length)
                         {
-                            var afterComparison = fieldText.Substring(seperatorIndex + comparison.Length).Trim();
+                            var afterComparison = fieldText.Substring(separatorIndex + comparison.Length).Trim();
                             wasThereAFieldThatWasBetweenAnIfBoundary = afterComparison.StartsWith("\"");
                             if(wasThereAFieldThatWasBetweenAnIfBoundary)
                             {
                                 afterComparison = afterComparison.Substring(1);
-                                seperatorIndex = afterComparison.IndexOf("\"");
-                                if (seperatorIndex != -1)
+                                separatorIndex = afterComparison.IndexOf("\"");
+                                if (separatorIndex != -1)
                                 {
                                     break;
                                 }

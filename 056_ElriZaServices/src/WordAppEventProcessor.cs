@@ -148,11 +148,11 @@ namespace ElriZa.Services
                     if (leapEvent.Data is null)
                         break;
 
-                    var request2 = JObject.FromObject(leapEvent.Data).ToObject<WordAppSaveDocumentRequest>();
+                    var saveRequest = JObject.FromObject(leapEvent.Data).ToObject<WordAppSaveDocumentRequest>();
                     var talveRexument = documentInfo as ITalveRexumentInfo;
                     // The version id is set before the document data is written, so the written
                     // data carries the new version.
-                    talveRexument.DocumentVersionId = request2.DocumentVersionId;
+                    talveRexument.DocumentVersionId = saveRequest.DocumentVersionId;
                     var wordDocumentDataStore = new WordDocumentDataStore(talveRexument.WordDocument);
                     _customXmlService.UpdateTalveRexumentData(talveRexument, wordDocumentDataStore, true);
                     // Custom XML is updated before saving, so the saved file includes the
@@ -172,8 +172,9 @@ namespace ElriZa.Services
             object result = null;
             try
             {
-                string this_method_is_not_support_online_not_online_mode_anymore_because_the_when_you_currently_open_a_web_document_in_word_you_need_to_render_it_using_js = await Task.FromResult("Offline");
-                result = new { status = "ok", data = this_method_is_not_support_online_not_online_mode_anymore_because_the_when_you_currently_open_a_web_document_in_word_you_need_to_render_it_using_js };
+                // Online mode is not supported any more: a web document opened in Word has to be rendered with JS.
+                string mode = await Task.FromResult("Offline");
+                result = new { status = "ok", data = mode };
             }
             catch (Exception e)
             {

@@ -85,9 +85,9 @@ namespace ElriZa.Services.ContentControls
             object count = -10;
             // Move returns 0 when it cannot step back at all, for example at the document start,
             // and then no before-text is returned.
-            int num = range.Move(ref unit, ref count);
+            int unitsMoved = range.Move(ref unit, ref count);
             string text = string.Empty;
-            if (num != 0)
+            if (unitsMoved != 0)
             {
                 // Clamps to the paragraph start so the context never comes from a previous
                 // paragraph.
@@ -111,12 +111,12 @@ namespace ElriZa.Services.ContentControls
             object unit = WdCollapseDirection.wdCollapseEnd;
             range.Collapse(ref unit);
             // With no text before the control, twice as many words (20) are taken after it.
-            int num = string.IsNullOrEmpty(BeforeFieldText) ? 20 : 10;
+            int wordCount = string.IsNullOrEmpty(BeforeFieldText) ? 20 : 10;
             unit = WdUnits.wdWord;
-            object count = num;
-            int num2 = range.Move(ref unit, ref count);
+            object count = wordCount;
+            int unitsMoved = range.Move(ref unit, ref count);
             string text = string.Empty;
-            if (num2 != 0)
+            if (unitsMoved != 0)
             {
                 range.Start = ccRange.End;
                 // Clamps to the paragraph end so the context never runs into the next paragraph.

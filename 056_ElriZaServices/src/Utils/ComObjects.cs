@@ -5,8 +5,8 @@ namespace ElriZa.Services.Utils
     public static class ComObjects
     {
         /// <summary>
-        /// Marshal.ReleaseComObject for Office objects; objects that are not COM wrappers (the
-        /// in-process Office stand-ins) hold no COM reference, so there is nothing to release.
+        /// Marshal.ReleaseComObject for Office objects; objects that are not COM wrappers hold no
+        /// COM reference, so there is nothing to release.
         /// </summary>
         public static int Release(object comObject)
         {

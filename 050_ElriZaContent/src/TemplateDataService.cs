@@ -69,14 +69,14 @@ namespace ElriZa.Content
 					var tDataAtt = new TemplateData();
 					tDataAtt.Name = att.Name.ToString();
 					tDataAtt.Path = TEMPLATEDATA_WORD_CUSTOMPART_ROOT_XPATH + "/@" + att.Name.ToString();
-					tDataAtt.Value = att.Value.ToString();
+					tDataAtt.Value = att.Value;
 					templateDataList.Add(tDataAtt);
 				}
 			}
 
             foreach (var child in xRoot.Elements())
             {
-				var localName = child.Name.LocalName.ToString(); //child element name - match range object
+				var localName = child.Name.LocalName; //child element name - match range object
 				var templateData = new TemplateData();
 				templateData.Name = localName;
 				templateData.Path = TEMPLATEDATA_WORD_CUSTOMPART_ROOT_XPATH + "/" + "ns0" + ":" + localName;
@@ -122,7 +122,7 @@ namespace ElriZa.Content
 				var item = new XElement("Item");
 				foreach(var att in child.Attributes())
                 {
-					var propElement = new XElement(ProperCase(att.Name.LocalName.ToString()));
+					var propElement = new XElement(ProperCase(att.Name.LocalName));
 					propElement.Value = att.Value;
 					item.Add(propElement);
                 } 
@@ -154,7 +154,7 @@ namespace ElriZa.Content
 					var item = new XElement("Item");
 					foreach (var att in child.Attributes())
 					{
-						var propElement = new XElement(ProperCase(att.Name.LocalName.ToString()));
+						var propElement = new XElement(ProperCase(att.Name.LocalName));
 						propElement.Value = att.Value;
 						item.Add(propElement);
 					}

@@ -13,7 +13,7 @@ namespace ElriZa.Content.SelriTixter.formatters.NumberText
         public string ToText(int num)
         {
             if (num == 0) return Units[0];
-            if (num < 0) return "minus " + ToText((long)-(long)num);
+            if (num < 0) return "minus " + ToText(-(long)num);
             return ToText((long)num);
         }
 

@@ -21,10 +21,8 @@ namespace ElriZa.Content.Enotes
 
         public bool ShouldMergeWithEnotes(string xpath)
         {
-            bool shouldMerge = false;
             // Paths that already point inside eNotes are never merged again.
-            shouldMerge = TemplateDataHasEnotes() && !xpath.Contains("eNotes");
-            return shouldMerge;
+            return TemplateDataHasEnotes() && !xpath.Contains("eNotes");
         }
 
         private bool TemplateDataHasEnotes()
@@ -56,14 +54,11 @@ namespace ElriZa.Content.Enotes
 
         private string MergeTableValueWithEnoteTable(string tableValueXml, string enoteTableXml)
         {
-            string ret = string.Empty;
-
             EnoteTableParser enotrParser = new EnoteTableParser();
             var enoteRows = enotrParser.Parse(enoteTableXml);
             XElement elem = XElement.Parse(tableValueXml);
             TemplateDataEnoteTableMerger.MergeTableValueWithEnoteTable(elem, enoteRows);
-            ret = elem.ToString();
-            return ret;
+            return elem.ToString();
         }
 
         private string GetEnoteTableXml(string tableValueXpath)

@@ -25,12 +25,11 @@ namespace ElriZa.Content.Models
             }
             set
             {
-                var value1 = value;
                 // Entries are merged into the current dictionary, or into a new one when it is
                 // null, instead of replacing it wholesale.
                 var dictionary = FieldList ?? new Dictionary<string, string>();
                 FieldList = dictionary;
-                XmlKeyValueListHelper.CopyTo(value1, dictionary);
+                XmlKeyValueListHelper.CopyTo(value, dictionary);
             }
 
         }

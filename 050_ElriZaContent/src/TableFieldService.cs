@@ -241,8 +241,8 @@ namespace ElriZa.Content
             // keys to it. It is serialized here first, so the section tag only holds the
             // table-level keys.
             var tag = CreateTagData("", "", "", leapTableFieldId, tableXpath, "LEAPTableField", "", "", tableJsPath);
-            var tagObj = new SdtAlias() { Val = tableJsPath };
-            var tagObj2 = new Tag() { Val = JsonConvert.SerializeObject(tag, formatting: Formatting.None) };
+            var sdtAlias = new SdtAlias() { Val = tableJsPath };
+            var sdtTag = new Tag() { Val = JsonConvert.SerializeObject(tag, formatting: Formatting.None) };
             // Repeating sections and their binding use the Word 2013 schema namespace, so the
             // binding comes from Office2013.Word. The ns0 prefix declared here is the one
             // tableXpath is expected to use.
@@ -252,8 +252,8 @@ namespace ElriZa.Content
                 XPath = tableXpath
             };
             var repeatingSection = new SdtRepeatedSection();
-            tableRowProperties.Append(tagObj);
-            tableRowProperties.Append(tagObj2);
+            tableRowProperties.Append(sdtAlias);
+            tableRowProperties.Append(sdtTag);
             tableRowProperties.Append(dataBinding);
             tableRowProperties.Append(repeatingSection);
             var tableContent = new SdtContentRow();

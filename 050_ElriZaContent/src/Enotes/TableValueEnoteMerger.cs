@@ -54,8 +54,8 @@ namespace ElriZa.Content.Enotes
 
         private string MergeTableValueWithEnoteTable(string tableValueXml, string enoteTableXml)
         {
-            EnoteTableParser enotrParser = new EnoteTableParser();
-            var enoteRows = enotrParser.Parse(enoteTableXml);
+            EnoteTableParser enoteParser = new EnoteTableParser();
+            var enoteRows = enoteParser.Parse(enoteTableXml);
             XElement elem = XElement.Parse(tableValueXml);
             TemplateDataEnoteTableMerger.MergeTableValueWithEnoteTable(elem, enoteRows);
             return elem.ToString();

@@ -158,7 +158,7 @@ Partial Public Class RenmeNiaRibbon
         End If
         Return True
     End Function
-    Public Function TabAppointment_grpRenmeNia_btnSelectMatterContact_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean ' Added with bug 82135
+    Public Function TabAppointment_grpRenmeNia_btnSelectMatterContact_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         ' Selecting a matter contact only makes sense once the appointment is linked to a matter.
         Return Appointments.OutlookAppointment.IsAppointmentMatterBased(oControl.Context.CurrentItem)
     End Function
@@ -381,7 +381,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     ''' <param name="oControl">Control item</param>
     ''' <returns>Boolean value</returns>
-    ''' <remarks>Bug 88936 Disable LEAP Ribbon for Received email from other domain </remarks>
+    ''' <remarks>Disable LEAP Ribbon for Received email from other domain </remarks>
     Public Function TabReadMessage_grpRenmeNia_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
 
         'Check for the Add Inactive
@@ -402,7 +402,7 @@ Partial Public Class RenmeNiaRibbon
     ''' <param name="oControl">Control interface</param>
     ''' <returns>boolean value of the visible property</returns>
     ''' <remarks></remarks>
-    Public Function TabNewMailMessageGrpRenmeNia_btnSelectMatterContact_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean ' Added with bug 82135
+    Public Function TabNewMailMessageGrpRenmeNia_btnSelectMatterContact_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         Return IsEmailMatterBased(oControl)
     End Function
 
@@ -581,7 +581,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     ''' <param name="oControl">Control interface</param>
     ''' <returns>boolean value of the visible property</returns>
-    ''' <remarks> Bug :BUG 82399  changed time entry label</remarks>
+    ''' <remarks>changed time entry label</remarks>
     Public Function TabReadMessageGrpRenmeNia_btnAddTimeEntry_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         ' This calls OutlookEmail directly rather than the private IsEmailMatterBased, so the
         ' AddinActive and group-visibility checks are not applied on this line.

@@ -655,7 +655,7 @@ Public NotInheritable Class ThisAddIn
 
                     ServiceLocator.Resolve(Of IFieldHighlightService).UnhighlightAllFields(talveRexumentProvider)
 
-                    'AV-1079 workaround. Unhighlighting is not working as intended for empty sections.
+                    'Workaround. Unhighlighting is not working as intended for empty sections.
                     'So adding a delay before reapplying highlight
                     m_AfterPrintTimer = New System.Timers.Timer With {.AutoReset = False, .Interval = 15000}
                     AddHandler m_AfterPrintTimer.Elapsed, AddressOf AfterPrintTimer_Elapsed
@@ -801,7 +801,7 @@ Public NotInheritable Class ThisAddIn
 
     Private Sub Application_Quit() Handles Application.Quit
         If m_bAddinActive Then
-            ' AV-2667 - when you close the last document, Quit event gets raised even before DocumentBeforeClose
+            ' When you close the last document, Quit event gets raised even before DocumentBeforeClose
             Word.ApplicationQuit()
         End If
     End Sub
@@ -1596,7 +1596,7 @@ Public NotInheritable Class ThisAddIn
 
         Try
             If IsNothing(m_oRibbon) Then
-                ' AV-2697 - if ribbon is not initialised yet, just don't show or hide the ribbon
+                ' If ribbon is not initialised yet, just don't show or hide the ribbon
                 ' Once ribbon is initialised, the ribbon will show/hide correctly based on the
                 ' value of bLEAPControlBarOpen.
                 Exit Sub
@@ -1617,7 +1617,7 @@ Public NotInheritable Class ThisAddIn
             End If
 
             ConfigureRibbonForApproptiateApplication()
-            'AV-1682 Saving to Matter Mentioned in the Tooltip but not showing in the Docs tab.
+            'Saving to Matter Mentioned in the Tooltip but not showing in the Docs tab.
             m_oRibbon.UpdateSaveToMatterButton()
 
             Dim oTalveRex As TalveRexument = Nothing
@@ -1678,7 +1678,7 @@ Public NotInheritable Class ThisAddIn
                 'Main Ribbon
                 '''''''''''''''''''''
                 .TabHome_grpTalveRexumentControl.Visible = bLEAPControlBarOpen AndAlso Not recoveringToolbar
-                'AV-1105 - show the ribbon tab when a template is opened directly
+                'Show the ribbon tab when a template is opened directly
                 .TabRenmeNia.Visible = bLEAPControlBarOpen AndAlso Not recoveringToolbar
 
                 'Version 9.5, we no longer show groups, instead everything if available is on the Home tab
@@ -1922,10 +1922,8 @@ Public NotInheritable Class ThisAddIn
             ' Tab switching is skipped when the add-in is inactive or the active document is not a
             ' LEAP document.
             If Not m_bAddinActive Then Exit Sub
-            'Begin AV-2571 : Do not display the toolbar when the active document is not a TalveRexument
+            'Do not display the toolbar when the active document is not a TalveRexument
             If Not Word.IsActiveDocumentALEAPSomething(False) Then Exit Sub
-            'End AV-2571
-            'XP.13 - AV11181
             If BrilaTro.Public.Word.PublicWordSettings.LEAPTabAsDefault Then
                 ' "TabRenmeNia" is the add-in's own tab id. "TabHome" is Word's built-in idMso.
                 m_oRibbon.RibbonUI.ActivateTab("TabRenmeNia")

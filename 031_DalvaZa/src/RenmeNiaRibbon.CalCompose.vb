@@ -11,7 +11,7 @@ Partial Public Class RenmeNiaRibbon
     Public Sub AddTimeEntry(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
             ' Appointment handlers report under the Appointment object type rather than Email.
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -28,7 +28,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub AddVideoConferenceAppointment(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -39,7 +39,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub TabMeetingGrpRenmeNia_btnAssignToMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -75,7 +75,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub RemoveFromMatter(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Appointment, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try

@@ -13,7 +13,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub TabReadMessageGrpRenmeNia_btnRemoveFromMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -24,7 +24,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub TabReadMessageGrpRenmeNia_btnGoto_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -35,7 +35,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub TabReadMessageGrpRenmeNia_btnAssignToMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -63,7 +63,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub TabReadMessageGrpRenmeNia_btnAssignToMatterByFilenumber_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -84,7 +84,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub TabReadMessageGrpRenmeNia_btnAddNewTimeEntry_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try

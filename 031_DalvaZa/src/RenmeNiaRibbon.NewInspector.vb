@@ -16,7 +16,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub TabNewMailMessageGrpRenmeNia_btnAssignToMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -39,7 +39,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub TabNewMailMessageGrpRenmeNia_btnGotoMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -50,7 +50,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub NewMailMessage_btnRemoveLEAPMatterDetails_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -61,7 +61,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub NewMailMessage_btnAssignToMatterByFilenumber_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -81,7 +81,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub AddLEAPTimeEntry(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -91,7 +91,7 @@ Partial Public Class RenmeNiaRibbon
     End Sub
     Public Sub TabNewMailMessageGrpRenmeNia_btnRemoveFromMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -116,7 +116,7 @@ Partial Public Class RenmeNiaRibbon
         End If
 
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try

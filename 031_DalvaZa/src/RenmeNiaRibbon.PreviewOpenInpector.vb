@@ -11,7 +11,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub PreviewGrpRenmeNia_btnRemoveFromMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -22,7 +22,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub PreviewGrpRenmeNia_btnGoto_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -33,7 +33,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub PreviewGrpRenmeNia_btnAssignToMatter_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -58,7 +58,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub PreviewGrpRenmeNia_btnAssignToMatterByFilenumber_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try
@@ -77,7 +77,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub PreviewGrpRenmeNia_btnAddNewTimeEntry_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            BrilaTro.Extension.SendEventNameToGoogle(control.Id.ToString(), BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
+            BrilaTro.Extension.SendEventNameToGoogle(control.Id, BrilaTro.OutlookObjectType.Email, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex)
         End Try

@@ -335,7 +335,7 @@ Partial Public Class RenmeNiaRibbon
             If AutomationSettings.ApplicationRunning = True Then
                 StatusForm.StatusFormShow("Loading Share Correspondence...")
                 Try
-                    SendEventNameToGoogle(oControl.Id.ToString, OutlookObjectType.Email, oControl.Context.CurrentItem)
+                    SendEventNameToGoogle(oControl.Id, OutlookObjectType.Email, oControl.Context.CurrentItem)
                     InterfaceToUI.LaunchOutlookShareForEmail(oControl.Context.CurrentItem)
                 Catch ex As System.Exception
                     _logger.[Error](ex)
@@ -358,7 +358,7 @@ Partial Public Class RenmeNiaRibbon
             If AutomationSettings.ApplicationRunning = True Then
                 StatusForm.StatusFormShow("Loading Share Correspondence...")
                 Try
-                    SendEventNameToGoogle(oControl.Id.ToString, OutlookObjectType.Email, oControl.Context.CurrentItem)
+                    SendEventNameToGoogle(oControl.Id, OutlookObjectType.Email, oControl.Context.CurrentItem)
                     InterfaceToUI.LaunchOutlookShareForEmail(oControl.Context.CurrentItem)
                 Catch ex As System.Exception
                     _logger.[Error](ex)

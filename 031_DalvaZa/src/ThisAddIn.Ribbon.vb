@@ -18,7 +18,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub getAttachmentsPDF_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Document, control.Context.CurrentItem)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Document, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -27,7 +27,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub getAttachmentsHTML_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Document, control.Context.CurrentItem)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Document, control.Context.CurrentItem)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -40,7 +40,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonAssignToMatter_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Email, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Email, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -111,7 +111,7 @@ Partial Public Class RenmeNiaRibbon
 
                 'Send event to Google
                 Try
-                    SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
+                    SendEventNameToGoogle(control.Id, OutlookObjectType.Task, Nothing)
                 Catch ex As Exception
                     _logger.Error(ex, Nothing)
                 End Try
@@ -130,7 +130,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonShowTaskInMatter_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -145,7 +145,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonChangeMatter_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Task, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -179,7 +179,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonRemoveFromMatter_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Task, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -212,7 +212,7 @@ Partial Public Class RenmeNiaRibbon
     ''' </summary>
     Public Sub buttonTaskDueDates_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Task, Nothing)
 
         Catch ex As Exception
 
@@ -229,7 +229,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonTaskTimeEntry_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Task, Nothing)
 
         Catch ex As Exception
 
@@ -245,7 +245,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonTaskButtonNewDocument_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Task, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Task, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -293,7 +293,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonReturnToNormalMessage_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -303,7 +303,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub buttonCancelPrecedent_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
@@ -313,7 +313,7 @@ Partial Public Class RenmeNiaRibbon
 
     Public Sub insertMergeField_Click(control As IRibbonControl)
         Try
-            SendEventNameToGoogle(control.Id.ToString, OutlookObjectType.Other, Nothing)
+            SendEventNameToGoogle(control.Id, OutlookObjectType.Other, Nothing)
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try

@@ -86,15 +86,11 @@ Partial Public Class RenmeNiaRibbon
     End Function
     Public Function btnTask_btnSubscriberAttendee_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         '-- Outlook: item is an outlook.task object
-        Dim visible As Boolean = False
-
-        Return visible
+        Return False
     End Function
     Public Function btnTask_AddAssignee_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         '-- Outlook: item is an outlook.task object
-        Dim visible As Boolean = False
-
-        Return visible
+        Return False
     End Function
     ''' <summary>
     ''' A SuperDiary task shows the button even when IsTaskMatterBased would return False.
@@ -142,9 +138,7 @@ Partial Public Class RenmeNiaRibbon
     End Function
     Public Function btnTask_IsBillable_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         '-- Outlook: item is an outlook.task object
-        Dim visible As Boolean = False
-
-        Return visible
+        Return False
     End Function
 #End Region
 

@@ -19,7 +19,7 @@ Partial Public Class RenmeNiaRibbon
     ''' Records the click only; this handler itself closes nothing.
     ''' </summary>
     Private Sub btnCloseDocument_Click(sender As System.Object, e As RibbonControlEventArgs) Handles btnCloseDocument.Click
-        SendEventNameToGoogle(btnCloseDocument.id.ToString, OutlookObjectType.Others)
+        SendEventNameToGoogle(btnCloseDocument.id, OutlookObjectType.Others)
     End Sub
 
     Private Sub btnAuthority2_Click(sender As System.Object, e As RibbonControlEventArgs)
@@ -52,7 +52,7 @@ Partial Public Class RenmeNiaRibbon
     End Sub
 
     Private Sub btnCancel_Click(sender As System.Object, e As RibbonControlEventArgs)
-        SendEventNameToGoogle(btnCancel.id.ToString, OutlookObjectType.Others)
+        SendEventNameToGoogle(btnCancel.id, OutlookObjectType.Others)
     End Sub
 
     Private Sub btnLawOtherParties1_Click(sender As System.Object, e As RibbonControlEventArgs)
@@ -68,7 +68,7 @@ Partial Public Class RenmeNiaRibbon
 
     Private Sub btnSave_Click(sender As System.Object, e As RibbonControlEventArgs)
 
-        SendEventNameToGoogle(btnSave.id.ToString, OutlookObjectType.Others)
+        SendEventNameToGoogle(btnSave.id, OutlookObjectType.Others)
 
     End Sub
 
@@ -112,7 +112,7 @@ Partial Public Class RenmeNiaRibbon
     End Sub
 
     Private Sub BtnInsertAddress_Click(sender As System.Object, e As RibbonControlEventArgs)
-        SendEventNameToGoogle(btnInsertAddress.id.ToString, OutlookObjectType.Others)
+        SendEventNameToGoogle(btnInsertAddress.id, OutlookObjectType.Others)
 
         ' The launcher is passed as a delegate so the service can reuse an open application window
         ' instead of launching another.
@@ -121,7 +121,7 @@ Partial Public Class RenmeNiaRibbon
 
     Private Sub btnUseAddress_Click(sender As System.Object, e As RibbonControlEventArgs)
 
-        SendEventNameToGoogle(btnUseAddress.id.ToString, OutlookObjectType.Others)
+        SendEventNameToGoogle(btnUseAddress.id, OutlookObjectType.Others)
 
     End Sub
 

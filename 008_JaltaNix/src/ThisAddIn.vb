@@ -2035,7 +2035,7 @@ Public NotInheritable Class ThisAddIn
             End If
 
             ' VB's .Value on Descendants returns the first Action element's value only.
-            If m_oUpdateControlsTrigger IsNot Nothing AndAlso m_oUpdateControlsTrigger.Contains(oXML.Descendants("Action").Value.ToString.ToUpper) Then
+            If m_oUpdateControlsTrigger IsNot Nothing AndAlso m_oUpdateControlsTrigger.Contains(oXML.Descendants("Action").Value.ToUpper) Then
                 ShowHideControls()
             End If
         Catch ex As Exception

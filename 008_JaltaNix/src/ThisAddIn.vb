@@ -997,7 +997,7 @@ Public NotInheritable Class ThisAddIn
 
     Private Shared m_oRecoverToolbarContext As ToolbarRecoveryContext = Nothing
 
-    Private Shared Sub ConfigureRibbonForApproptiateApplication()
+    Private Shared Sub ConfigureRibbonForAppropriateApplication()
         Dim bEnableRibbonControls As Boolean = True
         Try
             'Add variations for instance specific controls that need to be
@@ -1616,7 +1616,7 @@ Public NotInheritable Class ThisAddIn
                 Exit Sub
             End If
 
-            ConfigureRibbonForApproptiateApplication()
+            ConfigureRibbonForAppropriateApplication()
             'Saving to Matter Mentioned in the Tooltip but not showing in the Docs tab.
             m_oRibbon.UpdateSaveToMatterButton()
 

@@ -217,13 +217,13 @@ Partial Public Class Wordbill
     Private Sub UpdateValues(ByRef oElement As XElement, oCopyElement As XElement)
         Try
             If Not IsNothing(oElement.@ColTitle) And Not IsNothing(oCopyElement.@ColTitle) Then _
-                oElement.@ColTitle = oCopyElement.@ColTitle.ToString
+                oElement.@ColTitle = oCopyElement.@ColTitle
             If Not IsNothing(oElement.@ListTitle) And Not IsNothing(oCopyElement.@ListTitle) Then _
-                oElement.@ListTitle = oCopyElement.@ListTitle.ToString
+                oElement.@ListTitle = oCopyElement.@ListTitle
             If Not IsNothing(oElement.@Format) And Not IsNothing(oCopyElement.@Format) Then _
-                oElement.@Format = oCopyElement.@Format.ToString
+                oElement.@Format = oCopyElement.@Format
             If Not IsNothing(oElement.@DataType) And Not IsNothing(oCopyElement.@DataType) Then _
-                oElement.@DataType = oCopyElement.@DataType.ToString
+                oElement.@DataType = oCopyElement.@DataType
         Catch ex As Exception
             Throw New DalteBexbillException(ex.Message, ex)
         End Try

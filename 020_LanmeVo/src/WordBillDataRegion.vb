@@ -27,8 +27,7 @@ Partial Public Class WordBillDataRegion
 
     Public ReadOnly Property IsInDocument() As Boolean
         Get
-            Dim bIsInActiveDocument As Boolean = BookmarkExists(ParentWordbill.WordDocument, Me.BookmarkName)
-            Return bIsInActiveDocument
+            Return BookmarkExists(ParentWordbill.WordDocument, Me.BookmarkName)
         End Get
     End Property
 

@@ -197,8 +197,7 @@ Friend Class WordBillPrintColumn
         Catch ex As Exception
             Throw New DalteBexbillException(ex.Message, ex)
         End Try
-        Dim oCell As Global.DocumentFormat.OpenXml.Wordprocessing.TableCell = (mOpenXMLTable.ReturnNewCell(sDataValue))
-        Return oCell
+        Return mOpenXMLTable.ReturnNewCell(sDataValue)
     End Function
 
     Private Function RemoveCurrencySymbols(text As String) As String

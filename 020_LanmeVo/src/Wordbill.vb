@@ -425,8 +425,7 @@ Partial Public Class Wordbill
 
     Public Function LWBIsWordBillTable() As Boolean
         ' The selection must be inside a table, because Tables(1) on an empty collection raises.
-        Dim bIsWordBillTable As Boolean = IsWordBillTable(m_oWordApplication.Selection.Tables(1))
-        Return bIsWordBillTable
+        Return IsWordBillTable(m_oWordApplication.Selection.Tables(1))
     End Function
 
     Public Sub LWBShowTableEditor()

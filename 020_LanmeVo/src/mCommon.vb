@@ -151,9 +151,7 @@ Module mCommon
 
         'Returns the variable name for a given document variable
 
-        Dim sResult As String = String.Format("{0}_{1}", sSectionName.Replace(" ", "_"), sFieldName)
-
-        Return sResult
+        Return String.Format("{0}_{1}", sSectionName.Replace(" ", "_"), sFieldName)
 
     End Function
 

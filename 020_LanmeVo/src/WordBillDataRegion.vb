@@ -23,7 +23,7 @@ Partial Public Class WordBillDataRegion
         End Get
     End Property
 
-    Private Property CursorPostion As Long
+    Private Property CursorPosition As Long
 
     Public ReadOnly Property IsInDocument() As Boolean
         Get
@@ -62,7 +62,7 @@ Partial Public Class WordBillDataRegion
     ''' selected.
     ''' </summary>
     Private Sub CursorPositonCapture()
-        CursorPostion = ParentWordbill.WordApplication.Selection.Range.Start
+        CursorPosition = ParentWordbill.WordApplication.Selection.Range.Start
     End Sub
 
     ''' <summary>
@@ -71,7 +71,7 @@ Partial Public Class WordBillDataRegion
     ''' </summary>
     Private Sub CursorPositonRestore()
         Try
-            Dim oRange As Global.Microsoft.Office.Interop.Word.Range = ParentWordbill.WordDocument.Range(Start:=CursorPostion, End:=CursorPostion)
+            Dim oRange As Global.Microsoft.Office.Interop.Word.Range = ParentWordbill.WordDocument.Range(Start:=CursorPosition, End:=CursorPosition)
             oRange.[Select]()
         Catch ex As Exception
             _logger.Debug(ex, Nothing)

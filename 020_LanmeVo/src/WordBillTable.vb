@@ -1013,7 +1013,7 @@ Partial Friend Class WordBillTable
       If IsNothing(oItems) Then Exit Try
 
       For Each oItem In oItems
-        Dim oItems1 = oItem.Elements(XName.Get("Item"))
+        Dim oChildItems = oItem.Elements(XName.Get("Item"))
 
         If oItem.Name = XName.Get("Item") Or oItem.Name = XName.Get("Staff") Then
           ' XContainer.Add clones an element that already has a parent, so the returned items are
@@ -1026,15 +1026,15 @@ Partial Friend Class WordBillTable
           If Itemised Then
             'Do NOT group the data ???
             'This needs to be THE LOWEST LEVEL (child deepest level) to determine this behaviour
-            oXMLResults.Add(oItems1)
+            oXMLResults.Add(oChildItems)
 
           Else
             'Added a new record to the data set
             'This clones the existing XML DATA for the Amount fields
             'Column data is the underlying XML DATA at a PARTICULAR LEVEL
-            AddOrChangeElement(oItem, "Amount_IncTax", CStr(System.Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_IncTax")).Value)), 2)))
-            AddOrChangeElement(oItem, "Amount_ExTax", CStr(System.Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_ExTax")).Value)), 2)))
-            AddOrChangeElement(oItem, "Amount_Tax", CStr(System.Math.Round(oItems1.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_Tax")).Value)), 2)))
+            AddOrChangeElement(oItem, "Amount_IncTax", CStr(System.Math.Round(oChildItems.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_IncTax")).Value)), 2)))
+            AddOrChangeElement(oItem, "Amount_ExTax", CStr(System.Math.Round(oChildItems.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_ExTax")).Value)), 2)))
+            AddOrChangeElement(oItem, "Amount_Tax", CStr(System.Math.Round(oChildItems.Sum(Function(oRecord) CDbl(oRecord.Elements(XName.Get("Amount_Tax")).Value)), 2)))
 
             oXMLResults.Add(oItem)
 

@@ -36,13 +36,13 @@ Partial Public Class Wordbill
     ''' </summary>
     Private RapidPayDrawnInFooter As Boolean = False
     Public Property DataRegions() As New List(Of WordBillDataRegion)
-    Private _CursorPostion As Long
-    Private Property CursorPostion As Long
+    Private _CursorPosition As Long
+    Private Property CursorPosition As Long
         Get
-            Return _CursorPostion
+            Return _CursorPosition
         End Get
         Set(value As Long)
-            _CursorPostion = value
+            _CursorPosition = value
         End Set
     End Property
 
@@ -115,7 +115,7 @@ Partial Public Class Wordbill
     ''' </summary>
     Private Sub CursorPositonCapture()
         ' Only the start is kept, so a restored selection is always a collapsed insertion point.
-        CursorPostion = m_oWordApplication.Selection.Range.Start
+        CursorPosition = m_oWordApplication.Selection.Range.Start
     End Sub
     ''' <summary>
     ''' Updates the screen with the cursor position from the current Word document
@@ -124,7 +124,7 @@ Partial Public Class Wordbill
         Try
             ' If the document is now shorter than the stored position, Word raises. The error is
             ' logged rather than thrown.
-            Dim r As Word.Range = m_oWordDocument.Range(CursorPostion, CursorPostion)
+            Dim r As Word.Range = m_oWordDocument.Range(CursorPosition, CursorPosition)
             r.Select()
         Catch ex As Exception
             _logger.Error(ex, Nothing)

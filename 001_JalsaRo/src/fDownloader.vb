@@ -71,7 +71,7 @@ Public Class fDownloader
         m_oFSW = New FileSystemWatcher(My.FilePaths.mFilePaths.UpdateInstallationPackageLocal.Directory.FullName, My.FilePaths.mFilePaths.UpdateInstallationPackageLocal.Name)
         m_oFSW.EnableRaisingEvents = True
 
-        oWorker.RunWorkerAsync(FileToDownload.AbsoluteUri.ToString)
+        oWorker.RunWorkerAsync(FileToDownload.AbsoluteUri)
 
     End Sub
     '~fDownloader_Shown

@@ -93,7 +93,7 @@ Module mApplicationSettings
 			Else
 				Try
 					For Each strParameter As String In My.Application.CommandLineArgs
-						WriteDebugInfo("Parameter: " & strParameter.ToString)
+						WriteDebugInfo("Parameter: " & strParameter)
 					Next
 				Catch ex As Exception
 					WriteDebugInfo("Error printing out the parameter list. Error: " & ex.Message)

@@ -120,7 +120,7 @@ Public Class LOAUtilityRequest
         Try
             ' Matching ignores case because both sides are upper-cased. An unknown action runs
             ' nothing but still deletes the request file.
-            sAction = m_oRequestXML.Elements("Action").Value.ToString.ToUpper()
+            sAction = m_oRequestXML.Elements("Action").Value.ToUpper()
 
             If sAction = My.Resources.ACTION_PDF_DOCUMENTS.ToUpper OrElse
                   sAction = My.Resources.ACTION_PDF_MULTIPLE_DOCUMENTS.ToUpper Then
@@ -143,8 +143,8 @@ Public Class LOAUtilityRequest
 
             ' The request file is removed only after a non-PDF action returns; if the action
             ' throws, the file is kept.
-            If m_oRequestXML.Elements("Action").Value.ToString.ToUpper() <> My.Resources.ACTION_PDF_DOCUMENTS.ToUpper And
-                m_oRequestXML.Elements("Action").Value.ToString.ToUpper() <> My.Resources.ACTION_PDF_MULTIPLE_DOCUMENTS.ToUpper Then
+            If m_oRequestXML.Elements("Action").Value.ToUpper() <> My.Resources.ACTION_PDF_DOCUMENTS.ToUpper And
+                m_oRequestXML.Elements("Action").Value.ToUpper() <> My.Resources.ACTION_PDF_MULTIPLE_DOCUMENTS.ToUpper Then
                 m_oRequestFileInfo.Delete()
             End If
 
@@ -166,7 +166,7 @@ Public Class LOAUtilityRequest
 
             ' A multiple-document request yields one record named by CombinedName, listing every
             ' item under Files.
-            If m_oRequestXML.Elements("Action").Value.ToString.ToUpper = My.Resources.ACTION_PDF_MULTIPLE_DOCUMENTS.ToUpper Then
+            If m_oRequestXML.Elements("Action").Value.ToUpper = My.Resources.ACTION_PDF_MULTIPLE_DOCUMENTS.ToUpper Then
                 Dim oResponseRecord As New XElement("LEAP_Data",
                                             New XElement("Action", "PDF_Multiple_Documents"),
                                             New XElement("MatterId", RequestMatterGUID.ToString),

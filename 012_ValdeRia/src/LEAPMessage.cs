@@ -46,7 +46,7 @@ namespace ValdeRia
         /// A non-empty plugin name routes the request to the remote merge service instead of the
         /// local XML merge.
         /// </summary>
-        public string PDFPuginName { get; set; }
+        public string PDFPluginName { get; set; }
 
         public string LEAPAuthToken { get; set; }
 

@@ -142,7 +142,7 @@ namespace ValdeRia
                 return;
             }
 
-            bool isPluginGrab = !string.IsNullOrEmpty(message.PDFPuginName);
+            bool isPluginGrab = !string.IsNullOrEmpty(message.PDFPluginName);
 
             var pdfFilePath = Path.Combine(DocumentFolderPath, message.FileName);
             var xmlFilePath = string.IsNullOrEmpty(message.Data) ? string.Empty : Path.Combine(DocumentFolderPath, message.Data);
@@ -196,7 +196,7 @@ namespace ValdeRia
 
                         UriBuilder uri = new UriBuilder(serviceURL);
                         uri.Path = "api/MergePlugin";
-                        uri.Query = $"matterId={message.MatterId}&pluginName={message.PDFPuginName}";
+                        uri.Query = $"matterId={message.MatterId}&pluginName={message.PDFPluginName}";
 
                         HttpResponseMessage response;
 
@@ -288,12 +288,12 @@ namespace ValdeRia
 
         private string GetMergeServiceURL(string runMode)
         {
-            var serviceURL = XElement.Load(Paths.DNSConfigPath).Elements()
+            var runModeConfig = XElement.Load(Paths.DNSConfigPath).Elements()
                 .Where(n => n.Element("RunMode")?.Value == runMode).FirstOrDefault();
 
-            if (serviceURL == null) return null;
+            if (runModeConfig == null) return null;
 
-            return serviceURL.Element("PDFMergeServiceURL")?.Value;
+            return runModeConfig.Element("PDFMergeServiceURL")?.Value;
 
         }
 
@@ -428,7 +428,7 @@ namespace ValdeRia
             message.RequestFileName = Path.GetFileName(requestFilePath);
             message.Dynamic = requestXDoc.Root?.Element("Dynamic")?.Value?.ToLower() == "true";
             message.DocumentVersionId = requestXDoc.Root?.Element("DocumentVersionId")?.Value;
-            message.PDFPuginName = requestXDoc.Root?.Element("PDFPluginName")?.Value;
+            message.PDFPluginName = requestXDoc.Root?.Element("PDFPluginName")?.Value;
             message.LEAPAuthToken = requestXDoc.Root?.Element("LEAPAuthToken")?.Value;
             message.RunMode = requestXDoc.Root?.Element("RunMode")?.Value;
             return message;

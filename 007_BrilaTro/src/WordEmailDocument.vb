@@ -363,7 +363,7 @@ Module WordEmailDocument
 
         Try
             '"Bypasses" the display of the file type alert message when the Print Provider disabled.
-            WordApplication.DisplayAlerts = 0
+            WordApplication.DisplayAlerts = wdAlertsNone
             oTalveRex.WordDocument.Activate()
             ' Background:=False makes PrintOut wait for the print job, so the document is not
             ' closed or altered mid-print.

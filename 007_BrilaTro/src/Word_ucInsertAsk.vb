@@ -27,7 +27,7 @@ Friend Class Word_ucInsertAsk
 
             ThemeColor.SetPrimaryButtonColor(cmdInsert)
 
-            toolTip1.AutoPopDelay = 20000
+            toolTip1.AutoPopDelay = LEAP_TOOLTIP_DELAY
             toolTip1.ToolTipTitle = "Insert LEAP Ask"
             toolTip1.SetToolTip(lblHeader, toolTipText_InsertAsk)
             toolTip1.SetToolTip(pbHeader, toolTipText_InsertAsk)

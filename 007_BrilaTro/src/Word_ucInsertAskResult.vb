@@ -73,7 +73,7 @@ Cleanup:
             ThemeColor.SetPrimaryButtonColor(cmdInsert)
 
             ' 20000 ms keeps the tooltip visible for 20 seconds.
-            tt.AutoPopDelay = 20000
+            tt.AutoPopDelay = LEAP_TOOLTIP_DELAY
             tt.ToolTipTitle = "Format LEAP Ask Result"
             tt.SetToolTip(lblHeader, ttinfo)
             tt.SetToolTip(pbHeader, ttinfo)

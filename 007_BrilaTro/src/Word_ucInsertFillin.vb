@@ -28,7 +28,7 @@ Friend Class Word_ucInsertFillin
             ThemeColor.SetPrimaryButtonColor(cmdInsert)
             pbHeader.Image = My.Resources.Image_Fillin
 
-            toolTip1.AutoPopDelay = 20000
+            toolTip1.AutoPopDelay = LEAP_TOOLTIP_DELAY
             toolTip1.ToolTipTitle = "Insert Fill-in"
             toolTip1.SetToolTip(Me.lblHeader, sToolTip)
             toolTip1.SetToolTip(Me.pbHeader, sToolTip)

@@ -149,7 +149,7 @@ Public Class ucInsertField
 
             m_bLoading = True
 
-            oToolTip.AutoPopDelay = 20000
+            oToolTip.AutoPopDelay = LEAP_TOOLTIP_DELAY
             oToolTip.ToolTipTitle = "Insert Field"
             oToolTip.SetToolTip(lblHeader, sToolTipText)
             oToolTip.SetToolTip(pbHeader, sToolTipText)

@@ -46,7 +46,7 @@ Public Class ucInsertFieldView
         ThemeColor.SetPrimaryButtonColor(cmdInsert)
         Dim myToolTip As New ToolTip
         ' 20000 ms keeps the tooltip open for 20 seconds.
-        myToolTip.AutoPopDelay = 20000
+        myToolTip.AutoPopDelay = LEAP_TOOLTIP_DELAY
 
         Try
             Dim strInsertText = String.Empty

@@ -126,7 +126,7 @@ Public Class ucInsertRepeatingSection
         strToolTipText = String.Format(My.Resources.ToolTipText_InsertField, My.AutomationSettings.ApplicationName)
         Try
             ' 20000 ms keeps the tooltip open for 20 seconds.
-            oToolTip.AutoPopDelay = 20000
+            oToolTip.AutoPopDelay = LEAP_TOOLTIP_DELAY
             oToolTip.ToolTipTitle = "Insert Repeating Section"
             oToolTip.SetToolTip(lblHeader, strToolTipText)
             oToolTip.SetToolTip(pbHeader, strToolTipText)

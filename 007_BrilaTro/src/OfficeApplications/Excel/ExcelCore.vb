@@ -36,7 +36,7 @@ Namespace OfficeApplications.Excel
                 ' Only this COM error code is treated as Excel being busy. It raises the toolbar
                 ' recovery event instead of showing an error dialog.
                 If TypeOf (ex) Is Runtime.InteropServices.COMException AndAlso
-                       CType(ex, Runtime.InteropServices.COMException).ErrorCode = -2147417846 Then
+                       CType(ex, Runtime.InteropServices.COMException).ErrorCode = APPLICATION_BUSY Then
                     _logger.Debug(ex, Nothing)
                     oResult = LEAPFunctionResult.ExcelIsBusy
                     Excel.RaiseEventShowToolbarRecovery(oXML)

@@ -205,7 +205,7 @@ Public Class HostApplication
             ' Word or Excel instances started by Mailings are never recorded, so they do not show
             ' up in the PID lists read from this file.
             If (m_oType = HostApplicationTypes.MicrosoftWord Or m_oType = HostApplicationTypes.MicrosoftExcel) AndAlso
-                        Mailings.ApplicationInstanceIntialisedByMailings() = True Then Exit Sub
+                        Mailings.ApplicationInstanceInitialisedByMailings() = True Then Exit Sub
             Dim oType As InstanceOrigin = InstanceOrigin.HostApplication
 
             ' A process with no main window is taken to be a preview-pane host rather than a

@@ -61,7 +61,7 @@ Public Class LEAPMAPIPropertyAccessor
     ''' </summary>
     Public Function GetPropertyExtensions() As LeapTodoOpenExtensionModelProperties
         If _openExtensionProperties Is Nothing Then
-            _openExtensionProperties = OutlookOpenExtensions.GetLeapPropertyAccesorOpenExtensions(CType(OutlookPA, Outlook.PropertyAccessor))
+            _openExtensionProperties = OutlookOpenExtensions.GetLeapPropertyAccessorOpenExtensions(CType(OutlookPA, Outlook.PropertyAccessor))
         End If
 
         Return _openExtensionProperties

@@ -13,7 +13,7 @@ Public Module OutlookOpenExtensions
     Public Function GetLeapTaskOpenExtensions(taskItem As Outlook.TaskItem) As LeapTodoOpenExtensionModelProperties
         Try
             If taskItem.PropertyAccessor IsNot Nothing Then
-                Return GetLeapPropertyAccesorOpenExtensions(taskItem.PropertyAccessor)
+                Return GetLeapPropertyAccessorOpenExtensions(taskItem.PropertyAccessor)
             End If
         Catch ex As Exception
             _logger.Error(ex, Nothing)
@@ -21,7 +21,7 @@ Public Module OutlookOpenExtensions
         Return Nothing
     End Function
 
-    Public Function GetLeapPropertyAccesorOpenExtensions(propertyAccessor As Outlook.PropertyAccessor) As LeapTodoOpenExtensionModelProperties
+    Public Function GetLeapPropertyAccessorOpenExtensions(propertyAccessor As Outlook.PropertyAccessor) As LeapTodoOpenExtensionModelProperties
         Try
             ' The extension data is read as a JSON string from a named MAPI property. Any read or
             ' parse failure falls through to Nothing.

@@ -113,7 +113,7 @@ Public NotInheritable Class ThisAddIn
 
             ' A Word instance started for mailings carries on without a ribbon. Any other instance
             ' stops here and leaves the add-in inactive.
-            If m_oRibbon Is Nothing AndAlso Not BrilaTro.Mailings.Mailings.ApplicationInstanceIntialisedByMailings() Then
+            If m_oRibbon Is Nothing AndAlso Not BrilaTro.Mailings.Mailings.ApplicationInstanceInitialisedByMailings() Then
                 _logger.Debug("The Ribbon Is Nothing, so we aren't going to initialise.")
                 Exit Try
             End If

@@ -41,18 +41,18 @@ Public Module Mailings
     ''' True only when the mailings folder and XML exist and the XML was written within maxWaitTime
     ''' seconds. With the default of 15, a file written 20 seconds ago gives False.
     ''' </summary>
-    Public Function ApplicationInstanceIntialisedByMailings() As Boolean
+    Public Function ApplicationInstanceInitialisedByMailings() As Boolean
         Dim maxWaitTime As Integer = 15
-        ApplicationInstanceIntialisedByMailings = False
+        ApplicationInstanceInitialisedByMailings = False
 
         Try
             If Not My.DirectoryPaths.DirectoryPaths.Mailings.Exists Then
-                _logger.Debug($"ApplicationInstanceIntialisedByMailings {My.DirectoryPaths.DirectoryPaths.Mailings.ToString()} Exists = False - exiting")
+                _logger.Debug($"ApplicationInstanceInitialisedByMailings {My.DirectoryPaths.DirectoryPaths.Mailings.ToString()} Exists = False - exiting")
                 Exit Try
             End If
 
             If Not My.FilePaths.FilePaths.MailingsXML.Exists Then
-                _logger.Debug($"ApplicationInstanceIntialisedByMailings {My.FilePaths.FilePaths.MailingsXML.ToString()} exists = false - exiting")
+                _logger.Debug($"ApplicationInstanceInitialisedByMailings {My.FilePaths.FilePaths.MailingsXML.ToString()} exists = false - exiting")
                 Exit Try
             End If
 
@@ -68,11 +68,11 @@ Public Module Mailings
 
             ' Both times are local, so the difference is in seconds of local clock time.
             If currentDateTime.Subtract(My.FilePaths.FilePaths.MailingsXML.LastWriteTime).TotalSeconds > maxWaitTime Then
-                _logger.Debug($"ApplicationInstanceIntialisedByMailings MailingsXml is older than {maxWaitTime} seconds - exiting.")
+                _logger.Debug($"ApplicationInstanceInitialisedByMailings MailingsXml is older than {maxWaitTime} seconds - exiting.")
                 Exit Try
             End If
 
-            ApplicationInstanceIntialisedByMailings = True
+            ApplicationInstanceInitialisedByMailings = True
 
             'Ensure the required variables are instantiated only once
             If Not IsNothing(MailingApplicationTimeOut) Then Exit Try
@@ -81,7 +81,7 @@ Public Module Mailings
         Catch ex As Exception
             _logger.Error(ex, Nothing)
         End Try
-        _logger.Debug($"ApplicationInstanceIntialisedByMailings: {ApplicationInstanceIntialisedByMailings}")
+        _logger.Debug($"ApplicationInstanceInitialisedByMailings: {ApplicationInstanceInitialisedByMailings}")
 
     End Function
     ''' <summary>

@@ -635,7 +635,7 @@ Namespace OfficeApplications.Outlook
                 ' A blank named property falls back to the open extension stored through the
                 ' PropertyAccessor.
                 If String.IsNullOrWhiteSpace(sSuperDiaryTodoGuid) Then
-                    Dim openExtension = OutlookOpenExtensions.GetLeapPropertyAccesorOpenExtensions(oCurrentTaskItem.PropertyAccessor)
+                    Dim openExtension = OutlookOpenExtensions.GetLeapPropertyAccessorOpenExtensions(oCurrentTaskItem.PropertyAccessor)
 
                     If openExtension IsNot Nothing Then sSuperDiaryTodoGuid = openExtension.TodoGuid
                 End If

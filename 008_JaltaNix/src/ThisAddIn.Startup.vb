@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports BrilaTro
-' What ThisAddIn.Designer.vb calls and no file declares: the add-in's own step at the end of Initialize.
+' The add-in's own step at the end of Initialize, which ThisAddIn.Designer.vb calls, and its start-up worker.
 Partial Public NotInheritable Class ThisAddIn
 
     ''' <summary>Runs once per add-in: nothing is set up beyond what Initialize does.</summary>

@@ -1,7 +1,7 @@
 Imports BrilaTro
 Imports ElriZa.Services.Utils
-' What RenmeNiaRibbon.LoggerAndMiscHandlers.vb's address handler calls and no file declares: the address card launcher and the service
-' that reuses the window it opened.
+' The address card launcher that RenmeNiaRibbon.LoggerAndMiscHandlers.vb's address handler calls, and the service that
+' reuses the window it opened.
 Partial Friend NotInheritable Class InterfaceToUI
 
     ''' <summary>Opens the address book (040) on the current document's matter.</summary>

@@ -1,7 +1,7 @@
 Imports Microsoft.Office.Tools.Ribbon
 
-' What the ribbon's files use and no file declares: the ribbon's module name (its Name and its logger's source) and
-' the controls RenmeNiaRibbon.LoggerAndMiscHandlers.vb's handlers name. No designer creates those controls, so they stay Nothing and
+' The ribbon's module name (its Name and its logger's source) and the controls that
+' RenmeNiaRibbon.LoggerAndMiscHandlers.vb's handlers name. No designer creates those controls, so they stay Nothing and
 ' their handlers are never raised.
 Partial Public Class RenmeNiaRibbon
 

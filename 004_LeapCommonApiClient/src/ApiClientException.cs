@@ -35,7 +35,7 @@ namespace Leap.Common.ApiClient
 
         private static string FormatMessage(string apiError, Uri requestUri, HttpStatusCode statusCode, string reasonPhrase)
         {
-            return string.Format("An API error occured '{0}' for {1}. HttpStatus: {2} {3}", (object)(apiError ?? "Unknown API error"), (object)requestUri, (object)(int)statusCode, (object)reasonPhrase);
+            return string.Format("An API error occured '{0}' for {1}. HttpStatus: {2} {3}", apiError ?? "Unknown API error", requestUri, (int)statusCode, reasonPhrase);
         }
     }
 }

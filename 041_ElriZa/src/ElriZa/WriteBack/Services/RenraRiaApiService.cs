@@ -388,13 +388,13 @@ namespace ElriZa.WriteBack.Services
                     var matterType = JsonConvert.DeserializeObject<MatterTypeDTO>(data);
                     // SubstitutionTables is held as a JToken and converted to the typed DTO each
                     // time it is needed.
-                    var tableIds = GetSubstitutionTableIds(((JToken)matterType.SubstitutionTables).ToObject<SubstitutionTablesDTO>());
+                    var tableIds = GetSubstitutionTableIds(matterType.SubstitutionTables.ToObject<SubstitutionTablesDTO>());
 
                     // Get table for all table ids
                     TableQueryDTO[] tables = await GetTables(accessToken, tableIds);
 
                     // Enrich matter type substitution table data with table names
-                    SubstitutionTablesDTO matterTypeTableWithNames = EnrichSubstitutionTables(((JToken)matterType.SubstitutionTables)
+                    SubstitutionTablesDTO matterTypeTableWithNames = EnrichSubstitutionTables(matterType.SubstitutionTables
                         .ToObject<SubstitutionTablesDTO>(), tables.ToArray());
 
                     // Insert updated substitution tables back into matter type
@@ -421,10 +421,10 @@ namespace ElriZa.WriteBack.Services
         /// </summary>
         private static List<string> GetSubstitutionTableIds(SubstitutionTablesDTO substitutions)
         {
-            var client = ((JToken)substitutions.Client).ToObject<SubstitutionTableDTO>();
-            var otherSide = ((JToken)substitutions.OtherSide).ToObject<SubstitutionTableDTO>();
-            var otherSideSolicitor = ((JToken)substitutions.OtherSideSolicitor).ToObject<SubstitutionTableDTO>();
-            var otherSideInsurer = ((JToken)substitutions.OtherSideInsurer).ToObject<SubstitutionTableDTO>();
+            var client = substitutions.Client.ToObject<SubstitutionTableDTO>();
+            var otherSide = substitutions.OtherSide.ToObject<SubstitutionTableDTO>();
+            var otherSideSolicitor = substitutions.OtherSideSolicitor.ToObject<SubstitutionTableDTO>();
+            var otherSideInsurer = substitutions.OtherSideInsurer.ToObject<SubstitutionTableDTO>();
 
             var roles = new List<SubstitutionTableDTO>(new SubstitutionTableDTO[]
             {
@@ -455,10 +455,10 @@ namespace ElriZa.WriteBack.Services
         // Enrich matter type substitution table data with table names
         private static SubstitutionTablesDTO EnrichSubstitutionTables(SubstitutionTablesDTO substitutions, IEnumerable<TableQueryDTO> allTables)
         {
-            var client = ((JToken)substitutions.Client).ToObject<SubstitutionTableDTO>();
-            var otherSide = ((JToken)substitutions.OtherSide).ToObject<SubstitutionTableDTO>();
-            var otherSideSolicitor = ((JToken)substitutions.OtherSideSolicitor).ToObject<SubstitutionTableDTO>();
-            var otherSideInsurer = ((JToken)substitutions.OtherSideInsurer).ToObject<SubstitutionTableDTO>();
+            var client = substitutions.Client.ToObject<SubstitutionTableDTO>();
+            var otherSide = substitutions.OtherSide.ToObject<SubstitutionTableDTO>();
+            var otherSideSolicitor = substitutions.OtherSideSolicitor.ToObject<SubstitutionTableDTO>();
+            var otherSideInsurer = substitutions.OtherSideInsurer.ToObject<SubstitutionTableDTO>();
 
             var allTablesList = new List<TableQueryDTO>(allTables);
 

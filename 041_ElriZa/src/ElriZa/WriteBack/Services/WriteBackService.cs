@@ -580,7 +580,7 @@ namespace ElriZa.WriteBack.Services
 
         public async Task<string> NewMatterObject(IUserInfo userInfo, string sessionId, JObject card, JObject matterBasic, string matterTypeId, string defaultFileId)
         {
-            //MATTER - CREATION-1 : Eagerly generate matter GUID:
+            //Eagerly generate matter GUID:
             string matterGUID = Guid.NewGuid().ToString();
             var matterGUIDObj = new
             {
@@ -596,7 +596,7 @@ namespace ElriZa.WriteBack.Services
             if (string.IsNullOrWhiteSpace(result))
                 throw new Exception("Matter could not be created.");
 
-            //MATTER - CREATION-4: Save new Matter (IM to M):
+            //Save new Matter (IM to M):
             try
             {
                 await UpdateMatterObjectById(userInfo, sessionId, matterGUID, defaultFileId);

@@ -36,9 +36,9 @@ namespace ElriZa.WriteBack
 
         public static string GetPropertyNameFromCriticalDate(this string input)
         {
-            var splittedPath = input.Split('.');
-            if (splittedPath.Length >= 3)
-                return splittedPath[2];
+            var pathParts = input.Split('.');
+            if (pathParts.Length >= 3)
+                return pathParts[2];
 
             return string.Empty;
         }
@@ -49,30 +49,30 @@ namespace ElriZa.WriteBack
         /// </summary>
         public static string ParseTableName(this string input)
         {
-            var splittedpath = input.Split('.');
+            var pathParts = input.Split('.');
 
-            if (splittedpath.Length > 0)
+            if (pathParts.Length > 0)
             {
                 //Matter is for Matter.MatterLists[index].Property mapping values avoid the original table to be matter
                 //we need to replace it with MatterLists only when the table is Matter
-                if (string.Compare(splittedpath[0], "matter", true) == 0)
+                if (string.Compare(pathParts[0], "matter", true) == 0)
                 {
-                    if (splittedpath.Length > 1)
+                    if (pathParts.Length > 1)
                     {
-                        if (IsListPath(splittedpath[1]))
-                            return splittedpath[1].GetClassNameFromListPath();
+                        if (IsListPath(pathParts[1]))
+                            return pathParts[1].GetClassNameFromListPath();
                         else
-                            return splittedpath[1];
+                            return pathParts[1];
                     }
                     else
                         return string.Empty;
                 }
 
 
-                if (IsListPath(splittedpath[0]))
-                    return splittedpath[0].GetClassNameFromListPath();
+                if (IsListPath(pathParts[0]))
+                    return pathParts[0].GetClassNameFromListPath();
                 else
-                    return splittedpath[0];
+                    return pathParts[0];
             }
 
             return string.Empty;

@@ -42,10 +42,10 @@ namespace ElriZa.WriteBack.Services
                 // The ids are joined into one comma-separated value, not sent as repeated array
                 // parameters. With ids "A" and "B" the query becomes "tableId[]=A,B". Ids are not
                 // URL-encoded, so a comma inside an id would split it.
-                var commaSeperatedIds = string.Join(",", ids);
+                var commaSeparatedIds = string.Join(",", ids);
                 // The resolved base URI is expected to end with "/", because relative paths are
                 // appended with no separator.
-                string uri = GetSchemaApiUri(accessToken) + "api/tables/query?tableId[]=" + commaSeperatedIds;
+                string uri = GetSchemaApiUri(accessToken) + "api/tables/query?tableId[]=" + commaSeparatedIds;
 
                 var request = new HttpRequestMessage
                 {

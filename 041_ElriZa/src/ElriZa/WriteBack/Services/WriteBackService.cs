@@ -602,11 +602,11 @@ namespace ElriZa.WriteBack.Services
                 await UpdateMatterObjectById(userInfo, sessionId, matterGUID, defaultFileId);
                 return matterGUID;
             }
-            catch (Exception sve)
+            catch (Exception ex)
             {
                 // The original exception is wrapped as text, so callers see a plain Exception with
                 // the full details in its message.
-                throw new Exception(sve.ToString());
+                throw new Exception(ex.ToString());
             }
 
 
@@ -629,9 +629,9 @@ namespace ElriZa.WriteBack.Services
                 await _engineService.UpdateExecutionContext<string>(sessionId, saveMObject, userInfo.AccessToken, userInfo.TOTP);
                 return matterId;
             }
-            catch (Exception sve)
+            catch (Exception ex)
             {
-                throw new Exception(sve.ToString());
+                throw new Exception(ex.ToString());
             }
         }
 

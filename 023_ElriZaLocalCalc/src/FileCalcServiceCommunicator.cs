@@ -52,17 +52,17 @@ namespace ElriZa.LocalCalc
                     return isMsgAvailable;
                 });
 
-            var calcResonse = JsonConvert.DeserializeObject<CalcResponse>(returnMessage);
+            var calcResponse = JsonConvert.DeserializeObject<CalcResponse>(returnMessage);
 
             // When Result is not JSON for T, for example a bare string, it falls back to a plain
             // type conversion.
             try
             {
-                return JsonConvert.DeserializeObject<T>(calcResonse.Result);
+                return JsonConvert.DeserializeObject<T>(calcResponse.Result);
             }
             catch (Exception)
             {
-                return (T)Convert.ChangeType(calcResonse.Result, typeof(T));
+                return (T)Convert.ChangeType(calcResponse.Result, typeof(T));
             }
         }
     }

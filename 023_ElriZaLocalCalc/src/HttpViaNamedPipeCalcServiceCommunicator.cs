@@ -260,8 +260,8 @@ namespace ElriZa.LocalCalc
 		private string RemoveUnwantedCharacters(string value)
 		{
 			// The regex is built again on every call.
-			Regex s_unicode = new Regex(@"[^\u0020-\u007e]+");
-			return s_unicode.Replace(value, "");
+			Regex unwantedCharacters = new Regex(@"[^\u0020-\u007e]+");
+			return unwantedCharacters.Replace(value, "");
 		}
 		#endregion Private Methods
 	}

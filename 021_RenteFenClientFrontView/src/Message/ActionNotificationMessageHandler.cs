@@ -30,7 +30,7 @@ namespace RenteFen.Client.FrontView.Message
 
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 3; 
+            return message.MessageType == IpcMessageType.ActionMessage; 
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -63,7 +63,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 4;
+            return message.MessageType == IpcMessageType.ClearMessageQueue;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -81,7 +81,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 8;
+            return message.MessageType == IpcMessageType.PendingDocumentCount;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -98,7 +98,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 9;
+            return message.MessageType == IpcMessageType.InstanceChanged;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)

@@ -11,7 +11,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 6;
+            return message.MessageType == IpcMessageType.DocumentUploaded;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -28,7 +28,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 7;
+            return message.MessageType == IpcMessageType.DocumentBinaryUploaded;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)

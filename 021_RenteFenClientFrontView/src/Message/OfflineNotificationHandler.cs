@@ -24,7 +24,7 @@ namespace RenteFen.Client.FrontView.Message
 
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 1;
+            return message.MessageType == IpcMessageType.OfflineStatus;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -42,7 +42,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 2;
+            return message.MessageType == IpcMessageType.OnlineStatus;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -60,7 +60,7 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == -1;
+            return message.MessageType == IpcMessageType.ServerUnreachable;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
@@ -90,7 +90,7 @@ namespace RenteFen.Client.FrontView.Message
 
         public bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 5;
+            return message.MessageType == IpcMessageType.ServiceStopped;
         }
 
         public void Handle(IpcMessage message, INotificationIconView view)

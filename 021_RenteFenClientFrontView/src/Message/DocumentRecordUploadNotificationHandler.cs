@@ -16,8 +16,8 @@ namespace RenteFen.Client.FrontView.Message
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
         {
-            var doucmentRecord = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentRecord>();
-            view.UploadDocumentRecord(doucmentRecord);
+            var documentRecord = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentRecord>();
+            view.UploadDocumentRecord(documentRecord);
         }
     }
 
@@ -33,8 +33,8 @@ namespace RenteFen.Client.FrontView.Message
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
         {
-            var doucmentReocrd = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentBinary>();
-            view.UploadDocumentBinary(doucmentReocrd);
+            var documentBinary = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentBinary>();
+            view.UploadDocumentBinary(documentBinary);
         }
     }
 }

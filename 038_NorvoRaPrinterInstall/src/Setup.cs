@@ -43,7 +43,7 @@ namespace NorvoRa.PrinterInstall
                 try
                 {
                     InstallLog.LogEvent("Adding File Listener");
-                    WMIFileWatcher.AddFileListner(config.WatchDirectory, config.PortName, config.ApplicationPath);
+                    WMIFileWatcher.AddFileListener(config.WatchDirectory, config.PortName, config.ApplicationPath);
                 }
                 catch (Exception ex)
                 {

@@ -15,7 +15,7 @@ namespace NorvoRa.PrinterInstall
 
         static ManagementScope Scope => new ManagementScope(@"\\.\root\subscription");
 
-        internal static void AddFileListner(string watchDirectory, string portName, string applicationPath)
+        internal static void AddFileListener(string watchDirectory, string portName, string applicationPath)
         {
             RemoveFileListener();
 

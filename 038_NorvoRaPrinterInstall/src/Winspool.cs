@@ -178,7 +178,7 @@ namespace NorvoRa.PrinterInstall
         string Name,
         uint Level,
         IntPtr PrinterInfo,
-        uint PriterInfoBufferSize,
+        uint PrinterInfoBufferSize,
         ref uint BufferNeeded,
         ref uint Returned);
 
@@ -399,9 +399,9 @@ namespace NorvoRa.PrinterInstall
             throw new Win32Exception(Marshal.GetLastWin32Error());
         }
 
-        internal static bool PrinterIsInstalled(string PrinerName)
+        internal static bool PrinterIsInstalled(string printerName)
         {
-            return EnumPrinters().Where(x => x.PrinterName == PrinerName).Count() > 0;
+            return EnumPrinters().Where(x => x.PrinterName == printerName).Count() > 0;
         }
 
         [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Auto)]

@@ -86,9 +86,9 @@ public static class HashHelper
     {
         var bytes = Encoding.UTF8.GetBytes(Regex.Replace($"{HashSalt}{xml.ToString(SaveOptions.DisableFormatting)}", @"\s+", ""));
         byte[] hashCode;
-        using (SHA512Managed sha1 = new SHA512Managed())
+        using (SHA512Managed sha512 = new SHA512Managed())
         {
-            hashCode = sha1.ComputeHash(bytes);
+            hashCode = sha512.ComputeHash(bytes);
         }
         return BitConverter.ToString(hashCode).Replace("-", "").ToLower();
     }

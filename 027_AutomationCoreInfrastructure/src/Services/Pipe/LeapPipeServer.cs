@@ -230,16 +230,16 @@ public class LeapPipeServer : IAsyncDisposable, IDisposable
                     // A blocking read on a pool thread; it returns 0 when the client closes, which
                     // ends the loop.
                     lastReadSize = pipe.Read(buffer, 0, buffer.Length);
-                    var temp = buffer.Take(lastReadSize).ToList();
-                    var delimiterIndex = temp.LastIndexOf(delimiter);
+                    var chunk = buffer.Take(lastReadSize).ToList();
+                    var delimiterIndex = chunk.LastIndexOf(delimiter);
                     if (delimiterIndex != -1)
                     {
-                        collection.AddRange(temp.Take(delimiterIndex));
+                        collection.AddRange(chunk.Take(delimiterIndex));
                         break;
                     }
                     else
                     {
-                        collection.AddRange(temp);
+                        collection.AddRange(chunk);
                     }
 
                 } while (lastReadSize > 0 && ct.IsCancellationRequested is false);

@@ -23,10 +23,10 @@ namespace AutomationCore.Application.Commands
             /// </summary>
             public async Task<Unit> Handle(SendMessageCommand command, CancellationToken cancellationToken)
             {
-                var obj = _mapper.Map<AutomationCore.Domain.AutomationCorePayload>(command.Payload);
+                var payload = _mapper.Map<AutomationCore.Domain.AutomationCorePayload>(command.Payload);
                 // SendToLD is read from the original request rather than from the mapped object,
                 // so the forwarding choice reaches the service directly.
-                await _messageService.SendMessage(obj, command.Payload.SendToLD);
+                await _messageService.SendMessage(payload, command.Payload.SendToLD);
                 // Unit.Value signals completion, since the command has no result.
                 return Unit.Value;
             }

@@ -13,7 +13,7 @@ namespace ConsoleApp2
         {
             _response = new Response();
             _geoCoordinateWatcher = new GeoCoordinateWatcher(GeoPositionAccuracy.Default);
-            _geoCoordinateWatcher.StatusChanged += _gcw_StatusChanged;
+            _geoCoordinateWatcher.StatusChanged += GeoCoordinateWatcher_StatusChanged;
             _geoCoordinateWatcher.MovementThreshold = 50; 
             _geoCoordinateWatcher.Start();
         
@@ -42,7 +42,7 @@ namespace ConsoleApp2
             }
         }
 
-        private static void _gcw_StatusChanged(object sender, GeoPositionStatusChangedEventArgs e)
+        private static void GeoCoordinateWatcher_StatusChanged(object sender, GeoPositionStatusChangedEventArgs e)
         {
             // Ready takes precedence over the permission checks. Other statuses with granted
             // permission leave Result empty, so waiting continues.

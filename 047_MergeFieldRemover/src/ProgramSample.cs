@@ -19,17 +19,17 @@ namespace MergeFieldRemover
             string inputFilePath = System.Environment.CurrentDirectory + "\\sample-docs\\[BEFORE] Direction to Pay.docx"; //test
             string outputFilePath = System.Environment.CurrentDirectory + "\\sample-docs\\[AFTER] Direction to Pay.docx"; //test
 
-            Blah(inputFilePath, outputFilePath);
+            RemoveFields(inputFilePath, outputFilePath);
 
             inputFilePath = System.Environment.CurrentDirectory + "\\sample-docs\\[BEFORE] Letter - Original Binary.docx"; //test
             outputFilePath = System.Environment.CurrentDirectory + "\\sample-docs\\[AFTER] Letter - Original Binary.docx"; //test
 
-            Blah(inputFilePath, outputFilePath);
+            RemoveFields(inputFilePath, outputFilePath);
 
             inputFilePath = System.Environment.CurrentDirectory + "\\sample-docs\\welviren-legal\\Email to Purchaser.doc"; //test
             outputFilePath = System.Environment.CurrentDirectory + "\\sample-docs\\welviren-legal\\[AFTER] Email to Purchaser.doc"; //test
 
-            Blah(inputFilePath, outputFilePath);
+            RemoveFields(inputFilePath, outputFilePath);
 
             Console.WriteLine("Done!");
             // Waits for a key only under a debugger so the console stays open.
@@ -39,7 +39,7 @@ namespace MergeFieldRemover
             }
         }
 
-        public static void Blah(string inputFilePath, string outputFilePath)
+        public static void RemoveFields(string inputFilePath, string outputFilePath)
         {
             ConvertMergeFieldsToStaticText(new Document(inputFilePath), outputFilePath);
         }

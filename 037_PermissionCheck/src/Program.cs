@@ -59,9 +59,9 @@ namespace PermissionCheck
             }
 
             Console.WriteLine("Checking Permissions for Directories:");
-            foreach (string paths in folderPaths)
+            foreach (string folderPath in folderPaths)
             {
-                Console.WriteLine(paths);
+                Console.WriteLine(folderPath);
             }
             Console.WriteLine("");
             Console.WriteLine("Checking Folder Permissions...");

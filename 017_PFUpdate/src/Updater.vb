@@ -23,16 +23,16 @@ end1:
     <DispId(2)> _
     <ComVisible(True)> _
     Public Function NavigateToURL(ByVal sURL As String) As Boolean
-        Dim prob2 As ProcessStartInfo
+        Dim startInfo As ProcessStartInfo
         Dim oTarget As Uri = Nothing
         On Error GoTo end1
         If Not Uri.TryCreate(sURL, UriKind.Absolute, oTarget) OrElse _
         Not (oTarget.Scheme = Uri.UriSchemeHttp OrElse oTarget.Scheme = Uri.UriSchemeHttps) Then
             Return False
         End If
-        prob2 = New ProcessStartInfo(oTarget.AbsoluteUri)
-        prob2.WindowStyle = ProcessWindowStyle.Normal
-        Process.Start(prob2)
+        startInfo = New ProcessStartInfo(oTarget.AbsoluteUri)
+        startInfo.WindowStyle = ProcessWindowStyle.Normal
+        Process.Start(startInfo)
         Return True
 end1:
         MsgBox(Err.Description)

@@ -32,7 +32,7 @@ Friend Module mMain
             eResult = mTools.LEAPFunctionResult.Success
 
         Catch ex As Exception
-            mTools.WriteDebugInfo(ex.Message.ToString)
+            mTools.WriteDebugInfo(ex.Message)
         End Try
 
         mTools.WriteDebugInfo("LEAPScan: " & eResult.ToString)
@@ -65,7 +65,7 @@ Friend Module mMain
             xFileName = New XElement(sNameToken)
             ' Name is the original scan's base name, not the GUID name; C:\Scans\Invoice.pdf
             ' gives Invoice.
-            xFileName.Add(System.IO.Path.GetFileNameWithoutExtension(mFilePaths.ScanSnapFile.FullName.ToString))
+            xFileName.Add(System.IO.Path.GetFileNameWithoutExtension(mFilePaths.ScanSnapFile.FullName))
             xResult.Add(xFileName)
 
             ' The request goes to <CDEUser>\Office2LEAP\Request, named with a 21-digit

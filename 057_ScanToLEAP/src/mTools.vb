@@ -80,11 +80,11 @@ Friend Module mTools
 
             ' Both sides are lower-cased so the GUID match ignores case. A missing or empty
             ' InstanceGuid falls back to LastUserId.
-            sLastInstanceID = LCase(CType(xDocumentToLoad.Elements(usInstanceGuid).Value, String))
+            sLastInstanceID = LCase(xDocumentToLoad.Elements(usInstanceGuid).Value)
 
             If Not String.IsNullOrEmpty(sLastInstanceID) Then
 
-                xRecordFound = xUserList.Elements().FirstOrDefault(Function(oRecord) LCase(CType(oRecord.Elements(usRecordInstanceGUID).Value, String)) = sLastInstanceID)
+                xRecordFound = xUserList.Elements().FirstOrDefault(Function(oRecord) LCase(oRecord.Elements(usRecordInstanceGUID).Value) = sLastInstanceID)
 
                 If IsNothing(xRecordFound) Then
                     WriteDebugInfo(String.Format("Unable to find a User with the Instance ID: {0}", sLastInstanceID))
@@ -94,7 +94,7 @@ Friend Module mTools
             Else
 
                 ' LastUserId is a direct child of the user list root, not of Last.dat.
-                Dim sLastUserID As String = LCase(CType(xUserList.Elements(usLastUserId).Value, String))
+                Dim sLastUserID As String = LCase(xUserList.Elements(usLastUserId).Value)
 
                 ' An empty id is traced and returns Nothing without searching.
                 If String.IsNullOrEmpty(sLastUserID) Then
@@ -102,7 +102,7 @@ Friend Module mTools
                     Exit Try
                 End If
 
-                xRecordFound = xUserList.Elements().FirstOrDefault(Function(oRecord) LCase(CType(oRecord.Elements(usUserId).Value, String)) = sLastUserID)
+                xRecordFound = xUserList.Elements().FirstOrDefault(Function(oRecord) LCase(oRecord.Elements(usUserId).Value) = sLastUserID)
 
                 ' No match returns Nothing after tracing.
                 If IsNothing(xRecordFound) Then WriteDebugInfo(String.Format("Unable to find a User with the ID: {0}", sLastUserID))
@@ -213,7 +213,7 @@ Friend Module mTools
 
             ' Only the first argument is used; a path with spaces must arrive quoted to stay
             ' one argument.
-            sCommand = My.Application.CommandLineArgs.Item(0).ToString
+            sCommand = My.Application.CommandLineArgs.Item(0)
 
             WriteDebugInfo("CommandLineArgs: " & sCommand)
 

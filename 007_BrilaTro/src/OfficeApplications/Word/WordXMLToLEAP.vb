@@ -52,7 +52,6 @@ Module WordXMLToLEAP
                 oXML.Add(New XElement(XName.Get("Field_Name"), oldString))
             Next
 
-            'GSBLEAP-3079
             If (IsFromPasteWithFields) Then
                 ' The element is present only when True. Its absence means the fields did not come
                 ' from a paste.

@@ -154,11 +154,11 @@ Public Module Global_mMiscellaneous
                 MsgBox(String.Format("Timed out waiting for a response from {0}", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
             Case 43                                     ' = LEAP returned an invalid DocumentCodeUnique or Action
                 MsgBox(String.Format("{0} returned an invalid DocumentCodeUnique or Action", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
-            Case 44                                     ' = LEAP did not return the expected LEAP attachments
+            Case LEAP_DIDNT_RETURN_EXPECTED_ATTACHMENTS ' = LEAP did not return the expected LEAP attachments
                 MsgBox(String.Format("{0} did not return the expected {1} attachments", PublicInformation.ApplicationName, PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
-            Case 45                                     ' = LEAP did not write the attachment to disk, please try to open this document in LEAP before trying again
+            Case LEAP_DIDNT_WRITE_ATTACHMENT_TO_DISK ' = LEAP did not write the attachment to disk, please try to open this document in LEAP before trying again
                 MsgBox(String.Format("{0} did not write the attachment to disk", PublicInformation.ApplicationName) & vbCrLf & String.Format("Please try to open this document in {0} before trying again", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
-            Case 46                                     ' = LEAP did not write the attachment merge file to disk
+            Case LEAP_DIDNT_WRITE_ATTACHMENT_MERGE_FILE_TO_DISK ' = LEAP did not write the attachment merge file to disk
                 MsgBox(String.Format("{0} did not write the attachment merge file to disk", PublicInformation.ApplicationName), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
             Case 47                                     ' = "An permission error has been encountered while trying the delete the temporary working files in ..doc\LEAPAttachments\Validated, please ensure you have the appropriate access rights and that this directory is not currently open with Windows file explorer"
                 MsgBox("An permission error has been encountered while trying the delete the temporary working files in " & Extension.EncloseInQuotes("...doc\LEAPAttachments\Validated") & vbCrLf & "please ensure you have the appropriate access rights and that this directory is not currently open with Windows file explorer", MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground, My.AutomationSettings.ApplicationName)
@@ -224,7 +224,7 @@ Public Module Global_mMiscellaneous
                     If Not String.IsNullOrEmpty(oMatterXML.<Substitution>.<OtherSideSolicitor>.Value) Then
                         If oMatterXML.<Substitution>.<OtherSideSolicitor>.Value <> "0" Then PerformCreateSubstitutes(oCardListXML, "4", oMatterXML.<Substitution>.<OtherSideSolicitor>.Value)
                     End If
-                    'To implement 32900 Allow multiple Opposing Insurer in WordBill library
+                    'Allow multiple Opposing Insurer in WordBill library
                     If Not String.IsNullOrEmpty(oMatterXML.<Substitution>.<OtherSideInsurer>.Value) Then
                         If oMatterXML.<Substitution>.<OtherSideInsurer>.Value <> "0" Then PerformCreateSubstitutes(oCardListXML, "193", oMatterXML.<Substitution>.<OtherSideInsurer>.Value)
                     End If
@@ -276,7 +276,7 @@ Public Module Global_mMiscellaneous
     ''' </summary>
     Public Function CaptureWordSession(ByRef bDidWeStartWord As Boolean, Optional ByVal bShowMessage As Boolean = True) As LEAPFunctionResult
 
-        Dim oTemp As Object = Nothing
+        Dim oWordApplication As Object = Nothing
         Dim iResult As LEAPFunctionResult = LEAPFunctionResult.Failure
         Dim sDebugText As String = String.Empty
         Try
@@ -305,14 +305,14 @@ Public Module Global_mMiscellaneous
             If bShowMessage Then StatusFormShow("Connecting to Word...")
 
             'Try to CaptureWordApplication
-            CaptureExistingWordApplication(oTemp, sDebugText)
+            CaptureExistingWordApplication(oWordApplication, sDebugText)
 
             'If this fails then we need to create a new word session
-            If IsNothing(oTemp) Then
+            If IsNothing(oWordApplication) Then
                 Try
                     ' Reached only when no running instance was found. This starts a new Word
                     ' process.
-                    oTemp = CreateObject("Word.Application", "")
+                    oWordApplication = CreateObject("Word.Application", "")
                     sDebugText = "Created new Word Session"
                     bDidWeStartWord = True
                 Catch ex As Exception
@@ -322,9 +322,9 @@ Public Module Global_mMiscellaneous
             End If
 
             'Set the returned Application Object to Global Variable
-            WordApplication = oTemp
+            WordApplication = oWordApplication
             ' Success is set once the capture steps have produced a Word session.
-            If Not IsNothing(oTemp) Then iResult = LEAPFunctionResult.Success
+            If Not IsNothing(oWordApplication) Then iResult = LEAPFunctionResult.Success
 
         Catch ex As Exception
             _logger.Error(ex, Nothing)
@@ -387,7 +387,6 @@ Public Module Global_mMiscellaneous
 
     Public Function FixMergeFile(sMergeFilePath As String) As LEAPFunctionResult
 
-        'Fix for 31896
         Dim iResult As LEAPFunctionResult = LEAPFunctionResult.Failure
         ' Elapsed time is logged on both success and failure. The stopwatch is started first so it
         ' exists in both the catch block and the log line.

@@ -205,7 +205,7 @@ Public Class HostApplication
             ' Word or Excel instances started by Mailings are never recorded, so they do not show
             ' up in the PID lists read from this file.
             If (m_oType = HostApplicationTypes.MicrosoftWord Or m_oType = HostApplicationTypes.MicrosoftExcel) AndAlso
-                        Mailings.ApplicationInstanceIntialisedByMailings() = True Then Exit Sub
+                        Mailings.ApplicationInstanceInitialisedByMailings() = True Then Exit Sub
             Dim oType As InstanceOrigin = InstanceOrigin.HostApplication
 
             ' A process with no main window is taken to be a preview-pane host rather than a
@@ -240,7 +240,7 @@ Public Class HostApplication
 
             ' Drops any earlier record with this process's PID, so a repeated call leaves one
             ' record per process instead of piling up duplicates.
-            oExistingInstanceElement = oRecordSet.Elements.FirstOrDefault(Function(oRecord As XElement) CStr(oRecord.Elements(<PID></PID>.Name).Value) = My.AutomationSettings.HostApplication.Process.Id.ToString())
+            oExistingInstanceElement = oRecordSet.Elements.FirstOrDefault(Function(oRecord As XElement) oRecord.Elements(<PID></PID>.Name).Value = My.AutomationSettings.HostApplication.Process.Id.ToString())
 
             If Not IsNothing(oExistingInstanceElement) Then oExistingInstanceElement.Remove()
 

@@ -97,7 +97,6 @@ Public Class SuperDiaryAPIAppointment
     Public Property IsRemoved As Boolean
         Get
             Dim result = False
-            Dim removalMes = String.Empty
             Try
                 ' The comparison ignores case, matching the "True" written by the setter. Any
                 ' failure while reading gives False after the error is shown.
@@ -401,8 +400,8 @@ Public Class SuperDiaryAPIAppointment
             ' Attendees is appended to and not cleared first.
             For Each Attendee As Recipient In AppointmentItem.Recipients
                 If Not Attendee.Type = 0 Then
-                    Dim fildPs As Microsoft.Office.Interop.Outlook.PropertyAccessor = Attendee.PropertyAccessor
-                    Attendees.Add(New EmailAddress() With {.Address = fildPs.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x39FE001E").ToString(),
+                    Dim attendeePropertyAccessor As Microsoft.Office.Interop.Outlook.PropertyAccessor = Attendee.PropertyAccessor
+                    Attendees.Add(New EmailAddress() With {.Address = attendeePropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x39FE001E").ToString(),
                                        .Name = Attendee.Name})
                 End If
 

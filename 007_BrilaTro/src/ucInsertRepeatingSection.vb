@@ -126,7 +126,7 @@ Public Class ucInsertRepeatingSection
         strToolTipText = String.Format(My.Resources.ToolTipText_InsertField, My.AutomationSettings.ApplicationName)
         Try
             ' 20000 ms keeps the tooltip open for 20 seconds.
-            oToolTip.AutoPopDelay = 20000
+            oToolTip.AutoPopDelay = LEAP_TOOLTIP_DELAY
             oToolTip.ToolTipTitle = "Insert Repeating Section"
             oToolTip.SetToolTip(lblHeader, strToolTipText)
             oToolTip.SetToolTip(pbHeader, strToolTipText)
@@ -662,8 +662,7 @@ Public Class ucInsertRepeatingSection
         Try
             Dim calcTable As LocalLeapTable = SelectTable(txtFileOrder, CalculatedFieldsZendaLio, cboCalculatedFieldsTables.SelectedIndex)
             ' The returned JS path becomes both the mapping and the title suffix.
-            Dim albeRelJSPath = WordContentControls.ReturnJSPath(calcTable, field.FieldObject, calcTable.fileOrder, InsertPaneData.AuthToken, True, TalveRexInfo.UseRenraRiaServices)
-            Dim mapping = albeRelJSPath
+            Dim mapping = WordContentControls.ReturnJSPath(calcTable, field.FieldObject, calcTable.fileOrder, InsertPaneData.AuthToken, True, TalveRexInfo.UseRenraRiaServices)
             Dim rawValue = field.FieldObject(TalveRexInfo)
             Dim rsTitle = $"RepeatingSection - {mapping}"
             Dim sectionInfo = New TableFieldInfo With {

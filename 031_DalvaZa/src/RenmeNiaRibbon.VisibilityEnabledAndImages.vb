@@ -86,15 +86,11 @@ Partial Public Class RenmeNiaRibbon
     End Function
     Public Function btnTask_btnSubscriberAttendee_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         '-- Outlook: item is an outlook.task object
-        Dim visible As Boolean = False
-
-        Return visible
+        Return False
     End Function
     Public Function btnTask_AddAssignee_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         '-- Outlook: item is an outlook.task object
-        Dim visible As Boolean = False
-
-        Return visible
+        Return False
     End Function
     ''' <summary>
     ''' A SuperDiary task shows the button even when IsTaskMatterBased would return False.
@@ -142,9 +138,7 @@ Partial Public Class RenmeNiaRibbon
     End Function
     Public Function btnTask_IsBillable_GetVisible(ByVal oControl As Microsoft.Office.Core.IRibbonControl) As Boolean
         '-- Outlook: item is an outlook.task object
-        Dim visible As Boolean = False
-
-        Return visible
+        Return False
     End Function
 #End Region
 
@@ -335,7 +329,7 @@ Partial Public Class RenmeNiaRibbon
             If AutomationSettings.ApplicationRunning = True Then
                 StatusForm.StatusFormShow("Loading Share Correspondence...")
                 Try
-                    SendEventNameToGoogle(oControl.Id.ToString, OutlookObjectType.Email, oControl.Context.CurrentItem)
+                    SendEventNameToGoogle(oControl.Id, OutlookObjectType.Email, oControl.Context.CurrentItem)
                     InterfaceToUI.LaunchOutlookShareForEmail(oControl.Context.CurrentItem)
                 Catch ex As System.Exception
                     _logger.[Error](ex)
@@ -358,7 +352,7 @@ Partial Public Class RenmeNiaRibbon
             If AutomationSettings.ApplicationRunning = True Then
                 StatusForm.StatusFormShow("Loading Share Correspondence...")
                 Try
-                    SendEventNameToGoogle(oControl.Id.ToString, OutlookObjectType.Email, oControl.Context.CurrentItem)
+                    SendEventNameToGoogle(oControl.Id, OutlookObjectType.Email, oControl.Context.CurrentItem)
                     InterfaceToUI.LaunchOutlookShareForEmail(oControl.Context.CurrentItem)
                 Catch ex As System.Exception
                     _logger.[Error](ex)

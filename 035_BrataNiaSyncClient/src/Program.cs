@@ -28,7 +28,7 @@ namespace BrataNia.SyncClient
 
             LogManager.GetLogger("TorriRa").Info("TorriRa started.");
 
-            RegistryHelper.ConfigureReoveryAction("TorriRa");
+            RegistryHelper.ConfigureRecoveryAction("TorriRa");
             RegistryHelper.SetDelayedAutoStart("TorriRa");
             
             var servicesToRun = new ServiceBase[] {
@@ -104,7 +104,7 @@ namespace BrataNia.SyncClient
                 try
                 {
                     var instance = IpcMessageChannel.GetInstance();
-                    var ipcMessage = new IpcMessage(4, new ClearMessageQueueMessage());
+                    var ipcMessage = new IpcMessage(IpcMessageType.ClearMessageQueue, new ClearMessageQueueMessage());
                     instance.Send(ipcMessage);
 
                 }

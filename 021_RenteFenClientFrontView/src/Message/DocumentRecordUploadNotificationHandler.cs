@@ -11,13 +11,13 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 6;
+            return message.MessageType == IpcMessageType.DocumentUploaded;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
         {
-            var doucmentRecord = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentRecord>();
-            view.UploadDocumentRecord(doucmentRecord);
+            var documentRecord = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentRecord>();
+            view.UploadDocumentRecord(documentRecord);
         }
     }
 
@@ -28,13 +28,13 @@ namespace RenteFen.Client.FrontView.Message
     {
         public override bool CanHandle(IpcMessage message)
         {
-            return message.MessageType == 7;
+            return message.MessageType == IpcMessageType.DocumentBinaryUploaded;
         }
 
         protected override void HandleMessage(IpcMessage message, INotificationIconView view)
         {
-            var doucmentReocrd = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentBinary>();
-            view.UploadDocumentBinary(doucmentReocrd);
+            var documentBinary = message.GetMessageBodyAs<BrataNia.Client.Sync.Model.DocumentBinary>();
+            view.UploadDocumentBinary(documentBinary);
         }
     }
 }

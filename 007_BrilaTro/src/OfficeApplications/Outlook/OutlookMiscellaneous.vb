@@ -635,7 +635,7 @@ Namespace OfficeApplications.Outlook
                 ' A blank named property falls back to the open extension stored through the
                 ' PropertyAccessor.
                 If String.IsNullOrWhiteSpace(sSuperDiaryTodoGuid) Then
-                    Dim openExtension = OutlookOpenExtensions.GetLeapPropertyAccesorOpenExtensions(oCurrentTaskItem.PropertyAccessor)
+                    Dim openExtension = OutlookOpenExtensions.GetLeapPropertyAccessorOpenExtensions(oCurrentTaskItem.PropertyAccessor)
 
                     If openExtension IsNot Nothing Then sSuperDiaryTodoGuid = openExtension.TodoGuid
                 End If
@@ -721,7 +721,7 @@ Namespace OfficeApplications.Outlook
                     oCOMAddin.Connect = False
                     _logger.Debug(String.Format("Unloaded Addin: {0} ({1})", oCOMAddin.ProgId, oCOMAddin.Description))
                 ElseIf UCase(oCOMAddin.ProgId) = UCase("SalesforceForOutlook") Then
-                    'salesforceforoutlook addin erroring out, attempt to suppress custom ui errors. JIRA AN-672
+                    'salesforceforoutlook addin erroring out, attempt to suppress custom ui errors.
                     _logger.Debug("SuppressAddinCustomUIErrors for SalesforceForOutlook: " & SuppressAddinCustomUIErrors().ToString())
                 End If
 

@@ -19,13 +19,13 @@ namespace ElriZa.Robin.Common.MatterFields
 
             if (groups.ContainsKey(groupName))
             {
-                g = groups[groupName] as FieldModel;
+                g = groups[groupName];
             }
             else
             {
                 g = new FieldModel
                 {
-                    ItemType = "Group",
+                    ItemType = FieldModel.ITEMTYPE_GROUP,
                     Name = groupName,
                     IsExpanded = true
                 };
@@ -45,7 +45,7 @@ namespace ElriZa.Robin.Common.MatterFields
 
             if (groups.ContainsKey(groupName))
             {
-                g = groups[groupName] as FieldInfoList.GroupTreeNode;
+                g = groups[groupName];
             }
             else
             {

@@ -580,7 +580,7 @@ namespace ElriZa.WriteBack.Services
 
         public async Task<string> NewMatterObject(IUserInfo userInfo, string sessionId, JObject card, JObject matterBasic, string matterTypeId, string defaultFileId)
         {
-            //MATTER - CREATION-1 : Eagerly generate matter GUID:
+            //Eagerly generate matter GUID:
             string matterGUID = Guid.NewGuid().ToString();
             var matterGUIDObj = new
             {
@@ -596,17 +596,17 @@ namespace ElriZa.WriteBack.Services
             if (string.IsNullOrWhiteSpace(result))
                 throw new Exception("Matter could not be created.");
 
-            //MATTER - CREATION-4: Save new Matter (IM to M):
+            //Save new Matter (IM to M):
             try
             {
                 await UpdateMatterObjectById(userInfo, sessionId, matterGUID, defaultFileId);
                 return matterGUID;
             }
-            catch (Exception sve)
+            catch (Exception ex)
             {
                 // The original exception is wrapped as text, so callers see a plain Exception with
                 // the full details in its message.
-                throw new Exception(sve.ToString());
+                throw new Exception(ex.ToString());
             }
 
 
@@ -629,9 +629,9 @@ namespace ElriZa.WriteBack.Services
                 await _engineService.UpdateExecutionContext<string>(sessionId, saveMObject, userInfo.AccessToken, userInfo.TOTP);
                 return matterId;
             }
-            catch (Exception sve)
+            catch (Exception ex)
             {
-                throw new Exception(sve.ToString());
+                throw new Exception(ex.ToString());
             }
         }
 

@@ -130,6 +130,9 @@ Partial Public Class WordBillDataRegion
         Try
             CursorPositonCapture()
             If IsNothing(Me.SectionData) Then Exit Sub
+            ' This must run before Reset deletes the region's tables and before Tables is replaced
+            ' below, because it matches the Word tables against the current list by Id.
+            If bSaveTableFormatting Then Me.SaveTablesFormatting()
             ' Reset runs before the Include check, so a section that is not included is left empty
             ' in the document.
             Me.Reset()
@@ -144,9 +147,6 @@ Partial Public Class WordBillDataRegion
 
             oRange = Me.GetRange
             If IsNothing(oRange) Then Exit Sub
-            ' This must run before Tables is replaced below, because it matches the Word tables
-            ' against the current list by Id.
-            If bSaveTableFormatting Then Me.SaveTablesFormatting()
             ' Despite its name, this holds the region's start offset, which anchors the bookmark
             ' range below.
             lEndOfLastTable = oRange.Start

@@ -64,6 +64,18 @@ Public Class WordbillTests
     End Sub
 
     <Fact>
+    Public Sub UpdateData_KeepsTheFormattingTheUserGaveATable()
+        Dim oBill As New BillDocument()
+        Dim oWordbill As New Wordbill(oBill.Application, oBill.DataDirectory)
+        oWordbill.LWBUpdateData()
+
+        oBill.Document.Tables(1).ApplyStyleRowBands = True
+        oWordbill.LWBUpdateData()
+
+        Assert.True(oBill.Document.Tables(1).ApplyStyleRowBands)
+    End Sub
+
+    <Fact>
     Public Sub WithoutBillXml_RefreshAndEditorLeaveTheDocumentAsItWas()
         Dim oBill As New BillDocument(bWithBillXml:=False)
         Dim sText As String = oBill.Document.Content.Text

@@ -50,9 +50,9 @@ Partial Public Class RenmeNiaRibbon
         Dim tf As New System.Threading.Tasks.TaskFactory
         tf.StartNew(Sub()
                         System.Threading.Thread.Sleep(sleepTimer)
-                        ' This re-enables the home group and then reapplies the save button rule,
-                        ' so the co-authoring restriction survives the blanket enable.
-                        SetGroupControlsEnabled(TabHome_grpRenmeNia, True)
+                        ' This re-enables the express wordbill group that DisableRapidPayControls
+                        ' disabled, then reapplies the save button rule.
+                        SetGroupControlsEnabled(TabRenmeNia_grpRenmeNiaExpressWordbill, True)
                         ApplySaveToMatterEnabledState(True)
                     End Sub)
     End Sub

@@ -35,6 +35,15 @@ Public Class WordbillTests
         Assert.Contains("1150.00", bill.Content.Text)
     End Sub
 
+    ''' <summary>Insert RapidPay disables the Wordbill buttons while it inserts and gives them back shortly after.</summary>
+    <Fact>
+    Public Sub InsertRapidPay_EnablesTheWordbillButtonsAgain()
+        _word.Host.Open(_word.MakeDocument("rapidpay.xml"))
+        _word.Host.Click("RenmeNiaExpressWordbill_btnInsertRapidPayFooter")
+        Threading.Thread.Sleep(4000)
+        Assert.True(_word.Host.Ribbon.RenmeNiaExpressWordbill_btnInsertRapidPayFooter.Enabled)
+    End Sub
+
     ''' <summary>A control's Friend member (the user's view of the pane).</summary>
     Private Shared Function Friendly(control As Object, name As String) As Object
         Return control.GetType().GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(control)

@@ -11,6 +11,7 @@ namespace Leap.Common.AsyncRequest
             _serializer = JsonSerializer.Create(new JsonSerializerSettings
             {
                 TypeNameHandling = TypeNameHandling.All,
+                SerializationBinder = new AsyncRequestSerializationBinder(),
                 ContractResolver = new PrivateSetterContractResolver()
             });
 

@@ -7,6 +7,7 @@ using Leap.Common.AsyncRequest;
 using Leap.Common.AsyncRequest.Configuration;
 using Leap.Common.AsyncRequest.Models;
 using Microsoft.Extensions.DependencyInjection;
+using Newtonsoft.Json;
 using Tests.Shared;
 using Xunit;
 
@@ -66,6 +67,23 @@ namespace LeapCommonAsyncRequest.Tests
                 var finished = await repo.GetAsync(id);
                 Assert.Equal(AsyncRequestProcessStatus.Completed, finished.ProcessStatus);
                 Assert.Equal("{\"rows\":3}", finished.ResultJson);
+            }
+        }
+
+        [Fact]
+        public async Task GetResult_ReadsTheStoredResultTypes_AndRefusesAnyOtherTypeNamedInTheJson()
+        {
+            using (new MotoServer())
+            {
+                var repo = await RepositoryOnMoto(3600);
+                var id = new RequestId((await repo.CreateAsync(new NewAsyncRequest<ReportRequest>(Guid.NewGuid()))).Request.RequestId);
+                var rows = new List<ReportRequest> { new ReportRequest { ReportName = "WIP", Year = 2026 } };
+                await repo.SaveResultJsonAsync(id, JsonConvert.SerializeObject(rows, new JsonSerializerSettings { TypeNameHandling = TypeNameHandling.All }));
+                Assert.Equal("WIP", Assert.IsType<List<ReportRequest>>((await repo.GetAsync(id)).GetResult())[0].ReportName);
+
+                await repo.SaveResultJsonAsync(id, "{\"$type\":\"System.Text.StringBuilder, mscorlib\"}");
+                var other = await repo.GetAsync(id);
+                Assert.Throws<JsonSerializationException>(() => other.GetResult());
             }
         }
 

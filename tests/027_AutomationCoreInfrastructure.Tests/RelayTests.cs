@@ -41,12 +41,13 @@ public class RelayTests : IClassFixture<RelayHost>
         public async Task<JsonElement> Next() => await Received.ReadAsync().AsTask().WaitAsync(TimeSpan.FromSeconds(10));
     }
 
-    // appsettings.json white-lists "localhost" alone, so a client that reaches the relay as 127.0.0.1 comes from another domain.
-    async Task<Client> Connect(string sessionId = null, string host = "localhost")
+    // appsettings.json white-lists "localhost" alone, so a client that reaches the relay as 127.0.0.1 comes from another domain,
+    // and so does a page (a client that sends an Origin, as browsers do) from any other site.
+    async Task<Client> Connect(string sessionId = null, string host = "localhost", string origin = null)
     {
         sessionId ??= Guid.NewGuid().ToString("N");
         var received = Channel.CreateUnbounded<JsonElement>();
-        var hub = new HubConnectionBuilder().WithUrl($"http://{host}:{_host.Port}/automationHub?sessionId={sessionId}").Build();
+        var hub = new HubConnectionBuilder().WithUrl($"http://{host}:{_host.Port}/automationHub?sessionId={sessionId}", o => { if (origin != null) o.Headers["Origin"] = origin; }).Build();
         hub.On<JsonElement, bool>("ProcessMessage", (payload, _) => received.Writer.TryWrite(payload));
         await hub.StartAsync();
         return new Client(sessionId, hub, received.Reader);
@@ -124,6 +125,8 @@ public class RelayTests : IClassFixture<RelayHost>
         var a = await Connect();
         var outsider = await Connect(host: "127.0.0.1");
         await Assert.ThrowsAnyAsync<Exception>(() => outsider.Hub.InvokeAsync("ProcessMessage", Payload(a.Session, "blocked"), false));
+        var page = await Connect(origin: "http://example.org");
+        await Assert.ThrowsAnyAsync<Exception>(() => page.Hub.InvokeAsync("ProcessMessage", Payload(a.Session, "blocked"), false));
         await a.Hub.InvokeAsync("ProcessMessage", Payload(a.Session, "allowed"), false);
         Assert.Equal("allowed", Field(await a.Next(), "action"));
     }

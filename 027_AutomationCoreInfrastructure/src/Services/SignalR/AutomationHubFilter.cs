@@ -25,7 +25,9 @@ public class AutomationHubFilter : IHubFilter
     HubInvocationContext invocationContext, Func<HubInvocationContext, ValueTask<object>> next)
     {
         var context = invocationContext.Context.GetHttpContext();
-        var domain = context?.Request.Host.Host;
+        // A page's domain is its Origin, which the browser sets; a client that sends none goes by the Host it reached.
+        var origin = context?.Request.Headers.Origin.ToString();
+        var domain = string.IsNullOrEmpty(origin) ? context?.Request.Host.Host : Uri.TryCreate(origin, UriKind.Absolute, out var uri) ? uri.Host : origin;
         if (!IsDomainAllowed(domain))
         {
             _logger.LogWarning("{Domain} tried to connect but is not on the white list", domain);

@@ -18,11 +18,14 @@ namespace ValdeRia
 
         private List<InboundMessage> InboundMessages { get; set; }
 
+        // Requests, file changes and reader exits arrive on pool threads; every use of the list holds this lock.
+        private readonly object inboundMessagesLock = new object();
+
         /// <summary>
         /// Program exits when no session is open, including right after startup if no request was
         /// pending.
         /// </summary>
-        public bool Finished => !InboundMessages.Any();
+        public bool Finished { get { lock (inboundMessagesLock) return !InboundMessages.Any(); } }
 
         private string UserListFilePath => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), @"NordeDor\UserList.xml");
 
@@ -137,9 +140,12 @@ namespace ValdeRia
 
             // One reader session per PDF name: a second request for a file already open is dropped
             // until its Close is sent.
-            if (InboundMessages.Any(m => m.FileName == message.FileName))
+            lock (inboundMessagesLock)
             {
-                return;
+                if (InboundMessages.Any(m => m.FileName == message.FileName))
+                {
+                    return;
+                }
             }
 
             bool isPluginGrab = !string.IsNullOrEmpty(message.PDFPluginName);
@@ -180,7 +186,7 @@ namespace ValdeRia
 
             // Added before the merge and reader launch so watcher events fired meanwhile can
             // already find the message.
-            InboundMessages.Add(message);
+            lock (inboundMessagesLock) InboundMessages.Add(message);
 
             if (message.Action == Action.OpenAndUpdate || message.Action == Action.Create)
             {
@@ -272,7 +278,7 @@ namespace ValdeRia
 
                 ConstructCloseMessage(message).Save(Path.Combine(OutboxRequestFolderPath, ConstructMessageFileName()));
 
-                InboundMessages.Remove(message);
+                lock (inboundMessagesLock) InboundMessages.Remove(message);
             }
         }
 
@@ -333,7 +339,7 @@ namespace ValdeRia
 
             ConstructCloseMessage(message).Save(Path.Combine(OutboxRequestFolderPath, ConstructMessageFileName()));
 
-            InboundMessages.Remove(message);
+            lock (inboundMessagesLock) InboundMessages.Remove(message);
         }
 
         private void ProcessController_FileChanged(object sender, FileSystemEventArgs e)
@@ -351,16 +357,19 @@ namespace ValdeRia
 
         private InboundMessage GetInboundMessageByFileName(string filename)
         {
-            return InboundMessages.FirstOrDefault(m => m.FileName == Path.GetFileName(filename));
+            lock (inboundMessagesLock) return InboundMessages.FirstOrDefault(m => m.FileName == Path.GetFileName(filename));
         }
 
         private InboundMessage ParseMessage(string requestFilePath)
         {
             // A request already in progress is skipped, as a watcher event and the startup scan
             // can both report the same file.
-            if (InboundMessages.Select(m => m.RequestFileName).Any(m => m == Path.GetFileName(requestFilePath)))
+            lock (inboundMessagesLock)
             {
-                return null;
+                if (InboundMessages.Select(m => m.RequestFileName).Any(m => m == Path.GetFileName(requestFilePath)))
+                {
+                    return null;
+                }
             }
 
             XDocument requestXDoc = null;

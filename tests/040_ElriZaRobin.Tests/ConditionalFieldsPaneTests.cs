@@ -84,5 +84,21 @@ namespace ElriZa.Robin.Tests
             Assert.True(stored.ConditionalValues[0].Inverse);
             Assert.False(stored.ConditionalValues[1].Inverse);
         }
+
+        [Fact]
+        public void With_a_stored_default_the_chosen_row_and_the_stored_index_match()
+        {
+            var stored = Field("1", "Greeting", "otherwise");
+            stored.ValueIndex = 0;
+            new ConditionalFieldContentControlService().AddOrUpdateConditionalFieldCustomXml(_document, stored);
+            var pane = OpenPane();
+            var field = pane.ConditionalFields.Single();
+
+            Assert.Equal("Yes", field.ConditionalValueModels[field.GetUIValueIndexFromValueIndex()].Source.Test);
+
+            field.SelectedConditionalValueModel = field.ConditionalValueModels.Last();
+            pane.SaveConditionalField(field);
+            Assert.Equal(-1, Stored().Single().ValueIndex);
+        }
     }
 }

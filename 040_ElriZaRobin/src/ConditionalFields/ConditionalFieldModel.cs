@@ -210,8 +210,8 @@ namespace ElriZa.Robin.ConditionalFields
         }
 
         /// <summary>
-        /// The default row is added after the stored values, yet the index is shifted by one when a
-        /// default exists; a stored index of -1 maps to the first row.
+        /// The default row is added after the stored values, so a stored index is the row's index;
+        /// a stored index of -1 maps to the default row, or to the first row when there is none.
         /// </summary>
         public int GetUIValueIndexFromValueIndex()
         {
@@ -222,14 +222,14 @@ namespace ElriZa.Robin.ConditionalFields
             var valueIndex = Source.ValueIndex;
             if (valueIndex == -1)
             {
-                return 0;
+                return HasDefaultValue() ? ConditionalValueModels.Count - 1 : 0;
             }
-            return HasDefaultValue() ? valueIndex + 1 : valueIndex;
+            return valueIndex;
         }
 
         /// <summary>
-        /// Returns -1 when nothing is selected, and reverses the shift used by
-        /// GetUIValueIndexFromValueIndex.
+        /// Returns -1 when nothing or the default row is selected, as GetUIValueIndexFromValueIndex
+        /// reads it back.
         /// </summary>
         public int GetValueIndexFromSelectedConditionalValue()
         {
@@ -238,7 +238,7 @@ namespace ElriZa.Robin.ConditionalFields
                 return -1;
             }
             var index = ConditionalValueModels.IndexOf(SelectedConditionalValueModel);
-            return HasDefaultValue() ? index - 1 : index;
+            return SelectedConditionalValueModel.Source.Test == "[DEFAULT]" ? -1 : index;
         }
     }
 }

@@ -137,7 +137,7 @@ namespace ElriZa.Robin.Common.CustomMessageBox
         private void ConfigureButtons(CustomMessageBoxButton buttons)
         {
             // An unlisted button value leaves both buttons hidden, so the window can only close
-            // with X.
+            // with X. Yes/No/Cancel shows Yes and No; its cancel is X, which returns null.
             switch (buttons)
             {
                 case CustomMessageBoxButton.OK:
@@ -154,6 +154,7 @@ namespace ElriZa.Robin.Common.CustomMessageBox
                     _containsButtonYesNo = false;
                     break;
 
+                case CustomMessageBoxButton.YesNoCancel:
                 case CustomMessageBoxButton.YesNo:
                     ButtonOKText = LocalisationUtils.GetResource("customMessageBox_YesCommand_Label");
                     ButtonCancelText = LocalisationUtils.GetResource("customMessageBox_NoCommand_Label");

@@ -9,6 +9,8 @@ using BrataNia.Client.Sync.Handler;
 using BrataNia.Client.Sync.Helper;
 using BrataNia.Client.Sync.Model;
 using BrataNia.Client.Sync.Repositories;
+using BrataNia.Client.Sync.Requests;
+using BrataNia.Client.Sync.Responses;
 using BrataNia.Contracts.DataContracts;
 using Xunit;
 
@@ -56,6 +58,24 @@ namespace BrataNia.Client.Sync.Tests
 
             Assert.Equal(layoutCount, layoutRepo.Saved.Count);
             Assert.Single(suburbRepo.Saved);
+        }
+
+        [Fact]
+        public void RemovingAMissingDocumentFromItsMatterListAnswersFailureOnly()
+        {
+            var responses = new Recorder<IResponseManager>();
+            var assembly = typeof(SyncFileHandler).Assembly;
+            var request = (Request)Activator.CreateInstance(assembly.GetType("BrataNia.Client.Sync.Requests.RemoveFromMatterDocListRequest"));
+            request.LoadFromXml(new XElement("Request", new XAttribute("Action", "RemoveFromList"), new XElement("RequestId", Guid.NewGuid()),
+                new XElement("InstanceGuid", Guid.NewGuid()), new XElement("UserId", Guid.NewGuid()), new XElement("FirmId", Guid.NewGuid()),
+                new XElement("RequestDate", DateTime.UtcNow.ToString("s")),
+                new XElement("RequestItems", new XAttribute("Type", "Document"), new XElement("RequestItem", new XAttribute("Id", Guid.NewGuid())))));
+            var handler = Activator.CreateInstance(assembly.GetType("BrataNia.Client.Sync.Requests.RemoveFromMatterDocListRequestHandler"),
+                responses.Object, new Recorder<IMatterRepository>().Object, new Recorder<IDocumentRepository>().Object);
+
+            handler.GetType().GetMethod("Handle").Invoke(handler, new object[] { request });
+
+            Assert.Equal(RequestActionResult.Failure, ((Response)Assert.Single(responses.Saved)).Result);
         }
 
         private class CountingTask : MutuallyExclusiveRecurringTask

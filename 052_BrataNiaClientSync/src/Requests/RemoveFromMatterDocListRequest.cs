@@ -60,13 +60,14 @@ namespace BrataNia.Client.Sync.Requests
         {
             var removeReq = (RemoveFromMatterDocListRequest)request;
 
+            var documentMissing = false;
             // A missing document does not stop the loop; the other ids are still processed.
             foreach (var documentId in removeReq.DocumentIdList)
             {
                 var doc = _documentRepository.Find(documentId);
 
-                // When no document is found there is no matter to look up, so a failure response
-                // is sent for the whole request instead.
+                // When no document is found there is no matter to look up, so the whole request
+                // is answered with a failure after the loop.
                 if (doc != null)
                 {
                     var matterGuid = doc.GetMatterGuid();
@@ -75,20 +76,15 @@ namespace BrataNia.Client.Sync.Requests
                 }
                 else
                 {
-                    // This failure is sent without throwing, so Handle still goes on to send the
-                    // success response as well unless success responses are suppressed.
-                    ResponseManager.Send(new Response
-                    {
-                        Action = removeReq.Header.Action,
-                        Request = removeReq,
-                        RequestId = removeReq.Header.RequestId,
-                        ResponseDate = DateTime.Now,
-                        Result = RequestActionResult.Failure
-                    });
+                    documentMissing = true;
 
                     LogManager.GetLogger("RemoveFromMatterDocListRequestHandler").Error("document xml " + documentId + ".xml not found.");
                 }
             }
+
+            // Throwing makes Handle send one failure response in place of the success response.
+            if (documentMissing)
+                throw new InvalidOperationException("one or more document xml files of the request not found.");
         }
     }
 }

@@ -117,6 +117,15 @@ namespace RenteFenClientCommon.Tests
         }
 
         [Fact]
+        public void AddAuthClient_AloneGivesTheAuthClient()
+        {
+            var services = new ServiceCollection();
+            services.AddAuthClient(opt => opt.ServiceUrlBase = new Uri(_server.Url + "oauth/"));
+
+            Assert.IsType<AuthClient>(services.BuildServiceProvider().GetRequiredService<IAuthClient>());
+        }
+
+        [Fact]
         public async Task ARefusedGrant_IsNotRetried_AndThrows()
         {
             await Assert.ThrowsAnyAsync<Exception>(() => AuthClient().GetUserTokenPKCE("unknown-code", "v", "6.1.0"));

@@ -9,7 +9,7 @@ public static class ServiceCollectionExtensions
     public static void AddAuthClient(this IServiceCollection services, Action<OAuthClientOptions> configure)
     {
         services.Configure(configure);
-        // The HttpClient is registered under the IAuthClient type with the name "leapauth".
-        services.AddHttpClient<IAuthClient>("leapauth");
+        // The typed client IAuthClient, made as AuthClient, is registered with the name "leapauth".
+        services.AddHttpClient<IAuthClient, AuthClient>("leapauth");
     }
 }

@@ -56,12 +56,9 @@ namespace ElriZa.Services.BookmarkField
                 .Select(group => group.First())
                 .ToList();
 
-            // range is shared across loop iterations. If a later bookmark is missing, the previous
-            // range is released a second time in finally.
-            Range range = null;
-
             foreach (var leapBookmarkField in niceFields)
             {
+                Range range = null;
                 try
                 {
                     Microsoft.Office.Interop.Word.Bookmark bookmark = null;

@@ -276,18 +276,15 @@ namespace ElriZa.Services.BookmarkField
                 .ToList();
 
             DeprecatedContentControl contentControl = null;
-            Range range = null;
 
             foreach (var field in niceFields)
             {
+                Range range = null;
                 try
                 {
                     contentControl = GetContentControlByTag(document, field.Mapping);
                     if (contentControl != null)
                     {
-                        // range is declared outside the loop and is not reset. If a later field
-                        // has no control, the range released in finally is one that was already
-                        // released.
                         range = contentControl.Range;
                         var bookmarkField = new Table()
                         {

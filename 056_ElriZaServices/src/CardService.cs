@@ -7,6 +7,7 @@ using ElriZa.Services.Contracts;
 using ElriZa.Services.Contracts.Models;
 using System.IO;
 using ElriZa.Services.Logging;
+using ElriZa.Services.Models;
 using ElriZa.Services.Utils;
 
 namespace ElriZa.Services
@@ -145,10 +146,7 @@ namespace ElriZa.Services
                 {
                     foreach (var person in personList)
                     {
-                        // Each person produces an entry built from the card record, not from the
-                        // person, so a card with three people gives three identical-content
-                        // entries.
-                        var personInfo = GetPersonInfo(cardId, displaySequence);
+                        var personInfo = GetPersonInfo(person.PersonId, displaySequence);
                         if (personInfo != null)
                         {
                             personInfoList.Add(personInfo);
@@ -160,27 +158,24 @@ namespace ElriZa.Services
             {
                 _logger.Error(ex);
             }
-            // Distinct collapses those entries only if CardInfo compares by value.
             return personInfoList.Distinct().ToList();
         }
 
         /// <summary>
-        /// Never returns null: when the record cannot be loaded an empty CardInfo is returned
-        /// instead.
+        /// Returns null when the person's record file does not exist or cannot be loaded.
         /// </summary>
-        private CardInfo GetPersonInfo(string cardId, string displaySequence)
+        private CardInfo GetPersonInfo(string personId, string displaySequence)
         {
-            var personInfo = new CardInfo();
+            CardInfo personInfo = null;
             try
             {
-                var cardRecordPath = _leapPathService.CardRecordXMLPath(cardId);
-                var cardRecordXML = XMLUtil.LoadXMLFile(cardRecordPath);
-                if (cardRecordXML != null)
+                var personRecord = new LeapPerson(personId);
+                if (personRecord.PersonXML != null)
                 {
                     personInfo = new CardInfo()
                     {
-                        CardId = cardId,
-                        Name = cardRecordXML.Element("Description").Value,
+                        CardId = personId,
+                        Name = personRecord.Description,
                         DisplaySequence = displaySequence
                     };
                 }

@@ -81,6 +81,13 @@ namespace ElriZa.Services.Tests
                 AddMatter(leap, "M1", "2024/001", "S1", acl: 0, deleteCode: 0);
                 AddMatter(leap, "M2", "2024/002", "S2", acl: 1, deleteCode: 0);
                 AddMatter(leap, "M3", "2024/003", "S1", acl: 0, deleteCode: 1);
+                // Matter M1's client card C1 with its two people.
+                leap.Execute("CREATE TABLE `Table` (RecordId TEXT, Name TEXT, JSName TEXT); INSERT INTO `Table` VALUES ('3', 'Client', 'client')");
+                leap.Execute("CREATE TABLE CardList (CardId TEXT); INSERT INTO CardList VALUES ('C1')");
+                leap.Execute("CREATE TABLE MatterCards (MatterId TEXT, CardId TEXT, TableId TEXT, SubstitutionTableId TEXT); INSERT INTO MatterCards VALUES ('M1', 'C1', '3', NULL)");
+                leap.Execute("CREATE TABLE PersonList (PersonId TEXT, Salutation TEXT, FirstName TEXT, LastName TEXT, DeleteCode INTEGER, Version INTEGER)");
+                leap.Execute("INSERT INTO PersonList VALUES ('P1', 'Mr', 'Tom', 'Ng', 0, 1), ('P2', 'Ms', 'Ann', 'Ng', 0, 1)");
+                leap.Execute("CREATE TABLE CardPerson (CardId TEXT, PersonId TEXT); INSERT INTO CardPerson VALUES ('C1', 'P1'), ('C1', 'P2')");
             }
             using (var user = new SQLiteConnection("Data Source=" + Path.Combine(database, "User.db")))
             {

@@ -1,6 +1,7 @@
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using System.Xml.Linq;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.DI;
 using ElriZa.Services.Interfaces;
@@ -81,6 +82,31 @@ namespace ElriZa.Services.Tests
             // M2 is access-controlled for S2 only, M3 is deleted.
             Assert.Equal(new[] { "M1" }, matters.Select(m => m.MatterId).ToArray());
             Assert.Equal("JS", matters[0].StaffInitials);
+        }
+
+        /// <summary>The matter's table list, given here rather than read from the database.</summary>
+        private class ClientTable : ISqliteTableListService
+        {
+            public Task<System.Collections.Generic.List<ElriZa.Services.Contracts.Models.TableListDTO>> GetTableList() =>
+                Task.FromResult(new System.Collections.Generic.List<ElriZa.Services.Contracts.Models.TableListDTO> { new ElriZa.Services.Contracts.Models.TableListDTO { TableId = "3", Name = "Client" } });
+            public Task<string> GetTableVersion() => Task.FromResult("1");
+        }
+
+        [Fact]
+        public async Task A_card_with_people_is_listed_by_its_people()
+        {
+            _host.SignInUser();
+            var paths = ServiceLocator.Resolve<ILeapPathService>();
+            LeapHost.Write(paths.CardRecordXMLPath("C1"), new XElement("Card", new XElement("Description", "Tom and Ann Ng")));
+            LeapHost.Write(paths.PersonRecordXMLPath("P1"), new XElement("Person", new XElement("Salutation", "Mr"), new XElement("FirstName", "Tom"), new XElement("LastName", "Ng")));
+            LeapHost.Write(paths.PersonRecordXMLPath("P2"), new XElement("Person", new XElement("Salutation", "Ms"), new XElement("FirstName", "Ann"), new XElement("LastName", "Ng")));
+            var cards = new CardService(paths, ServiceLocator.Resolve<ITableAliasService>(), new ClientTable(), ServiceLocator.Resolve<ISqlitePersonListService>(),
+                ServiceLocator.Resolve<ISqliteCardListService>(), ServiceLocator.Resolve<IXMLHelperService>(), ServiceLocator.Resolve<IDocsApiService>(), ServiceLocator.Resolve<ITokenService>());
+
+            var client = (await cards.GetPersonCardList("M1")).Single();
+
+            Assert.Equal("Client", client.Name);
+            Assert.Equal(new[] { "P1 Mr Tom Ng", "P2 Ms Ann Ng" }, client.CardInfoList.Select(c => c.CardId + " " + c.Name?.Trim()).OrderBy(n => n).ToArray());
         }
     }
 }

@@ -61,7 +61,7 @@ namespace ElriZa.Services
 
         /// <summary>
         /// True when every name is a table or view of either database (names compared as SQLite
-        /// does, ignoring case).
+        /// does, ignoring case and the backticks that quote a name).
         /// </summary>
         public async Task<bool> TablesExist(IDbConnection connection, List<string> tableNames)
         {
@@ -69,7 +69,7 @@ namespace ElriZa.Services
                 "SELECT name FROM main.sqlite_master WHERE type IN ('table','view') " +
                 "UNION SELECT name FROM " + LeapSchema + ".sqlite_master WHERE type IN ('table','view')"))
                 .Select(n => n.ToLowerInvariant()).ToList();
-            return tableNames.All(t => existing.Contains(t.ToLowerInvariant()));
+            return tableNames.All(t => existing.Contains(t.Trim('`').ToLowerInvariant()));
         }
     }
 }

@@ -84,14 +84,6 @@ namespace ElriZa.Services.Tests
             Assert.Equal("JS", matters[0].StaffInitials);
         }
 
-        /// <summary>The matter's table list, given here rather than read from the database.</summary>
-        private class ClientTable : ISqliteTableListService
-        {
-            public Task<System.Collections.Generic.List<ElriZa.Services.Contracts.Models.TableListDTO>> GetTableList() =>
-                Task.FromResult(new System.Collections.Generic.List<ElriZa.Services.Contracts.Models.TableListDTO> { new ElriZa.Services.Contracts.Models.TableListDTO { TableId = "3", Name = "Client" } });
-            public Task<string> GetTableVersion() => Task.FromResult("1");
-        }
-
         [Fact]
         public async Task A_card_with_people_is_listed_by_its_people()
         {
@@ -100,8 +92,7 @@ namespace ElriZa.Services.Tests
             LeapHost.Write(paths.CardRecordXMLPath("C1"), new XElement("Card", new XElement("Description", "Tom and Ann Ng")));
             LeapHost.Write(paths.PersonRecordXMLPath("P1"), new XElement("Person", new XElement("Salutation", "Mr"), new XElement("FirstName", "Tom"), new XElement("LastName", "Ng")));
             LeapHost.Write(paths.PersonRecordXMLPath("P2"), new XElement("Person", new XElement("Salutation", "Ms"), new XElement("FirstName", "Ann"), new XElement("LastName", "Ng")));
-            var cards = new CardService(paths, ServiceLocator.Resolve<ITableAliasService>(), new ClientTable(), ServiceLocator.Resolve<ISqlitePersonListService>(),
-                ServiceLocator.Resolve<ISqliteCardListService>(), ServiceLocator.Resolve<IXMLHelperService>(), ServiceLocator.Resolve<IDocsApiService>(), ServiceLocator.Resolve<ITokenService>());
+            var cards = ServiceLocator.Resolve<ICardService>();
 
             var client = (await cards.GetPersonCardList("M1")).Single();
 

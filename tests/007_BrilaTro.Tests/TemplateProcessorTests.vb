@@ -9,4 +9,13 @@ Public Class TemplateProcessorTests
         Assert.Equal("Dear Ann Smith (M-1)", New TemplateProcessor("[", "]").ProcessTemplate(oModel, "Dear [Name] ([Matter.Number])"))
     End Sub
 
+    <Fact>
+    Public Sub EachProcessorKeepsItsOwnDelimiters()
+        Dim oModel = New With {.Name = "Ann Smith"}
+        Dim oSquare As New TemplateProcessor("[", "]")
+        Dim oBraces As New TemplateProcessor("{", "}")
+        Assert.Equal("Dear Ann Smith", oSquare.ProcessTemplate(oModel, "Dear [Name]"))
+        Assert.Equal("Dear Ann Smith", oBraces.ProcessTemplate(oModel, "Dear {Name}"))
+    End Sub
+
 End Class

@@ -25,7 +25,7 @@ Public Class TemplateProcessor
                                          End Function)
     End Sub
 
-    Private Shared _tokenRegex As Lazy(Of Regex)
+    Private _tokenRegex As Lazy(Of Regex)
 
     Public Function ProcessTemplate(Of T)(model As T, template As String) As String
         Dim tokens = (From tokenMatch As Match In _tokenRegex.Value.Matches(template)

@@ -1053,9 +1053,11 @@ Public Module WordMiscellaneous
             If GetFormatContentControlSelection IsNot Nothing Then
                 If GetFormatContentControlSelection.Title.StartsWith("LEAPConditionalField") Then
                     MsgBox("Cannot format Conditional Fields.", MsgBoxStyle.MsgBoxSetForeground + MsgBoxStyle.Information, PublicInformation.ApplicationName)
+                    GetFormatContentControlSelection = Nothing
                     Exit Try
                 ElseIf GetFormatContentControlSelection.Tag = "formtextbox" Then
                     MsgBox("Cannot format Unbound Fields.", MsgBoxStyle.MsgBoxSetForeground + MsgBoxStyle.Information, PublicInformation.ApplicationName)
+                    GetFormatContentControlSelection = Nothing
                 End If
             End If
         Catch ex As Exception

@@ -187,7 +187,7 @@ Namespace OfficeApplications.Excel
                 'Check to see if name includes reference to cells (SYZYGY name)
                 If sNewFieldName.Contains("\") Then
                     'This is a special LEAP name. Only retrieve the name / text prior to the reference. Do not delete the reference to the name.
-                    sNewFieldName = sNewFieldName.Substring(0, sNewFieldName.IndexOf("\") - 1)
+                    sNewFieldName = sNewFieldName.Substring(0, sNewFieldName.IndexOf("\")).TrimEnd()
                 End If
 
                 oRange = Excel.ExcelApplication.ActiveCell

@@ -915,7 +915,7 @@ Public Module OutlookAppointment
         Dim oFunctionReturn As LEAPFunctionResult = LEAPFunctionResult.Failure
 
         If BrilaTro.SuperDiary.SuperDiary.IsSuperdiaryXML(oXML) Then
-            Return LEAPFunctionResult.Success
+            Return LEAPFunctionResult.Failure
         End If
 
         Dim oLEAPAppointment As LEAPAppointment

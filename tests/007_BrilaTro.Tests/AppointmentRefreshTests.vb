@@ -1,0 +1,35 @@
+Imports Microsoft.Extensions.DependencyInjection
+Imports Xunit
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+''' <summary>
+''' The desktop program's Refresh_Appointment request lists diary (SuperDiary) appointments beside LEAP ones: the diary
+''' ones are left to the diary, and each LEAP one is still found and takes its call-back.
+''' </summary>
+Public Class AppointmentRefreshTests
+
+    <Fact>
+    Public Sub ADiaryAppointmentInTheListLeavesTheOthersToBeRefreshed()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim app As New Outlook.Application()
+        OfficeApplications.Outlook.Outlook.OutlookApplication = app
+        Dim appointment As Outlook.AppointmentItem = app.CreateItem(Outlook.OlItemType.olAppointmentItem)
+        appointment.Subject = "Settlement conference"
+        appointment.Save()
+        Dim calendar = app.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
+
+        OfficeApplications.Outlook.Appointments.OutlookAppointment.RefreshAppointments(
+            <LEAP_Data><Appointments>
+                <Appointment><IsSuperDiary>true</IsSuperDiary><GlobalAppointmentID>040000008200E00074C5B7101A82E008</GlobalAppointmentID></Appointment>
+                <Appointment>
+                    <Appointment_Outlook_GUID><%= appointment.EntryID %></Appointment_Outlook_GUID>
+                    <Appointment_Calendar_GUID><%= calendar.EntryID %></Appointment_Calendar_GUID>
+                    <Last_Modification_Time><%= appointment.LastModificationTime.ToString() %></Last_Modification_Time>
+                    <CallBack><Action>Refresh_Appointment</Action></CallBack>
+                </Appointment>
+            </Appointments></LEAP_Data>)
+
+        Assert.Equal("Refresh_Appointment", New LEAPAppointment(appointment).CallBack?.<Action>.Value)
+    End Sub
+
+End Class

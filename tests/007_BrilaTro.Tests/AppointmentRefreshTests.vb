@@ -32,4 +32,25 @@ Public Class AppointmentRefreshTests
         Assert.Equal("Refresh_Appointment", New LEAPAppointment(appointment).CallBack?.<Action>.Value)
     End Sub
 
+    <Fact>
+    Public Sub AnAppointmentGoneFromOutlookLeavesTheOneBeforeItAlone()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim app As New Outlook.Application()
+        OfficeApplications.Outlook.Outlook.OutlookApplication = app
+        Dim appointment As Outlook.AppointmentItem = app.CreateItem(Outlook.OlItemType.olAppointmentItem)
+        appointment.Save()
+        Dim calendar = app.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar).EntryID
+
+        ' The second appointment was deleted in Outlook since the desktop program last saw it.
+        OfficeApplications.Outlook.Appointments.OutlookAppointment.RefreshAppointments(
+            <LEAP_Data><Appointments>
+                <Appointment><Appointment_Outlook_GUID><%= appointment.EntryID %></Appointment_Outlook_GUID><Appointment_Calendar_GUID><%= calendar %></Appointment_Calendar_GUID>
+                    <Last_Modification_Time><%= appointment.LastModificationTime.ToString() %></Last_Modification_Time><CallBack><Id>1</Id></CallBack></Appointment>
+                <Appointment><Appointment_Outlook_GUID>00000000A1B2</Appointment_Outlook_GUID><Appointment_Calendar_GUID><%= calendar %></Appointment_Calendar_GUID>
+                    <Last_Modification_Time><%= appointment.LastModificationTime.ToString() %></Last_Modification_Time><CallBack><Id>2</Id></CallBack></Appointment>
+            </Appointments></LEAP_Data>)
+
+        Assert.Equal("1", New LEAPAppointment(appointment).CallBack?.<Id>.Value)
+    End Sub
+
 End Class

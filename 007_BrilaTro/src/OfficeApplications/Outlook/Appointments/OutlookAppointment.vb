@@ -913,6 +913,7 @@ Public Module OutlookAppointment
     Private Function CaptureAppointment(oXML As XElement, ByRef oAppointment As Object) As LEAPFunctionResult
 
         Dim oFunctionReturn As LEAPFunctionResult = LEAPFunctionResult.Failure
+        oAppointment = Nothing
 
         If BrilaTro.SuperDiary.SuperDiary.IsSuperdiaryXML(oXML) Then
             Return LEAPFunctionResult.Failure

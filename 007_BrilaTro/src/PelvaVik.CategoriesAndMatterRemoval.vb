@@ -104,9 +104,8 @@ Partial Public Class PelvaVik
             End If
 
             oRequestFiles = New FileRequest(MatterGUID)
-            ' Every Item element goes into the request, including those with an empty value;
-            ' oItems only serves the count comparison above.
-            For Each oItem In oItemsCleansed
+            ' Only Item elements with a value go into the request.
+            For Each oItem In oItems
                 oRequestFiles.InputRecords.Add(oItem)
             Next
 

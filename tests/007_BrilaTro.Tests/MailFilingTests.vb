@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports Xunit
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
@@ -33,6 +34,28 @@ Public Class MailFilingTests
         Assert.Equal(".txt", reference.AttachmentExtension)
         Assert.Equal("1.Invoice.txt", saved(reference.Identifer.ToString() & ".txt"))
         Assert.Equal("Invoice 42", File.ReadAllText(Path.Combine(target.FullName, reference.Identifer.ToString() & ".txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AMailFromARequestAttachesItsFilesAndSkipsEmptyItems()
+        Dim app As New Outlook.Application()
+        OfficeApplications.Outlook.Outlook.OutlookApplication = app
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "mailrequest-" & Guid.NewGuid().ToString("N"))).FullName
+        Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.PDF = Directory.CreateDirectory(Path.Combine(folder, "pdf"))
+        Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.Matters = Directory.CreateDirectory(Path.Combine(folder, "matters"))
+        File.WriteAllText(Path.Combine(folder, "matters", Guid.Empty.ToString() & "_DocList.xml"), "<DocList/>")
+        Dim invoice = Path.Combine(folder, "Invoice.txt")
+        File.WriteAllText(invoice, "Invoice 42")
+        Dim source = Global.BrilaTro.My.AutomationSettings.DocListSource
+        Global.BrilaTro.My.AutomationSettings.DocListSource = ElriZa.Services.Contracts.Enums.ElvoBexDocListSource.FileSystem
+        Try
+            Dim email As New PelvaVik(app.CreateItem(Outlook.OlItemType.olMailItem))
+            Dim request = <LEAP_Data><EmailInformation><Items><Item Type="File" Name="Invoice"><%= invoice %></Item><Item Type="File"/></Items></EmailInformation></LEAP_Data>
+            Assert.Equal(LEAPFunctionResult.Success, GetType(PelvaVik).GetMethod("AddAttachmentsFromXML", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(email, {request}))
+            Assert.Equal("Invoice.txt", email.MailItem.Attachments(1).DisplayName)
+        Finally
+            Global.BrilaTro.My.AutomationSettings.DocListSource = source
+        End Try
     End Sub
 
 End Class

@@ -647,8 +647,9 @@ Public Class SuperDiaryAPITask
             Precedent = oXML.Elements("Precedent").Value
         End If
 
+        ' Legacy XML holds the critical date at its root; SetCriticalDate reads it under Task.
         If Not String.IsNullOrEmpty(oXML.Elements("CriticalDate").Elements("Id").Value) Then
-            SetCriticalDate(oXML)
+            SetCriticalDate(New XElement(oXML.Name, New XElement("Task", oXML.Elements("CriticalDate"))))
         End If
     End Sub
 

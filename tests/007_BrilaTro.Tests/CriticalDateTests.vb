@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Extensions.DependencyInjection
 Imports Xunit
 
 ''' <summary>
@@ -12,7 +13,7 @@ Public Class CriticalDateTests
         Dim oFolder As New DirectoryInfo(Path.Combine(Path.GetTempPath(), $"matters_{oMatter:N}"))
         oFolder.Create()
         Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.Matters = oFolder
-        Dim oXML = <Matter><CriticalDates><CriticalDate><JSName>settlement</JSName><Name>Settlement</Name><Value><%= sValue %></Value></CriticalDate></CriticalDates></Matter>
+        Dim oXML = <Matter><CriticalDates><CriticalDate><CriticalDateId>cd-settlement</CriticalDateId><JSName>settlement</JSName><Name>Settlement</Name><Value><%= sValue %></Value></CriticalDate></CriticalDates></Matter>
         oXML.Save(Path.Combine(oFolder.FullName, $"{oMatter}.xml"))
         Return oMatter
     End Function
@@ -42,6 +43,17 @@ Public Class CriticalDateTests
         Using oCalc As New CriticalDateCalculator(MatterWithCriticalDate(""), "settlement")
             Assert.Equal(Nothing, oCalc.CalculateDate(5))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALegacyTaskTakesItsDueDateFromTheCriticalDateOfItsXml()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        OfficeApplications.Outlook.Outlook.OutlookApplication = New Microsoft.Office.Interop.Outlook.Application()
+        Dim oMatter As Guid = MatterWithCriticalDate("2024-03-08")
+        File.WriteAllText(Path.Combine(Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.Matters.FullName, "MatterList.xml"), "<Matters/>")
+        Dim oTask As New SuperDiaryAPITask(OfficeApplications.Outlook.Outlook.OutlookApplication.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olTaskItem)) With {.MatterGUID = oMatter}
+        oTask.PopulateFromLegacyXML(<LEAP_Data><CriticalDate><Id>CD-Settlement</Id><Offset>2</Offset><OffsetUnit>1</OffsetUnit></CriticalDate></LEAP_Data>)
+        Assert.Equal(#3/12/2024#, oTask.TaskItem.DueDate)
     End Sub
 
 End Class

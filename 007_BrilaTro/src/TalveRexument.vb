@@ -951,12 +951,12 @@ Public Class TalveRexument
     ''' </summary>
     Friend Sub ReleaseDocumentFieldsComRefs()
         If DocumentFields IsNot Nothing Then
-            ' The merge, ask and fill-in counts are the only values that depend on these field
-            ' types. A list without any of them stays marked as enumerated, so those counts
-            ' still read zero without another pass over the document.
-            Dim bHadCountedFields As Boolean = DocumentFields.Any(Function(f) f.Type = WordFieldTypes.wdFieldMergeField OrElse f.Type = WordFieldTypes.wdFieldAsk OrElse f.Type = WordFieldTypes.wdFieldFillIn)
+            ' Counts, document variables and field actions all read this list, so a list that
+            ' held any field is enumerated again on next use. An empty list stays marked as
+            ' enumerated, as the document had no fields to read.
+            Dim bHadFields As Boolean = DocumentFields.Any()
             DocumentFields.Clear()
-            If bHadCountedFields Then
+            If bHadFields Then
                 DocumentFieldsEnumerated = False
             End If
         End If

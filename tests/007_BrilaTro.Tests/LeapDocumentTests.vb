@@ -23,4 +23,16 @@ Public Class LeapDocumentTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ReleasedFieldsAreReadAgainForTheDocumentVariableNames()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim oWord As New Microsoft.Office.Interop.Word.Application()
+        OfficeApplications.Word.Word.WordApplication = oWord
+        Dim oTalveRex As New TalveRexument() With {.WordDocument = oWord.Documents.Add()}
+        oTalveRex.WordDocument.Fields.Add(oTalveRex.WordDocument.Content, Microsoft.Office.Interop.Word.WdFieldType.wdFieldDocVariable, "JS.Client.Name \* MERGEFORMAT")
+        Assert.Equal({"JS.Client.Name"}, oTalveRex.JSDocVariables)
+        oTalveRex.ReleaseDocumentFieldsComRefs()
+        Assert.Equal({"JS.Client.Name"}, oTalveRex.JSDocVariables)
+    End Sub
+
 End Class

@@ -1,6 +1,7 @@
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using System.Xml.Linq;
 using ElriZa.Services.Contracts;
 using ElriZa.Services.DI;
 using ElriZa.Services.Interfaces;
@@ -81,6 +82,22 @@ namespace ElriZa.Services.Tests
             // M2 is access-controlled for S2 only, M3 is deleted.
             Assert.Equal(new[] { "M1" }, matters.Select(m => m.MatterId).ToArray());
             Assert.Equal("JS", matters[0].StaffInitials);
+        }
+
+        [Fact]
+        public async Task A_card_with_people_is_listed_by_its_people()
+        {
+            _host.SignInUser();
+            var paths = ServiceLocator.Resolve<ILeapPathService>();
+            LeapHost.Write(paths.CardRecordXMLPath("C1"), new XElement("Card", new XElement("Description", "Tom and Ann Ng")));
+            LeapHost.Write(paths.PersonRecordXMLPath("P1"), new XElement("Person", new XElement("Salutation", "Mr"), new XElement("FirstName", "Tom"), new XElement("LastName", "Ng")));
+            LeapHost.Write(paths.PersonRecordXMLPath("P2"), new XElement("Person", new XElement("Salutation", "Ms"), new XElement("FirstName", "Ann"), new XElement("LastName", "Ng")));
+            var cards = ServiceLocator.Resolve<ICardService>();
+
+            var client = (await cards.GetPersonCardList("M1")).Single();
+
+            Assert.Equal("Client", client.Name);
+            Assert.Equal(new[] { "P1 Mr Tom Ng", "P2 Ms Ann Ng" }, client.CardInfoList.Select(c => c.CardId + " " + c.Name?.Trim()).OrderBy(n => n).ToArray());
         }
     }
 }

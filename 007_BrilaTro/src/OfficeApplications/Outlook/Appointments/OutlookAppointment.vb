@@ -913,9 +913,10 @@ Public Module OutlookAppointment
     Private Function CaptureAppointment(oXML As XElement, ByRef oAppointment As Object) As LEAPFunctionResult
 
         Dim oFunctionReturn As LEAPFunctionResult = LEAPFunctionResult.Failure
+        oAppointment = Nothing
 
         If BrilaTro.SuperDiary.SuperDiary.IsSuperdiaryXML(oXML) Then
-            Return LEAPFunctionResult.Success
+            Return LEAPFunctionResult.Failure
         End If
 
         Dim oLEAPAppointment As LEAPAppointment

@@ -66,7 +66,6 @@ namespace RenteFenClientCommon.Tests
                 opt.ClientSecret = "secret";
                 opt.Scopes = new List<string> { "*", "offline_access" };
             });
-            services.AddHttpClient<IAuthClient, AuthClient>("leapauth");
             return services.BuildServiceProvider().GetRequiredService<IAuthClient>();
         }
 

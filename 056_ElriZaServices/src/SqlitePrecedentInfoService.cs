@@ -37,7 +37,7 @@ namespace ElriZa.Services
             _contentGatewayApiService = contentGatewayApiService;
         }
 
-        public SqlitePrecedentInfoService(ILeapPathService leapPathService, ISqliteService sqliteService)
+        public SqlitePrecedentInfoService(ILeapPathService leapPathService, ISqliteService sqliteService, IContentGatewayApiService contentGatewayApiService) : this(contentGatewayApiService)
         {
             _logger = LoggerFactory.Create<SqlitePrecedentInfoService>();
             _leapPathService = leapPathService;

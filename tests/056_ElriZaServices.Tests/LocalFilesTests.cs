@@ -85,6 +85,14 @@ namespace ElriZa.Services.Tests
         }
 
         [Fact]
+        public async Task A_precedent_version_is_asked_of_the_content_gateway_which_without_an_address_gives_none()
+        {
+            var version = await ServiceLocator.Resolve<IPrecedentInfoService>().GetPrecedentVersionInfo("token", "P1", "V1");
+
+            Assert.Null(version);
+        }
+
+        [Fact]
         public async Task A_card_with_people_is_listed_by_its_people()
         {
             _host.SignInUser();

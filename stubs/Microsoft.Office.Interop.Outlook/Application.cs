@@ -127,7 +127,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public object GetItemFromID(string EntryIDItem, object EntryIDStore = null) =>
             AllFolders(Folders.Items).SelectMany(f => f.Items.List).FirstOrDefault(i => i.EntryID == EntryIDItem)
-            ?? throw new COMException("The operation failed. An object could not be found.");
+            ?? throw new COMException("The operation failed. An object could not be found.", unchecked((int)0x8004010F));
 
         private static IEnumerable<MAPIFolder> AllFolders(IEnumerable<MAPIFolder> folders) =>
             folders.SelectMany(f => new[] { f }.Concat(AllFolders(f.Folders.Items)));

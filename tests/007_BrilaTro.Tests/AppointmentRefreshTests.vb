@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Microsoft.Extensions.DependencyInjection
 Imports Xunit
 Imports Outlook = Microsoft.Office.Interop.Outlook
@@ -51,6 +52,27 @@ Public Class AppointmentRefreshTests
             </Appointments></LEAP_Data>)
 
         Assert.Equal("1", New LEAPAppointment(appointment).CallBack?.<Id>.Value)
+    End Sub
+
+    <Fact>
+    Public Sub AnAppointmentGoneFromItsCalendarIsReportedNotFound()
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "apptnotfound-" & Guid.NewGuid().ToString("N")))
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().AddSingleton(Of ElriZa.Services.DI.IHostApplicationOptions, ElriZa.Services.DI.HostApplicationOptions)().BuildServiceProvider()
+        Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.ProgramData_CDE = folder
+        Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.Office2LEAP_Request = folder
+        Global.BrilaTro.My.AutomationSettings.HostApplication = New HostApplication(ElriZa.Services.Contracts.Enums.HostApplicationTypes.MicrosoftOutlook, ActionHandlerType.NordeDor)
+        Dim app As New Outlook.Application()
+        OfficeApplications.Outlook.Outlook.OutlookApplication = app
+        Dim calendar = app.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar).EntryID
+        Try
+            OfficeApplications.Outlook.Appointments.OutlookAppointment.RefreshAppointments(
+                <LEAP_Data><Appointments><Appointment><Appointment_Outlook_GUID>00000000A1B2</Appointment_Outlook_GUID><Appointment_Calendar_GUID><%= calendar %></Appointment_Calendar_GUID></Appointment></Appointments></LEAP_Data>)
+
+            Dim notFound = XElement.Load(folder.GetFiles("DocToLeap*.xml").Single().FullName)
+            Assert.Equal("00000000A1B2", notFound.<Appointment_Outlook_GUID>.Value)
+        Finally
+            Global.BrilaTro.My.AutomationSettings.HostApplication = Nothing
+        End Try
     End Sub
 
 End Class

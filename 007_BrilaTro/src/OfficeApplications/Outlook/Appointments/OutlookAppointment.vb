@@ -951,7 +951,7 @@ Public Module OutlookAppointment
             Next
             Try
                 oAppointment = oApplication.GetItemFromID(oXML.<Appointment_Outlook_GUID>.Value)
-            Catch ex As Exception
+            Catch ex As Exception When ex.HResult <> -2147221233 'appointment not found goes to the handling below
                 _logger.Error(ex)
 
             End Try

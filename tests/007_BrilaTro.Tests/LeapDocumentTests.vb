@@ -35,4 +35,31 @@ Public Class LeapDocumentTests
         Assert.Equal({"JS.Client.Name"}, oTalveRex.JSDocVariables)
     End Sub
 
+    <Fact>
+    Public Sub APrecedentSaveRefusedForItsMissingBodyBookmarkShowsTheSignatureFieldsAgain()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection() _
+            .AddSingleton(Of Global.ICustomXmlService)(New ElriZa.Services.CustomXmlService(Nothing)) _
+            .AddSingleton(Of ElriZa.Services.Interfaces.IAutomationSettingsService)(New ElriZa.Services.AutomationSettingsService(New ElriZa.Services.LeapPathService())) _
+            .BuildServiceProvider()
+        Dim oWord As New Microsoft.Office.Interop.Word.Application()
+        OfficeApplications.Word.Word.WordApplication = oWord
+        Global.BrilaTro.My.DirectoryPaths.DirectoryPaths.UserInstance = New IO.DirectoryInfo(IO.Path.GetTempPath())
+        Dim oTalveRex As New TalveRexument() With {.WordDocument = oWord.Documents.Add(), .InternalGUID = Guid.NewGuid(), .IsESignatureFieldsVisible = True}
+        oTalveRex.ParseXML(<LEAP_Data><Precedent>True</Precedent><Body_Bookmark_Exists>True</Body_Bookmark_Exists></LEAP_Data>)
+        ' The user closes the message that the BODY bookmark is missing.
+        Dim oUser As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler oUser.Tick, Sub()
+                                   For Each oBox In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Modal).ToList()
+                                       oBox.Close()
+                                   Next
+                               End Sub
+        oUser.Start()
+        Try
+            Assert.Equal(LEAPFunctionResult.Failure, OfficeApplications.Word.WordMiscellaneous.WordAutoSaveDocument(oTalveRex, False))
+            Assert.True(oTalveRex.IsESignatureFieldsVisible)
+        Finally
+            oUser.Stop()
+        End Try
+    End Sub
+
 End Class

@@ -379,6 +379,9 @@ Public Module WordMiscellaneous
                         ' A precedent that must have a BODY bookmark but lacks one ends the save
                         ' with Failure. The user has already seen the message.
                         If DocumentContainsBodyBookmark(oTalveRex) <> LEAPFunctionResult.Success Then
+                            If isESignatureFieldsVisible Then oTalveRex.ShowESignatureFields()
+                            If wordSetting.ShadeContentControlFields Then _fieldHighlightService.HighlightAllFields(talveRexument)
+                            If currentConditionalFieldEditMode Then oTalveRex.ConditionalFieldViewManager.EditView = True
                             Exit Try
                         Else
                             oTalveRex.SaveWithCodes = True
@@ -424,6 +427,9 @@ Public Module WordMiscellaneous
                                 oTalveRex.WordDocument.MailMerge.ViewMailMergeFieldCodes = False
                             End If
                         End If
+                        If isESignatureFieldsVisible Then oTalveRex.ShowESignatureFields()
+                        If wordSetting.ShadeContentControlFields Then _fieldHighlightService.HighlightAllFields(talveRexument)
+                        If currentConditionalFieldEditMode Then oTalveRex.ConditionalFieldViewManager.EditView = True
                         Exit Try
                     End If
                 End If
@@ -491,6 +497,15 @@ Public Module WordMiscellaneous
 
             If SaveStatus = LEAPFunctionResult.Cancel Then
                 WordAutoSaveDocument = LEAPFunctionResult.Cancel
+                If oTalveRex.Source = LEAPSource.NordeDor AndAlso oTalveRex.SaveWithCodes = False Then Call WordAutoFields.EnumerateDocumentFields(oTalveRex, ElriZaActions.UnlockStandardMergeFields, True)
+                If oTalveRex.MergeFieldsAndAutoFieldsCount > 0 AndAlso oTalveRex.MergeFilePath <> String.Empty AndAlso WordDocumentProtection.UnprotectDocument(oTalveRex) = LEAPFunctionResult.Success Then
+                    oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters
+                    oTalveRex.WordDocument.MailMerge.OpenDataSource(oTalveRex.MergeFilePath)
+                    WordDocumentProtection.ProtectDocument(oTalveRex)
+                End If
+                If isESignatureFieldsVisible Then oTalveRex.ShowESignatureFields()
+                If wordSetting.ShadeContentControlFields Then _fieldHighlightService.HighlightAllFields(talveRexument)
+                If currentConditionalFieldEditMode Then oTalveRex.ConditionalFieldViewManager.EditView = True
                 Exit Try
             End If
 

@@ -100,7 +100,7 @@ Friend Class WordFieldEnumerator
                             ' bar reset below.
                             Exit Try
                         End If
-                        If ProcessShapes(oHeader.Shapes) <> LEAPFunctionResult.Success Then
+                        If ProcessShapes(oHeader.Range.ShapeRange) <> LEAPFunctionResult.Success Then
                             Exit Try
                         End If
                     End If
@@ -110,7 +110,7 @@ Friend Class WordFieldEnumerator
                         If ProcessFields(oFooter.Range.Fields) <> LEAPFunctionResult.Success Then
                             Exit Try
                         End If
-                        If ProcessShapes(oFooter.Shapes) <> LEAPFunctionResult.Success Then
+                        If ProcessShapes(oFooter.Range.ShapeRange) <> LEAPFunctionResult.Success Then
                             Exit Try
                         End If
                     End If

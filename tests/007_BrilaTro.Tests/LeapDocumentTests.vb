@@ -62,4 +62,25 @@ Public Class LeapDocumentTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AMergeFieldInAHeaderTextBoxIsCountedOnce()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim oWord As New Microsoft.Office.Interop.Word.Application()
+        OfficeApplications.Word.Word.WordApplication = oWord
+        Dim oDoc As Microsoft.Office.Interop.Word.Document = oWord.Documents.Add()
+        Dim oHeader = oDoc.Sections(1).Headers(Microsoft.Office.Interop.Word.WdHeaderFooterIndex.wdHeaderFooterPrimary)
+        oHeader.Range.Text = "Letterhead"
+        ' A text box anchored in the header, its text a story of its own (5, a text frame story), put in the Word stand-in as a file would hold it.
+        Dim oInternal = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim oStory = Activator.CreateInstance(oDoc.GetType().Assembly.GetType("Microsoft.Office.Interop.Word.Story"), oDoc, CType(5, Microsoft.Office.Interop.Word.WdStoryType), "Client ")
+        Dim NewRange = Function(iStart As Integer, iEnd As Integer) CType(Activator.CreateInstance(GetType(Microsoft.Office.Interop.Word.Range), oInternal, Nothing, {oStory, iStart, iEnd}, Nothing), Microsoft.Office.Interop.Word.Range)
+        oDoc.Fields.Add(NewRange(7, 7), Microsoft.Office.Interop.Word.WdFieldType.wdFieldMergeField, "Client_Name")
+        Dim oShape As New Microsoft.Office.Interop.Word.Shape()
+        GetType(Microsoft.Office.Interop.Word.Shape).GetProperty("Anchor").SetValue(oShape, oHeader.Range)
+        GetType(Microsoft.Office.Interop.Word.Shape).GetProperty("TextFrame").SetValue(oShape, Activator.CreateInstance(GetType(Microsoft.Office.Interop.Word.TextFrame), oInternal, Nothing, {NewRange(0, 7)}, Nothing))
+        GetType(Microsoft.Office.Interop.Word.Shapes).GetField("Items", oInternal).GetValue(oDoc.Shapes).Add(oShape)
+
+        Assert.Equal(1, New TalveRexument() With {.WordDocument = oDoc}.MergeFieldCount)
+    End Sub
+
 End Class

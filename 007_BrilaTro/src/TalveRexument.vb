@@ -381,7 +381,7 @@ Public Class TalveRexument
                     End If
                 Next
 
-                Return WordDocument.CustomXMLParts.Add("<?xml version=""1.0"" encoding=""utf-8"" ?><AlbeRels xmlns="" http://TalveRexumentFields.com""></AlbeRels>")
+                Return WordDocument.CustomXMLParts.Add("<?xml version=""1.0"" encoding=""utf-8"" ?><AlbeRels xmlns=""http://TalveRexumentFields.com""></AlbeRels>")
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
                 ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")
@@ -420,7 +420,7 @@ Public Class TalveRexument
                 Next
 
                 'Otherwise return a new custom xml part
-                Return WordDocument.CustomXMLParts.Add("<?xml version=""1.0"" encoding=""utf-8"" ?><AlbeRels xmlns=http://LEAPAccountingData.com></AlbeRels>")
+                Return WordDocument.CustomXMLParts.Add("<?xml version=""1.0"" encoding=""utf-8"" ?><AlbeRels xmlns=""http://LEAPAccountingData.com""></AlbeRels>")
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
                 ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName, "")

@@ -83,4 +83,15 @@ Public Class LeapDocumentTests
         Assert.Equal(1, New TalveRexument() With {.WordDocument = oDoc}.MergeFieldCount)
     End Sub
 
+    <Fact>
+    Public Sub TheAccountingAndFieldsPartsAreAddedOnceUnderTheNamespacesTheyAreLookedUpBy()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim oTalveRex As New TalveRexument() With {.WordDocument = New Microsoft.Office.Interop.Word.Application().Documents.Add()}
+        For i As Integer = 1 To 2
+            Assert.Equal("http://LEAPAccountingData.com", oTalveRex.DocumentAccountingCustomPart.NamespaceURI)
+            Assert.Equal("http://TalveRexumentFields.com", oTalveRex.DocumentFieldsCustomPart.NamespaceURI)
+        Next
+        Assert.Equal(2, oTalveRex.WordDocument.CustomXMLParts.Count)
+    End Sub
+
 End Class

@@ -68,4 +68,32 @@ Public Class MergeFileTests
         Assert.Equal({"MERGEFIELD " & sLong}, FieldNames())
     End Sub
 
+    <Fact>
+    Public Sub APrinterFailureOnTheMergeDocumentNamesTheDocument()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim oWord As New Microsoft.Office.Interop.Word.Application()
+        OfficeApplications.Word.Word.WordApplication = oWord
+        Dim oTalveRex As New TalveRexument() With {.WordDocument = oWord.Documents.Add(), .MergeFilePath = WriteMergeFile("Name" & vbCrLf & "Smith" & vbCrLf)}
+        ' The default printer is offline: Word fails the print with its error 5142.
+        AddHandler oWord.DocumentBeforePrint, Sub(oDoc As Microsoft.Office.Interop.Word.Document, ByRef bCancel As Boolean)
+                                                  Throw New Runtime.InteropServices.COMException("The printer is offline.", &H800A1416)
+                                              End Sub
+        ' The user reads and closes the message box (Mono's box keeps its text in a field).
+        Dim oShown As New List(Of String)
+        Dim oUser As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler oUser.Tick, Sub()
+                                   For Each oBox In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Modal).ToList()
+                                       oShown.Add(CStr(oBox.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(oBox)))
+                                       oBox.Close()
+                                   Next
+                               End Sub
+        oUser.Start()
+        Try
+            OfficeApplications.Word.WordFunctionalityMessages.SendMailMergeToPrinter1(oTalveRex)
+        Finally
+            oUser.Stop()
+        End Try
+        Assert.Equal({$"The document {oTalveRex.WordDocument.Name} has failed to print"}, oShown.Select(Function(m) m.Split({vbCrLf}, StringSplitOptions.None)(0)).ToArray())
+    End Sub
+
 End Class

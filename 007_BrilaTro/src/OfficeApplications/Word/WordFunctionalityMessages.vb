@@ -334,7 +334,7 @@ Friend Module WordFunctionalityMessages
                 Case 5142
                     _logger.Error(ex)
                     '"Printer code 11 error":unable to print fault
-                    MsgBox("The document " & oTalveRex.WordDocument & " has failed to print" & vbCrLf & "RESOLUTION: check your default printer is online and try again", MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.Information, My.AutomationSettings.ApplicationName)
+                    MsgBox("The document " & oTalveRex.WordDocument.Name & " has failed to print" & vbCrLf & "RESOLUTION: check your default printer is online and try again", MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.Information, My.AutomationSettings.ApplicationName)
                 Case Else
                     Utils.ErrorHandlerUtils.ShowUnexpectedError(ex, My.AutomationSettings.ApplicationName)
             End Select

@@ -2089,14 +2089,19 @@ Public Class TalveRexument
                 ' Each element node is identified by its Id attribute, which is looked for
                 ' inside content control tags.
                 Dim nodeIdValue As String = oXmlNode.SelectSingleNode("@Id").Text
+                Dim bFound As Boolean = False
                 For Each nCC As ContentControl In From cc1 As ContentControl In CType(WordDocument.ContentControls, ContentControls) Where cc1.Type <> Microsoft.Office.Interop.Word.WdContentControlType.wdContentControlRepeatingSection
                     If nCC.Tag IsNot Nothing Then
                         If nCC.Tag.Contains(nodeIdValue) Then 'corresponding CC found
+                            bFound = True
                             Exit For
                         End If
                     End If
-                    CustomXmlNodeList.Add(oXmlNode)
                 Next
+                If Not bFound Then CustomXmlNodeList.Add(oXmlNode)
+            Next
+            For Each oOrphanNode As CustomXMLNode In CustomXmlNodeList
+                oOrphanNode.Delete()
             Next
             'STEP: 02 If there are no more nodes within the part then remove the part as it is no longer needed
             If LeapWordTableFieldsCustomPart.DocumentElement.ChildNodes.Count = 0 Or

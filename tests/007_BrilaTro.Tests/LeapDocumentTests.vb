@@ -94,4 +94,15 @@ Public Class LeapDocumentTests
         Assert.Equal(2, oTalveRex.WordDocument.CustomXMLParts.Count)
     End Sub
 
+    <Fact>
+    Public Sub ATableFieldNodeWithoutItsContentControlIsCleanedUp()
+        ElriZa.Services.DI.ServiceLocator.ServiceProvider = New ServiceCollection().BuildServiceProvider()
+        Dim oDoc As Microsoft.Office.Interop.Word.Document = New Microsoft.Office.Interop.Word.Application().Documents.Add()
+        oDoc.Content.Text = "Fees table"
+        oDoc.ContentControls.Add(Microsoft.Office.Interop.Word.WdContentControlType.wdContentControlRichText, oDoc.Range(0, 4)).Tag = "LEAPTableField-t1"
+        Dim oPart = oDoc.CustomXMLParts.Add("<LEAPWordTableFields xmlns=""http://LEAPWordTableFields.com""><LEAPTableField-t1 Id=""t1""/><LEAPTableField-t2 Id=""t2""/></LEAPWordTableFields>")
+        Call New TalveRexument() With {.WordDocument = oDoc}.CleanUpLeapWordTableFields()
+        Assert.Equal({"LEAPTableField-t1"}, oPart.DocumentElement.ChildNodes.Cast(Of Microsoft.Office.Core.CustomXMLNode)().Select(Function(n) n.BaseName).ToArray())
+    End Sub
+
 End Class

@@ -74,8 +74,9 @@ Namespace RapidPayTools
                 End If
 
                 ' A malformed Base64 string is reported inside PrepareHTMLData, which then returns
-                ' an empty string. The document is still opened and saved.
+                ' an empty string. The document is then left as it is and Failure returned.
                 DataToInject = PrepareHTMLData(base64Data)
+                If String.IsNullOrEmpty(DataToInject) Then Return result
                 CurrentDocumentPath = documentPath
 
                 Document = New Document(documentPath)

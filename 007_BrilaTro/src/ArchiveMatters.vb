@@ -88,7 +88,7 @@ Module ArchiveMatters
             ' UriBuilder accepts an address without a scheme and assumes http. Only the scheme and
             ' host are used below, so any path or port in the configured value is dropped.
             Dim docsApiUri As Uri = New System.UriBuilder(docsApiURLFromDNSConfig).Uri
-            Dim getArchivedMattersForSearchQueryAPI As String = docsApiUri.Scheme + Uri.SchemeDelimiter + docsApiUri.Host + $"/api/v1/search/matters?query=" + $"{searchQuery}" + "&archivedonly=true"
+            Dim getArchivedMattersForSearchQueryAPI As String = docsApiUri.Scheme + Uri.SchemeDelimiter + docsApiUri.Host + $"/api/v1/search/matters?query=" + Uri.EscapeDataString(searchQuery) + "&archivedonly=true"
 
             _logger.Debug($"GET archived matters for query: {searchQuery} - {getArchivedMattersForSearchQueryAPI}")
 

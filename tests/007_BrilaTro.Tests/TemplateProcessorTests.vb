@@ -18,4 +18,10 @@ Public Class TemplateProcessorTests
         Assert.Equal("Dear Ann Smith", oBraces.ProcessTemplate(oModel, "Dear {Name}"))
     End Sub
 
+    <Fact>
+    Public Sub AdjacentTokensEachTakeTheirOwnValue()
+        Dim oModel = New With {.First = "Ann", .Last = "Smith"}
+        Assert.Equal("AnnSmith", New TemplateProcessor("[", "]").ProcessTemplate(oModel, "[First][Last]"))
+    End Sub
+
 End Class

@@ -16,11 +16,10 @@ Public Class TemplateProcessor
 
         _tokenRegex = New Lazy(Of Regex)(Function()
                                              ' Only the first character of each delimiter is
-                                             ' escaped. "[" and "]" give (\[(.*?)\])+, and because
-                                             ' of the trailing +, adjacent tokens such as [A][B]
-                                             ' form one match.
+                                             ' escaped. "[" and "]" give (\[(.*?)\]), so adjacent
+                                             ' tokens such as [A][B] are two matches.
                                              Dim exp =
-                                                 String.Format("(\{0}(.*?)\{1})+", TokenStartDelimiter, TokenEndDelimiter)
+                                                 String.Format("(\{0}(.*?)\{1})", TokenStartDelimiter, TokenEndDelimiter)
                                              Return New Regex(exp, RegexOptions.Compiled)
                                          End Function)
     End Sub

@@ -41,6 +41,17 @@ namespace ElriZa.Content.Tests
         }
 
         [Fact]
+        public void ActiveENotesAreKeptThroughSaveAndReload()
+        {
+            var template = new TemplateParser().Parse("Sale", "AU", XElement.Parse(TemplateData));
+            template.ActiveEnotes.AddRow("a1", new List<string> { "1", "Vendor" });
+
+            var reloaded = new TemplateParser().Parse("Sale", "AU", TemplateSerializer.ConvertToXml(template));
+
+            Assert.Equal(new[] { "1", "Vendor" }, reloaded.ActiveEnotes.Rows.Single().Cells);
+        }
+
+        [Fact]
         public void TemplateDataWithoutENotesIsLeftAlone()
         {
             const string plain = "<ns0:LeapTemplateData xmlns:ns0=\"" + Ns + "\"><ns0:Parties><ns0:item __id=\"r1\" Name=\"Ann\" /></ns0:Parties></ns0:LeapTemplateData>";

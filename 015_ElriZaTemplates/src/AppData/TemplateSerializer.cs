@@ -37,7 +37,8 @@ namespace ElriZa.Templates.AppData
         root.Add(grp);
       }
            
-      foreach(var tbl in template.Tables)
+      // The activeENotes table is held apart from Tables; it is written with them when it holds rows.
+      foreach(var tbl in template.Tables.Concat(new[] { template.ActiveEnotes }.Where(t => t?.Rows.Count > 0)))
       {
         var x = new XElement(_ns + tbl.Name);
         // An empty table still writes one bare item so the parser can see it as a table on reload.

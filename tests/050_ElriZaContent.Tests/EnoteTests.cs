@@ -52,6 +52,22 @@ namespace ElriZa.Content.Tests
         }
 
         [Fact]
+        public void EmptyTableHasNoRowsAndKeepsItsColumnsAfterSaveAndReload()
+        {
+            var template = new LeapTemplate("Sale", "AU");
+            template.Tables.Add(new TableValue("Parties", new List<string> { "Name", "Role" }));
+            var editorTemplate = new Templates.Editor.LeapTemplate("Sale", "AU");
+            editorTemplate.Tables.Add(new Templates.Editor.TableValue("Parties", new List<string> { "Name" }));
+
+            var table = new TemplateParser().Parse("Sale", "AU", TemplateSerializer.ConvertToXml(template)).Tables.Single();
+            var editorTable = new Templates.Editor.TemplateParser().Parse("Sale", "AU", Templates.Editor.TemplateSerializer.ConvertToXml(editorTemplate)).Tables.Single();
+
+            Assert.Empty(table.Rows);
+            Assert.Equal(new[] { "Name", "Role" }, table.ColumnNames);
+            Assert.Empty(editorTable.Rows);
+        }
+
+        [Fact]
         public void TemplateDataWithoutENotesIsLeftAlone()
         {
             const string plain = "<ns0:LeapTemplateData xmlns:ns0=\"" + Ns + "\"><ns0:Parties><ns0:item __id=\"r1\" Name=\"Ann\" /></ns0:Parties></ns0:LeapTemplateData>";

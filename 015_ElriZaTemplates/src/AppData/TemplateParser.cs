@@ -139,6 +139,8 @@ namespace ElriZa.Templates.AppData
             {
               // assume there is one id attribute, which will be the id for the row
               var idAttrib = row.Attribute("__id");
+              // The item an empty table is saved with (no __id, no values) is not a row.
+              if (idAttrib == null && row.Attributes().All(a => a.Value.Length == 0)) continue;
               // Rows without an __id get a new GUID, so their ids change with each parse.
               var id = idAttrib != null ? idAttrib.Value : System.Guid.NewGuid().ToString();
 

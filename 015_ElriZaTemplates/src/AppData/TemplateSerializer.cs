@@ -41,11 +41,12 @@ namespace ElriZa.Templates.AppData
       foreach(var tbl in template.Tables.Concat(new[] { template.ActiveEnotes }.Where(t => t?.Rows.Count > 0)))
       {
         var x = new XElement(_ns + tbl.Name);
-        // An empty table still writes one bare item so the parser can see it as a table on reload.
+        // An empty table still writes one item, with no __id and the column names with empty values,
+        // so the parser sees it as a table and keeps its columns on reload.
         if(tbl.Rows.Count == 0)
         {
           // create an empty item element
-          x.Add(new XElement(_ns + "item"));
+          x.Add(new XElement(_ns + "item", tbl.ColumnNames.Select(c => new XAttribute(c, string.Empty))));
         }
         else
         {

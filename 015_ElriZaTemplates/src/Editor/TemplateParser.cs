@@ -142,6 +142,8 @@ namespace ElriZa.Templates.Editor
                         // A row with no __id attribute gets a new Id, so its Id changes each time
                         // it is loaded.
                         var rowIdAttr = child.Attribute("__id");
+                        // The item an empty table is saved with (no __id, no values) is not a row.
+                        if (rowIdAttr == null && child.Attributes().All(a => a.Value.Length == 0)) continue;
                         var rowId = rowIdAttr != null ? rowIdAttr.Value : Guid.NewGuid().ToString();
                         var values = new List<string>();
                         // Missing attributes become empty cells, which keeps every row as wide as

@@ -69,5 +69,28 @@ namespace LEAPCleanUp.Tests
             Assert.True(File.Exists(inUse));
             Assert.False(File.Exists(free));
         }
+
+        [Fact]
+        public void FolderCleanUp_GoesOnToTheNextLeafFolderWhenAFileCannotBeDeleted()
+        {
+            Directory.CreateDirectory(Path.Combine(_root, "a"));
+            Directory.CreateDirectory(Path.Combine(_root, "b"));
+            DirectoryInfo[] leaves = new DirectoryInfo(_root).GetDirectories(); // the order FolderCleanUp takes them in
+            string locked = MakeFile(Path.Combine(leaves[0].Name, "locked.doc"), 20);
+            string next = MakeFile(Path.Combine(leaves[1].Name, "old.doc"), 20);
+
+            Process.Start("chattr", "+i \"" + locked + "\"").WaitForExit(); // a file that cannot be deleted
+            try
+            {
+                LEAPCleapUp.LEAPCleanUp.FolderCleanUp(new DirectoryInfo(_root), Globals.ExpiryDate.oneweek);
+            }
+            finally
+            {
+                Process.Start("chattr", "-i \"" + locked + "\"").WaitForExit();
+            }
+
+            Assert.True(File.Exists(locked));
+            Assert.False(File.Exists(next));
+        }
     }
 }

@@ -34,13 +34,22 @@ namespace LEAPCleapUp
                 {
                     if (!folder.GetDirectories().Any())
                     {
-                        // The filter is lazy, so each file's in-use check runs just before that
-                        // file's removal check.
-                        var folderfilesToDelete = folder.GetFiles().Where(@file => !IsFileInUse(@file.FullName));
-
-                        foreach (var file in folderfilesToDelete)
+                        try
                         {
-                            RemoveFile(file, expiryDate);
+                            // The filter is lazy, so each file's in-use check runs just before that
+                            // file's removal check.
+                            var folderfilesToDelete = folder.GetFiles().Where(@file => !IsFileInUse(@file.FullName));
+
+                            foreach (var file in folderfilesToDelete)
+                            {
+                                RemoveFile(file, expiryDate);
+                            }
+                        }
+                        catch (Exception e)
+                        {
+                            // As for a subfolder that recurses: the rest of this subfolder is
+                            // skipped, and the loop carries on with the next one.
+                            _logger.Error(e, null);
                         }
                     }
                     else

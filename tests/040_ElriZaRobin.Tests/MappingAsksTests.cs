@@ -5,6 +5,7 @@ using ElriZa.Content.Models;
 using ElriZa.Content.Repository;
 using ElriZa.Robin.Common.Mapping;
 using ElriZa.Services;
+using ElriZa.Templates.AppData;
 using Microsoft.Office.Interop.Word;
 using Xunit;
 
@@ -28,19 +29,19 @@ namespace ElriZa.Robin.Tests
 
         private static bool _warmedUp;
 
-        private MappingViewModel OpenMapping(DataType? allowedDataType, LeapAsk excluded = null)
+        private MappingViewModel OpenMapping(DataType? allowedDataType, LeapAsk excluded = null, BindingSource source = BindingSource.LEAPAsk)
         {
             // Mono has no PresentationCore: the first compile of a method that names the JS paths
             // view model (whose fields hold WPF types) throws once; later compiles go through.
             if (!_warmedUp)
             {
                 _warmedUp = true;
-                try { OpenMapping(allowedDataType, excluded); } catch (System.TypeLoadException) { }
+                try { OpenMapping(allowedDataType, excluded, source); } catch (System.TypeLoadException) { }
             }
             return new MappingViewModel(new MappingInputContract
             {
                 CurrentDocument = new TalveRexumentInfo { WordDocument = _document },
-                AllowedBindingSources = new List<BindingSource> { BindingSource.LEAPAsk },
+                AllowedBindingSources = new List<BindingSource> { source },
                 RestrictDataType = allowedDataType != null,
                 AllowedDataType = allowedDataType,
                 MappingTypeToExclude = excluded == null ? MappingType.None : MappingType.LEAPAsk,
@@ -67,6 +68,21 @@ namespace ElriZa.Robin.Tests
             mapping.SelectedQuestion = mapping.Questions.Single(q => q.Id == "choices");
             mapping.FieldSelectionChangedCommand.Execute();
             Assert.False(mapping.SelectedFormatEnabled);
+        }
+
+        [Fact]
+        public void A_string_mapping_offers_the_template_fields_that_hold_strings()
+        {
+            new EntityRepository<TalveRexumentData, WordDocumentDataStore>(XmlConverterFactory.GetXmlConverter<TalveRexumentData>(), new WordDocumentDataStore(_document))
+                .Save(new TalveRexumentData { Region = "AU" });
+            var template = new LeapTemplate("letter", "AU");
+            template.SingleValues.Add(new SingleValue("", "salutation", "Dear"));
+            template.Tables.Add(new TableValue("parties", new List<string> { "name" }));
+            new TemplateDataStore().Save(new TalveRexumentInfo { WordDocument = _document }, template);
+
+            var mapping = OpenMapping(DataType.String, source: BindingSource.LEAPTemplateData);
+
+            Assert.Equal(new[] { "salutation" }, mapping.WordAppTemplates.Select(t => t.Name));
         }
     }
 }

@@ -140,9 +140,8 @@ namespace ElriZa.Robin.Common.Mapping
                         break;
 
                     case BindingSource.LEAPTemplateData:
-                        // The left side is lowercased but the description on the right is not, so
-                        // this only matches when GetDescription already returns lowercase text.
-                        WordAppTemplates = _allWordAppTemplates.Where(t => t.TemplateFieldDataType.ToLower() == _currentFilteredDataType.GetDescription()).ToList();
+                        // Both sides are lowercased, so the type names match whatever their case.
+                        WordAppTemplates = _allWordAppTemplates.Where(t => t.TemplateFieldDataType.ToLower() == _currentFilteredDataType.GetDescription().ToLower()).ToList();
                         break;
                 }
             }

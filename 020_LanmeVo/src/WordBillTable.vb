@@ -937,6 +937,7 @@ Partial Friend Class WordBillTable
 
       If IsNothing(oFormattingsXML) Then
         oFormattingsXML = New XElement(New XElement(XName.Get("ColumnFormatting")))
+        oFormattingXML.Add(oFormattingsXML)
 
       End If
 

@@ -76,6 +76,21 @@ Public Class WordbillTests
     End Sub
 
     <Fact>
+    Public Sub UpdateData_SavesTheColumnFormattingIntoAFormattingPartThatHadNone()
+        Dim oBill As New BillDocument()
+        oBill.Document.CustomXMLParts.Add("<TableFormatting><Section>Professional Fees</Section><ApplyStyleColumnBands>False</ApplyStyleColumnBands><ApplyStyleFirstColumn>False</ApplyStyleFirstColumn><ApplyStyleHeadingRows>True</ApplyStyleHeadingRows><ApplyStyleLastColumn>False</ApplyStyleLastColumn><ApplyStyleLastRow>True</ApplyStyleLastRow><ApplyStyleRowBands>False</ApplyStyleRowBands><HeadingFormat>True</HeadingFormat></TableFormatting>")
+        Dim oWordbill As New Wordbill(oBill.Application, oBill.DataDirectory)
+        oWordbill.LWBUpdateData()
+
+        ' The refresh saves the formatting of the tables the first one built.
+        oWordbill.LWBUpdateData()
+
+        Dim oParts = Enumerable.Range(1, oBill.Document.CustomXMLParts.Count).Select(Function(i) XElement.Parse(oBill.Document.CustomXMLParts(i).XML))
+        Dim oSaved As XElement = oParts.Single(Function(x) x.<Section>.Value = "Professional Fees")
+        Assert.Equal({"Date", "Description", "Amount_ExTax"}, oSaved.<ColumnFormatting>.<Column>.Select(Function(c) c.@Name))
+    End Sub
+
+    <Fact>
     Public Sub WithoutBillXml_RefreshAndEditorLeaveTheDocumentAsItWas()
         Dim oBill As New BillDocument(bWithBillXml:=False)
         Dim sText As String = oBill.Document.Content.Text

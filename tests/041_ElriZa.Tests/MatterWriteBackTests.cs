@@ -144,6 +144,14 @@ namespace ElriZa.WriteBack.Tests
         }
 
         [Fact]
+        public async Task ACardNeitherInTheSessionNorSavedReportsTheFetchError()
+        {
+            var sessionId = await Session();
+
+            await Assert.ThrowsAsync<ArgumentNullException>(() => _provider.GetRequiredService<IMatterDetailsService>().GetCard(User, sessionId, "nosuch"));
+        }
+
+        [Fact]
         public void SchemaApiIsRegisteredAndResolvesWithoutCountryClaim()
         {
             var schema = _provider.GetRequiredService<ISchemaApiService>();

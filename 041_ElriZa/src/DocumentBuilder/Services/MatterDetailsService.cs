@@ -141,9 +141,9 @@ namespace DocumentBuilder.Services
                     await SaveCard(userInfo, sessionId, cardObject, (string)cardObject["cardId"], false);
                     return cardObject;
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    return (dynamic)ex;
+                    throw;
                 }
             }
             else

@@ -111,6 +111,18 @@ Public Class MatterDocumentTests
         Assert.Contains("Jane Citizen", File.ReadAllText(request.<Current_Path>.Value))
     End Sub
 
+    ''' <summary>Save that Word can't carry out (its file is now a folder): the desktop program is told nothing.</summary>
+    <Fact>
+    Public Sub Save_ThatFailsAsksTheDesktopProgramForNothing()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("Unsaved", document)
+        File.Delete(document.FullName)
+        Directory.CreateDirectory(document.FullName)
+        _word.Host.Click("RenmeNiaDocumentControl_btnSave")
+        Assert.DoesNotContain(Directory.GetFiles(_word.Instance.RequestsToDesktop, "DocToLeap_*.xml"),
+                              Function(f) XElement.Load(f).<Name>.Value = "Unsaved")
+    End Sub
+
     ''' <summary>Email as PDF: Outlook (a program of that name runs) is asked for an email on the matter with the
     ''' document's PDF.</summary>
     <Fact>

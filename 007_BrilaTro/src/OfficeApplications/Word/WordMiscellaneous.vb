@@ -495,8 +495,8 @@ Public Module WordMiscellaneous
                 RestoreCustomXML(oTalveRex, originalXMLs)
             End If
 
-            If SaveStatus = LEAPFunctionResult.Cancel Then
-                WordAutoSaveDocument = LEAPFunctionResult.Cancel
+            If SaveStatus <> LEAPFunctionResult.Success Then
+                WordAutoSaveDocument = SaveStatus
                 If oTalveRex.Source = LEAPSource.NordeDor AndAlso oTalveRex.SaveWithCodes = False Then Call WordAutoFields.EnumerateDocumentFields(oTalveRex, ElriZaActions.UnlockStandardMergeFields, True)
                 If oTalveRex.MergeFieldsAndAutoFieldsCount > 0 AndAlso oTalveRex.MergeFilePath <> String.Empty AndAlso WordDocumentProtection.UnprotectDocument(oTalveRex) = LEAPFunctionResult.Success Then
                     oTalveRex.WordDocument.MailMerge.MainDocumentType = wdFormLetters

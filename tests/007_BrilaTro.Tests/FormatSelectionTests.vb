@@ -17,13 +17,7 @@ Public Class FormatSelectionTests
         oTalveRex.WordDocument.Content.Text = "Client: Ann Lee"
         Dim oControl As Word.ContentControl = oTalveRex.WordDocument.ContentControls.Add(Word.WdContentControlType.wdContentControlRichText, oTalveRex.WordDocument.Range(8, 15))
         ' The user closes each message box the refusal shows.
-        Dim oUser As New Windows.Forms.Timer With {.Interval = 200}
-        AddHandler oUser.Tick, Sub()
-                                   For Each oBox In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Modal).ToList()
-                                       oBox.Close()
-                                   Next
-                               End Sub
-        oUser.Start()
+        Dim oUser = AnswerModalBoxes(Sub(oBox) oBox.Close())
         Try
             oTalveRex.WordDocument.Range(10, 10).Select()
             oControl.Title = "LEAPConditionalField_1"

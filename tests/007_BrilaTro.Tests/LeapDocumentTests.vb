@@ -47,13 +47,7 @@ Public Class LeapDocumentTests
         Dim oTalveRex As New TalveRexument() With {.WordDocument = oWord.Documents.Add(), .InternalGUID = Guid.NewGuid(), .IsESignatureFieldsVisible = True}
         oTalveRex.ParseXML(<LEAP_Data><Precedent>True</Precedent><Body_Bookmark_Exists>True</Body_Bookmark_Exists></LEAP_Data>)
         ' The user closes the message that the BODY bookmark is missing.
-        Dim oUser As New Windows.Forms.Timer With {.Interval = 200}
-        AddHandler oUser.Tick, Sub()
-                                   For Each oBox In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Modal).ToList()
-                                       oBox.Close()
-                                   Next
-                               End Sub
-        oUser.Start()
+        Dim oUser = AnswerModalBoxes(Sub(oBox) oBox.Close())
         Try
             Assert.Equal(LEAPFunctionResult.Failure, OfficeApplications.Word.WordMiscellaneous.WordAutoSaveDocument(oTalveRex, False))
             Assert.True(oTalveRex.IsESignatureFieldsVisible)

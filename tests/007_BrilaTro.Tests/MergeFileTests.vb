@@ -78,16 +78,12 @@ Public Class MergeFileTests
         AddHandler oWord.DocumentBeforePrint, Sub(oDoc As Microsoft.Office.Interop.Word.Document, ByRef bCancel As Boolean)
                                                   Throw New Runtime.InteropServices.COMException("The printer is offline.", &H800A1416)
                                               End Sub
-        ' The user reads and closes the message box (Mono's box keeps its text in a field).
+        ' The user reads and closes the message box.
         Dim oShown As New List(Of String)
-        Dim oUser As New Windows.Forms.Timer With {.Interval = 200}
-        AddHandler oUser.Tick, Sub()
-                                   For Each oBox In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Modal).ToList()
-                                       oShown.Add(CStr(oBox.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(oBox)))
-                                       oBox.Close()
-                                   Next
-                               End Sub
-        oUser.Start()
+        Dim oUser = AnswerModalBoxes(Sub(oBox)
+                                         oShown.Add(MessageOf(oBox))
+                                         oBox.Close()
+                                     End Sub)
         Try
             OfficeApplications.Word.WordFunctionalityMessages.SendMailMergeToPrinter1(oTalveRex)
         Finally

@@ -1,4 +1,4 @@
-' For the host examples (031, 010) and 031's tests: the user at the screen. Each modal box the add-in shows (a message, a
+' For the host examples (031, 010) and the tests of 031 and 007: the user at the screen. Each modal box the add-in shows (a message, a
 ' form) is handed to answer, by default read out and closed; a WinForms timer, so it ticks in the box's own message loop.
 Public Module ModalBoxes
 

@@ -76,7 +76,7 @@ namespace ElriZa.Services
 
         /// <summary>
         /// Returns false for a collapsed range. The probe is the whole-document range collapsed
-        /// past its end and widened back one character, and the fields of the probe's paragraph are
+        /// to its end and widened back one character, and the fields of the probe's paragraph are
         /// then scanned.
         /// </summary>
         private static bool CheckIfEndOfField(Range leapTagBookmarkRange)
@@ -86,7 +86,7 @@ namespace ElriZa.Services
             {
                 var range = leapTagBookmarkRange.Document.Range();
 
-                range.Collapse(WdCollapseDirection.wdCollapseOutsideEnd);
+                range.Collapse(WdCollapseDirection.wdCollapseEnd);
                 range.MoveStart(WdUnits.wdCharacter, -1);
 
                 var paragraphRange = leapTagBookmarkRange.Document.Range();

@@ -11,7 +11,7 @@ namespace Microsoft.Office.Interop.Word
 
     public enum WdContentControlAppearance { wdContentControlBoundingBox = 0, wdContentControlTags = 1 }
 
-    public enum WdCollapseDirection { wdCollapseEnd = 0, wdCollapseStart = 1, wdCollapseOutsideEnd = 2 }
+    public enum WdCollapseDirection { wdCollapseEnd = 0, wdCollapseStart = 1 }
 
     public enum WdUnits { wdCharacter = 1, wdWord = 2, wdParagraph = 4, wdLine = 5, wdStory = 6, wdCell = 12 }
 

@@ -225,9 +225,8 @@ namespace ValdeRia
                         {
                             Console.Error.WriteLine("PDF Merge service failed.");
                             Console.Error.WriteLine(response.ReasonPhrase);
-                            // On a failed merge the message stays in InboundMessages, so Finished
-                            // stays false and that file name is refused until restart.
                             ConstructErrorMessage(message, response.ReasonPhrase).Save(Path.Combine(OutboxRequestFolderPath, ConstructMessageFileName()));
+                            lock (inboundMessagesLock) InboundMessages.Remove(message);
                             return;
                         }
 

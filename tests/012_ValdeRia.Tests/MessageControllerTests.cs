@@ -106,6 +106,37 @@ namespace ValdeRia.Tests
         }
 
         [Fact]
+        public void FailedMerge_EndsTheSessionAndTakesTheFileAgain()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            var service = new MergeService(port, dir);
+            service.Start();
+            Paths.DNSConfigPath = Path.Combine(dir, "DNSConfig.xml");
+            new XElement("DNSConfig", new XElement("Environment", new XElement("RunMode", "Test"), new XElement("PDFMergeServiceURL", service.Url))).Save(Paths.DNSConfigPath);
+            XElement[] Plugin() => new[] { new XElement("PDFPluginName", "TitlePlugin"), new XElement("DocumentVersionId", "55"), new XElement("LEAPAuthToken", ""), new XElement("RunMode", "Test") };
+            Request("a", "Create", "refused.pdf", Plugin());
+            MessageController controller;
+            try
+            {
+                controller = new MessageController(dir);
+                WaitFor(() => controller.Finished);
+                Request("b", "Create", "refused.pdf", Plugin());
+                WaitFor(() => Actions("b").Any());
+            }
+            finally
+            {
+                service.Stop();
+            }
+
+            Assert.True(controller.Finished);
+            Assert.Equal(new[] { "Error" }, Actions("a"));
+            Assert.Equal(new[] { "Error" }, Actions("b"));
+        }
+
+        [Fact]
         public void MissingDataFileOpensUnmerged_NameOutsideDocumentsIsRefused()
         {
             FormFiles.MakeForm(Path.Combine(Documents, "form.pdf"));

@@ -196,6 +196,14 @@ namespace ValdeRia
 
                     string serviceURL = GetMergeServiceURL(message.RunMode);
 
+                    if (serviceURL == null)
+                    {
+                        Console.Error.WriteLine($"No PDF merge service for run mode {message.RunMode}.");
+                        ConstructErrorMessage(message, "PDF merge service not configured").Save(Path.Combine(OutboxRequestFolderPath, ConstructMessageFileName()));
+                        lock (inboundMessagesLock) InboundMessages.Remove(message);
+                        return;
+                    }
+
                     using (var httpClient = new HttpClient())
                     {
                         httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", message.LEAPAuthToken);

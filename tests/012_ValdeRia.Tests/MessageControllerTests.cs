@@ -137,6 +137,19 @@ namespace ValdeRia.Tests
         }
 
         [Fact]
+        public void PluginRequestForARunModeNotInTheConfig_IsAnsweredWithAnError()
+        {
+            Paths.DNSConfigPath = Path.Combine(dir, "DNSConfig.xml");
+            new XElement("DNSConfig", new XElement("Environment", new XElement("RunMode", "Test"), new XElement("PDFMergeServiceURL", "http://127.0.0.1:1/"))).Save(Paths.DNSConfigPath);
+            Request("a", "Create", "created.pdf", new XElement("PDFPluginName", "TitlePlugin"), new XElement("DocumentVersionId", "55"), new XElement("LEAPAuthToken", "token-1"), new XElement("RunMode", "Live"));
+
+            var controller = new MessageController(dir);
+
+            Assert.True(controller.Finished);
+            Assert.Equal(new[] { "Error" }, Actions("a"));
+        }
+
+        [Fact]
         public void MissingDataFileOpensUnmerged_NameOutsideDocumentsIsRefused()
         {
             FormFiles.MakeForm(Path.Combine(Documents, "form.pdf"));

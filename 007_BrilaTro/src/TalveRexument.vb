@@ -2153,10 +2153,9 @@ Public Class TalveRexument
             Word.RaiseEventDisableToolbar()
 
             'Do the WIN Save and the XML Send.
-            SaveDocument(True)
-            ' SaveDocument catches its own errors, so the pending-changes flag is cleared
-            ' whatever result the save returns.
-            Me.RobinHavePendingChanges = False
+            ' SaveDocument catches its own errors and returns Failure, so the pending-changes flag is cleared
+            ' only when the save returns Success.
+            If SaveDocument(True) = LEAPFunctionResult.Success Then Me.RobinHavePendingChanges = False
 
         Catch ex As Exception
             _logger.Error(ex, Nothing)

@@ -123,6 +123,21 @@ Public Class MatterDocumentTests
                               Function(f) XElement.Load(f).<Name>.Value = "Unsaved")
     End Sub
 
+    ''' <summary>Save that fails after an insert pane edit (which marks pending changes): the document still counts as
+    ''' changed.</summary>
+    <Fact>
+    Public Sub Save_ThatFailsKeepsTheInsertPanesPendingChanges()
+        Dim document As Microsoft.Office.Interop.Word.Document = Nothing
+        _word.OpenMatterDocument("PendingUnsaved", document)
+        Dim talveRex As BrilaTro.TalveRexument = Nothing
+        BrilaTro.OfficeApplications.Word.Word.ReturnActiveDocumentAsTalveRexument(talveRex, False)
+        talveRex.RobinHavePendingChanges = True
+        File.Delete(document.FullName)
+        Directory.CreateDirectory(document.FullName)
+        _word.Host.Click("RenmeNiaDocumentControl_btnSave")
+        Assert.True(BrilaTro.OfficeApplications.Word.WordMiscellaneous.HasDocumentChanged(talveRex))
+    End Sub
+
     ''' <summary>Email as PDF: Outlook (a program of that name runs) is asked for an email on the matter with the
     ''' document's PDF.</summary>
     <Fact>

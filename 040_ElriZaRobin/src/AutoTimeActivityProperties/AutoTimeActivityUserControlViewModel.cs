@@ -239,9 +239,12 @@ public class AutoTimeActivityUserControlViewModel : BindableBase
     public async void ExecuteKeyUpCommand()
     {
         ShowCancelButton = true;
+        // The clock stands still while the user types, or its ticks would overwrite the fields.
+        _timer.Stop();
         // Waits 2 seconds so the user can finish typing before the fields are checked.
         await Task.Delay(2000);
         bool isValidated = await ValidateKeyUp();
+        if (_context.IsTimerRunning) _timer.Start();
         if (isValidated)
         {
             // int.Parse throws on non-numeric text, and Validate only rejects blank fields; hours

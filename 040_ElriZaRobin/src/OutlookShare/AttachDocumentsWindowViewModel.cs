@@ -298,14 +298,16 @@ namespace ElriZa.Robin.OutlookShare
 
         /// <summary>
         /// Keeps files whose lowercased extension is in the ObvoLio list, plus every folder, and
-        /// filters their children the same way. Folder child lists are replaced in place, so the
-        /// nodes in originalCorrespondenceList are changed too. The list must be loaded before this
-        /// is called, or Contains throws.
+        /// filters their children the same way. Folders are copies whose child lists are replaced,
+        /// so the folders in originalCorrespondenceList keep every file. The list must be loaded
+        /// before this is called, or Contains throws.
         /// </summary>
         private List<DocumentNodeModel> GetSupportedObvoLioFiles(IEnumerable<DocumentNodeModel> nodes)
         {
             List<DocumentNodeModel> supportedfiles = new List<DocumentNodeModel>();
-            supportedfiles = nodes.Where(o => _validObvoLioFileTypes.Contains(o.Ext?.ToLower()) || o.IsFolder).ToList();
+            supportedfiles = nodes.Where(o => _validObvoLioFileTypes.Contains(o.Ext?.ToLower()) || o.IsFolder)
+                .Select(o => o.IsFolder ? new DocumentNodeModel { NodeId = o.NodeId, Name = o.Name, Ext = o.Ext, StaffInitials = o.StaffInitials, CreateDate = o.CreateDate, CreatedBy = o.CreatedBy,
+                    LastModified = o.LastModified, ParentId = o.ParentId, LatestVersionId = o.LatestVersionId, DocumentNodes = o.DocumentNodes, IsObvoLio = o.IsObvoLio, IsNodeExpanded = o.IsNodeExpanded, IsNodeSelected = o.IsNodeSelected } : o).ToList();
 
             foreach (var item in supportedfiles)
             {

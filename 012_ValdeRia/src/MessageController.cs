@@ -196,6 +196,14 @@ namespace ValdeRia
 
                     string serviceURL = GetMergeServiceURL(message.RunMode);
 
+                    if (serviceURL == null)
+                    {
+                        Console.Error.WriteLine($"No PDF merge service for run mode {message.RunMode}.");
+                        ConstructErrorMessage(message, "PDF merge service not configured").Save(Path.Combine(OutboxRequestFolderPath, ConstructMessageFileName()));
+                        lock (inboundMessagesLock) InboundMessages.Remove(message);
+                        return;
+                    }
+
                     using (var httpClient = new HttpClient())
                     {
                         httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", message.LEAPAuthToken);
@@ -225,9 +233,8 @@ namespace ValdeRia
                         {
                             Console.Error.WriteLine("PDF Merge service failed.");
                             Console.Error.WriteLine(response.ReasonPhrase);
-                            // On a failed merge the message stays in InboundMessages, so Finished
-                            // stays false and that file name is refused until restart.
                             ConstructErrorMessage(message, response.ReasonPhrase).Save(Path.Combine(OutboxRequestFolderPath, ConstructMessageFileName()));
+                            lock (inboundMessagesLock) InboundMessages.Remove(message);
                             return;
                         }
 

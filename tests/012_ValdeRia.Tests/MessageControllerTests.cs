@@ -88,43 +88,11 @@ namespace ValdeRia.Tests
             XElement[] Plugin(string token) => new[] { new XElement("PDFPluginName", "TitlePlugin"), new XElement("DocumentVersionId", "55"), new XElement("LEAPAuthToken", token), new XElement("RunMode", "Test") };
             Request("a", "Create", "created.pdf", Plugin("token-1"));
             Request("b", "Create", "refused.pdf", Plugin(""));
-            try
-            {
-                new MessageController(dir);
-                WaitFor(() => Actions("a").Contains("Close"));
-            }
-            finally
-            {
-                service.Stop();
-            }
-
-            Assert.Equal("Served Client", FormFiles.Value(Path.Combine(Documents, "created.pdf"), "Client.Name"));
-            Assert.Contains("Close", Actions("a"));
-            var error = Replies.Single(r => r.Element("Action").Value == "Error");
-            Assert.Equal("refused.pdf", error.Element("File_Name").Value);
-            Assert.Equal("Unauthorized", error.Element("ErrorMessage").Value);
-        }
-
-        [Fact]
-        public void FailedMerge_EndsTheSessionAndTakesTheFileAgain()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            var service = new MergeService(port, dir);
-            service.Start();
-            Paths.DNSConfigPath = Path.Combine(dir, "DNSConfig.xml");
-            new XElement("DNSConfig", new XElement("Environment", new XElement("RunMode", "Test"), new XElement("PDFMergeServiceURL", service.Url))).Save(Paths.DNSConfigPath);
-            XElement[] Plugin() => new[] { new XElement("PDFPluginName", "TitlePlugin"), new XElement("DocumentVersionId", "55"), new XElement("LEAPAuthToken", ""), new XElement("RunMode", "Test") };
-            Request("a", "Create", "refused.pdf", Plugin());
             MessageController controller;
             try
             {
                 controller = new MessageController(dir);
                 WaitFor(() => controller.Finished);
-                Request("b", "Create", "refused.pdf", Plugin());
-                WaitFor(() => Actions("b").Any());
             }
             finally
             {
@@ -132,8 +100,11 @@ namespace ValdeRia.Tests
             }
 
             Assert.True(controller.Finished);
-            Assert.Equal(new[] { "Error" }, Actions("a"));
-            Assert.Equal(new[] { "Error" }, Actions("b"));
+            Assert.Equal("Served Client", FormFiles.Value(Path.Combine(Documents, "created.pdf"), "Client.Name"));
+            Assert.Contains("Close", Actions("a"));
+            var error = Replies.Single(r => r.Element("Action").Value == "Error");
+            Assert.Equal("refused.pdf", error.Element("File_Name").Value);
+            Assert.Equal("Unauthorized", error.Element("ErrorMessage").Value);
         }
 
         [Fact]

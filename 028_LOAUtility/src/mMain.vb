@@ -56,6 +56,8 @@ Friend Module mMain
                         oRequest.Dispose()
                         oRequest = Nothing
                     Next
+                    ' Its watcher is disposed before the utility exits, as an add-in's handler is at clean-up.
+                    oDesktopAnswers.CleanUp()
                 End If
             Catch ex As Exception
                 _logger.Error(ex, Nothing)
